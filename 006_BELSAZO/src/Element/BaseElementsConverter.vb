@@ -1,0 +1,37 @@
+Namespace Element
+
+    Friend Class BaseElementsConverter
+        Inherits System.ComponentModel.TypeConverter
+
+        Public Sub New()
+            MyBase.New()
+        End Sub
+
+        Public Overrides Function ConvertTo(context As System.ComponentModel.ITypeDescriptorContext, _
+                                            culture As System.Globalization.CultureInfo, _
+                                            value As Object, _
+                                            destinationType As System.Type) As Object
+
+            ' Any value that is not a BaseElements, including Nothing, shows as "(none)".
+            If destinationType Is GetType(System.String) Then
+                If TypeOf value Is BaseElements Then
+                    Dim objElements As BaseElements = DirectCast(value, BaseElements)
+                    Return "(" & objElements.Count & ")"
+                Else
+                    Return "(none)"
+                End If
+            End If
+
+            Return MyBase.ConvertTo(context, culture, value, destinationType)
+
+        End Function
+
+        Public Overrides Function CanConvertTo(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal destinationType As System.Type) As Boolean
+            ' Claims every destination type, yet for non-string types the base ConvertTo refuses
+            ' with NotSupportedException.
+            Return True
+        End Function
+
+    End Class
+
+End Namespace

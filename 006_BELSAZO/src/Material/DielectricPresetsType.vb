@@ -1,0 +1,186 @@
+Imports System.ComponentModel
+Imports BELSAZO.Properties
+
+Namespace Material
+Partial Public Class DielectricPresetsType
+    Inherits FresnelPresetsType
+
+#Region "Declarations"
+    Private m_Presets As Dielectric.DielectricPresetsEnum
+    Private m_Eta As Single
+    Private m_eta_spectrum As PiecewiseLinearSpectrum
+
+    <Browsable(False)>
+    Public Property Eta As Single
+        Get
+            Return m_Eta
+        End Get
+
+        Set
+            m_Eta = Value
+            ' The new value is matched back to a preset. A match reloads that preset's value and
+            ' spectrum. A value that matches nothing leaves the preset as it was if the spectrum
+            ' still equals that preset's named spectrum.
+            Presets = GetFresnelPresets()
+        End Set
+    End Property
+
+    <Browsable(False)>
+    Public Property EtaSpectrum As PiecewiseLinearSpectrum
+        Get
+            Return m_eta_spectrum
+        End Get
+
+        Set
+            m_eta_spectrum = Value
+            ' The spectrum alone can select a preset, which then also resets the value.
+            Presets = GetFresnelPresets()
+        End Set
+    End Property
+#End Region
+
+    ''' <summary>
+    ''' If the argument equals the field's default enum value, the setter exits early, and the value
+    ''' and spectrum stay unset.
+    ''' </summary>
+    Public Sub New(ByVal v_Presets As Dielectric.DielectricPresetsEnum)
+        Presets = v_Presets
+    End Sub
+
+#Region "Properties"
+    <Browsable(False)>
+    <PresetsEnum>
+    Public Property Presets As Dielectric.DielectricPresetsEnum
+        Get
+            Return m_Presets
+        End Get
+
+        Set
+            ' Setting the current preset again exits here, so it neither reloads the values nor
+            ' fires a change.
+            If m_Presets = Value Then Exit Property
+            m_Presets = Value
+            Select Case m_Presets
+                Case Dielectric.DielectricPresetsEnum.Air
+                    m_Eta = 1.0F
+                    m_eta_spectrum = GetNamedSpectrum("air")
+                Case Dielectric.DielectricPresetsEnum.Diamond
+                    m_Eta = 2.418F
+                    m_eta_spectrum = GetNamedSpectrum("diamond")
+                Case Dielectric.DielectricPresetsEnum.Glass_BK7_Crown
+                    m_Eta = 1.5103F
+                    m_eta_spectrum = GetNamedSpectrum("glass-BK7")
+                Case Dielectric.DielectricPresetsEnum.Glass_BAF10_Flint
+                    m_Eta = 1.6592F
+                    m_eta_spectrum = GetNamedSpectrum("glass-BAF10")
+                Case Dielectric.DielectricPresetsEnum.Glass_FK51A
+                    m_Eta = 1.475F
+                    m_eta_spectrum = GetNamedSpectrum("glass-FK51A")
+                Case Dielectric.DielectricPresetsEnum.Glass_LASF9
+                    m_Eta = 1.8112F
+                    m_eta_spectrum = GetNamedSpectrum("glass-LASF9")
+                Case Dielectric.DielectricPresetsEnum.Glass_SF5
+                    m_Eta = 1.6402F
+                    m_eta_spectrum = GetNamedSpectrum("glass-F5")
+                Case Dielectric.DielectricPresetsEnum.Glass_SF10
+                    m_Eta = 1.6907F
+                    m_eta_spectrum = GetNamedSpectrum("glass-F10")
+                Case Dielectric.DielectricPresetsEnum.Glass_SF11
+                    m_Eta = 1.7411F
+                    m_eta_spectrum = GetNamedSpectrum("glass-F11")
+                Case Dielectric.DielectricPresetsEnum.Glass_soda_lime
+                    m_Eta = 1.5166F
+                    m_eta_spectrum = GetNamedSpectrum("glass_soda_lime")
+                Case Dielectric.DielectricPresetsEnum.Ice
+                    m_Eta = 1.309F
+                    m_eta_spectrum = GetNamedSpectrum("ice")
+                Case Dielectric.DielectricPresetsEnum.Quartz
+                    m_Eta = 1.544F
+                    m_eta_spectrum = GetNamedSpectrum("quartz")
+                Case Dielectric.DielectricPresetsEnum.Plastic
+                    m_Eta = 1.46F
+                    m_eta_spectrum = GetNamedSpectrum("plastic")
+                Case Dielectric.DielectricPresetsEnum.Sapphire
+                    m_Eta = 1.757F
+                    m_eta_spectrum = GetNamedSpectrum("sapphire")
+                Case Dielectric.DielectricPresetsEnum.Silicon
+                    m_Eta = 3.678F
+                    m_eta_spectrum = GetNamedSpectrum("silicon")
+                Case Dielectric.DielectricPresetsEnum.Water
+                    m_Eta = 1.329F
+                    m_eta_spectrum = GetNamedSpectrum("water")
+                ' Custom keeps whatever value and spectrum are already set.
+                Case Dielectric.DielectricPresetsEnum.Custom
+                    'do nothing
+                Case Else
+                    'do nothing
+            End Select
+            ' This runs on every real preset change, including Custom.
+            Fire_onChanged()
+        End Set
+    End Property
+#End Region
+
+#Region "Methods"
+    Public Overrides Function GetPresetsByEnum(ByVal v_Valore As Object) As Object
+        ' This also changes this instance's preset and fires its change event, not just the
+        ' returned copy.
+        Presets = CType(v_Valore, Dielectric.DielectricPresetsEnum)
+
+        Return New DielectricPresetsType(m_Presets)
+    End Function
+
+    ''' <summary>
+    ''' The first match wins, checked in this order. Either the value or the spectrum is enough. For
+    ''' example, 1.0 gives Air whatever the spectrum is. With no match the result is Custom.
+    ''' </summary>
+    Private Function GetFresnelPresets() As Dielectric.DielectricPresetsEnum
+        ' Or does not short-circuit, so every named spectrum is looked up on each call.
+        If SingleisEqual(m_Eta, 1.0F) Or m_eta_spectrum = GetNamedSpectrum("air") Then Return Dielectric.DielectricPresetsEnum.Air
+        If SingleisEqual(m_Eta, 2.418F) Or m_eta_spectrum = GetNamedSpectrum("diamond") Then Return Dielectric.DielectricPresetsEnum.Diamond
+        If SingleisEqual(m_Eta, 1.5103F) Or m_eta_spectrum = GetNamedSpectrum("glass-BK7") Then Return Dielectric.DielectricPresetsEnum.Glass_BK7_Crown
+        If SingleisEqual(m_Eta, 1.6592F) Or m_eta_spectrum = GetNamedSpectrum("glass-BAF10") Then Return Dielectric.DielectricPresetsEnum.Glass_BAF10_Flint
+        If SingleisEqual(m_Eta, 1.475F) Or m_eta_spectrum = GetNamedSpectrum("glass-FK51A") Then Return Dielectric.DielectricPresetsEnum.Glass_FK51A
+        If SingleisEqual(m_Eta, 1.8112F) Or m_eta_spectrum = GetNamedSpectrum("glass-LASF9") Then Return Dielectric.DielectricPresetsEnum.Glass_LASF9
+        If SingleisEqual(m_Eta, 1.6402F) Or m_eta_spectrum = GetNamedSpectrum("glass-F5") Then Return Dielectric.DielectricPresetsEnum.Glass_SF5
+        If SingleisEqual(m_Eta, 1.6907F) Or m_eta_spectrum = GetNamedSpectrum("glass-F10") Then Return Dielectric.DielectricPresetsEnum.Glass_SF10
+        If SingleisEqual(m_Eta, 1.7411F) Or m_eta_spectrum = GetNamedSpectrum("glass-F11") Then Return Dielectric.DielectricPresetsEnum.Glass_SF11
+        If SingleisEqual(m_Eta, 1.5166F) Or m_eta_spectrum = GetNamedSpectrum("glass_soda_lime") Then Return Dielectric.DielectricPresetsEnum.Glass_soda_lime
+        If SingleisEqual(m_Eta, 1.309F) Or m_eta_spectrum = GetNamedSpectrum("ice") Then Return Dielectric.DielectricPresetsEnum.Ice
+        If SingleisEqual(m_Eta, 1.544F) Or m_eta_spectrum = GetNamedSpectrum("quartz") Then Return Dielectric.DielectricPresetsEnum.Quartz
+        If SingleisEqual(m_Eta, 1.46F) Or m_eta_spectrum = GetNamedSpectrum("plastic") Then Return Dielectric.DielectricPresetsEnum.Plastic
+        If SingleisEqual(m_Eta, 1.757F) Or m_eta_spectrum = GetNamedSpectrum("sapphire") Then Return Dielectric.DielectricPresetsEnum.Sapphire
+        If SingleisEqual(m_Eta, 3.678F) Or m_eta_spectrum = GetNamedSpectrum("silicon") Then Return Dielectric.DielectricPresetsEnum.Silicon
+        If SingleisEqual(m_Eta, 1.329F) Or m_eta_spectrum = GetNamedSpectrum("water") Then Return Dielectric.DielectricPresetsEnum.Water
+
+        Return Dielectric.DielectricPresetsEnum.Custom
+    End Function
+
+    Public Overrides Function ToString() As String
+        Return "Custom"
+    End Function
+
+
+    ''' <summary>
+    ''' Returns the spectral value at the first wavelength being rendered. It uses the single value
+    ''' when the session has no wavelengths or the spectrum has no points.
+    ''' </summary>
+    Public Function getSpectralEta(ByRef r_RenderSession As RenderSession) As Single
+        Dim l_m As Single = m_Eta
+
+        If Not IsNothing(r_RenderSession.lambda) Then
+            With m_eta_spectrum
+                If .lambdas.Length > 0 Then
+                    ' Only the first wavelength of the sample is used.
+                    l_m = .items(r_RenderSession.lambda.lambda(0))
+                End If
+            End With
+        End If
+
+        Return l_m
+    End Function
+
+#End Region
+
+End Class
+End Namespace

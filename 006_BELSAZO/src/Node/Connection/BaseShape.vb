@@ -1,0 +1,40 @@
+Imports BELSAZO.XML
+Imports BELSAZO.Shape
+
+Namespace Node.Connection
+
+''' <summary>
+''' Carries a shape reference as one value; it has no sub-connections to merge or split.
+''' </summary>
+Public Class BaseShape
+
+    Inherits BaseConnection(Of Shape.BaseShape)
+
+#Region "Initialize/Dispose"
+
+    Public Sub New(ByVal v_Filter As BaseNode)
+
+        MyBase.New(v_Filter)
+
+    End Sub
+
+#End Region
+
+#Region "Elaborations"
+
+    ''' <summary>
+    ''' Empty because this connection has no sub-connections to read from.
+    ''' </summary>
+    Protected Overrides Sub GetSubConnectionValue(ByRef myValue As Shape.BaseShape, ByVal parameter As ConnectionParameter)
+
+    End Sub
+
+    Protected Overrides Sub SetSubConnectionValue(ByRef myValue As Shape.BaseShape)
+
+    End Sub
+
+#End Region
+
+End Class
+
+End Namespace

@@ -1,0 +1,29 @@
+Namespace Node
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class NodeDialog
+  Inherits ElementDialog
+
+  'Form esegue l'override del metodo Dispose per pulire l'elenco dei componenti.
+  <System.Diagnostics.DebuggerNonUserCode()> _
+  Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+    Try
+      If disposing AndAlso components IsNot Nothing Then
+        components.Dispose()
+      End If
+    Finally
+      MyBase.Dispose(disposing)
+    End Try
+  End Sub
+
+  'Richiesto da Progettazione Windows Form
+  Private components As System.ComponentModel.IContainer
+
+  <System.Diagnostics.DebuggerStepThrough()> _
+  Private Sub InitializeComponent()
+    components = New System.ComponentModel.Container()
+    Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+    Me.Text = "NodeDialog"
+  End Sub
+
+End Class
+End Namespace

@@ -1,0 +1,45 @@
+Namespace List
+
+    <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+    Partial Class MaterialList
+        Inherits System.Windows.Forms.ListView
+
+        'MaterialList overrides dispose to clean up the component list.
+        <System.Diagnostics.DebuggerNonUserCode()> _
+        Protected Overloads Overrides Sub Dispose(ByVal disposing As Boolean)
+            Try
+                If disposing Then
+                    If Not (components Is Nothing) Then
+                        components.Dispose()
+                    End If
+                End If
+            Finally
+                MyBase.Dispose(disposing)
+            End Try
+        End Sub
+
+        'Required by the Windows Form Designer
+        Private components As System.ComponentModel.IContainer
+
+        'NOTE: The following procedure is required by the Windows Form Designer
+        'It can be modified using the Windows Form Designer.  
+        'Do not modify it using the code editor.
+        <System.Diagnostics.DebuggerStepThrough()> _
+        Private Sub InitializeComponent()
+            Me.SuspendLayout()
+            '
+            'MaterialList
+            '
+            Me.FullRowSelect = True
+            Me.GridLines = True
+            Me.HideSelection = False
+            Me.MultiSelect = False
+            Me.Sorting = System.Windows.Forms.SortOrder.Ascending
+            Me.View = System.Windows.Forms.View.List
+            Me.ResumeLayout(False)
+
+        End Sub
+
+    End Class
+
+End Namespace
