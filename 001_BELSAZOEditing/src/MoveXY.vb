@@ -17,7 +17,7 @@ Public Class MoveXY
 	Private WithEvents m_MoveY As MoveY
 	Private WithEvents m_MoveZ As MoveZ
 
-	Public Event BeforeDispose(ByVal source As BELSAZO.Dispose, ByRef bCancel As Boolean)
+	Public Event BeforeDispose(ByVal source As BELSAZO.DisposableBase, ByRef bCancel As Boolean)
 	Public Event onAction()
 
 	Public Sub New()
@@ -65,7 +65,7 @@ Public Class MoveXY
 	Private Sub Editors_onAction() Handles MyBase.onAction, m_MoveX.onAction, m_MoveY.onAction, m_MoveZ.onAction
 		RaiseEvent onAction()
 	End Sub
-	Private Sub Editors_BeforeDispose(ByVal source As BELSAZO.Dispose, ByRef bCancel As Boolean) Handles MyBase.BeforeDispose, m_MoveX.BeforeDispose, m_MoveY.BeforeDispose, m_MoveZ.BeforeDispose
+	Private Sub Editors_BeforeDispose(ByVal source As BELSAZO.DisposableBase, ByRef bCancel As Boolean) Handles MyBase.BeforeDispose, m_MoveX.BeforeDispose, m_MoveY.BeforeDispose, m_MoveZ.BeforeDispose
 		RaiseEvent BeforeDispose(source, bCancel)
 	End Sub
 	Public Overrides Property InstanceLinked() As Instance.BaseInstance

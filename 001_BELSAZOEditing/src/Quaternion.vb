@@ -7,7 +7,7 @@ Public Class Quaternion
 
     Private WithEvents m_QuaternionSelector As QuaternionSelector
 
-    Public Event BeforeDispose(ByVal source As Dispose, ByRef bCancel As Boolean)
+    Public Event BeforeDispose(ByVal source As DisposableBase, ByRef bCancel As Boolean)
     Public Event onAction()
 
     Public Sub New()
@@ -95,7 +95,7 @@ Public Class Quaternion
 
     End Sub
 
-    Private Sub Editors_BeforeDispose(ByVal source As Dispose, ByRef bCancel As Boolean) Handles m_QuaternionSelector.BeforeDispose, MyBase.BeforeDispose
+    Private Sub Editors_BeforeDispose(ByVal source As DisposableBase, ByRef bCancel As Boolean) Handles m_QuaternionSelector.BeforeDispose, MyBase.BeforeDispose
 
         RaiseEvent BeforeDispose(source, bCancel)
 

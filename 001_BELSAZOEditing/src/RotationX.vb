@@ -88,8 +88,8 @@ Friend Class RotationX
 
         m_strKey = m_Name
         SetShapeNoConnection(New Shape.Primitive.Torus(New Shape.UVTessellation(64, 8), 4000, 100))
-        Color = Color.BuildByColor(Drawing.Color.Red)
-        Material = Material.NoLight.Instance
+        Color = Color.BuildByColor(System.Drawing.Color.Red)
+        Material = BELSAZO.Editing.Material.NoLight.Instance
 
     End Sub
 
@@ -98,12 +98,12 @@ Friend Class RotationX
     Private Sub N3DRotationX_MouseEnter(ByVal sender As Object, ByVal e As BELSAZO.Viewport.ViewportEventArgs) Handles MyBase.MouseEnter
 
         ' MouseLeave has to restore the same red that CreateMesh sets.
-        Color = Color.BuildByColor(Drawing.Color.Yellow)
+        Color = Color.BuildByColor(System.Drawing.Color.Yellow)
 
     End Sub
     Private Sub N3DRotationX_MouseLeave(ByVal sender As Object, ByVal e As BELSAZO.Viewport.ViewportEventArgs) Handles MyBase.MouseLeave
 
-        Color = Color.BuildByColor(Drawing.Color.Red)
+        Color = Color.BuildByColor(System.Drawing.Color.Red)
 
     End Sub
 

@@ -18,7 +18,7 @@ Public Class RotationXY
     Private WithEvents m_RotationY As RotationY
     Private WithEvents m_RotationZ As RotationZ
 
-    Public Event BeforeDispose(ByVal source As Dispose, ByRef bCancel As Boolean)
+    Public Event BeforeDispose(ByVal source As DisposableBase, ByRef bCancel As Boolean)
     Public Event onAction()
 
     Public Sub New()
@@ -88,7 +88,7 @@ Public Class RotationXY
 
     End Sub
 
-    Private Sub Editors_BeforeDispose(ByVal source As Dispose, ByRef bCancel As Boolean) Handles m_RotationX.BeforeDispose, m_RotationY.BeforeDispose, m_RotationZ.BeforeDispose, MyBase.BeforeDispose
+    Private Sub Editors_BeforeDispose(ByVal source As DisposableBase, ByRef bCancel As Boolean) Handles m_RotationX.BeforeDispose, m_RotationY.BeforeDispose, m_RotationZ.BeforeDispose, MyBase.BeforeDispose
 
         RaiseEvent BeforeDispose(source, bCancel)
 

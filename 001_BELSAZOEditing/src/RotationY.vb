@@ -91,8 +91,8 @@ Friend Class RotationY
         Dim rot As Point3D = Rotation
         rot.Z = 90
         Rotation = rot
-        Color = Color.BuildByColor(Drawing.Color.Green)
-        Material = Material.NoLight.Instance
+        Color = Color.BuildByColor(System.Drawing.Color.Green)
+        Material = BELSAZO.Editing.Material.NoLight.Instance
 
     End Sub
 
@@ -100,13 +100,13 @@ Friend Class RotationY
 
     Private Sub N3DRotationY_MouseEnter(ByVal sender As Object, ByVal e As BELSAZO.Viewport.ViewportEventArgs) Handles MyBase.MouseEnter
 
-        Color = Color.BuildByColor(Drawing.Color.Yellow)
+        Color = Color.BuildByColor(System.Drawing.Color.Yellow)
 
     End Sub
     Private Sub N3DRotationY_MouseLeave(ByVal sender As Object, ByVal e As BELSAZO.Viewport.ViewportEventArgs) Handles MyBase.MouseLeave
 
         ' Has to match the green set in CreateMesh.
-        Color = Color.BuildByColor(Drawing.Color.Green)
+        Color = Color.BuildByColor(System.Drawing.Color.Green)
 
     End Sub
 

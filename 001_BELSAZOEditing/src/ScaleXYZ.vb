@@ -13,7 +13,7 @@ Public Class ScaleXYZ : Inherits Action
     Private WithEvents m_ScaleY As ScaleY
     Private WithEvents m_ScaleZ As ScaleZ
 
-    Public Event BeforeDispose(ByVal source As Dispose, ByRef bCancel As Boolean)
+    Public Event BeforeDispose(ByVal source As DisposableBase, ByRef bCancel As Boolean)
     Public Event onAction()
 
     Public Sub New()
@@ -67,7 +67,7 @@ Public Class ScaleXYZ : Inherits Action
     ''' bCancel is ByRef, so a listener that sets it to cancel is passed straight back to
     ''' whoever raised the child's event.
     ''' </summary>
-    Private Sub Editors_BeforeDispose(ByVal source As Dispose, ByRef bCancel As Boolean) Handles MyBase.BeforeDispose, m_ScaleX.BeforeDispose, m_ScaleY.BeforeDispose, m_ScaleZ.BeforeDispose
+    Private Sub Editors_BeforeDispose(ByVal source As DisposableBase, ByRef bCancel As Boolean) Handles MyBase.BeforeDispose, m_ScaleX.BeforeDispose, m_ScaleY.BeforeDispose, m_ScaleZ.BeforeDispose
         RaiseEvent BeforeDispose(source, bCancel)
     End Sub
 

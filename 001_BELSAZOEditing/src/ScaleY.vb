@@ -63,15 +63,15 @@ Friend Class ScaleY : Inherits Action
         ' Only the Y component changes, and the other rotation components are kept.
         ObjRotation.Y = 90
         Me.Rotation = ObjRotation
-        Me.Color = BELSAZO.Color.ColorF.BuildByColor(Drawing.Color.Green)
+        Me.Color = BELSAZO.Color.ColorF.BuildByColor(System.Drawing.Color.Green)
         Me.Material = CType(BELSAZO.Editing.Material.NoLight.Instance, BELSAZO.Material.BaseMaterial)
     End Sub
 
     Private Sub MoveX_MouseEnter(ByVal sender As Object, ByVal e As Viewport.ViewportEventArgs) Handles MyBase.MouseEnter
-        Me.Color = BELSAZO.Color.ColorF.BuildByColor(Drawing.Color.Yellow)
+        Me.Color = BELSAZO.Color.ColorF.BuildByColor(System.Drawing.Color.Yellow)
     End Sub
     Private Sub MoveX_MouseLeave(ByVal sender As Object, ByVal e As Viewport.ViewportEventArgs) Handles MyBase.MouseLeave
         ' Must match the color set in CreateMesh, or the arrow comes back in the wrong color.
-        Me.Color = BELSAZO.Color.ColorF.BuildByColor(Drawing.Color.Green)
+        Me.Color = BELSAZO.Color.ColorF.BuildByColor(System.Drawing.Color.Green)
     End Sub
 End Class

@@ -59,14 +59,14 @@ Friend Class ScaleZ : Inherits Action
         ' Only X rotation is set, and the other rotation components are kept.
         ObjRotation.X = 270
         Me.Rotation = ObjRotation
-        Me.Color = BELSAZO.Color.ColorF.BuildByColor(Drawing.Color.Blue)
+        Me.Color = BELSAZO.Color.ColorF.BuildByColor(System.Drawing.Color.Blue)
         Me.Material = CType(BELSAZO.Editing.Material.NoLight.Instance, BELSAZO.Material.BaseMaterial)
     End Sub
     Private Sub MoveX_MouseEnter(ByVal sender As Object, ByVal e As Viewport.ViewportEventArgs) Handles MyBase.MouseEnter
-        Me.Color = BELSAZO.Color.ColorF.BuildByColor(Drawing.Color.Yellow)
+        Me.Color = BELSAZO.Color.ColorF.BuildByColor(System.Drawing.Color.Yellow)
     End Sub
     Private Sub MoveX_MouseLeave(ByVal sender As Object, ByVal e As Viewport.ViewportEventArgs) Handles MyBase.MouseLeave
         ' Must match the color set in CreateMesh so leaving restores the original look.
-        Me.Color = BELSAZO.Color.ColorF.BuildByColor(Drawing.Color.Blue)
+        Me.Color = BELSAZO.Color.ColorF.BuildByColor(System.Drawing.Color.Blue)
     End Sub
 End Class

@@ -11,7 +11,7 @@ Public Class Zoom : Inherits Action
 
     Private WithEvents m_ZoomSelector As ZoomSelector
 
-    Public Event BeforeDispose(ByVal source As Dispose, ByRef bCancel As Boolean)
+    Public Event BeforeDispose(ByVal source As DisposableBase, ByRef bCancel As Boolean)
     Public Event onAction()
 
     Public Sub New()
@@ -40,7 +40,7 @@ Public Class Zoom : Inherits Action
     Private Sub Editors_onAction() Handles MyBase.onAction, m_ZoomSelector.onAction
         RaiseEvent onAction()
     End Sub
-    Private Sub Editors_BeforeDispose(ByVal source As Dispose, ByRef bCancel As Boolean) Handles MyBase.BeforeDispose, m_ZoomSelector.BeforeDispose
+    Private Sub Editors_BeforeDispose(ByVal source As DisposableBase, ByRef bCancel As Boolean) Handles MyBase.BeforeDispose, m_ZoomSelector.BeforeDispose
         RaiseEvent BeforeDispose(source, bCancel)
     End Sub
 
@@ -99,7 +99,7 @@ Public Class Zoom : Inherits Action
     End Sub
     Protected Overrides Sub CreateMesh()
         Me.SetShapeNoConnection(New ZoomShape, False)
-        Me.Color = BELSAZO.Color.ColorF.BuildByColor(Drawing.Color.Blue)
+        Me.Color = BELSAZO.Color.ColorF.BuildByColor(System.Drawing.Color.Blue)
         ' The body neither selects nor takes mouse events, so interaction reaches only the
         ' selector.
         Me.CanSelect = False

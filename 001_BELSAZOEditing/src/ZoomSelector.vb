@@ -119,18 +119,18 @@ Public Class ZoomSelector
     Protected Overrides Sub CreateMesh()
         SetShapeNoConnection(New BELSAZO.Shape.Primitive.Cube, False)
         CType(Me, SizeLocked).Scale = New Point3D(0.1, 0.1, 0.1)
-        Color = Color.BuildByColor(Drawing.Color.Blue)
+        Color = Color.BuildByColor(System.Drawing.Color.Blue)
     End Sub
 
     ''' <summary>
     ''' The handle turns red on hover and goes back to the blue set in CreateMesh on leave.
     ''' </summary>
     Private Sub ZoomSelector_MouseEnter(ByVal sender As Object, ByVal e As Viewport.ViewportEventArgs) Handles MyBase.MouseEnter
-        Color = Color.BuildByColor(Drawing.Color.Red)
+        Color = Color.BuildByColor(System.Drawing.Color.Red)
     End Sub
 
     Private Sub ZoomSelector_MouseLeave(ByVal sender As Object, ByVal e As Viewport.ViewportEventArgs) Handles MyBase.MouseLeave
-        Color = Color.BuildByColor(Drawing.Color.Blue)
+        Color = Color.BuildByColor(System.Drawing.Color.Blue)
     End Sub
 
 

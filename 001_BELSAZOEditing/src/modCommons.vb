@@ -281,7 +281,7 @@ Module modCommons
     End Function
     Public Function RandFrom(ByVal A As Single, ByVal B As Single) As Single
         ' A negative argument reseeds Rnd from the clock on every call. The result lies in [A, B).
-        Rnd(-Rnd() * CSng(Timer))
+        Rnd(-Rnd() * CSng(DateAndTime.Timer))
         RandFrom = A + (B - A) * Rnd()
     End Function
 

@@ -67,8 +67,12 @@ Public Class ImportNO2
 
                 ' Scales the model so its bounding-box diagonal becomes 4000 units. For example, a
                 ' diagonal of 200 gives a scale of 20 on all three axes.
-                Dim v_scale As Single = 4000.0F / Shape.BoundNative.Diagonal
-                Scale = New Point3D(v_scale, v_scale, v_scale)
+                If Shape.BoundNative <> BoundingBox.Default Then
+                    Dim v_scale As Single = 4000.0F / Shape.BoundNative.Diagonal
+                    Scale = New Point3D(v_scale, v_scale, v_scale)
+                Else
+                    Scale = New Point3D(1.0F, 1.0F, 1.0F)
+                End If
             Catch eFS As System.IO.FileNotFoundException
                 Throw New BELSAZO.Exception.FileNotFoundException(Value, eFS)
             Catch e As System.Exception

@@ -8,7 +8,7 @@ Imports BELSAZO.Shape
 Imports BELSAZO.Undo
 
 Public Class ImportNurbs
-    Inherits BaseTessellation
+    Inherits Instance.Object.BaseTessellation
     Implements Undo.IUndo(Of ImportNurbs.UndoAction)
 
 #Region "Constructors"

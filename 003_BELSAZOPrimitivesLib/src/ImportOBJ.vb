@@ -33,12 +33,12 @@ Partial Public Class ImportOBJ
 
         If OFDImport.ShowDialog() = DialogResult.OK Then
             ' Saved only after OK, so cancelling keeps the previous folder.
-            objSubKey.SetValue("Path", Path.GetDirectoryName(OFDImport.FileName))
+            objSubKey.SetValue("Path", System.IO.Path.GetDirectoryName(OFDImport.FileName))
             sFileName = OFDImport.FileName
             Load(sFileName, v_objScene.Objects, v_objScene.Materials)
-            Return iPlugInScene.PlugInActionResult.OK
+            Return iPlugInScene.PlugInActionResult.RefreshScene
         End If
-        Return iPlugInScene.PlugInActionResult.Cancel
+        Return iPlugInScene.PlugInActionResult.None
 
     End Function
     Public ReadOnly Property Name As String Implements iPlugInScene.Name
@@ -46,6 +46,169 @@ Partial Public Class ImportOBJ
             Return "Import OBJ"
         End Get
     End Property
+
+    ''' <summary>
+    ''' Reads the OBJ file: one object for each "o" or "g" name that has faces, its faces split into
+    ''' mesh groups by their usemtl material. The materials come from the mtllib file through
+    ''' LoadMaterials, keyed by a prefix of this import.
+    ''' </summary>
+    Public Sub Load(ByVal p_FileName As String, ByRef p_colObjects As BaseInstances, ByRef p_colMaterials As Materials)
+        Dim fsFile As StreamReader = Nothing
+        Dim strPath As String = p_FileName.Replace(System.IO.Path.GetFileName(p_FileName), "")
+        Dim sUUID As String = Guid.NewGuid.ToString & "_"
+        Dim sObjectName As String = System.IO.Path.GetFileNameWithoutExtension(p_FileName)
+        Dim sMaterialName As String = ""
+        Dim lstMeshGroups As New Dictionary(Of String, MeshGroupType)
+        Dim arPoligonIndices As Integer() = New Integer() {}
+        Dim PoligonIndicesCount As Integer = 0
+        Dim PoligonIndicesIndex As Integer = -1
+        ' All v and vn values of the file; each object copies the vertices its faces use.
+        Dim lstVertices As New List(Of Single)
+        Dim lstNormals As New List(Of Single)
+        Dim dicVertexMap As New Dictionary(Of Long, Integer)
+        Dim sLine As String
+        Dim lIDV, lIDVt, lIDVn As Long
+        m_VertexCount = 0
+        m_TextureCount = 0
+        m_Textures = New PointF2D() {}
+        Try
+            fsFile = New StreamReader(p_FileName)
+            Do While Not fsFile.EndOfStream
+                sLine = fsFile.ReadLine().Replace(vbTab, " ")
+                Select Case GetWaveFrontValue(sLine)
+                    Case "mtllib"
+                        LoadMaterials(strPath & sLine.Trim, sUUID, p_colMaterials)
+                    Case "v"
+                        For i As Integer = 0 To 2
+                            lstVertices.Add(Single.Parse(GetWaveFrontValue(sLine), FileManager.EngCultureInfo))
+                        Next
+                        m_VertexCount += 1
+                    Case "vt"
+                        If m_TextureCount > m_Textures.Length - 1 Then ReDim Preserve m_Textures(m_TextureCount * 2)
+                        m_Textures(m_TextureCount) = New PointF2D(Single.Parse(GetWaveFrontValue(sLine), FileManager.EngCultureInfo), Single.Parse(GetWaveFrontValue(sLine), FileManager.EngCultureInfo))
+                        m_TextureCount += 1
+                    Case "vn"
+                        ' Stored negated, as ImportPLY does, because the mesh's own normals point the
+                        ' other way for the same winding.
+                        For i As Integer = 0 To 2
+                            lstNormals.Add(-Single.Parse(GetWaveFrontValue(sLine), FileManager.EngCultureInfo))
+                        Next
+                    Case "o", "g"
+                        AddObject(sObjectName, sMaterialName, sUUID, lstMeshGroups, arPoligonIndices, PoligonIndicesCount, PoligonIndicesIndex, p_colObjects, p_colMaterials)
+                        dicVertexMap.Clear()
+                        If sLine.Trim <> "" Then sObjectName = sLine.Trim
+                    Case "usemtl"
+                        SetPolyMeshGroups(sMaterialName, lstMeshGroups, arPoligonIndices, PoligonIndicesCount, PoligonIndicesIndex)
+                        sMaterialName = sLine.Trim
+                    Case "f"
+                        ' Corners as object vertex, texture and normal indices, 0-based, -1 if absent.
+                        Dim lstV As New List(Of Integer), lstVt As New List(Of Long), lstVn As New List(Of Long)
+                        Do While sLine.Trim <> ""
+                            OBJ_Get_PoligonInformation2(GetWaveFrontValue(sLine), lIDV, lIDVt, lIDVn)
+                            ' Negative indices count back from the last one read; -1 for vt and vn
+                            ' means absent.
+                            If lIDV < 0 Then lIDV += m_VertexCount + 1
+                            If lIDVt < -1 Then lIDVt += m_TextureCount + 1
+                            If lIDVn < -1 Then lIDVn += lstNormals.Count \ 3 + 1
+                            Dim iLocal As Integer
+                            If Not dicVertexMap.TryGetValue(lIDV, iLocal) Then
+                                iLocal = CInt(m_lVertIndex \ 3)
+                                dicVertexMap.Add(lIDV, iLocal)
+                                If m_lVertIndex + 2 > m_Vertices.Length - 1 Then ReDim Preserve m_Vertices(CInt(m_lVertIndex * 2 + 2))
+                                lstVertices.CopyTo(CInt((lIDV - 1) * 3), m_Vertices, CInt(m_lVertIndex), 3)
+                                m_lVertIndex += 3
+                            End If
+                            lstV.Add(iLocal)
+                            lstVt.Add(If(lIDVt > 0, lIDVt - 1, -1))
+                            lstVn.Add(If(lIDVn > 0, lIDVn - 1, -1))
+                        Loop
+                        If lstV.Count < 3 Then Continue Do
+                        If m_lPolyIndex + lstV.Count > m_Poligons.Length - 1 Then ReDim Preserve m_Poligons(CInt((m_lPolyIndex + lstV.Count) * 2))
+                        m_Poligons(CInt(m_lPolyIndex)) = lstV.Count
+                        lstV.CopyTo(m_Poligons, CInt(m_lPolyIndex + 1))
+                        m_lPolyIndex += lstV.Count + 1
+                        ' Mesh.Add_Poligons splits the face into the triangles 0,1,2 then M,M+1,0.
+                        For M As Integer = 1 To lstV.Count - 2
+                            Dim arCorner As Integer() = If(M = 1, New Integer() {0, 1, 2}, New Integer() {M, M + 1, 0})
+                            PoligonIndicesIndex += 1
+                            PoligonIndicesCount += 1
+                            If PoligonIndicesIndex > arPoligonIndices.Length - 1 Then ReDim Preserve arPoligonIndices(PoligonIndicesIndex * 2)
+                            arPoligonIndices(PoligonIndicesIndex) = CInt(m_PoligonCount)
+                            If m_PoligonCount > m_PolyTextCoords.Length - 1 Then ReDim Preserve m_PolyTextCoords(CInt(m_PoligonCount * 2))
+                            m_PolyTextCoords(CInt(m_PoligonCount)) = New PolyTextCoord(CInt(Math.Max(lstVt(arCorner(0)), 0)), CInt(Math.Max(lstVt(arCorner(1)), 0)), CInt(Math.Max(lstVt(arCorner(2)), 0)))
+                            If lstVn(arCorner(0)) >= 0 And lstVn(arCorner(1)) >= 0 And lstVn(arCorner(2)) >= 0 Then
+                                If m_lNormIndex + 8 > m_Normals.Length - 1 Then ReDim Preserve m_Normals(CInt(m_lNormIndex * 2 + 8))
+                                For Each iCorner As Integer In arCorner
+                                    lstNormals.CopyTo(CInt(lstVn(iCorner) * 3), m_Normals, CInt(m_lNormIndex), 3)
+                                    m_lNormIndex += 3
+                                Next
+                            End If
+                            m_PoligonCount += 1
+                        Next
+                End Select
+            Loop
+            AddObject(sObjectName, sMaterialName, sUUID, lstMeshGroups, arPoligonIndices, PoligonIndicesCount, PoligonIndicesIndex, p_colObjects, p_colMaterials)
+        Finally
+            If Not fsFile Is Nothing Then fsFile.Close()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Makes an object from the buffers when they hold faces, with one mesh group per material,
+    ''' and empties the buffers for the next object. The material name stays current.
+    ''' </summary>
+    Private Sub AddObject(ByVal sObjectName As String, ByVal sMaterialName As String, ByVal sUUID As String,
+                          ByRef lstMeshGroups As Dictionary(Of String, MeshGroupType),
+                          ByRef arPoligonIndices As Integer(),
+                          ByRef PoligonIndicesCount As Integer,
+                          ByRef PoligonIndicesIndex As Integer,
+                          ByRef p_colObjects As BaseInstances, ByRef p_colMaterials As Materials)
+        SetPolyMeshGroups(sMaterialName, lstMeshGroups, arPoligonIndices, PoligonIndicesCount, PoligonIndicesIndex)
+        If m_PoligonCount > 0 Then
+            Dim objMesh As New Mesh
+            ReDim Preserve m_Vertices(CInt(m_lVertIndex - 1))
+            objMesh.Add_Vertices(m_Vertices)
+            ReDim Preserve m_Poligons(CInt(m_lPolyIndex - 1))
+            objMesh.Add_Poligons(m_Poligons, 0)
+            If m_TextureCount > 0 Then
+                ReDim Preserve m_Textures(CInt(m_TextureCount - 1))
+                objMesh.Add_TextureCoords(m_Textures)
+                ReDim Preserve m_PolyTextCoords(CInt(m_PoligonCount - 1))
+                objMesh.PolyTextCoords = m_PolyTextCoords
+            End If
+            For Each objGroupType As MeshGroupType In lstMeshGroups.Values
+                Dim objGroup As New MeshGroup
+                objGroup.set_PoligonIndices(objGroupType.PolyIndices)
+                objGroup.Name = objGroupType.GroupName
+                objGroup.Material = p_colMaterials.Item(sUUID & objGroupType.MaterialName)
+                objMesh.MeshGroups.Add(objGroup)
+            Next
+            ' Normals are used only when every face has them.
+            If m_lNormIndex = m_PoligonCount * 9 Then
+                ReDim Preserve m_Normals(CInt(m_lNormIndex - 1))
+                objMesh.Add_VertexNormals2(m_Normals)
+            Else
+                objMesh.Get_Surface(0, -1)
+            End If
+            Dim objObject As New BaseObject
+            objObject.Shape = objMesh
+            objObject.Name = sObjectName
+            objObject.Color = m_GroupColors(p_colObjects.Count Mod 10 + 1)
+            p_colObjects.Add((objObject), sObjectName)
+        End If
+        m_Vertices = New Single() {}
+        m_lVertIndex = 0
+        m_Poligons = New Integer() {}
+        m_lPolyIndex = 0
+        m_PolyTextCoords = New PolyTextCoord() {}
+        m_Normals = New Single() {}
+        m_lNormIndex = 0
+        m_PoligonCount = 0
+        lstMeshGroups.Clear()
+        arPoligonIndices = New Integer() {}
+        PoligonIndicesCount = 0
+        PoligonIndicesIndex = -1
+    End Sub
     ' /* Referentiewaarden */
     Private m_GroupColors As ColorF() = New ColorF(10) {}
 
@@ -189,7 +352,7 @@ Partial Public Class ImportOBJ
             fsMaterialFile = New StreamReader(p_FileName)
             ' Leaves the folder with its trailing separator, e.g. "C:\m\a.mtl" gives "C:\m\", so
             ' map names can be appended directly.
-            Dim strPath As String = p_FileName.Replace(Path.GetFileName(p_FileName), "")
+            Dim strPath As String = p_FileName.Replace(System.IO.Path.GetFileName(p_FileName), "")
             Dim sMaterialName As String
             Dim BlinnOrenNayar As BlinnOrenNayar
             ' Property lines that come before the first newmtl go to this instance, which is never
@@ -219,7 +382,7 @@ Partial Public Class ImportOBJ
                         BlinnOrenNayar.SpecularMap.Intensity = 1
                         BlinnOrenNayar.BRDFS.GlossyMap.NodeValue = 0
                         BlinnOrenNayar.EnergyPreserving = Surface.EnergyPreservingEnum.None
-                        p_colMaterials.Add(BlinnOrenNayar, sUUID & sMaterialName)
+                        p_colMaterials.Add((BlinnOrenNayar), sUUID & sMaterialName)
 
                     Case "kd"
                         BlinnOrenNayar.ColorMap.NodeValue = get_color(arMatFileLine)
@@ -284,11 +447,11 @@ Partial Public Class ImportOBJ
                         ' A failure to load the file is ignored and the bump map is still linked.
                         Try
                             objBumpMap.FileName = sMapFileName
-                        Catch ex As Exception
+                        Catch ex As System.Exception
 
                         End Try
 
-                        objBumpMap.MappingType = BELSAZO.Node.XYZ2UV.MappingEnum.UVW
+                        objBumpMap.MappingType = BELSAZO.Node.XYZ2UV.MappingEnum.UV
                         ' A later bump line replaces the link made by an earlier one.
                         BlinnOrenNayar.BumpMap.InConnection.LinkedConnection = objBumpMap.Out_Point3D
 
@@ -303,12 +466,12 @@ Partial Public Class ImportOBJ
                             objMap = New SurfaceBitmap()
                             Try
                                 objMap.FileName = sMapFileName
-                            Catch ex As Exception
+                            Catch ex As System.Exception
                                 ' On failure the file name is cleared, but the map is still
                                 ' connected below.
                                 objMap.FileName = ""
                             End Try
-                            objMap.MappingType = Node.XYZ2UV.MappingEnum.UVW
+                            objMap.MappingType = Node.XYZ2UV.MappingEnum.UV
 
                             Select Case arMatLineItem
                                 Case "map_kd"
@@ -338,7 +501,7 @@ Partial Public Class ImportOBJ
                         End If
                 End Select
             Loop
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw ex
         Finally
             ' The Exit Sub for a missing file also runs this block, before any reader exists.

@@ -89,7 +89,7 @@ Public Class ImportPBRT4
     End Structure
 
     Private current_element As Element = New Element
-    Private current_material As BaseMaterial
+    Private current_material As Material.BaseMaterial
 
     Private Enum TextureType
         none
@@ -142,7 +142,7 @@ Public Class ImportPBRT4
     Private current_transformations(99) As List(Of Transformation)
 
     Private textures As Dictionary(Of String, Texture)
-    Private materials As Dictionary(Of String, BaseMaterial)
+    Private materials As Dictionary(Of String, Material.BaseMaterial)
     Private objects As Dictionary(Of String, BaseObject)
 
     ''' <summary>
@@ -151,12 +151,12 @@ Public Class ImportPBRT4
     ''' </summary>
     Private Structure ObjectInstance
         Public shape As BELSAZO.Shape.BaseShape
-        Public material As BaseMaterial
+        Public material As Material.BaseMaterial
         Public name As String
     End Structure
 
     Private current_shape As BELSAZO.Shape.BaseShape
-    Private scene_camera As BaseCamera
+    Private scene_camera As Instance.BaseCamera
 
     ''' <summary>
     ''' Gets and sets the character offset of the next read through StringReader's private _pos
@@ -237,14 +237,14 @@ Public Class ImportPBRT4
             ' Load replaces v_objScene, so SetAsNewScene is returned.
             Load(strFile, v_objScene)
 
-            Return iPlugInScene.PlugInActionResult.SetAsNewScene
+            Return iPlugInScene.PlugInActionResult.RefreshScene
 
         Else
             Return iPlugInScene.PlugInActionResult.None
         End If
     End Function
 
-    Public ReadOnly Property Name As String Implements iPlugIn.Name
+    Public ReadOnly Property Name As String Implements iPlugInScene.Name
         Get
             Return "Import PBRT4"
         End Get
@@ -265,7 +265,7 @@ Public Class ImportPBRT4
         current_transformations(0) = New List(Of Transformation)
         current_transformations(1) = New List(Of Transformation)
 
-        materials = New Dictionary(Of String, BaseMaterial)
+        materials = New Dictionary(Of String, Material.BaseMaterial)
         objects = New Dictionary(Of String, BaseObject)
         textures = New Dictionary(Of String, Texture)
 
@@ -787,7 +787,7 @@ Public Class ImportPBRT4
             ' Closes the last element, for files that end without WorldEnd.
             close_current_element()
 
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw ex
         Finally
             If (Not MyFile Is Nothing) Then
@@ -823,7 +823,7 @@ Public Class ImportPBRT4
 
         'Move camera to scene
         If Not scene_camera Is Nothing Then
-            v_objScene.Cameras.Add(scene_camera, "")
+            v_objScene.Cameras.Add((scene_camera), "")
         End If
 
         For Each newMaterial In materials
@@ -1046,7 +1046,7 @@ Public Class ImportPBRT4
                     Diagnostics.Debugger.Break()
                 End If
             End If
-        Catch ex As Exception
+        Catch ex As System.Exception
             ' A malformed parameter, such as a line too short to hold its value, is caught
             ' here. The parameter is lost and loading continues with the next line.
             Diagnostics.Debugger.Break()
@@ -1097,7 +1097,7 @@ Public Class ImportPBRT4
             Else
                 strRes = strmFile.ReadToEnd
             End If
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw ex
         Finally
             If (Not strmFile Is Nothing) Then
@@ -1180,7 +1180,7 @@ Public Class ImportPBRT4
             ' reaches the following shape only if no other element is still open when that
             ' Shape line arrives.
             m_invertNormals = False
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw ex
         End Try
     End Sub
@@ -1336,12 +1336,12 @@ Public Class ImportPBRT4
 
                     Try
                         map_bitmap.FileName = filename
-                    Catch ex As Exception
+                    Catch ex As System.Exception
                         Diagnostics.Debugger.Break()
                     End Try
                 End If
 
-                map_bitmap.MappingType = XYZ2UV.MappingEnum.Cubic
+                map_bitmap.MappingType = XYZ2UV.MappingEnum.Box
 
                 new_texture.shader = map_bitmap
 
@@ -1350,12 +1350,12 @@ Public Class ImportPBRT4
                 ' gives a SurfaceNoise3D.
                 If new_texture.texture_name = "bump" Then
                     Dim map_perlin As New Bump3D()
-                    map_perlin.Type = Noise3D.NoiseType.Classic
+                    map_perlin.Type = Noise3D.NoiseType.Perlin
 
                     new_texture.shader = map_perlin
                 Else
                     Dim map_perlin As New SurfaceNoise3D()
-                    map_perlin.Type = Noise3D.NoiseType.Classic
+                    map_perlin.Type = Noise3D.NoiseType.Perlin
 
                     new_texture.shader = map_perlin
                 End If
@@ -1549,7 +1549,7 @@ Public Class ImportPBRT4
 
                             Try
                                 CType(current_shape, Shape.ImportPLY).FileName = filename
-                            Catch ex As Exception
+                            Catch ex As System.Exception
                                 Diagnostics.Debugger.Break()
                             End Try
 
@@ -1637,7 +1637,7 @@ Public Class ImportPBRT4
                     current_element.name = create_object(new_object_name, current_shape, current_material)
                 End If
             End If
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw ex
         End Try
     End Sub
@@ -1646,7 +1646,7 @@ Public Class ImportPBRT4
     ''' Wraps a shape in a scene object and applies every transform level active now. It then
     ''' assigns the material, stores the object under a unique name and returns that name.
     ''' </summary>
-    Private Function create_object(new_name As String, v_current_shape As BELSAZO.Shape.BaseShape, v_current_material As BaseMaterial) As String
+    Private Function create_object(new_name As String, v_current_shape As BELSAZO.Shape.BaseShape, v_current_material As Material.BaseMaterial) As String
         Dim newObject As New BaseObject
 
         newObject.Shape = v_current_shape
@@ -1699,21 +1699,21 @@ Public Class ImportPBRT4
             Else
                 Select Case current_attribute.attribute_value
                     Case "glass-BK7"
-                        _dielectricPresets.Presets = Dielectric.DielectricPresetsEnum.GlassBK7
+                        _dielectricPresets.Presets = Dielectric.DielectricPresetsEnum.Glass_BK7_Crown
                     Case "glass-BAF10"
-                        _dielectricPresets.Presets = Dielectric.DielectricPresetsEnum.GlassBAF10
+                        _dielectricPresets.Presets = Dielectric.DielectricPresetsEnum.Glass_BAF10_Flint
                     Case "glass-FK51A"
-                        _dielectricPresets.Presets = Dielectric.DielectricPresetsEnum.GlassFK51A
+                        _dielectricPresets.Presets = Dielectric.DielectricPresetsEnum.Glass_FK51A
                     Case "glass-LASF9"
-                        _dielectricPresets.Presets = Dielectric.DielectricPresetsEnum.GlassLASF9
+                        _dielectricPresets.Presets = Dielectric.DielectricPresetsEnum.Glass_LASF9
                     Case "glass-F5"
-                        _dielectricPresets.Presets = Dielectric.DielectricPresetsEnum.GlassF5
+                        _dielectricPresets.Presets = Dielectric.DielectricPresetsEnum.Glass_SF5
 
                     Case "glass-F10"
-                        _dielectricPresets.Presets = Dielectric.DielectricPresetsEnum.GlassF10
+                        _dielectricPresets.Presets = Dielectric.DielectricPresetsEnum.Glass_SF10
 
                     Case "glass-F11"
-                        _dielectricPresets.Presets = Dielectric.DielectricPresetsEnum.GlassF11
+                        _dielectricPresets.Presets = Dielectric.DielectricPresetsEnum.Glass_SF11
 
                     Case Else
                         'Load from spectrum
@@ -1748,19 +1748,19 @@ Public Class ImportPBRT4
             Else
                 Select Case current_attribute.attribute_value
                     Case "metal-Ag-eta"
-                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.SilverAg
+                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.Silver
                     Case "metal-Al-eta"
-                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.AluminiumAl
+                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.Aluminium
                     Case "metal-Au-eta"
-                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.GoldAu
+                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.Gold
                     Case "metal-Cu-eta"
-                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.CopperCu
+                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.Copper
                     Case "metal-CuZn-eta"
-                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.BrassCuZn
+                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.Brass
                     Case "metal-MgO-eta"
-                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.MagnesiumOxideMgO
+                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.Magnesium
                     Case "metal-TiO2-eta"
-                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.TitaniumDioxideTiO2
+                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.Titanium
                     Case Else
                         'Load from spectrum
                         _conductorPresets.EtaSpectrum = load_spd_spectrum(current_attribute.attribute_value)
@@ -1790,19 +1790,19 @@ Public Class ImportPBRT4
             Else
                 Select Case current_attribute.attribute_value
                     Case "metal-Ag-k"
-                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.SilverAg
+                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.Silver
                     Case "metal-Al-k"
-                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.AluminiumAl
+                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.Aluminium
                     Case "metal-Au-k"
-                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.GoldAu
+                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.Gold
                     Case "metal-Cu-k"
-                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.CopperCu
+                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.Copper
                     Case "metal-CuZn-k"
-                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.BrassCuZn
+                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.Brass
                     Case "metal-MgO-k"
-                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.MagnesiumOxideMgO
+                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.Magnesium
                     Case "metal-TiO2-k"
-                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.TitaniumDioxideTiO2
+                        _conductorPresets.Presets = Conductor.ConductorPresetsEnum.Titanium
                     Case Else
                         'Load from spectrum
                         _conductorPresets.KSpectrum = load_spd_spectrum(current_attribute.attribute_value)
@@ -2156,7 +2156,7 @@ Public Class ImportPBRT4
 
                             Try
                                 newMaterial.Filename = filename
-                            Catch ex As Exception
+                            Catch ex As System.Exception
                                 Diagnostics.Debugger.Break()
                             End Try
                         Else
@@ -2241,7 +2241,7 @@ Public Class ImportPBRT4
                 materials.Add(new_material_name, current_material)
                 num_materials += 1
             End If
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw ex
         End Try
     End Sub
@@ -2273,7 +2273,7 @@ Public Class ImportPBRT4
             End While
 
             spectralSample = spectralSample.Parse(file_text)
-        Catch ex As Exception
+        Catch ex As System.Exception
         End Try
 
         Return spectralSample
@@ -2322,7 +2322,7 @@ Public Class ImportPBRT4
 
                                             Dim bumpmapBitmap As New ShadersLib.BumpBitmap()
                                             bumpmapBitmap.FileName = filename
-                                            bumpmapBitmap.MappingType = XYZ2UV.MappingEnum.Cubic
+                                            bumpmapBitmap.MappingType = XYZ2UV.MappingEnum.Box
 
                                             map.InConnection.LinkedConnection = bumpmapBitmap.Out_Point3D
                                         Else
@@ -2353,7 +2353,7 @@ Public Class ImportPBRT4
                     ' Only inline wavelength/value pairs are read. For a named spectrum, no
                     ' spectrum is assigned to the node.
                     If IsNumeric(arSplit(0)) Then
-                        spectrum_node.Spectrum = spectralSample.Parse(current_attribute.attribute_value, File.FileManager.EngCultureInfo)
+                        spectrum_node.iz = spectralSample.Parse(current_attribute.attribute_value, File.FileManager.EngCultureInfo)
                     Else
                         Diagnostics.Debugger.Break()
                     End If
@@ -2364,7 +2364,7 @@ Public Class ImportPBRT4
                     Dim blackbody_node As New Blackbody
 
                     Dim blackbody_spectrum As BlackbodySpectrum
-                    blackbody_node.Blackbody = blackbody_spectrum.Parse(current_attribute.attribute_value, File.FileManager.EngCultureInfo)
+                    blackbody_node.iy = blackbody_spectrum.Parse(current_attribute.attribute_value, File.FileManager.EngCultureInfo)
 
                     map.InConnection.LinkedConnection = blackbody_node.Out_Color
 
@@ -2386,11 +2386,11 @@ Public Class ImportPBRT4
 
                         Try
                             normalmapBitmap.FileName = filename
-                        Catch ex As Exception
+                        Catch ex As System.Exception
                             Diagnostics.Debugger.Break()
                         End Try
 
-                        normalmapBitmap.MappingType = XYZ2UV.MappingEnum.Cubic
+                        normalmapBitmap.MappingType = XYZ2UV.MappingEnum.Box
 
                         map.InConnection.LinkedConnection = normalmapBitmap.Out_Point3D
                     End If
@@ -2479,7 +2479,7 @@ Public Class ImportPBRT4
     ''' in file order. Translations add to Position and a Scale replaces the previous Scale.
     ''' LookAt and ConcatTransform multiply into ExtraMatrix, while Transform replaces it.
     ''' </summary>
-    Private Sub ApplyTransformation(v_instance As BaseInstance)
+    Private Sub ApplyTransformation(v_instance As Instance.BaseInstance)
         For index = 0 To transformation_scope
             For Each current_transformation In current_transformations(index)
                 Try
@@ -2520,7 +2520,7 @@ Public Class ImportPBRT4
 
                             Dim lookat_matrix As Matrix4 = Matrix4.MatrixByLookAt(lookfrom, lookat, definitive_up_direction)
 
-                            If TypeOf v_instance Is BaseCamera Then
+                            If TypeOf v_instance Is Instance.BaseCamera Then
                                 lookat_matrix.M4_02 = -lookat_matrix.M4_02
                                 lookat_matrix.M4_12 = -lookat_matrix.M4_12
                                 lookat_matrix.M4_22 = -lookat_matrix.M4_22
@@ -2547,7 +2547,7 @@ Public Class ImportPBRT4
 
                             transform_matrix = transform_matrix.Parse(current_transformation.transformation_value)
 
-                            If TypeOf v_instance Is BaseCamera Then
+                            If TypeOf v_instance Is Instance.BaseCamera Then
                                 If transform_matrix.M4_00 < 0.9 Then
                                     Swap(transform_matrix.M4_03, transform_matrix.M4_23)
                                 End If
@@ -2568,7 +2568,7 @@ Public Class ImportPBRT4
                                 v_instance.ExtraMatrix = transform_matrix
                             End If
                     End Select
-                Catch ex As Exception
+                Catch ex As System.Exception
                     Throw ex
                 End Try
             Next
@@ -2641,7 +2641,7 @@ Public Class ImportPBRT4
                 text = text.Substring(1, text.Length - 2)
                 text = Trim(text)
             End If
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw ex
         End Try
 

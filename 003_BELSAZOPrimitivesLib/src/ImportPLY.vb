@@ -184,7 +184,7 @@ Public Class ImportPLY
     ''' Overloads takes the typed enum so callers pass ImportPLY codes directly. The value is handed
     ''' to the base unchanged.
     ''' </summary>
-    Public Overloads Function PushActionStart(ByVal v_UndoAction As UndoAction) As Integer
+    Public Overloads Function PushActionStart(ByVal v_UndoAction As UndoAction) As Integer Implements IUndo(Of UndoAction).PushActionStart
         Return MyBase.PushActionStart(v_UndoAction)
     End Function
     ''' <summary>

@@ -20,10 +20,10 @@ Public Class PBRT4
     Public Function ExecutePlugIn(ByRef v_objScene As BELSAZO.Scene) As BELSAZO.iPlugInScene.PlugInActionResult Implements BELSAZO.iPlugInScene.ExecutePlugIn
         m_frmPBRT4 = New frmPBRT4(Me)
         m_frmPBRT4.ShowDialog()
-        Return iPlugInScene.PlugInActionResult.r_OK
+        Return iPlugInScene.PlugInActionResult.None
     End Function
 
-    ReadOnly Property Name As String Implements BELSAZO.iPlugIn.Name
+    ReadOnly Property Name As String Implements BELSAZO.iPlugInScene.Name
         Get
             Return "PBRT4 Settings"
         End Get

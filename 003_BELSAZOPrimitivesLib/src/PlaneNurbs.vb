@@ -12,7 +12,7 @@ Imports BELSAZO.Undo
 ''' Instance that wraps a Shape.PlaneNurbs tessellation shape and adds the seed as an undoable,
 ''' saved property.
 ''' </summary>
-Public Class PlaneNurbs : Inherits BaseTessellation : Implements IUndo(Of PlaneNurbs.UndoAction)
+Public Class PlaneNurbs : Inherits Instance.Object.BaseTessellation : Implements IUndo(Of PlaneNurbs.UndoAction)
 
 #Region " Construct "
   ''' <summary>
@@ -41,7 +41,7 @@ Public Class PlaneNurbs : Inherits BaseTessellation : Implements IUndo(Of PlaneN
     Try
       CreateTessellationShape(New Shape.PlaneNurbs(v_Details, v_Seed))
       Name = "PlaneNurbs"
-      Color = ColorF.BuildByColor(Drawing.Color.Coral)
+      Color = ColorF.BuildByColor(System.Drawing.Color.Coral)
 
     Catch ex As System.Exception
       Throw New BELSAZO.Exception.Exception(ex)

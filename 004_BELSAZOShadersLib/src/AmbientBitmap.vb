@@ -1,7 +1,7 @@
 Imports BELSAZO.Color
 Imports BELSAZO.Node
 Imports BELSAZO.Node.Connection
-Imports BELSAZO.Serialization.XML
+Imports BELSAZO.XML
 Imports BELSAZO.Drawing
 Imports BELSAZO.AttributeEditors
 Imports System.Drawing.Design
@@ -135,6 +135,19 @@ Public Class AmbientBitmap
     Public ReadOnly Property Image As ImageBase Implements iBitmap.Image
         Get
             Return Me.NodeProbeToIrradiance.Image
+        End Get
+    End Property
+    <Browsable(False)> Public Property Bifilter As Boolean Implements iBitmap.Bifilter
+        Get
+            Return Me.NodeProbeToIrradiance.Bifilter
+        End Get
+        Set(value As Boolean)
+            Me.NodeProbeToIrradiance.Bifilter = value
+        End Set
+    End Property
+    Public ReadOnly Property Size As System.Drawing.Size Implements iBitmap.Size
+        Get
+            Return Me.NodeProbeToIrradiance.Size
         End Get
     End Property
 

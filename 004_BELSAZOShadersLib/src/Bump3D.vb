@@ -1,6 +1,6 @@
 Imports BELSAZO.Node
 Imports BELSAZO.Node.Connection
-Imports BELSAZO.Serialization.XML
+Imports BELSAZO.XML
 
 ''' <summary>
 ''' Point3D node that outputs a bump offset. It is the change in 3D noise along X, Y and Z at

@@ -27,13 +27,13 @@ Public Class BumpBitmap
 #Region "   Public properties"
 
 #Region "	Output Connections"
-    Public ReadOnly Out_Point3D As Node.Connection.Point3D
+    Public ReadOnly Out_Point3D As BELSAZO.Node.Connection.Point3D
 #End Region
 
 #Region "   Nodes Object"
 
-    Public ReadOnly NodeBitmap As Node.Bitmap
-    Public ReadOnly NodeXYZ2UV As Node.XYZ2UV
+    Public ReadOnly NodeBitmap As BELSAZO.Node.Bitmap
+    Public ReadOnly NodeXYZ2UV As BELSAZO.Node.XYZ2UV
     Public ReadOnly NodeP3DToTextureObjSpace As P3DToTextureObjSpace
     Public ReadOnly NodeP3DToObjSpace As P3DToObjSpace
     Public ReadOnly NodeRayPoint As RayPoint
@@ -48,8 +48,8 @@ Public Class BumpBitmap
     End Enum
 
     Private m_MappingVector As MappingVectorEnum
-    Private m_AppoPointF2D As Node.Connection.PointF2D
-    Private m_AppoSingle As Node.Connection.Single
+    Private m_AppoPointF2D As BELSAZO.Node.Connection.PointF2D
+    Private m_AppoSingle As BELSAZO.Node.Connection.Single
     Private m_ColorToSingle As ColorToSingle
 
     Public Overridable Property MappingVector As MappingVectorEnum
@@ -66,7 +66,7 @@ Public Class BumpBitmap
                 Case MappingVectorEnum.Normal
                     NodeXYZ2UV.In_Point3D.LinkedConnection = NodeNormalToObjSpace.Out_N
                 Case MappingVectorEnum.Point
-                    If NodeXYZ2UV.MappingType = BELSAZO.Node.XYZ2UV.MappingEnum.XYZtoUV_InVT Or NodeXYZ2UV.MappingType = BELSAZO.Node.XYZ2UV.MappingEnum.XYZtoUV_InVTS Or NodeXYZ2UV.MappingType = BELSAZO.Node.XYZ2UV.MappingEnum.XZtoUV_InVTS Then
+                    If NodeXYZ2UV.MappingType = BELSAZO.Node.XYZ2UV.MappingEnum.Box Or NodeXYZ2UV.MappingType = BELSAZO.Node.XYZ2UV.MappingEnum.Cylindrical Or NodeXYZ2UV.MappingType = BELSAZO.Node.XYZ2UV.MappingEnum.Planar Then
                         NodeXYZ2UV.In_Point3D.LinkedConnection = NodeP3DToTextureObjSpace.Out_P
                     Else
                         NodeXYZ2UV.In_Point3D.LinkedConnection = NodeP3DToObjSpace.Out_P
@@ -86,7 +86,7 @@ Public Class BumpBitmap
             ' Only Point mode depends on the mapping type, so in Normal mode the link stays on
             ' the normal.
             If m_MappingVector = MappingVectorEnum.Point Then
-                If NodeXYZ2UV.MappingType = BELSAZO.Node.XYZ2UV.MappingEnum.XYZtoUV_InVT Or NodeXYZ2UV.MappingType = BELSAZO.Node.XYZ2UV.MappingEnum.XYZtoUV_InVTS Or NodeXYZ2UV.MappingType = BELSAZO.Node.XYZ2UV.MappingEnum.XZtoUV_InVTS Then
+                If NodeXYZ2UV.MappingType = BELSAZO.Node.XYZ2UV.MappingEnum.Box Or NodeXYZ2UV.MappingType = BELSAZO.Node.XYZ2UV.MappingEnum.Cylindrical Or NodeXYZ2UV.MappingType = BELSAZO.Node.XYZ2UV.MappingEnum.Planar Then
                     NodeXYZ2UV.In_Point3D.LinkedConnection = NodeP3DToTextureObjSpace.Out_P
                 Else
                     NodeXYZ2UV.In_Point3D.LinkedConnection = NodeP3DToObjSpace.Out_P
@@ -168,6 +168,12 @@ Public Class BumpBitmap
         End Get
     End Property
 
+    Public ReadOnly Property Size As System.Drawing.Size Implements iBitmap.Size
+        Get
+            Return NodeBitmap.Size
+        End Get
+    End Property
+
 #Region "	Constructors"
 
     Public Sub New()
@@ -196,13 +202,13 @@ Public Class BumpBitmap
         NodeXYZ2UV.CanSave = False
         AddHandler NodeXYZ2UV.onChanged, AddressOf Delegate_OnChanged
 
-        NodeBitmap = New Node.Bitmap
+        NodeBitmap = New BELSAZO.Node.Bitmap
         NodeBitmap.CanSave = False
         NodeBitmap.In_Point.LinkedConnection = NodeXYZ2UV.Out_PointF2D
         NodeBitmap.In_Point.m_LockEvents = True
         AddHandler NodeBitmap.onChanged, AddressOf Delegate_OnChanged
 
-        m_AppoPointF2D = New Node.Connection.PointF2D(Me)
+        m_AppoPointF2D = New BELSAZO.Node.Connection.PointF2D(Me)
         m_AppoPointF2D.LinkedConnection = NodeXYZ2UV.Out_PointF2D
         ' In_Point is unlinked so the offset points set in GetElaboration are the ones
         ' sampled. The UV point itself is read through m_AppoPointF2D.
@@ -212,10 +218,10 @@ Public Class BumpBitmap
         ' The colour is reduced to one value so the samples can be subtracted.
         m_ColorToSingle.In_Color.LinkedConnection = NodeBitmap.Out_Color
 
-        m_AppoSingle = New Node.Connection.Single(Me)
+        m_AppoSingle = New BELSAZO.Node.Connection.Single(Me)
         m_AppoSingle.LinkedConnection = m_ColorToSingle.Out_Single
 
-        Out_Point3D = New Node.Connection.Point3D(Me)
+        Out_Point3D = New BELSAZO.Node.Connection.Point3D(Me)
         m_colOutConnection.Add(Out_Point3D, "Point3D", False)
         ' The inherited Color output is removed so the bump vector is the only output.
         m_colOutConnection.Remove("Color")
@@ -231,7 +237,7 @@ Public Class BumpBitmap
             MappingVector = MappingVectorEnum.Point
             m_bInvert = False
 
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw New Exception.Exception(ex)
         End Try
     End Sub
@@ -244,7 +250,7 @@ Public Class BumpBitmap
             MyBase.Clear()
             Initialize()
 
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw New Exception.Exception(ex)
         End Try
     End Sub

@@ -28,8 +28,8 @@ Public Class BumpNormalMap
 
 #Region "Node"
 
-	Public ReadOnly Out_Point3D As Node.Connection.Point3D
-	Public ReadOnly NodeBitmap As Node.Bitmap
+	Public ReadOnly Out_Point3D As BELSAZO.Node.Connection.Point3D
+	Public ReadOnly NodeBitmap As BELSAZO.Node.Bitmap
 	Public ReadOnly NodeXYZ2UV As XYZ2UV
 	Public ReadOnly NodeP3DToTextureObjSpace As P3DToTextureObjSpace
 	Public ReadOnly NodeP3DToObjSpace As P3DToObjSpace
@@ -38,7 +38,7 @@ Public Class BumpNormalMap
 	Public ReadOnly NodeRayNormal As RayNormal
 
 	Private m_MappingVector As MappingVectorEnum
-	Private m_AppoColor As Node.Connection.Color
+	Private m_AppoColor As BELSAZO.Node.Connection.Color
 
 #End Region
 
@@ -59,9 +59,9 @@ Public Class BumpNormalMap
 					' Parallelepiped, cylindrical and spherical mappings take the point in
 					' texture object space. Every other mapping takes the plain object-space
 					' point.
-					If NodeXYZ2UV.MappingType = XYZ2UV.MappingEnum.CoordTextureParallelepiped Or _
-						NodeXYZ2UV.MappingType = XYZ2UV.MappingEnum.CoordTextureCylindrical Or _
-						NodeXYZ2UV.MappingType = XYZ2UV.MappingEnum.CoordTextureSpherical Then
+					If NodeXYZ2UV.MappingType = XYZ2UV.MappingEnum.Box Or _
+						NodeXYZ2UV.MappingType = XYZ2UV.MappingEnum.Cylindrical Or _
+						NodeXYZ2UV.MappingType = XYZ2UV.MappingEnum.Spherical Then
 						NodeXYZ2UV.In_Point3D.LinkedConnection = NodeP3DToTextureObjSpace.Out_P
 					Else
 						NodeXYZ2UV.In_Point3D.LinkedConnection = NodeP3DToObjSpace.Out_P
@@ -79,9 +79,9 @@ Public Class BumpNormalMap
 
 			' In Normal mode the input stays on the normal whatever the mapping type is.
 			If m_MappingVector = MappingVectorEnum.Point Then
-				If NodeXYZ2UV.MappingType = XYZ2UV.MappingEnum.CoordTextureParallelepiped Or _
-					NodeXYZ2UV.MappingType = XYZ2UV.MappingEnum.CoordTextureCylindrical Or _
-					NodeXYZ2UV.MappingType = XYZ2UV.MappingEnum.CoordTextureSpherical Then
+				If NodeXYZ2UV.MappingType = XYZ2UV.MappingEnum.Box Or _
+					NodeXYZ2UV.MappingType = XYZ2UV.MappingEnum.Cylindrical Or _
+					NodeXYZ2UV.MappingType = XYZ2UV.MappingEnum.Spherical Then
 					NodeXYZ2UV.In_Point3D.LinkedConnection = NodeP3DToTextureObjSpace.Out_P
 				Else
 					NodeXYZ2UV.In_Point3D.LinkedConnection = NodeP3DToObjSpace.Out_P
@@ -191,16 +191,16 @@ Public Class BumpNormalMap
 		' reach listeners only through these forwarded handlers.
 		AddHandler NodeXYZ2UV.onChanged, AddressOf Delegate_OnChanged
 
-		NodeBitmap = New Node.Bitmap
+		NodeBitmap = New BELSAZO.Node.Bitmap
 		NodeBitmap.CanSave = False
 		NodeBitmap.In_Point.LinkedConnection = NodeXYZ2UV.Out_PointF2D
 		AddHandler NodeBitmap.onChanged, AddressOf Delegate_OnChanged
 
 		' Private connection used to pull the bitmap colour. It is not exposed as an output.
-		m_AppoColor = New Node.Connection.Color(Me)
+		m_AppoColor = New BELSAZO.Node.Connection.Color(Me)
 		m_AppoColor.LinkedConnection = NodeBitmap.Out_Color
 
-		Out_Point3D = New Node.Connection.Point3D(Me)
+		Out_Point3D = New BELSAZO.Node.Connection.Point3D(Me)
 		m_colOutConnection.Add(Out_Point3D, "Point3D", False)
 		' Drops the "Color" output so that Point3D is the only output.
 		m_colOutConnection.Remove("Color")
@@ -260,7 +260,7 @@ Public Class BumpNormalMap
 
 #Region "GetElaboration"
 
-	Public Overrides Function GetElaboration(ByVal parameter As Node.Connection.ConnectionParameter) As Point3D
+	Public Overrides Function GetElaboration(ByVal parameter As BELSAZO.Node.Connection.ConnectionParameter) As Point3D
 		Dim v_Color As ColorF
 		' The bitmap is sampled before the session checks, so it is read even when Zero is
 		' returned.
@@ -469,7 +469,7 @@ Public Class BumpNormalMap
 		End If
 
 		'Invert
-		If Attributes.Contains("invert") Then
+		If Not Attributes.Contains("invert") Then
 			v_value = Attributes.Read("invert", False)
 			If Not v_value Is Nothing Then
 				' Boolean.Parse throws on anything other than "true" or "false" (any case).

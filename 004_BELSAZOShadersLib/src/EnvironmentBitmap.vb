@@ -38,9 +38,9 @@ Public Class EnvironmentBitmap
         Set(ByVal value As XYZ2UV.MappingEnum)
             ' Those three mapping types are dropped without error and the previous type stays;
             ' every other value goes to the base.
-            If value <> XYZ2UV.MappingEnum.XYZtoUV_InVT And
-           value <> XYZ2UV.MappingEnum.XYZtoUV_InVTS And
-           value <> XYZ2UV.MappingEnum.XZtoUV_InVTS Then
+            If value <> XYZ2UV.MappingEnum.Box And
+           value <> XYZ2UV.MappingEnum.Cylindrical And
+           value <> XYZ2UV.MappingEnum.Planar Then
                 MyBase.MappingType = value
             End If
         End Set
@@ -105,7 +105,7 @@ Public Class EnvironmentBitmap
         Try
             m_Name = "EnvironmentBitmap"
 
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw New Exception.Exception(ex)
         End Try
     End Sub
@@ -119,7 +119,7 @@ Public Class EnvironmentBitmap
             MyBase.Clear()
             Initialize()
 
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw New Exception.Exception(ex)
         End Try
     End Sub

@@ -54,7 +54,7 @@ Public Class Falloff
     Private Sub Initialize()
         Try
             m_Name = "Falloff"
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw New BELSAZO.Exception.Exception(ex)
         End Try
     End Sub
@@ -68,7 +68,7 @@ Public Class Falloff
             MyBase.Clear()
             Initialize()
 
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw New BELSAZO.Exception.Exception(ex)
         End Try
     End Sub
@@ -95,10 +95,10 @@ Public Class Falloff
     Public Property FalloffPresets As Node.Falloff.FalloffPresetsType
         Get
             ' The preset lives only on the inner node; this property keeps no copy.
-            Return NodeFalloff.FalloffPresets
+            Return NodeFalloff.FalloffType
         End Get
         Set(value As Node.Falloff.FalloffPresetsType)
-            NodeFalloff.FalloffPresets = value
+            NodeFalloff.FalloffType = value
         End Set
     End Property
 

@@ -194,7 +194,7 @@ Public Class SurfaceBitmap
 		End Set
 	End Property
 
-	Public Property Bifilter() As Boolean
+	Public Property Bifilter() As Boolean Implements Global.BELSAZO.Node.iBitmap.Bifilter
 		Get
 			Return NodeBitmap.Bifilter
 		End Get
@@ -222,7 +222,7 @@ Public Class SurfaceBitmap
 	End Property
 
 	<ComponentModel.Editor(GetType(AttributeEditors.FileNameEditorBMP), GetType(System.Drawing.Design.UITypeEditor))> _
-	Public Property FileName() As String
+	Public Property FileName() As String Implements Global.BELSAZO.Node.iBitmap.FileName
 		Get
 			Return NodeBitmap.FileName
 		End Get
@@ -243,6 +243,12 @@ Public Class SurfaceBitmap
 	Public ReadOnly Property Image() As Global.BELSAZO.Drawing.ImageBase Implements Global.BELSAZO.Node.iBitmap.Image
 		Get
 			Return NodeBitmap.Image
+		End Get
+	End Property
+
+	Public ReadOnly Property Size() As System.Drawing.Size Implements Global.BELSAZO.Node.iBitmap.Size
+		Get
+			Return NodeBitmap.Size
 		End Get
 	End Property
 	#End Region

@@ -314,7 +314,7 @@ Module modCommons
     ''' Reseeds from Timer on every call; for A &lt; B the result lies in [A, B).
     ''' </summary>
     Public Function RandFrom(ByVal A As Single, ByVal B As Single) As Single
-        Rnd(-Rnd() * CSng(Timer))
+        Rnd(-Rnd() * CSng(DateAndTime.Timer))
         Return A + (B - A) * Rnd()
     End Function
 

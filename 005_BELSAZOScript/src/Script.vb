@@ -12,13 +12,13 @@ Public Class Script : Implements iPlugInScene
         frm.Scene = v_objScene
         ' Blocks until the dialog closes.
         frm.ShowDialog()
-        ' Always reports Modified, whatever the dialog returned, so the host treats the scene as
+        ' Always reports RefreshScene, whatever the dialog returned, so the host treats the scene as
         ' changed.
-        Return BELSAZO.iPlugInScene.PlugInActionResult.Modified
+        Return BELSAZO.iPlugInScene.PlugInActionResult.RefreshScene
 
     End Function
 
-    ReadOnly Property Name() As String Implements BELSAZO.iPlugIn.Name
+    ReadOnly Property Name() As String Implements BELSAZO.iPlugInScene.Name
         Get
             Return "Script"
         End Get

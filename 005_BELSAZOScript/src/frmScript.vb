@@ -104,7 +104,7 @@ Public Class frmScript
             Using sr As New IO.StreamReader(c_Path)
                 rtbCode.Text = sr.ReadToEnd
             End Using
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw ex
         Finally
             m_LockWrite = False
@@ -195,7 +195,7 @@ Public Class frmScript
                         End If
                     End If
                 Next
-            Catch ex As Exception
+            Catch ex As System.Exception
                 BELSAZO.Exception.Exception.ErrorLog(ex)
             End Try
         Next
@@ -262,7 +262,7 @@ Public Class frmScript
                     writer.Write(rtbCode.Text)
                 End Using
             End If
-        Catch ex As Exception
+        Catch ex As System.Exception
             MsgBox(ex.Message)
         End Try
     End Sub
@@ -279,7 +279,7 @@ Public Class frmScript
                     rtbCode.Text = reader.ReadToEnd
                 End Using
             End If
-        Catch ex As Exception
+        Catch ex As System.Exception
             MsgBox(ex.Message)
         End Try
     End Sub

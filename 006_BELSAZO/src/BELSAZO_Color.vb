@@ -148,6 +148,10 @@ Module modNow3D
     ''' </summary>
     Public Const PiOver2 As Double = Math.PI / 2
     Public Const PiOver4 As Double = Math.PI / 4
+    Public Const SinglePI As Single = Math.PI
+    Public Const INV_PI As Single = 1 / Math.PI
+    Public Const INV_TWOPI As Single = 1 / (2 * Math.PI)
+    Public Const INV_4_PI As Single = 1 / (4 * Math.PI)
     Public Declare Function PolyPolygon Lib "gdi32" _
         (hdc As IntPtr,
          lpPoint As IntPtr,

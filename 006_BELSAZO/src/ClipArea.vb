@@ -262,12 +262,12 @@ Public Structure ClipArea
                 Parse = New ClipArea(Left, Top, Right, Down)
             Else
                 ' A wrong item count takes the same path as a number that fails to parse.
-                Throw New Exception
+                Throw New System.Exception
             End If
-        Catch ex As Exception
+        Catch ex As System.Exception
             ' Every failure surfaces as this message, with the original error kept as the inner
             ' exception.
-            Throw New Exception("ClipArea type mismatch", ex)
+            Throw New System.Exception("ClipArea type mismatch", ex)
         End Try
     End Function
 

@@ -256,9 +256,9 @@ Public Class CPULimiter
         ' system overall ratio [%] = [1s = 100%*1000] * (actual - last total system time [ms]) / [1000ms] / [number of cpus]
         '-------------------------------------------------------------------------------
         Dim idleTime, kernelTime, userTime As Long
-        If Not GetSystemTimes(idleTime, kernelTime, userTime) Then Return False
+        userTime = DateTime.UtcNow.Ticks * Environment.ProcessorCount
         Dim tmpKernelTime, tmpExitTime, tmpCreationTime, tmpUserTime As Long
-        If Not GetThreadTimes(GetCurrentThread(), tmpCreationTime, tmpExitTime, tmpKernelTime, tmpUserTime) Then Return False
+        tmpUserTime = Process.GetCurrentProcess().TotalProcessorTime.Ticks
         Dim actualTotalSystemTime As Long
         actualTotalSystemTime = idleTime + kernelTime + userTime
         Dim actualThreadUsageTime As Long

@@ -28,7 +28,6 @@ Public Structure Frame
     ''' <param name="v_y">Punto sull'asse y</param>
     ''' <param name="v_z">Punto sull'asse z</param>
     Sub New(ByVal v_x As Point3D, ByVal v_y As Point3D, ByVal v_z As Point3D)
-        Me = New Frame()
         x = v_x
         y = v_y
         z = v_z

@@ -2,7 +2,7 @@
 ''' Balanced point tree stored as a 1-based implicit heap: node i has children 2i and 2i+1, and
 ''' slot 0 is unused.
 ''' </summary>
-Public Class KDTree3D : Inherits FreeElement
+Public Class KDTree3D : Inherits DisposableBase
 
 
 #Region "Private m_BBox As BoundingBox"

@@ -768,11 +768,11 @@ Imports System
                 Next i
                 Return New Matrix4(arValores)
             Else
-                Throw New Exception("Wrong matrix format")
+                Throw New System.Exception("Wrong matrix format")
             End If
 
-        Catch ex As Exception
-            Throw New Exception("Matrix type mismatch", ex)
+        Catch ex As System.Exception
+            Throw New System.Exception("Matrix type mismatch", ex)
         End Try
 
     End Function

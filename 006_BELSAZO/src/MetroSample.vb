@@ -109,7 +109,7 @@ Public Class MetroSample
             End While
 
             Return values(i)
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw ex
         End Try
     End Function

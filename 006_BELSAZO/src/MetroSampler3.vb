@@ -239,7 +239,7 @@ Public Class MetroSampler3
             End While
 
             Return values(i)
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw ex
         End Try
 

@@ -138,7 +138,7 @@ Public Class MetroSampler6
             End While
 
             Return values(i)
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw ex
         End Try
 

@@ -129,7 +129,7 @@ Public Class MetroSampler6f
                 modify(i) += 1
             End While
             Return values(i)
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw ex
         End Try
     End Function

@@ -147,7 +147,7 @@ Public Class MetroSampler6i
                 modify(i) += 1
             End While
             Return values(i)
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw ex
         End Try
     End Function
@@ -338,7 +338,7 @@ Public Class MetroSampler8c
                 modify(i) += 1
             End While
             Return values(i)
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw ex
         End Try
     End Function

@@ -266,7 +266,7 @@ Public Class PiecewiseLinear2D
         ' Parameter dimension pi uses entry 2 * pi for the lower weight and 2 * pi + 1 for the
         ' upper one, which is the layout lookup reads.
         Dim weights As Single() = New Single(2 * ArraySize) {} ' Two weights per item
-        For pi = 0 To Dimension - 1
+        For pi As Integer = 0 To Dimension - 1
             Dim paramIdx As Integer = 0
 
             If m_param_size(pi) = 1 Then
@@ -391,7 +391,7 @@ Public Class PiecewiseLinear2D
 
         Dim offset As Integer = 0
         Dim weights As Single() = New Single(2 * ArraySize) {} '  Note that we need two weights per item
-        For pi = 0 To Dimension - 1
+        For pi As Integer = 0 To Dimension - 1
             Dim paramIdx As Integer = 0
 
             If m_param_size(pi) = 1 Then
@@ -497,7 +497,7 @@ Public Class PiecewiseLinear2D
         Dim offset As Integer = 0
         Dim weights As Single() = New Single(2 * ArraySize) {} '  Note that we need two weights per item
 
-        For pi = 0 To Dimension - 1
+        For pi As Integer = 0 To Dimension - 1
             If m_param_size(pi) = 1 Then
                 ' Values with resolution 1 are simple constants.
                 weights(2 * pi) = 1.0F

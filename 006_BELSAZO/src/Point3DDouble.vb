@@ -27,7 +27,6 @@ Public Structure Point3DDouble
     Public Shared ReadOnly One As Point3DDouble = New Point3DDouble(1, 1, 1)
 
     Sub New(ByVal v_X As Double, ByVal v_Y As Double, ByVal v_Z As Double)
-        Me = New Point3DDouble
         X = v_X
         Y = v_Y
         Z = v_Z

@@ -173,7 +173,7 @@ Public Class MetroSampler5e
                 modify(i) += 1
             End While
             Return values(i)
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw ex
         End Try
     End Function
@@ -377,7 +377,7 @@ Public Class MetroSampler6c
                 modify(i) += 1
             End While
             Return values(i)
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw ex
         End Try
     End Function
@@ -556,7 +556,7 @@ Public Class MetroSampler5c
                 modify(i) += 1
             End While
             Return values(i)
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw ex
         End Try
     End Function

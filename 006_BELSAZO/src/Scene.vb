@@ -82,7 +82,7 @@ Public NotInheritable Class Scene
     ''' so an engine shared elsewhere survives. Then frees the trees, the environment map and both
     ''' parameter sets.
     ''' </summary>
-    Private Sub BeforeDisposeRT(ByVal source As h, ByRef bCancel As Boolean) Handles MyBase.BeforeDispose
+    Private Sub BeforeDisposeRT(ByVal source As DisposableBase, ByRef bCancel As Boolean) Handles MyBase.BeforeDispose
         If Not m_RenderEngine Is Nothing Then
             Dim RenderEng As Engine.Render.BaseRenderEngine = m_RenderEngine
             m_ConnRenderEngine.LinkedConnection = Nothing
@@ -1047,6 +1047,57 @@ Public NotInheritable Class Scene
             Throw New BELSAZO.Exception.Exception(ex)
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' Builds the scene's collections, the environment map with its sphere and the engine
+    ''' connections, replacing those of a previous run. Nothing here is recorded for undo.
+    ''' </summary>
+    Private Sub Initialize()
+        Dim UndoLock As Integer = Undo.UndoModule.g_UndoManager.LockPush()
+        Try
+            RaiseEvent BeforeInitialize()
+
+            If Not m_colMainInstance Is Nothing Then m_colMainInstance.Dispose()
+            m_colMainInstance = New Instance.Instances(Me)
+            m_colObject = m_colMainInstance.GetCollectionByType(GetType(Instance.BaseObject))
+            m_colCamera = m_colMainInstance.GetCollectionByType(GetType(Instance.BaseCamera))
+            m_colLight = m_colMainInstance.GetCollectionByType(GetType(Instance.Light))
+            m_colEditor = m_colMainInstance.GetCollectionByType(GetType(Editing.Editor))
+
+            If Not m_colMaterial Is Nothing Then
+                m_colMaterial.Dispose()
+                RaiseEvent onRemoveMaterial(Nothing)
+            End If
+            m_colMaterial = New BELSAZO.Material.Materials(Me)
+
+            If Not m_colConstraint Is Nothing Then m_colConstraint.Dispose()
+            m_colConstraint = New Constraint.Instances.Constraints(Me)
+
+            If Not m_colMap Is Nothing Then m_colMap.Dispose()
+            m_colMap = New Map.Maps
+            m_EnvironmentMap = CType(m_colMap.Add(New Map.Color, New XML.NameSpace("scn", "BELSAZO.Scene"), "Environment"), Map.Color)
+            m_EnvMap = Nothing
+
+            If Not m_EnvironmentObject Is Nothing Then m_EnvironmentObject.Dispose()
+            m_EnvironmentObject = New EnvEditor(m_ImportantEnvMapDetails)
+            m_colEditor.Add(CType(m_EnvironmentObject, Instance.BaseInstance), "Environment")
+
+            m_colInConnection.Remove("RenderEngine")
+            m_ConnRenderEngine = New Node.Connection.BaseRenderEngine(Me)
+            m_colInConnection.Add(m_ConnRenderEngine, "RenderEngine")
+            m_colInConnection.Remove("AAEngine")
+            m_ConnAAEngine = New Node.Connection.BaseAAEngine(Me)
+            m_colInConnection.Add(m_ConnAAEngine, "AAEngine")
+
+            ' The setter turns Nothing into a new RayTracing engine.
+            m_RenderEngine = Nothing
+            RenderEngine = Nothing
+        Catch ex As System.Exception
+            Throw New BELSAZO.Exception.Exception(ex)
+        Finally
+            Undo.UndoModule.g_UndoManager.UnLockPush(UndoLock)
+        End Try
     End Sub
 
     ''' <summary>

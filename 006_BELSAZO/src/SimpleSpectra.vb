@@ -83,10 +83,10 @@ Public Structure BlackbodySpectrum
     Try
       Dim v_T As Single = Single.Parse(Value, formatProvider)
       Return New BlackbodySpectrum(v_T)
-    Catch ex As Exception
+    Catch ex As System.Exception
       ' Any parse failure is rethrown as a single exception type, with the original kept as its
       ' inner exception.
-      Throw New Exception("Spectrum type mismatch", ex)
+      Throw New System.Exception("Spectrum type mismatch", ex)
     End Try
   End Function
   Overloads Function Parse(ByVal Value As String) As BlackbodySpectrum

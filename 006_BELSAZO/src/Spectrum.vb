@@ -184,10 +184,10 @@ Public Structure PiecewiseLinearSpectrum
                 Next
                 Return New PiecewiseLinearSpectrum(Lambdas, Values)
             Else
-                Throw New Exception("Wrong spectrum format")
+                Throw New System.Exception("Wrong spectrum format")
             End If
-        Catch ex As Exception
-            Throw New Exception("Spectrum type mismatch", ex)
+        Catch ex As System.Exception
+            Throw New System.Exception("Spectrum type mismatch", ex)
         End Try
     End Function
 

@@ -19,7 +19,7 @@ Imports BELSAZO.Color
 ''' hover events.
 ''' </summary>
 Public NotInheritable Class Viewport
-    Inherits h
+    Inherits DisposableBase
 
 #Region "Classi Eventi"
 
@@ -606,7 +606,7 @@ Public NotInheritable Class Viewport
         ' colour byte is set to 255 whatever BackGround holds.
         Dim Handle1 As GCHandle = GCHandle.Alloc(Buffer, GCHandleType.Pinned)
 
-        FillMemory(Handle1.AddrOfPinnedObject, Buffer.Length, 255)
+        For i As Integer = 0 To Buffer.Length - 1 : Buffer(i) = 255 : Next
         Handle1.Free()
 
         Dim Handle2 As GCHandle = GCHandle.Alloc(ZBuffer, GCHandleType.Pinned)
@@ -614,7 +614,8 @@ Public NotInheritable Class Viewport
         ' Each Single takes 4 bytes, so every byte of every depth entry gets 254. Get_ZBuffer
         ' treats entries not above MinZBuffer as empty pixels, so this fill byte and that
         ' constant must be changed together.
-        FillMemory(Handle2.AddrOfPinnedObject, ZBuffer.Length * 4, 254)
+        Dim sFill As Single = BitConverter.ToSingle(New Byte() {254, 254, 254, 254}, 0)
+        For i As Integer = 0 To ZBuffer.Length - 1 : ZBuffer(i) = sFill : Next
         Handle2.Free()
 
         ' The transparent depth buffer starts as a copy of the cleared opaque one, so both
@@ -766,7 +767,7 @@ a:
                     ' MaxZval 2 and MinZval 6, depth 4 gives 0.5. Only pixels inside the clip
                     ' area are written, and empty pixels keep their Buffer bytes.
                     out = 1 - InverseDiffZ * (ZBuffer(c2Y * m_ScreenSize.X + c2X) - MaxZval)
-                    BCol.Values = out
+                    BCol.set_Values(out)
                     BCol.ToBMPBuffer(Buffer, c2X * 3 + YyXBuffer)
                 Else
                     out = 1
@@ -1096,7 +1097,7 @@ a:
                                         If .Material.OpacityMap.Intensity < 1 Then
                                             objMesh = Shape.Mesh.MeshShape(Instance)
                                             If Not (objMesh Is Nothing) Then
-                                                objMesh.PolygonsToRender(Instance, m_Camera, iPoligoni, sMinZ, sMaxZ, ArrDistanzaCentroidePoligono, ArrPoligoniZOrdinati)
+                                                objMesh.get_PolygonsToRender(Instance, m_Camera, iPoligoni, sMinZ, sMaxZ, ArrDistanzaCentroidePoligono, ArrPoligoniZOrdinati)
                                             End If
                                             objMesh = Nothing
                                         End If
@@ -1294,7 +1295,7 @@ a:
 
 #Region "WithEventsHandlers"
 
-    Private Sub m_Camera_BeforeDispose(ByVal source As h, ByRef bCancel As Boolean) Handles m_Camera.BeforeDispose
+    Private Sub m_Camera_BeforeDispose(ByVal source As DisposableBase, ByRef bCancel As Boolean) Handles m_Camera.BeforeDispose
 
         RaiseEvent onCameraDispose()
 

@@ -199,7 +199,7 @@ Public MustInherit Class XML
     End Structure
 
     Public Class Attributes
-        Inherits h
+        Inherits DisposableBase
         Implements IEnumerable
 
 #Region "Memebers"
@@ -281,7 +281,7 @@ Public MustInherit Class XML
         End Function
 
         Public Function Read(ByVal v_Name As String, _
-                                ByVal v_Required As Boolean) As String
+                                Optional ByVal v_Required As Boolean = False) As String
 
             If v_Required = False AndAlso m_Reader.GetAttribute(v_Name) Is Nothing Then
                 Return Nothing
@@ -323,8 +323,8 @@ Public MustInherit Class XML
 
         Public Sub New(ByVal v_SchemaName As String, _
                         ByVal v_FilePath As String, _
-                        ByVal v_ResourceManager As ResourceManager, _
-                        ByVal v_Version As Single, _
+                        Optional ByVal v_ResourceManager As ResourceManager = Nothing, _
+                        Optional ByVal v_Version As Single = 1.0!, _
                         Optional ByVal v_PrefixForWriter As String = "")
 
             'set the Schemaname use in the xml for validate
@@ -346,6 +346,10 @@ Public MustInherit Class XML
                 'set a absolute path (relative to the application start path) this is important if the application start in a different directory
                 Me.FilePath = BELSAZO.File.FileManager.GetAbsolutePath(Me.FilePath, Application.StartupPath)
             End If
+        End Sub
+
+        Public Sub New(ByVal v_SchemaName As String)
+            Me.New(v_SchemaName, "Schemas/" & v_SchemaName & ".xsd", BELSAZO.Resources.Schemas.ResourceManager)
         End Sub
 
 #End Region
@@ -494,6 +498,9 @@ Public MustInherit Class XML
     Private Shared m_Classes As List(Of [Class])
     Protected Shared m_CloseFuctions As List(Of CloseFunction)
 
+    ' Schema files are named m_XSDPath & name & m_FileExt, as the literal "Schemas/...xsd" paths elsewhere.
+    Protected Const m_XSDPath As String = "Schemas/"
+    Protected Const m_FileExt As String = ".xsd"
     Protected m_FileVersion As Single
     Protected m_FileInfo As String
 

@@ -675,4 +675,20 @@ Friend Module modCommons
     End If
     Return True
   End Function
+
+  Public Function AreArraysEqual(Of T)(ByVal a As T(), ByVal b As T()) As Boolean
+    ' The same rules as AreArraysEqualSingle, with the type's default equality per element.
+    If a Is Nothing AndAlso b Is Nothing Then
+      Return True
+    ElseIf a Is Nothing Or b Is Nothing Then
+      Return False
+    ElseIf a.Length <> b.Length Then
+      Return False
+    Else
+      For i As Integer = 0 To a.GetUpperBound(0)
+        If Not EqualityComparer(Of T).Default.Equals(a(i), b(i)) Then Return False
+      Next
+    End If
+    Return True
+  End Function
 End Module

@@ -7,7 +7,7 @@ Option Compare Text
 ''' number 1, so only one scene file can be open at a time. g_Indent, g_WFFileType and g_ByteNum are
 ''' module-wide state kept between calls.
 ''' </summary>
-Module modFile
+Public Module modFile
 
     Public Enum impFileType
         Normal

@@ -460,11 +460,11 @@ Namespace Shape
       MyBase.WriteAttributes(Attributes)
       ' The file name is written relative to the XML file's folder. ReadAttributes resolves it
       ' against the same folder, so moving the XML together with the mesh file keeps the link.
-      Attributes.Add(New XML.Attribute("filename", File.FileManager.GetRelativePath(m_strFileName, Path.GetDirectoryName(XML.FilePath))))
+      Attributes.Add(New XML.Attribute("filename", File.FileManager.GetRelativePath(m_strFileName, IO.Path.GetDirectoryName(XML.FilePath))))
     End Sub
 
     Public Overrides Sub ReadAttributes(ByRef Attributes As XML.Attributes)
-      m_strFileName = File.FileManager.GetAbsolutePath(Attributes.Read("filename", True), Path.GetDirectoryName(XML.FilePath))
+      m_strFileName = File.FileManager.GetAbsolutePath(Attributes.Read("filename", True), IO.Path.GetDirectoryName(XML.FilePath))
       ' The resolved path is passed with a not-found exception for that path, and the name
       ' returned replaces m_strFileName.
       m_strFileName = AttributeEditors.ChooseAlternativeFile.ChooseFile(m_strFileName, AttributeEditors.FileNameEditorNO2.Filter,

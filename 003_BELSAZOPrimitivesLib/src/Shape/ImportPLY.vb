@@ -245,7 +245,7 @@ Namespace Shape
                 m_arElements = New List(Of PLYElement)
 
                 m_strFileName = strFileName
-                iFileReader = FileManager.OpenTextFile(strFileName, FileTextReader.FileTextType.ByteFile)
+                iFileReader = FileManager.OpenTextFile(strFileName, FileTextReader.FileTextType.OnlyReturn)
                 ' An empty file skips the "ply" check. The header loop then never sees
                 ' "end_header" and the load fails as a format error.
                 If Not iFileReader.CheckEOF Then
@@ -350,10 +350,10 @@ Namespace Shape
                             Call Load_Ascii()
                             Exit Select
                         Case enumPly.ply_bin_big
-                            Call Load_Binary(iByteReaded, BinaryType.BigEndian)
+                            Call Load_Binary(iByteReaded, BinaryType.bin_big)
                             Exit Select
                         Case enumPly.ply_bin_little
-                            Call Load_Binary(iByteReaded, BinaryType.LittleEndian)
+                            Call Load_Binary(iByteReaded, BinaryType.bin_little)
                             Exit Select
                     End Select
                 Else
@@ -932,7 +932,7 @@ Namespace Shape
         Private Sub getBinaryReadNext(ByRef v_File As FileBinaryReader, ByVal v_ValueType As enumPropValueType)
             Select Case v_ValueType
                 Case enumPropValueType.PropValue_char
-                    v_File.getBinaryReadNext(File.ValueType.uChar)
+                    v_File.getBinaryReadNext(File.ValueType.[char])
                 Case enumPropValueType.PropValue_short
                     v_File.getBinaryReadNext(File.ValueType.Short)
                 Case enumPropValueType.PropValue_int

@@ -182,7 +182,7 @@ Namespace Shape
         ''' This is read only by Get_IntersectRay, which uses octree traversal when it is true and
         ''' RTParameters.Kdtree is false.
         ''' </summary>
-        <ComponentModel.Browsable(False)> _
+        <System.ComponentModel.Browsable(False)> _
         Public Property OcTree() As Boolean
             Get
                 Return Me.m_bOcTree
@@ -192,7 +192,7 @@ Namespace Shape
             End Set
         End Property
 
-        <System.ComponentModel.DefaultValue(Nothing)> _
+        <System.ComponentModel.DefaultValue(CObj(Nothing))> _
         Public Property ShapeInstance() As BELSAZO.Shape.BaseShape
             Get
                 Return Me.m_ShapeInstance
@@ -208,7 +208,7 @@ Namespace Shape
             End Set
         End Property
 
-        <System.ComponentModel.DefaultValue(Nothing)> _
+        <System.ComponentModel.DefaultValue(CObj(Nothing))> _
         Public Property ShapeMesh() As BELSAZO.Shape.BaseShape
             Get
                 Return Me.m_ShapeMesh
@@ -879,7 +879,7 @@ Namespace Shape
             scaleOffset = new_TrasformList(new_TrasformList.Length - 1)
 
             ReDim Preserve new_TrasformList(new_TrasformList.Length - 1 + 1)
-            new_TrasformList(new_TrasformList.Length - 1) = objInstance.TransformList()
+            new_TrasformList(new_TrasformList.Length - 1) = objInstance.get_TransformList()
 
             ' The last item of the father's list already carries the node's own scale, so dividing
             ' by it here cancels it out. For example, a node scale of 2 and a copy scale of 0.05

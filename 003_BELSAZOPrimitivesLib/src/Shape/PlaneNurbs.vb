@@ -242,7 +242,7 @@ Namespace Shape
 		'
 		'Dev : 03.12.2010 : Création de la fonction
 		'***************************************************************************************
-		Public Overloads Function PushActionStart(ByVal v_UndoAction As PlaneNurbs.UndoAction) As Integer
+		Public Overloads Function PushActionStart(ByVal v_UndoAction As PlaneNurbs.UndoAction) As Integer Implements IUndo(Of UndoAction).PushActionStart
 			Return MyBase.PushActionStart(v_UndoAction)
 		End Function
 		'**Fin de la fonction : PushActionStart***************************************************

@@ -55,7 +55,7 @@ Namespace Node
       Public Overridable Function GetPresetsByEnum(ByVal v_Valore As Object) As Object Implements iPresets.GetPresetsByEnum
         Return New FresnelPresetsType
       End Function
-      Public Overrides Function ToString() As String
+      Public Overrides Function ToString() As String Implements iPresets.ToString
         Return "No Fresnel"
       End Function
       ''' <summary>
@@ -316,7 +316,7 @@ Namespace Node
         Me.Presets = CType(v_Valore, FallOffTypeEnum)
         Return New FalloffPresetsType(Me.m_Presets)
       End Function
-      Public Overrides Function ToString() As String
+      Public Overrides Function ToString() As String Implements iPresets.ToString
         Return ""
       End Function
       Public Shared Operator =(ByVal A As FalloffPresetsType, ByVal B As FalloffPresetsType) As Boolean

@@ -51,7 +51,7 @@ Namespace Node
         Public Structure Prefilter_Type
 
             Implements IFormattable
-            Implements Interfaces.IParseable(Of Prefilter_Type)
+            Implements IParseable(Of Prefilter_Type)
 
             Public L00 As Color.ColorF
             Public L1_1 As Color.ColorF
@@ -111,7 +111,7 @@ Namespace Node
             ''' The text is always written with FileManager.EngCultureInfo, so saved files don't
             ''' depend on the machine culture.
             ''' </summary>
-            Public Overloads Function ToString(ByVal format As String) As String Implements Interfaces.IParseable(Of Prefilter_Type).ToString
+            Public Overloads Function ToString(ByVal format As String) As String
                 Return ToString("", File.FileManager.EngCultureInfo)
             End Function
 
@@ -129,8 +129,8 @@ Namespace Node
             ''' mismatch" with the cause inside. formatProvider is not used; tokens are parsed with
             ''' EngCultureInfo.
             ''' </summary>
-            Public Function Parse(ByVal Value As String,
-                    ByVal formatProvider As System.IFormatProvider) As Prefilter_Type Implements Interfaces.IParseable(Of Prefilter_Type).Parse
+            Public Overloads Function Parse(ByVal Value As String,
+                    ByVal formatProvider As System.IFormatProvider) As Prefilter_Type Implements IParseable(Of Prefilter_Type).Parse
                 Dim arResult() As String
                 Dim arColorPoint(8) As ArrayColorPoint
                 Try
@@ -153,13 +153,13 @@ Namespace Node
                     Else
                         Throw New System.Exception()
                     End If
-                Catch ex As Exception
+                Catch ex As System.Exception
                     Throw New System.Exception("Prefilter type mismatch", ex)
                 End Try
 
             End Function
 
-            Public Overloads Function Parse(ByVal Value As String) As Prefilter_Type Implements Interfaces.IParseable(Of Prefilter_Type).Parse
+            Public Overloads Function Parse(ByVal Value As String) As Prefilter_Type
                 Return Parse(Value, File.FileManager.EngCultureInfo)
             End Function
 
@@ -265,7 +265,7 @@ Namespace Node
                 Me.m_Prefilter = Prefilter_Type.Zero
                 Me.m_Prefiltered = False
                 Me.m_JustPrefiltered = False
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw New BELSAZO.Exception.Exception(ex)
             End Try
         End Sub
@@ -274,7 +274,7 @@ Namespace Node
             Try
                 MyBase.Clear()
                 Me.Initialize()
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw New BELSAZO.Exception.Exception(ex)
             End Try
         End Sub
@@ -286,10 +286,10 @@ Namespace Node
         Protected Overrides Sub Dispose(ByVal disposing As Boolean)
             If Not Me.m_Disposed Then
                 If disposing Then
-                    CType(Me.Out_Color, Dispose).Dispose()
-                    CType(Me.In_Point, Dispose).Dispose()
+                    CType(Me.Out_Color, IDisposable).Dispose()
+                    CType(Me.In_Point, IDisposable).Dispose()
                     If Not Me.m_Image Is Nothing Then _
-                        CType(Me.m_Image, Dispose).Dispose()
+                        CType(Me.m_Image, IDisposable).Dispose()
                 End If
                 Me.m_Image = Nothing
             End If
@@ -301,7 +301,7 @@ Namespace Node
 
 #Region "Properties"
 
-        Public Property Exposure() As Single
+        Public Property Exposure() As Single Implements iBitmap.Exposure
             Get
                 Return Me.m_Exposure
             End Get
@@ -317,7 +317,7 @@ Namespace Node
             End Set
         End Property
 
-        Public Property Gamma() As Single
+        Public Property Gamma() As Single Implements iBitmap.Gamma
             Get
                 Return Me.m_Gamma
             End Get
@@ -350,13 +350,13 @@ Namespace Node
                     ' The image object is replaced, and the old one disposed, only when the loader
                     ' type changes.
                     If TypeOf Me.m_Image IsNot HDR Then
-                        If Not Me.m_Image Is Nothing Then CType(Me.m_Image, Dispose).Dispose()
+                        If Not Me.m_Image Is Nothing Then CType(Me.m_Image, IDisposable).Dispose()
                         Me.m_Image = New HDR
                     End If
                 Else
-                    If TypeOf Me.m_Image IsNot Bitmap Then
-                        If Not Me.m_Image Is Nothing Then CType(Me.m_Image, Dispose).Dispose()
-                        Me.m_Image = New Bitmap
+                    If TypeOf Me.m_Image IsNot Drawing.Bitmap Then
+                        If Not Me.m_Image Is Nothing Then CType(Me.m_Image, IDisposable).Dispose()
+                        Me.m_Image = New Drawing.Bitmap
                     End If
                 End If
                 ' Image-level exposure and gamma are held neutral; the node applies its own in
@@ -392,6 +392,17 @@ Namespace Node
             Get
                 Return Me.m_Image
             End Get
+        End Property
+
+        ''' <summary>
+        ''' FileName always sets the image's Bifilter to True, so this stays True.
+        ''' </summary>
+        <Browsable(False)> Public Property Bifilter As Boolean Implements iBitmap.Bifilter
+            Get
+                Return True
+            End Get
+            Set(ByVal Value As Boolean)
+            End Set
         End Property
 
         Friend Property Prefilter As Prefilter_Type
@@ -528,7 +539,7 @@ Namespace Node
                     .L22 = Me.m_arPrefilter(8).ToColor
                 End With
 
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw ex
             End Try
         End Sub

@@ -36,7 +36,7 @@ Namespace Node
                 Me.m_Name = "TestEnvironment"
                 ' The default coordinate (0,0) outputs black.
                 Me.In_PointF2D.SetValue(New PointF2D(0.0F, 0.0F))
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw New BELSAZO.Exception.Exception(ex)
             End Try
         End Sub
@@ -48,7 +48,7 @@ Namespace Node
             Try
                 MyBase.Clear()
                 Me.Initialize()
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw New BELSAZO.Exception.Exception(ex)
             End Try
         End Sub
@@ -60,8 +60,8 @@ Namespace Node
         Protected Overrides Sub Dispose(ByVal disposing As Boolean)
             If Not Me.m_Disposed Then
                 If disposing Then
-                    CType(Me.Out_Color, Dispose).Dispose()
-                    CType(Me.In_PointF2D, Dispose).Dispose()
+                    CType(Me.Out_Color, IDisposable).Dispose()
+                    CType(Me.In_PointF2D, IDisposable).Dispose()
                 End If
             End If
             MyBase.Dispose(disposing)

@@ -39,7 +39,7 @@ Namespace Animation
   <System.ComponentModel.Editor(GetType(AniManagerEditor), _
     GetType(System.Drawing.Design.UITypeEditor))> _
   Partial Public Class AniManager
-    Inherits IDisposableImplementation
+    Inherits DisposableBase
   End Class
 
   ''' <summary>
@@ -48,7 +48,7 @@ Namespace Animation
   Public Class AniManagerEditor : Inherits System.Drawing.Design.UITypeEditor
 
     Public Overrides Function GetEditStyle(ByVal context As System.ComponentModel.ITypeDescriptorContext) As System.Drawing.Design.UITypeEditorEditStyle
-      Return Drawing.Design.UITypeEditorEditStyle.Modal
+      Return System.Drawing.Design.UITypeEditorEditStyle.Modal
     End Function
 
     Public Overrides Function EditValue(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal provider As System.IServiceProvider, ByVal value As Object) As Object
@@ -62,7 +62,7 @@ Namespace Animation
   ''' </summary>
   <System.ComponentModel.TypeConverter(GetType(FrameTypeDescriptor))> _
   Public Class AniFrame
-    Inherits Generic.List(Of Connection.BaseConnection)
+    Inherits Generic.List(Of Node.Connection.BaseConnection)
     Public Frame As Single
     Public Sub SelectFrame(ByVal v_Frame As Single)
       Me.Clear()
@@ -123,13 +123,13 @@ Namespace Animation
 
     Public Overrides ReadOnly Property ComponentType() As System.Type
       Get
-        Return GetType(Generic.List(Of Connection.BaseConnection))
+        Return GetType(Generic.List(Of Node.Connection.BaseConnection))
       End Get
     End Property
 
     Public Overrides Function GetValue(ByVal component As Object) As Object
       _Component = component
-      Dim output As Generic.List(Of Connection.BaseConnection) = DirectCast(_Component, Generic.List(Of Connection.BaseConnection))
+      Dim output As Generic.List(Of Node.Connection.BaseConnection) = DirectCast(_Component, Generic.List(Of Node.Connection.BaseConnection))
       Return output.Item(_index)(_Frame)
     End Function
 
@@ -141,7 +141,7 @@ Namespace Animation
 
     Public Overrides ReadOnly Property PropertyType() As System.Type
       Get
-        Dim output As Generic.List(Of Connection.BaseConnection) = DirectCast(_Component, Generic.List(Of Connection.BaseConnection))
+        Dim output As Generic.List(Of Node.Connection.BaseConnection) = DirectCast(_Component, Generic.List(Of Node.Connection.BaseConnection))
         ' An empty list yields Nothing as the type.
         If output.Count > 0 Then
           Return output.Item(_index).Type
@@ -157,7 +157,7 @@ Namespace Animation
 
     Public Overrides Sub SetValue(ByVal component As Object, ByVal value As Object)
       _Component = component
-      Dim output As Generic.List(Of Connection.BaseConnection) = DirectCast(_Component, Generic.List(Of Connection.BaseConnection))
+      Dim output As Generic.List(Of Node.Connection.BaseConnection) = DirectCast(_Component, Generic.List(Of Node.Connection.BaseConnection))
       output.Item(_index)(_Frame) = value
     End Sub
 

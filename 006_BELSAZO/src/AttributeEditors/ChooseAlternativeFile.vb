@@ -11,7 +11,7 @@ Namespace AttributeEditors
     ''' replacement is picked starting in the old folder. Cancel returns "".
     ''' </summary>
     Public Shared Function ChooseFile(ByVal strFileName As String, ByVal Filter As String, ByVal ex As BELSAZO.Exception.FileNotFoundException) As String
-      If Not strFileName = "" AndAlso Not File.Exists(strFileName) Then
+      If Not strFileName = "" AndAlso Not System.IO.File.Exists(strFileName) Then
 
         MsgBox(ex.Message)
 

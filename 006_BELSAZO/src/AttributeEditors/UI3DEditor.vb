@@ -22,10 +22,10 @@ Public Class ColorEditor
     ''' Only ColorF values get a swatch. Any other value type gets only the base painting.
     ''' </summary>
     Public Overrides Sub PaintValue(e As System.Drawing.Design.PaintValueEventArgs)
-        Dim mycolor As Drawing.Color
+        Dim mycolor As System.Drawing.Color
         If TypeOf (e.Value) Is BELSAZO.Color.ColorF Then
             mycolor = CType(e.Value, BELSAZO.Color.ColorF).ToColor(True)
-            Dim mybrush As New Drawing.SolidBrush(mycolor)
+            Dim mybrush As New System.Drawing.SolidBrush(mycolor)
             e.Graphics.FillRectangle(mybrush, e.Bounds)
 
         End If
@@ -41,11 +41,11 @@ Public Class ColorEditor
 
         If svc IsNot Nothing Then
 
-            Dim mycolor As Drawing.Color
+            Dim mycolor As System.Drawing.Color
             If TypeOf (value) Is BELSAZO.Color.ColorF Then
                 mycolor = CType(value, BELSAZO.Color.ColorF).ToColor(True)
             Else
-                mycolor = CType(value, Drawing.Color)
+                mycolor = CType(value, System.Drawing.Color)
             End If
 
             Dim Mydialog As New ColorDialog With {.AllowFullOpen = True, .FullOpen = True, .SolidColorOnly = False, .Color = mycolor}

@@ -151,7 +151,7 @@ Public Class Ashikhmin
         End Get
     End Property
 
-    Public Overrides Function BRDFS(ByRef r_RenderSession As Node.RenderSession) As Color.ColorF
+    Public Overrides Function BRDFS(ByRef r_RenderSession As RenderSession) As Color.ColorF
 
         '*****************************************************
         'Übergabe von Render Session-spezifischen Daten
@@ -247,7 +247,7 @@ Public Class Ashikhmin
 
     End Function
 
-    Public Overrides Function BRDFSSample(ByRef r_RenderSession As Node.RenderSession, ByVal UV As CoreGeometry.PointF2D) As SampleType
+    Public Overrides Function BRDFSSample(ByRef r_RenderSession As RenderSession, ByVal UV As PointF2D) As SampleType
 
         Dim sa As New SampleType ' return Type
 
@@ -324,13 +324,13 @@ Public Class Ashikhmin
 
     End Function
 
-    Public Overrides Function BRDFSF(ByRef r_RenderSession As Node.RenderSession) As Color.ColorF
+    Public Overrides Function BRDFSF(ByRef r_RenderSession As RenderSession) As Color.ColorF
 
         Return Me.BRDFS(r_RenderSession)
 
     End Function
 
-    Public Overrides Function BRDFSPdf(ByRef r_RenderSession As Node.RenderSession) As Single
+    Public Overrides Function BRDFSPdf(ByRef r_RenderSession As RenderSession) As Single
 
         Return 1
 
@@ -358,7 +358,7 @@ Public Class Ashikhmin
     ''' and 1 wraps to 90 like 0. The normal is moved to origin space before rotating and
     ''' transformed back after.
     ''' </summary>
-    Public Overrides Function GetXDir(ByRef r_RenderSession As Node.RenderSession) As CoreGeometry.Point3D
+    Public Overrides Function GetXDir(ByRef r_RenderSession As RenderSession) As Point3D
 
         Dim vX As Point3D = r_RenderSession.N
         If Not r_RenderSession.Instance Is Nothing _

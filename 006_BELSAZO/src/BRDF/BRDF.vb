@@ -1,7 +1,7 @@
 Imports System.ComponentModel
 Imports BELSAZO.Color
 Imports BELSAZO.Color.ColorF
-Imports BELSAZO.Ray
+Imports RayType = BELSAZO.Ray.RayType
 Imports BELSAZO.Engine.Render.MultiplexedMLT
 Imports BELSAZO.XML
 
@@ -123,9 +123,11 @@ Namespace BRDF
             BxDF.Regularize()
         End Sub
 
-        Friend Function get_type() As RayType
-            Return BxDF.get_type()
-        End Function
+        Friend ReadOnly Property type() As RayType
+            Get
+                Return BxDF.get_type()
+            End Get
+        End Property
 
         Friend Function BRDF() As ColorF
             Return BxDF.BRDF

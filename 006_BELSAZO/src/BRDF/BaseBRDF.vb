@@ -86,7 +86,7 @@ Namespace BRDF
                     m_colMap.Clear()
                 End If
 
-            Catch ex As Exception
+            Catch ex As System.Exception
                 ' Any failure is rethrown as Exception.Exception, which receives the original.
                 Throw New Exception.Exception(ex)
             End Try
@@ -101,7 +101,7 @@ Namespace BRDF
             Try
                 MyBase.Clear()
                 Initialize()
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw New Exception.Exception(ex)
             End Try
         End Sub

@@ -33,7 +33,7 @@ Namespace BRDF
                 Dim v_new As New Node.Connection.BaseBRDFD(Me)
                 v_new.SetValue(Me)
                 m_colOutConnection.Add(CType(v_new, Node.Connection.BaseConnection), "BRDFD", False)
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw New Exception.Exception(ex)
             End Try
         End Sub
@@ -46,7 +46,7 @@ Namespace BRDF
             Try
                 MyBase.Clear()
                 Initialize()
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw New Exception.Exception(ex)
             End Try
         End Sub

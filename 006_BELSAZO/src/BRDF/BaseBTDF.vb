@@ -61,7 +61,7 @@ Namespace BRDF
                 m_GlossyMap = CType(m_colMap.Add(New Map.Single, New XML.NameSpace("bbt", GetType(BaseBTDF).FullName), "Glossy"), Map.Single)
                 m_GlossyMap.Name = "Glossy"
                 m_GlossyMap.Intensity = 1.0
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw New Exception.Exception(ex)
             End Try
         End Sub
@@ -70,7 +70,7 @@ Namespace BRDF
             Try
                 MyBase.Clear()
                 Initialize()
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw New Exception.Exception(ex)
             End Try
         End Sub

@@ -7,6 +7,7 @@ Namespace BRDF
 ''' </summary>
 Public Enum BxDFFlags
     Unset = 0
+    Empty = Unset
     Reflection = 1 << 0
     Transmission = 1 << 1
     Diffuse = 1 << 2

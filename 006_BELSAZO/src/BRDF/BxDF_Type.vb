@@ -54,7 +54,7 @@ Public Interface BxDF_Type
 	''' <summary>
 	''' Read-only ray type tied to this layer.
 	''' </summary>
-	ReadOnly Property type() As Ray.RayType
+	Function get_type() As Ray.RayType
 	''' <summary>
 	''' Returns combined BxDFFlags bits. Test each bit with And rather than comparing for equality.
 	''' </summary>

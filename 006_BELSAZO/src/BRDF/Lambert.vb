@@ -56,7 +56,7 @@ Public Class Lambert
     ''' Lambert term is the cosine between the normal and the light direction, clamped so light from
     ''' behind the surface contributes nothing instead of a negative color.
     ''' </summary>
-    Public Overrides Function BRDFS(ByRef r_RenderSession As Node.RenderSession) As Color.ColorF
+    Public Overrides Function BRDFS(ByRef r_RenderSession As RenderSession) As Color.ColorF
 
         ' Calculate dot product between L and normal
         Dim temp As Single = 0
@@ -79,7 +79,7 @@ Public Class Lambert
         End Get
     End Property
 
-    Public Overrides Function BRDFSSample(ByRef r_RenderSession As Node.RenderSession, ByVal UV As CoreGeometry.PointF2D) As SampleType
+    Public Overrides Function BRDFSSample(ByRef r_RenderSession As RenderSession, ByVal UV As PointF2D) As SampleType
 
         Dim sa As New SampleType ' return Type
 
@@ -98,19 +98,19 @@ Public Class Lambert
 
     End Function
 
-    Public Overrides Function F(ByRef r_RenderSession As Node.RenderSession) As Color.ColorF
+    Public Overrides Function F(ByRef r_RenderSession As RenderSession) As Color.ColorF
 
         Return BRDFS(r_RenderSession)
 
     End Function
 
-    Public Overrides Function PDF(ByRef r_RenderSession As Node.RenderSession) As Single
+    Public Overrides Function PDF(ByRef r_RenderSession As RenderSession) As Single
 
         Return 1
 
     End Function
 
-    Public Overrides Function GetXDir(ByRef r_RenderSession As Node.RenderSession) As CoreGeometry.Point3D
+    Public Overrides Function GetXDir(ByRef r_RenderSession As RenderSession) As Point3D
 
         Dim vXDir As Point3D
 

@@ -89,7 +89,7 @@ Public Class Phong
         End Get
     End Property
 
-    Public Overrides Function GetXDir(ByRef r_RenderSession As Node.RenderSession) As CoreGeometry.Point3D
+    Public Overrides Function GetXDir(ByRef r_RenderSession As RenderSession) As Point3D
 
         Return Nothing
 
@@ -99,7 +99,7 @@ Public Class Phong
     ''' Specular intensity from the angle between the view ray and the mirror reflection of L about
     ''' N, looked up in precomputed tables.
     ''' </summary>
-    Public Overrides Function BRDFS(ByRef r_RenderSession As Node.RenderSession) As Color.ColorF
+    Public Overrides Function BRDFS(ByRef r_RenderSession As RenderSession) As Color.ColorF
 
         '*****************************************************
         'Übergabe von Render Session-spezifischen Daten
@@ -136,19 +136,19 @@ Public Class Phong
 
     End Function
 
-    Public Overrides Function BRDFSSample(ByRef r_RenderSession As Node.RenderSession, ByVal UV As CoreGeometry.PointF2D) As SampleType
+    Public Overrides Function BRDFSSample(ByRef r_RenderSession As RenderSession, ByVal UV As PointF2D) As SampleType
 
         Return New SampleType(New Point3D(0, 0, 0), 1)
 
     End Function
 
-    Public Overrides Function BRDFSF(ByRef r_RenderSession As Node.RenderSession) As Color.ColorF
+    Public Overrides Function BRDFSF(ByRef r_RenderSession As RenderSession) As Color.ColorF
 
         Return BRDFS(r_RenderSession)
 
     End Function
 
-    Public Overrides Function BRDFSPdf(ByRef r_RenderSession As Node.RenderSession) As Single
+    Public Overrides Function BRDFSPdf(ByRef r_RenderSession As RenderSession) As Single
 
         Return 1
 

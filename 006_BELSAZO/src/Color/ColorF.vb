@@ -703,14 +703,14 @@ Public Structure ColorF
 
         Try
             Dim ValueArr() As String = Split(Value, " ")
-            If ValueArr.Length <> 3 Then Throw New Exception
+            If ValueArr.Length <> 3 Then Throw New System.Exception
             Dim nR As Single = Single.Parse(ValueArr(0), formatProvider)
             Dim nG As Single = Single.Parse(ValueArr(1), formatProvider)
             Dim nB As Single = Single.Parse(ValueArr(2), formatProvider)
             Result = New ColorF(nR, nG, nB)
 
-        Catch Ex As Exception
-            Throw New Exception("ColorF type mismatch", Ex)
+        Catch Ex As System.Exception
+            Throw New System.Exception("ColorF type mismatch", Ex)
         End Try
 
         Return Result

@@ -181,7 +181,7 @@ Public Class Bitmap : Inherits ImageBase
         ' Pinned so the array cannot move while it is filled through a raw address; the handle is
         ' freed right after.
         Dim Handle As GCHandle = System.Runtime.InteropServices.GCHandle.Alloc(Buffer, System.Runtime.InteropServices.GCHandleType.Pinned)
-        FillMemory(Handle.AddrOfPinnedObject, Buffer.Length, v)
+        For i As Integer = 0 To Buffer.Length - 1 : Buffer(i) = v : Next
         Handle.Free()
     End Sub
 

@@ -7,7 +7,7 @@ Namespace Drawing
 ''' Base for textures: holds size, file name, filtering, exposure and gamma, and samples pixels by
 ''' texture coordinates through GetValue.
 ''' </summary>
-Public MustInherit Class ImageBase : Inherits h
+Public MustInherit Class ImageBase : Inherits DisposableBase
 
     Public Sub New()
         MyBase.New()

@@ -479,7 +479,7 @@ Namespace Drawing
             End If
         End Sub
 
-        Public Sub SetValue(ByVal TX As Int32, _
+        Public Overloads Sub SetValue(ByVal TX As Int32, _
                             ByVal TY As Int32, _
                             ByVal v_Color As Color.ColorF, _
                             ByVal v_Channel As RTChannels)
@@ -490,7 +490,7 @@ Namespace Drawing
             SetValue(TX, TY, v_Color)
         End Sub
 
-        Public Sub SetValue(ByVal TX As Int32, _
+        Public Overloads Sub SetValue(ByVal TX As Int32, _
                             ByVal TY As Int32, _
                             ByVal v_Color As Color.RTColor)
             ' The layers are written first, and the composite is taken from v_Color itself. So its
@@ -565,7 +565,7 @@ Namespace Drawing
                         ' arFilter needs at least 10001 entries, with entry 0 for the pixel
                         ' centre. The weight is separable: the horizontal filter value times the
                         ' vertical one.
-                        Dim u As Single = arFilter(Clamp(xdif * 10000, 0, 10000)) * arFilter(Clamp(ydif * 10000, 0, 10000))
+                        Dim u As Single = arFilter(Clamp(CInt(xdif * 10000), 0, 10000)) * arFilter(Clamp(CInt(ydif * 10000), 0, 10000))
                         ' LocalWeight scales the colour layers and Weight2 the filter-weight
                         ' accumulators; both are multiplied by the same u.
                         Me.AddValue(locTX + xx, locTY + yy, v_Color, u * LocalWeight, u * Weight2)
@@ -726,7 +726,7 @@ Namespace Drawing
 
         End Sub
 
-        Public Sub ResetBuffer(ByVal v_PicSize As System.Drawing.Size, _
+        Public Overloads Sub ResetBuffer(ByVal v_PicSize As System.Drawing.Size, _
                                ByVal v_BackColor As Color.ColorF, _
                                ByRef r_Buffer As Byte())
 

@@ -122,7 +122,7 @@ Namespace Element
             End Set
         End Property
 
-        Default Public Overridable ReadOnly Property Item(ByVal iIndex As Integer) As BaseElement
+        Default Public Overloads Overridable ReadOnly Property Item(ByVal iIndex As Integer) As BaseElement
             Get
 
                 If (Me.m_bRefreshArrays) Then
@@ -139,7 +139,7 @@ Namespace Element
             End Get
         End Property
 
-        Default Public Overridable ReadOnly Property Item(ByVal strKey As String) As BaseElement
+        Default Public Overloads Overridable ReadOnly Property Item(ByVal strKey As String) As BaseElement
 
             Get
 
@@ -248,7 +248,7 @@ Namespace Element
             Me.RefreshArrays()
         End Sub
 
-        Public Function Contains(ByVal Key As String) As Boolean
+        Public Overloads Function Contains(ByVal Key As String) As Boolean
             Return Me.m_colElement.Contains(Key)
         End Function
 

@@ -45,11 +45,14 @@ Namespace Exception
 
             ' True means append: the file is created if absent and extended otherwise. It is
             ' closed after each entry.
-            Using s As New StreamWriter(stErrorLogLocation, True)
-                ' The timestamp uses the current culture. A message or stack trace that contains
-                ' line breaks spreads one entry over several lines.
-                s.Write(Now.ToString() & " " & objException.Message & " " & objException.StackTrace & vbCrLf)
-            End Using
+            ' Render threads log at the same time: one writer at a time.
+            SyncLock GetType(Exception)
+                Using s As New StreamWriter(stErrorLogLocation, True)
+                    ' The timestamp uses the current culture. A message or stack trace that contains
+                    ' line breaks spreads one entry over several lines.
+                    s.Write(Now.ToString() & " " & objException.Message & " " & objException.StackTrace & vbCrLf)
+                End Using
+            End SyncLock
 
         End Sub
     End Class

@@ -4,7 +4,7 @@ Option Explicit On
 
 Namespace File
 Public NotInheritable Class FileManager
-    Inherits SysObject
+    Inherits DisposableBase
 
     Public Shared EngCultureInfo As Globalization.CultureInfo = New Globalization.CultureInfo("en-US")
     Public Shared ItCultureInfo As Globalization.CultureInfo = New Globalization.CultureInfo("it-IT")
@@ -97,7 +97,7 @@ Public NotInheritable Class FileManager
             Next
             strFile &= ar_strSrcRelative(ar_strSrcRelative.Length - 1)
             Return strFile
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw ex
         End Try
     End Function
@@ -181,7 +181,7 @@ Public NotInheritable Class FileManager
             Next
             strFile_R &= ar_strSrcRelative(ar_strSrcRelative.Length - 1)
             Return strFile_R
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw ex
         End Try
     End Function
@@ -218,7 +218,7 @@ Public NotInheritable Class FileManager
                 m_StrStringa = Mid(m_StrStringa, i + 1)
             End While
             Return (m_strUnit & m_StrStringa)
-        Catch ex As Exception
+        Catch ex As System.Exception
             ' Any error returns the path unchanged.
             Return v_strPath
         End Try
@@ -253,7 +253,7 @@ End Class
 
 
 Public NotInheritable Class FileTextReader
-    Inherits SysObject
+    Inherits DisposableBase
 
     Public Enum FileTextType
         Normal
@@ -336,7 +336,7 @@ End Class
 
 
 Public NotInheritable Class FileBinaryReader
-    Inherits SysObject
+    Inherits DisposableBase
     Private MyFile As IO.Stream
     Private m_FileReader As IO.BinaryReader
     Private m_ByteFile As Integer
@@ -554,7 +554,7 @@ Public NotInheritable Class FileBinaryReader
 End Class
 
 Public NotInheritable Class FileBinaryWriter
-    Inherits SysObject
+    Inherits DisposableBase
     Private MyFile As IO.StreamWriter
     Private m_FileWriter As IO.BinaryWriter
     Private m_strFileName As String

@@ -17,7 +17,7 @@ Namespace Instance
         ''' one shift of 360 finishes the job. For example, 540 gives 180 and then -180, 190 gives
         ''' -170, and -190 gives 170.
         ''' </summary>
-        Public Overrides Sub SetValue(myValue As Connection.Point3D)
+        Public Overrides Sub SetValue(myValue As BELSAZO.Point3D)
             myValue.X = myValue.X Mod 360
             myValue.Y = myValue.Y Mod 360
             myValue.Z = myValue.Z Mod 360

@@ -533,7 +533,7 @@ Namespace Instance
             m_MatrixQuaternion = m_Quaternion.ConvertTo_Matrix
             m_MatrixQuaternion.Inverse(m_MatrixQuaternion)
 
-            Dim MatrixTransform As Matrix4 = Matrix4.Inverse(m_ExtraMatrix)
+            Dim MatrixTransform As Matrix4 = Matrix4.get_Inverse(m_ExtraMatrix)
 
             Dim M As Matrix4 = MatrixRotation * MatrixTraslation * MatrixTransform * m_MatrixQuaternion
 

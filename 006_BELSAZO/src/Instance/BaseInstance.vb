@@ -228,7 +228,7 @@ Namespace Instance
 
                 ' Imposto il colore di vivcolo di visualizzazione
                 m_bSelected = False
-                m_Color = BELSAZO.Color.ColorF.BuildByColor(Drawing.Color.White)
+                m_Color = BELSAZO.Color.ColorF.BuildByColor(System.Drawing.Color.White)
 
                 ' Dimension List Trasformation
                 m_ObjectTrasformIndex = 0
@@ -1851,7 +1851,7 @@ Namespace Instance
             Dim cosT As Single = CSng(Math.Cos(Radians(theta)))
 
             ' get the matrix of rotation typeTransform
-            Dim RotMat As Matrix4 = Matrix4.get_MatrixByRotate(senT, cosT, axis)
+            Dim RotMat As Matrix4 = Matrix4.MatrixByRotate(senT, cosT, axis)
 
             ' concatenate the extra transform matrix with the rotation
             m_ExtraMatrix *= RotMat
@@ -1864,7 +1864,7 @@ Namespace Instance
         Sub MatrixByLookAt(ByVal pos As Point3D, ByVal look As Point3D, ByVal up As Point3D)
 
             ' get the matrix of rotation typeTransform
-            Dim v_Matrix As Matrix4 = Matrix4.get_MatrixByLookAt(pos, look, up)
+            Dim v_Matrix As Matrix4 = Matrix4.MatrixByLookAt(pos, look, up)
 
             ' concatenate the extra transform matrix with the rotation
             m_ExtraMatrix *= v_Matrix
@@ -2992,7 +2992,7 @@ Namespace Instance
                     ' empty Value as "remove the shape".
                     If m_Shape Is Nothing Then
                         objUndoValue.Value = ""
-                        objUndoValue.UndoInstances.Add(v_Key, New Undo.UndoInstance(Nothing))
+                        objUndoValue.UndoInstances.Add(v_Key, New Undo.UndoInstance())
 
                     Else
 
@@ -3020,7 +3020,7 @@ Namespace Instance
                     objUndoValue.Description = "Remove Shape '" & m_Name & "'"
 
                     If m_Shape Is Nothing Then
-                        objUndoValue.UndoInstances.Add(v_Key, New Undo.UndoInstance(Nothing))
+                        objUndoValue.UndoInstances.Add(v_Key, New Undo.UndoInstance())
 
                     Else
 
@@ -3048,7 +3048,7 @@ Namespace Instance
                     ' as "remove the child".
                     If Not Children.Contains(v_Key) Then
                         objUndoValue.Value = ""
-                        objUndoValue.UndoInstances.Add(v_Key, New Undo.UndoInstance(Nothing))
+                        objUndoValue.UndoInstances.Add(v_Key, New Undo.UndoInstance())
 
                     Else
 
@@ -3078,7 +3078,7 @@ Namespace Instance
                     If Not Children.Contains(v_Key) Then
 
                         ' Aggiungo l'istanza
-                        objUndoValue.UndoInstances.Add(v_Key, New Undo.UndoInstance(Nothing))
+                        objUndoValue.UndoInstances.Add(v_Key, New Undo.UndoInstance())
                         objUndoValue.Description &= " '" & v_Key & "'"
                     Else
 

@@ -550,7 +550,7 @@ Namespace Instance
             Dim ElementTmp As BaseElement
             Dim Elements As New BaseElements
 
-            For Each Key In Keys
+            For Each Key As UpdateKey In Keys
                 If Not Key.Old = Key.[New] Then
                     ElementTmp = m_colElement.Item(Key.Old)
                     m_colElement.Remove(Key.Old)

@@ -140,7 +140,7 @@ Namespace Instance
             ' yields a Double that is rounded back to Integer.
             Dim l_Height As Integer = l_Width / 2
             Dim l_HDR As New Drawing.HDR
-            l_HDR.ResetBuffer(New Size(l_Width, l_Height), Color.ColorF.Zero)
+            l_HDR.ResetBuffer(New Size(l_Width, l_Height), BELSAZO.Color.ColorF.Zero)
             Dim l_i, l_j As Integer
             Dim l_Phi, l_Theta As Single
             ' Bounds become the last index, so dividing by them sends the first and last column to
@@ -242,16 +242,16 @@ Namespace Instance
 
 #Region "Trace Path"
                 Dim l_testImgEnv As New Drawing.HDR 'conservare per DEBUG
-                l_testImgEnv.ResetBuffer(New Size(l_TempWidth, l_TempHeight), Color.ColorF.Zero)
+                l_testImgEnv.ResetBuffer(New Size(l_TempWidth, l_TempHeight), BELSAZO.Color.ColorF.Zero)
 
                 Dim l_test_diagnostica As New Drawing.HDR 'conservare per DEBUG
-                l_test_diagnostica.ResetBuffer(New Size(l_TempWidth, l_TempHeight), Color.ColorF.Zero)
+                l_test_diagnostica.ResetBuffer(New Size(l_TempWidth, l_TempHeight), BELSAZO.Color.ColorF.Zero)
 
                 Dim l_Test_Img_Env_Sampled As New Drawing.HDR
-                l_Test_Img_Env_Sampled.ResetBuffer(New Size(l_TempWidth, l_TempHeight), Color.ColorF.Zero)
+                l_Test_Img_Env_Sampled.ResetBuffer(New Size(l_TempWidth, l_TempHeight), BELSAZO.Color.ColorF.Zero)
 
                 Dim l_Test_Img_resamp_check_HDR As New Drawing.HDR
-                l_Test_Img_resamp_check_HDR.ResetBuffer(New Size(l_TempWidth, l_TempHeight), Color.ColorF.Zero)
+                l_Test_Img_resamp_check_HDR.ResetBuffer(New Size(l_TempWidth, l_TempHeight), BELSAZO.Color.ColorF.Zero)
 
                 For l_v = 0 To l_TempHeight - 1
                     l_vp = (l_v + 0.5!) / l_TempHeight
@@ -325,11 +325,11 @@ Namespace Instance
             ' Dividing φ by 2π and θ by π maps the direction into [0,1]² on the lat-long image.
             st.X = d.SphericalPhi() * INV_TWOPI
             st.Y = d.SphericalTheta() * INV_PI
-            Return Color.ColorF.FromLightColorFun(Lmap.Lookup(st, width), imageColorSpace, ScaleColorSpace, lambda)
+            Return BELSAZO.Color.ColorF.FromLightColorFun(Lmap.Lookup(st, width), imageColorSpace, ScaleColorSpace, lambda)
         End Function
 
         Public Function getEnvMapValue(ByRef r_objRenderSession As RenderSession, ByVal lambda As SampledWavelengths) As Color.ColorF
-            Return Color.ColorF.FromLightColorFun(m_EnvMap.Get_Value(r_objRenderSession), imageColorSpace, ScaleColorSpace, lambda)
+            Return BELSAZO.Color.ColorF.FromLightColorFun(m_EnvMap.Get_Value(r_objRenderSession), imageColorSpace, ScaleColorSpace, lambda)
         End Function
 
         ''' <summary>
@@ -361,10 +361,10 @@ Namespace Instance
 
             ' Early returns leave wi and pdf as the caller passed them. A zero table pdf, or θ
             ' exactly 0 where sin θ would divide by zero, yields black.
-            If l_pdfFromSample = 0 Then Return Color.ColorF.Zero
+            If l_pdfFromSample = 0 Then Return BELSAZO.Color.ColorF.Zero
 
             Dim l_theta As Single = l_UVfromSample.Y * cstPreserveEnergy
-            If l_theta = 0 Then Return Color.ColorF.Zero
+            If l_theta = 0 Then Return BELSAZO.Color.ColorF.Zero
             Dim l_phi As Single = l_UVfromSample.X * 2 * cstPreserveEnergy
 
             Dim l_sintheta As Single = CSng(Math.Sin(l_theta))
@@ -395,10 +395,10 @@ Namespace Instance
             l_UVfromSample.Y = m_DistribTable(i_u, i_v, 1) 'da tabella
             Dim l_pdfFromSample As Single = m_DistribTable(i_u, i_v, 2)
 
-            If l_pdfFromSample = 0 Then Return Color.ColorF.Zero
+            If l_pdfFromSample = 0 Then Return BELSAZO.Color.ColorF.Zero
 
             Dim l_theta As Single = l_UVfromSample.Y * cstPreserveEnergy
-            If l_theta = 0 Then Return Color.ColorF.Zero
+            If l_theta = 0 Then Return BELSAZO.Color.ColorF.Zero
             Dim l_phi As Single = l_UVfromSample.X * 2 * cstPreserveEnergy
 
             Dim l_sintheta As Single = CSng(Math.Sin(l_theta))
@@ -437,7 +437,7 @@ Namespace Instance
             ' There is no zero-pdf early return here. pdfDir can come back 0 with a non-zero
             ' colour, so callers must test it before dividing.
             Dim l_theta As Single = l_UVfromSample.Y * cstPreserveEnergy
-            If l_theta = 0 Then Return Color.ColorF.Zero
+            If l_theta = 0 Then Return BELSAZO.Color.ColorF.Zero
             Dim l_phi As Single = l_UVfromSample.X * 2 * cstPreserveEnergy
 
             Dim l_sintheta As Single = CSng(Math.Sin(l_theta))
@@ -454,7 +454,7 @@ Namespace Instance
 
         Private Function ImageLe(ByVal uv As PointF2D, ByVal lambda As SampledWavelengths) As Color.ColorF
             Dim Le As Color.ColorF = Lmap.FirstLevel.GetPixel(uv)
-            Return Color.ColorF.FromLightColorFun(Le, imageColorSpace, ScaleColorSpace, lambda)
+            Return BELSAZO.Color.ColorF.FromLightColorFun(Le, imageColorSpace, ScaleColorSpace, lambda)
         End Function
 
         ''' <summary>
@@ -604,7 +604,7 @@ Namespace Instance
             ' source.
             Dim l_tempSize As Integer = Math.Min(myHDR.Size.Width, myHDR.Size.Height)
             Dim l_tempSize2 As New Size(l_tempSize, l_tempSize)
-            NewHDRenvMap.ResetBuffer(l_tempSize2, Color.ColorF.Zero)
+            NewHDRenvMap.ResetBuffer(l_tempSize2, BELSAZO.Color.ColorF.Zero)
 
             Dim l_StepX As Integer
             Dim l_StepY As Integer

@@ -41,13 +41,13 @@ Namespace Instance
 
 		Private Sub Initialize()
 			Try
-                Color = BELSAZO.Color.ColorF.BuildByColor(Drawing.Color.FromArgb(200, 200, 0))
+                Color = BELSAZO.Color.ColorF.BuildByColor(System.Drawing.Color.FromArgb(200, 200, 0))
 
                 ' A light is never drawn as a scanline shape.
                 m_CanRenderScanline = False
 
                 ' Create Default color of the light
-                Color = BELSAZO.Color.ColorF.BuildByColor(Drawing.Color.FromArgb(128, 128, 128))
+                Color = BELSAZO.Color.ColorF.BuildByColor(System.Drawing.Color.FromArgb(128, 128, 128))
 
                 ' Use intensite factory (not in vrml)
                 m_Value = 3 / 4

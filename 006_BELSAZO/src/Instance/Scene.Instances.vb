@@ -341,7 +341,7 @@ Public Class Instances
 #End Region
 
 #Region "Interface IUndo"
-  Public Function PushActionStart(ByVal v_UndoAction As Instances.UndoAction) As Integer Implements IUndo(Of Instances.UndoAction).PushActionStart
+  Public Overloads Function PushActionStart(ByVal v_UndoAction As Instances.UndoAction) As Integer Implements IUndo(Of Instances.UndoAction).PushActionStart
     ' Casting to System.Enum sends the call to the base overload.
     Return PushActionStart(CType(v_UndoAction, System.Enum))
   End Function
@@ -502,7 +502,7 @@ Public Class Instances
         ' Once the key exists, the instance is saved as XML.
         If Not m_colElement.Contains(v_Key) Then
           UndoValue.Value = ""
-          UndoValue.UndoInstances.Add(v_Key, New UndoInstance(Nothing))
+          UndoValue.UndoInstances.Add(v_Key, New UndoInstance())
         Else
           Dim objInstance As BaseInstance = DirectCast(m_colElement.Item(v_Key), BaseInstance)
           UndoValue.Description &= " '" & v_Key & "'"
@@ -517,7 +517,7 @@ Public Class Instances
         UndoValue.Description = "Delete Instance"
         ' When the key is absent, no XML is stored; PopUndo then only clears the undo instances.
         If Not m_colElement.Contains(v_Key) Then
-          UndoValue.UndoInstances.Add(v_Key, New UndoInstance(Nothing))
+          UndoValue.UndoInstances.Add(v_Key, New UndoInstance())
           UndoValue.Description &= " '" & v_Key & "'"
         Else
           Dim objInstance As BaseInstance = DirectCast(m_colElement.Item(v_Key), BaseInstance)

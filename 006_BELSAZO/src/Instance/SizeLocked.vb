@@ -86,7 +86,7 @@ Namespace Instance
             OSize.X /= s.X : OSize.Y /= s.Y : OSize.Z /= s.Z
             Dim SY = objCamera.ScreenSize.Y
             ' With a ScreenSize.Y of 540 the size is multiplied by 1/540.
-            OSize *= (1 / SY)
+            OSize *= CSng(1 / SY)
             Dim SSize As Size = Screen.PrimaryScreen.WorkingArea.Size
             Dim HeightRatio As Single = SSize.Height
             ' A working area 1080 pixels tall leaves the size unchanged, while one 720 tall scales

@@ -13,7 +13,7 @@ Namespace KDTree
 ''' walks nodes front to back while handing the actual hit tests to the parent primitive.
 ''' </summary>
 Public Class KdTreeAccel
-    Inherits h
+    Inherits DisposableBase
 
 
     ''' <summary>

@@ -298,6 +298,10 @@ Namespace Map
     ''' </summary>
     Public Class Point3D : Inherits BaseMap(Of BELSAZO.Point3D)
 
+        Public Sub New()
+            MyBase.New(New Node.Connection.Point3D(Nothing))
+        End Sub
+
         ''' <summary>
         ''' Called only from Clear, so the (0, 0, 0) default value is set on the connection only
         ''' after a Clear, not on construction.
@@ -397,6 +401,10 @@ Namespace Map
     ''' Map over a single float. Displacement builds on it.
     ''' </summary>
     Public Class [Single] : Inherits BaseMap(Of Single)
+
+        Public Sub New()
+            MyBase.New(New Node.Connection.Single(CType(Nothing, Node.BaseNode)))
+        End Sub
 
         ''' <summary>
         ''' Called only from Clear. The default of 1.0 makes an unconnected map yield exactly its
@@ -498,6 +506,10 @@ Namespace Map
     ''' Map over a ColorF value. Light and Opacity derive from it.
     ''' </summary>
     Public Class Color : Inherits BaseMap(Of BELSAZO.Color.ColorF)
+
+        Public Sub New()
+            MyBase.New(New Node.Connection.Color(Nothing))
+        End Sub
 
         ''' <summary>
         ''' Called only from Clear, which sets the default value to ColorF.One on the fresh

@@ -43,7 +43,7 @@ Namespace Material
                 ' FromArgb with three arguments gives an opaque colour with alpha 255. The values
                 ' 200, 175, 150 on the 0 to 255 scale make the warm beige base, set as the colour
                 ' map's input value.
-                Me.m_ColorMap.InConnection.SetValue(Color.ColorF.BuildByColor(Drawing.Color.FromArgb(200, 175, 150)))
+                Me.m_ColorMap.InConnection.SetValue(Color.ColorF.BuildByColor(System.Drawing.Color.FromArgb(200, 175, 150)))
 
             Catch ex As System.Exception
 

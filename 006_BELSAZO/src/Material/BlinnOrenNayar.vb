@@ -34,7 +34,7 @@ Namespace Material
 
                 ' FromArgb with three arguments is fully opaque, giving the default blue-grey of
                 ' red 150, green 175, blue 200.
-                m_ColorMap.InConnection.SetValue(Color.ColorF.BuildByColor(Drawing.Color.FromArgb(150, 175, 200)))
+                m_ColorMap.InConnection.SetValue(Color.ColorF.BuildByColor(System.Drawing.Color.FromArgb(150, 175, 200)))
 
             Catch ex As System.Exception
                 ' Any failure, including a null map or connection, is rethrown wrapped in the

@@ -282,7 +282,7 @@ Public Class CoatedDiffuse
 #Region " Methods "
 
 
-    Public Overrides Sub Get_SurfaceLights(ByRef r_RenderSession As RenderSession, ByRef arLights() As Light, ByRef DColor As Color.ColorF, ByRef SColor As Color.ColorF)
+    Public Overrides Sub Get_SurfaceLights(ByRef r_RenderSession As RenderSession, ByRef arLights() As Instance.Light, ByRef DColor As Color.ColorF, ByRef SColor As Color.ColorF)
         Dim LightColor As Color.ColorF
         Dim LightColorBxDF As Color.ColorF = Color.ColorF.Zero
         Dim i As Integer
@@ -312,7 +312,7 @@ Public Class CoatedDiffuse
 
     End Sub
 
-    Public Overrides Function Get_SurfaceScanLine(ByRef r_RenderSession As RenderSession, ByRef arLights() As Light) As Color.ColorF
+    Public Overrides Function Get_SurfaceScanLine(ByRef r_RenderSession As RenderSession, ByRef arLights() As Instance.Light) As Color.ColorF
         Dim DColor, SDColor, cBxDFColor As Color.ColorF
         Dim cReflectionColor As Color.ColorF
         Dim cColor As Color.ColorF
@@ -465,8 +465,8 @@ Public Class CoatedDiffuse
         Dim Interface_VRoughness As Single = Clamp(m_Interface_VRoughnessMap.Get_Value(r_RenderSession), 0, 1)
 
         If m_RemapRoughness Then
-            Interface_URoughness = Dielectric.TrowbridgeReitzDistribution_RoughnessToAlpha(Interface_URoughness, m_CustomAlpha)
-            Interface_VRoughness = Dielectric.TrowbridgeReitzDistribution_RoughnessToAlpha(Interface_VRoughness, m_CustomAlpha)
+            Interface_URoughness = BRDF.Dielectric.TrowbridgeReitzDistribution_RoughnessToAlpha(Interface_URoughness, m_CustomAlpha)
+            Interface_VRoughness = BRDF.Dielectric.TrowbridgeReitzDistribution_RoughnessToAlpha(Interface_VRoughness, m_CustomAlpha)
         End If
 
         'DIELECTRIC
@@ -481,7 +481,7 @@ Public Class CoatedDiffuse
 
         ' The opacity map reaches the coat three ways: with its intensity applied, without it, and
         ' the intensity alone.
-        Dim INTERFACE_BxDF As New Dielectric(r_RenderSession, Interface_URoughness, Interface_VRoughness, INTERFACE_ETA, Opacity_Color, mainopacity, OpacityIntensity)
+        Dim INTERFACE_BxDF As New BRDF.Dielectric(r_RenderSession, Interface_URoughness, Interface_VRoughness, INTERFACE_ETA, Opacity_Color, mainopacity, OpacityIntensity)
 
         'DIFFUSE
         'Color Map

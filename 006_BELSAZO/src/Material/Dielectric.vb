@@ -252,7 +252,7 @@ Public Class Dielectric
         Return ColorF.Zero
     End Function
 
-    Overrides Function Get_SurfaceScanLineTransparent(ByRef r_RenderSession As RenderSession, ByVal ZValue As Single, ByRef BackGround As ColorF, ByRef arLights() As Light) As ColorF
+    Overrides Function Get_SurfaceScanLineTransparent(ByRef r_RenderSession As RenderSession, ByVal ZValue As Single, ByRef BackGround As ColorF, ByRef arLights() As Instance.Light) As ColorF
 
         Dim DColor As ColorF = ColorF.Zero
         Dim SColor As ColorF = ColorF.Zero

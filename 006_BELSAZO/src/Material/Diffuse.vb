@@ -28,7 +28,7 @@ Namespace Material
         Private Sub Initialize()
             Try
                 ' Default surface colour for a new or cleared material.
-                Me.m_ColorMap.InConnection.SetValue(Color.ColorF.BuildByColor(Drawing.Color.FromArgb(150, 175, 200)))
+                Me.m_ColorMap.InConnection.SetValue(Color.ColorF.BuildByColor(System.Drawing.Color.FromArgb(150, 175, 200)))
 
                 ' Clear calls Initialize again, so the previous map is removed from m_colMap and
                 ' disposed before a new one takes the "Roughness" key.

@@ -40,7 +40,7 @@ Public Class DiffuseTransmission
                 Me.m_TransmittanceMap = Nothing
             End If
 
-            Me.m_TransmittanceMap = DirectCast(Me.m_colMap.Add(New Map.Color, ,, "Transmittance"), Map.Color)
+            Me.m_TransmittanceMap = DirectCast(Me.m_colMap.Add(New Map.Color, New XML.NameSpace("dt", "BELSAZO.Material.DiffuseTransmission"), "Transmittance"), Map.Color)
             Me.m_TransmittanceMap.Name = "Transmittance"
             Me.m_TransmittanceMap.InConnection.SetValue([Color].ColorF.One)
             Me.m_TransmittanceMap.Intensity = 0.25

@@ -5,6 +5,8 @@ Namespace Material
 Friend Interface ILightMaterial
 
     ReadOnly Property LightMap As Map.Light
+    ReadOnly Property imageColorSpace As RGBColorSpace
+    ReadOnly Property ScaleColorSpace As Single
 
 End Interface
 End Namespace

@@ -135,6 +135,10 @@ Namespace Material
             D = r_RenderSession.BxDF.BRDF
         End Sub
 
+        Friend Overridable Function GetBxDF(ByRef r_RenderSession As RenderSession) As BRDF.BxDF_Type
+            Return Nothing
+        End Function
+
         Public Sub Get_ShadowScanLine(ByRef r_RenderSession As RenderSession,
                                       ByRef arLights() As Instance.Light)
             ' Shadow work runs only when the viewport has shadows enabled. arLights must not be
@@ -147,7 +151,7 @@ Namespace Material
 
         End Sub
 
-        Public Overrides Function Get_SurfaceRender(ByVal PreviousRay As IDrawing.Ray, ByVal v_RTParameters As Scene.RT_Parameters,
+        Public Overrides Function Get_SurfaceRender(ByVal PreviousRay As Ray, ByVal v_RTParameters As Scene.RT_Parameters,
                                                     ByRef r_RenderSession As RenderSession, ByRef arLights() As Instance.Light) As Color.RTColor
             ' Ray-traced shading is handed to the render engine together with this material.
             Return v_RTParameters.RenderEngine.GetSampleColor(PreviousRay, v_RTParameters, r_RenderSession, arLights, Me)

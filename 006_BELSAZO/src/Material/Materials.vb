@@ -105,7 +105,7 @@ Namespace Material
         End Function
 
         Protected Overrides Sub PopUndo(ByRef r_UndoValue As Undo.UndoValue)
-            Select Case CInt(r_UndoValue.ActionEnum)
+            Select Case CType(r_UndoValue.ActionEnum, UndoAction)
                 Case UndoAction.add
                     ' A non-empty Value is a saved material: it is loaded as a new Surface, and
                     ' the undo entry is pointed at that new object.
@@ -114,7 +114,7 @@ Namespace Material
                             Remove(r_UndoValue.Key)
                         End If
                         Dim MemStream As New System.IO.MemoryStream(System.Text.UTF8Encoding.UTF8.GetBytes(r_UndoValue.Value))
-                        Add(CType(New Surface().Load(MemStream, True), BaseMaterial), r_UndoValue.Key)
+                        Add(CType(CType(New Surface(), XML).Load(MemStream, True), BaseMaterial), r_UndoValue.Key)
                         MemStream.Close()
                         r_UndoValue.UndoInstances(r_UndoValue.Key).Instance = CType(m_colElement.Item(r_UndoValue.Key), Undo.BaseUndo)
                     Else
@@ -136,7 +136,7 @@ Namespace Material
                             ' The key is kept because Add takes it ByRef and may rename it. The
                             ' comparison below ignores case under Option Compare Text.
                             Dim UVKey As String = r_UndoValue.Key
-                            Add(CType(New Surface().Load(MemStream, True), BaseMaterial), r_UndoValue.Key)
+                            Add(CType(CType(New Surface(), XML).Load(MemStream, True), BaseMaterial), r_UndoValue.Key)
                             MemStream.Close()
                             'In case the name change
                             If UVKey <> r_UndoValue.Key Then
@@ -169,7 +169,7 @@ Namespace Material
                     ' to delete it.
                     If Not m_colElement.Contains(v_Key) Then
                         PushUndo.Value = ""
-                        PushUndo.UndoInstances.Add(v_Key, New Undo.UndoInstance(Nothing))
+                        PushUndo.UndoInstances.Add(v_Key, New Undo.UndoInstance())
                     Else
                         Dim Mat As BaseMaterial = CType(m_colElement.Item(v_Key), BaseMaterial)
                         PushUndo.Description &= " '" & Mat.Name & "'"
@@ -197,7 +197,7 @@ Namespace Material
                     If Not m_colElement.Contains(v_Key) Then
                         PushUndo.Description &= " '" & v_Key & "'"
                         ' A workaround
-                        PushUndo.UndoInstances.Add(v_Key, New Undo.UndoInstance(Nothing))
+                        PushUndo.UndoInstances.Add(v_Key, New Undo.UndoInstance())
                     Else
                         Dim Mat As BaseMaterial = CType(m_colElement.Item(v_Key), BaseMaterial)
                         Dim MemStream As New System.IO.MemoryStream

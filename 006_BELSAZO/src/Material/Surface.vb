@@ -83,7 +83,7 @@ Public Class Surface
     Private m_ScaleColorSpace As Single
 
     ' Indicates the color space of the image of a AREA LIGHT
-    Friend ReadOnly Property imageColorSpace As RGBColorSpace
+    Friend ReadOnly Property imageColorSpace As RGBColorSpace Implements ILightMaterial.imageColorSpace
         Get
             ' This stays Nothing until isAreaLight is read while the light map intensity is
             ' positive.
@@ -91,7 +91,7 @@ Public Class Surface
         End Get
     End Property
     ' Indicates the scale of the color space of the image of a AREA LIGHT
-    Friend ReadOnly Property ScaleColorSpace As Single
+    Friend ReadOnly Property ScaleColorSpace As Single Implements ILightMaterial.ScaleColorSpace
         Get
             ' This is set to 1 together with the colour space in isAreaLight; elsewhere in this
             ' class it is never changed.
@@ -620,13 +620,13 @@ Public Class Surface
         Else
             ' A missing BRDF zeroes its term, so an unlinked diffuse or specular model adds
             ' nothing rather than failing.
-            D.Values = 0.0!
+            D.set_Values(0.0!)
         End If
 
         If Not Me.m_BRDFS Is Nothing Then
             S = m_BRDFS.BRDF(r_RenderSession)
         Else
-            S.Values = 0.0!
+            S.set_Values(0.0!)
         End If
     End Sub
 

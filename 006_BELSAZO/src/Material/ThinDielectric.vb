@@ -357,7 +357,7 @@ Namespace Material
         ''' and the opacity intensity. D and the other optional outputs except kT and mT are not
         ''' written.
         ''' </summary>
-        Public Overrides Sub UseEnergyPreserving(ByVal r_RenderSession As RenderSession, ByRef D As Single, ByRef S As Single, ByRef T As BELSAZO.Color.ColorF, Optional ByRef kD As Single = 1, Optional ByRef kS As Single = 1, Optional ByRef kT As Single = 1, Optional ByRef mD As Single = 1.0F, Optional ByRef mS As Single = 1.0F, Optional ByRef mT As BELSAZO.Color.ColorF = Nothing)
+        Public Overrides Sub UseEnergyPreserving(ByVal r_RenderSession As RenderSession, ByRef D As Single, ByRef S As Single, ByRef T As BELSAZO.Color.ColorF, ByRef kD As Single, ByRef kS As Single, ByRef kT As Single, ByRef mD As Single, ByRef mS As Single, ByRef mT As BELSAZO.Color.ColorF)
 
             Dim l_ThinDielectric As BELSAZO.BRDF.ThinDielectric
 
@@ -634,12 +634,12 @@ Namespace Material
             End Get
         End Property
 
-        Friend ReadOnly Property imageColorSpace() As RGBColorSpace
+        Friend ReadOnly Property imageColorSpace() As RGBColorSpace Implements ILightMaterial.imageColorSpace
             Get
                 Return m_imageColorSpace
             End Get
         End Property
-        Friend ReadOnly Property ScaleColorSpace() As Single
+        Friend ReadOnly Property ScaleColorSpace() As Single Implements ILightMaterial.ScaleColorSpace
             Get
                 Return m_ScaleColorSpace
             End Get
@@ -744,7 +744,7 @@ Namespace Material
 
         End Function
 
-        Public Overrides Sub UseEnergyPreserving(ByVal r_RenderSession As RenderSession, ByRef D As Single, ByRef S As Single, ByRef T As BELSAZO.Color.ColorF, Optional ByRef kD As Single = 1, Optional ByRef kS As Single = 1, Optional ByRef kT As Single = 1, Optional ByRef mD As Single = 1.0F, Optional ByRef mS As Single = 1.0F, Optional ByRef mT As BELSAZO.Color.ColorF = Nothing)
+        Public Overrides Sub UseEnergyPreserving(ByVal r_RenderSession As RenderSession, ByRef D As Single, ByRef S As Single, ByRef T As BELSAZO.Color.ColorF, ByRef kD As Single, ByRef kS As Single, ByRef kT As Single, ByRef mD As Single, ByRef mS As Single, ByRef mT As BELSAZO.Color.ColorF)
 
             ' Only D and kD are set. S, T and the other outputs keep the values the caller passed
             ' in.

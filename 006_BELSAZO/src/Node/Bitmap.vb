@@ -92,7 +92,7 @@ Public NotInheritable Class Bitmap
   ''' The value is stored in the field even without an image, so the next image created by FileName
   ''' receives it.
   ''' </summary>
-  Public Property Bifilter() As Boolean
+  Public Property Bifilter() As Boolean Implements iBitmap.Bifilter
     Get
       Return m_bBifilter
     End Get
@@ -132,7 +132,7 @@ Public NotInheritable Class Bitmap
 
 
   <Editor(GetType(AttributeEditors.FileNameEditorBMP), GetType(UITypeEditor))> _
-  Public Property FileName() As String
+  Public Property FileName() As String Implements iBitmap.FileName
     Get
       If m_Image Is Nothing Then
         Return ""
@@ -172,7 +172,7 @@ Public NotInheritable Class Bitmap
   ''' <summary>
   ''' System.Drawing.Size is a structure, so Nothing here yields 0x0.
   ''' </summary>
-  Public ReadOnly Property Size() As System.Drawing.Size
+  Public ReadOnly Property Size() As System.Drawing.Size Implements iBitmap.Size
     Get
       If m_Image IsNot Nothing Then
         Return m_Image.Size

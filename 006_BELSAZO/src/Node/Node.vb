@@ -56,7 +56,7 @@ Public Class BaseNode
             ' it empty.
             m_Clients = New Element.BaseCollection
 
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw New Exception.Exception(ex)
         End Try
     End Sub
@@ -64,7 +64,7 @@ Public Class BaseNode
         Try
             MyBase.Clear()
             Call Initialize()
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw New Exception.Exception(ex)
         End Try
     End Sub
@@ -399,7 +399,7 @@ Public Class BaseNode
             Loop
             reader.Close()
 
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw ex
         End Try
 
@@ -473,7 +473,7 @@ Public NotInheritable Class SumTwoColor
             In_Color1.SetValue(Color.ColorF.Zero)
             In_Color2.SetValue(Color.ColorF.Zero)
 
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw New Exception.Exception(ex)
         End Try
     End Sub
@@ -482,7 +482,7 @@ Public NotInheritable Class SumTwoColor
             MyBase.Clear()
             ' Clear resets both inputs to zero after the base state is cleared.
             Call Initialize()
-        Catch ex As Exception
+        Catch ex As System.Exception
             Throw New Exception.Exception(ex)
         End Try
     End Sub

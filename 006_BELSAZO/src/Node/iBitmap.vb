@@ -9,6 +9,9 @@ Public Interface iBitmap
 	Property Exposure As Single
 	Property Gamma As Single
 	ReadOnly Property Image As ImageBase
+	Property FileName As String
+	Property Bifilter As Boolean
+	ReadOnly Property Size As System.Drawing.Size
 
 End Interface
 End Namespace

@@ -6,7 +6,7 @@ Namespace Octree
 ''' half, bit 2 upper Y, bit 1 upper Z; empty octants stay Nothing.
 ''' </summary>
 Public Class Node(Of T)
-    Inherits Disposable
+    Inherits DisposableBase
 
     Public Bound As BoundingBox
     Public children() As Node(Of T)
@@ -67,7 +67,7 @@ End Class
 ''' child arrays.
 ''' </summary>
 Public Class Octree(Of T)
-    Inherits Disposable
+    Inherits DisposableBase
 
     '3 axis for 2 max leaf intersection in a node's dimension 
     Protected m_MaxDepth As Integer = 4

@@ -11,6 +11,9 @@ Imports BELSAZO.Map
 Imports BELSAZO.Scene
 Imports BELSAZO.Node
 Imports BELSAZO.Node.Connection
+Imports BaseInstance = BELSAZO.Instance.BaseInstance
+Imports BaseCamera = BELSAZO.Instance.BaseCamera
+Imports BaseMaterial = BELSAZO.Material.BaseMaterial
 Imports BELSAZO.Progress
 Imports BELSAZO.XML
 Imports BELSAZO.Resources
@@ -35,7 +38,7 @@ Namespace Shape
         Protected m_bFinishComputed As Boolean
         Protected m_objInstance As BaseInstance
         Protected m_objMaterial As BaseMaterial
-        Protected m_CameraRender As Camera
+        Protected m_CameraRender As Instance.Camera
         Protected m_bAutoRefresh As Boolean
         Protected m_bRefreshProgress As Boolean
         ''' <summary> List of maps </summary>
@@ -349,12 +352,12 @@ Namespace Shape
         ''' <summary>
         ''' Render the given object using Gouraud shading method.
         ''' </summary>
-        Public MustOverride Sub Gouraud(ByRef objInstance As BaseInstance, ByRef objCamera As BaseCamera, ByRef objViewport As Viewport, ByRef colLights() As Light)
+        Public MustOverride Sub Gouraud(ByRef objInstance As BaseInstance, ByRef objCamera As BaseCamera, ByRef objViewport As Viewport, ByRef colLights() As Instance.Light)
 
         ''' <summary> Render the given object using Phong shading method. 
         ''' </summary>
         ''' <param name="objInstance">Instance to Render</param>
-        Public MustOverride Sub Phong(ByRef objInstance As BaseInstance, ByRef objCamera As BaseCamera, ByRef objViewport As Viewport, ByRef colLights() As Light)
+        Public MustOverride Sub Phong(ByRef objInstance As BaseInstance, ByRef objCamera As BaseCamera, ByRef objViewport As Viewport, ByRef colLights() As Instance.Light)
 
 #End Region
 

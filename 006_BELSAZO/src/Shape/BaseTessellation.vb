@@ -116,7 +116,7 @@ Namespace Shape
             mValue = Attributes.Read("details", False)
             Try
                 If mValue IsNot Nothing Then m_Details = Integer.Parse(mValue, File.FileManager.EngCultureInfo)
-            Catch ex As Exception
+            Catch ex As System.Exception
 
             End Try
             MyBase.ReadAttributes(Attributes)

@@ -119,7 +119,7 @@ Namespace Shape
         '''-------------------------------------------------------------------------------------------------
         Overrides Sub Gouraud(ByRef objInstance As BELSAZO.Instance.BaseInstance,
                               ByRef objCamera As BELSAZO.Instance.BaseCamera,
-                              ByRef objViewPort As BELSAZO.Shape.Viewport,
+                              ByRef objViewPort As BELSAZO.Viewport,
                               ByRef colLights As BELSAZO.Instance.Light())
         End Sub
 
@@ -136,7 +136,7 @@ Namespace Shape
         '''-------------------------------------------------------------------------------------------------
         Overrides Sub Phong(ByRef objInstance As BELSAZO.Instance.BaseInstance,
                             ByRef objCamera As BELSAZO.Instance.BaseCamera,
-                            ByRef objViewPort As BELSAZO.Shape.Viewport,
+                            ByRef objViewPort As BELSAZO.Viewport,
                             ByRef colLights As BELSAZO.Instance.Light())
         End Sub
 
@@ -154,7 +154,7 @@ Namespace Shape
         ''' <param name="objCamera">    The camera object. </param>
         ''' <param name="objViewPort">  The view port object. </param>
         '''-------------------------------------------------------------------------------------------------
-        Overrides Sub WireFrame(ByRef objInstance As BELSAZO.Instance.BaseInstance, ByRef objCamera As BELSAZO.Instance.BaseCamera, ByRef objViewPort As BELSAZO.Shape.Viewport, Optional ByRef GP As Drawing2D.GraphicsPath = Nothing)
+        Overrides Sub WireFrame(ByRef objInstance As BELSAZO.Instance.BaseInstance, ByRef objCamera As BELSAZO.Instance.BaseCamera, ByRef objViewPort As BELSAZO.Viewport, Optional ByRef GP As Drawing2D.GraphicsPath = Nothing)
             MyBase.WireFrame(objInstance, objCamera, objViewPort, GP)
         End Sub
 

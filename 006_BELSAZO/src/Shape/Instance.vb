@@ -103,7 +103,7 @@ Namespace Shape
                                     ' catch is the route into the alias search, and it is the only
                                     ' place v_Exist becomes True.
                                     v_element = m_colElement(v_name)
-                                Catch ex As Exception
+                                Catch ex As System.Exception
                                     For Each vbaseMap As BaseMap In m_colElement
                                         If vbaseMap.Alias.Contains(v_name) Then
                                             v_element = vbaseMap
@@ -132,7 +132,7 @@ Namespace Shape
                         End Select
                     End While
                     reader.Close()
-                Catch ex As Exception
+                Catch ex As System.Exception
                     Throw ex
                 End Try
             End Sub
@@ -221,7 +221,7 @@ Namespace Shape.Precalc
     ''' bounds that Precalc fills.
     ''' </summary>
     Public MustInherit Class BasePrecalc
-        Inherits CBaseDisposable
+        Inherits DisposableBase
 
         Protected m_Instance As BaseInstance
         Protected m_Shape As BaseShape
@@ -245,7 +245,7 @@ Namespace Shape.Precalc
                 ' Clear goes through this method too, so after Clear the world bounds are back at
                 ' BoundingBox.Default until Precalc runs again.
                 m_BoundAxisAlignWorld = BoundingBox.Default
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw New BELSAZO.Exception.Exception(ex)
             End Try
         End Sub
@@ -253,7 +253,7 @@ Namespace Shape.Precalc
         Public Overridable Sub Clear()
             Try
                 Initialize(m_Instance, m_Shape)
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw New BELSAZO.Exception.Exception(ex)
             End Try
         End Sub
@@ -320,7 +320,7 @@ Namespace Shape.Precalc
             Try
                 MyBase.Clear()
                 Initialize(m_Instance, m_Shape)
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw New BELSAZO.Exception.Exception(ex)
             End Try
         End Sub
@@ -439,7 +439,7 @@ Namespace Shape.Precalc
             Try
                 MyBase.Clear()
                 Initialize(m_Instance, m_Shape)
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw New BELSAZO.Exception.Exception(ex)
             End Try
         End Sub

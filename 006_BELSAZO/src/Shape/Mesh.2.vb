@@ -92,7 +92,7 @@ Namespace Shape
 				m_P3Transformed = -1
 
 				'Memorizza parametri Istanza
-				Dim lInstanceColor As ColorF = objInstance.Color.ToColor(True)
+				Dim lInstanceColor As New ColorF(objInstance.Color.ToColor(True))
 
 				' One scan entry per row, from 0 to the last clip row.
 				ReDim ScanPhong(m_ClipArea.Down)
@@ -1067,7 +1067,7 @@ SkipPixel:
 				m_Bound2D = BoundingBox.Default
 
 				'Memorizza parametri Istanza
-				Dim lInstanceColor As ColorF = objInstance.Color.ToColor(True)
+				Dim lInstanceColor As New ColorF(objInstance.Color.ToColor(True))
 
 				ReDim ScanPhong(m_ClipArea.Down)
 
@@ -1268,7 +1268,7 @@ SkipPixel:
 
 #Region "Raytracing"
 
-		Public Overloads Function Intersects(ByRef Indices() As Int32, ByVal ray As BELSAZO.Vectors.Ray, ByRef isect As IntersectionPoint) As Boolean Implements IParentPrimitive.Intersects
+		Public Overloads Function Intersects(ByRef Indices() As Int32, ByVal ray As Ray, ByRef isect As IntersectionPoint) As Boolean Implements IParentPrimitive.Intersects
 			' With a displacement map, the displaced triangle test is used instead of the flat
 			' one.
 			If m_DisplacementMap IsNot Nothing Then

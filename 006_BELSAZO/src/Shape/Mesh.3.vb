@@ -15,7 +15,7 @@ Partial Public Class Mesh
 
 
   ''' <summary>Esegue la verifica dell'intersezione del raggio con un triangolo</summary>
-  Private Function CheckTrianglesIntersection(ByVal objInstance As BELSAZO.Instance.BaseInstance, ByRef colFounds As Integer(), ByVal v_RTRay As Geometry.Ray, ByVal RTParameters As Scene.RT_Parameters, ByRef IntPoint As IntersectionPoint) As Boolean
+  Private Function CheckTrianglesIntersection(ByVal objInstance As BELSAZO.Instance.BaseInstance, ByRef colFounds As Integer(), ByVal v_RTRay As Ray, ByVal RTParameters As Scene.RT_Parameters, ByRef IntPoint As IntersectionPoint) As Boolean
 
     Dim RetValue As Boolean = False
     Dim strError As String = ""
@@ -277,10 +277,10 @@ Partial Public Class Mesh
       End If
 
     Catch ex0 As System.Threading.ThreadAbortException
-    Catch ex As Exception
+    Catch ex As System.Exception
       ' A thread abort skips this wrapping. Other exceptions are rethrown as a new Exception that
       ' holds only the message text.
-      Throw New Exception(strError & " -> " & ex.Message)
+      Throw New System.Exception(strError & " -> " & ex.Message)
     End Try
 
     Return RetValue
@@ -288,7 +288,7 @@ Partial Public Class Mesh
 
 
 
-  Private Function CheckTrianglesIntersectionDisplacement(ByVal objInstance As BELSAZO.Instance.BaseInstance, ByVal colFounds As Integer(), ByVal v_RTRay As Geometry.Ray, ByVal RTParameters As Scene.RT_Parameters, ByRef IntPoint As IntersectionPoint) As Boolean
+  Private Function CheckTrianglesIntersectionDisplacement(ByVal objInstance As BELSAZO.Instance.BaseInstance, ByVal colFounds As Integer(), ByVal v_RTRay As Ray, ByVal RTParameters As Scene.RT_Parameters, ByRef IntPoint As IntersectionPoint) As Boolean
     Dim RetValueIntersect As Boolean = False
     Dim strError As String = ""
 
@@ -362,16 +362,16 @@ Partial Public Class Mesh
       End If
 
     Catch ex0 As System.Threading.ThreadAbortException
-    Catch ex As Exception
-      Throw New Exception(strError & " -> " & ex.Message)
+    Catch ex As System.Exception
+      Throw New System.Exception(strError & " -> " & ex.Message)
     End Try
 
     Return RetValueIntersect
   End Function
 
 #Region "RT INTERSECTION DISPLACEMENT"
-  Private Function TriangleIntersect2(Po As Integer, colFounds As List(Of Integer), ByVal objInstance As BELSAZO.Instance.BaseInstance, ByVal objViewport As Viewport, ByVal v_RTRay As Geometry.Ray, ByVal PolyBBOX As BoundingBox, ByVal normalizedNormal As Point3DDouble, ByVal IVA As Integer, ByVal IVB As Integer, ByVal IVC As Integer,
-                                      ByVal p1 As Point3DDouble, ByVal p2 As Point3DDouble, ByVal p3 As Point3DDouble, ByVal n1 As Point3DDouble, ByVal n2 As Point3DDouble, ByVal n3 As Point3DDouble, ByRef IntPoint As IntersectionPoint, ByVal v_RTRayOld As Geometry.Ray, ByVal bTransparent As Boolean) As Boolean
+  Private Function TriangleIntersect2(Po As Integer, colFounds As List(Of Integer), ByVal objInstance As BELSAZO.Instance.BaseInstance, ByVal objViewport As Viewport, ByVal v_RTRay As Ray, ByVal PolyBBOX As BoundingBox, ByVal normalizedNormal As Point3DDouble, ByVal IVA As Integer, ByVal IVB As Integer, ByVal IVC As Integer,
+                                      ByVal p1 As Point3DDouble, ByVal p2 As Point3DDouble, ByVal p3 As Point3DDouble, ByVal n1 As Point3DDouble, ByVal n2 As Point3DDouble, ByVal n3 As Point3DDouble, ByRef IntPoint As IntersectionPoint, ByVal v_RTRayOld As Ray, ByVal bTransparent As Boolean) As Boolean
 
     ' u, v, w = coordinate parametriche, dist = distanza lungo il raggio
     Dim u, v, w, dist As Double

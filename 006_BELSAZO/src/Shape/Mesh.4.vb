@@ -391,10 +391,10 @@ Partial Public Class Mesh
 				End If
 
 			Catch ex As ThreadAbortException
-			Catch ex As Exception
+			Catch ex As System.Exception
 				' Only the message is carried over. ThreadAbortException is caught separately so
 				' it is not wrapped; the runtime raises it again at the end of its catch block.
-				Throw New Exception(Msg & " -> " & ex.Message)
+				Throw New System.Exception(Msg & " -> " & ex.Message)
 			End Try
 
 			Return Intersect
@@ -502,8 +502,8 @@ Partial Public Class Mesh
 			End If
 
 		Catch ex As ThreadAbortException
-		Catch ex As Exception
-			Throw New Exception(Msg & " -> " & ex.Message)
+		Catch ex As System.Exception
+			Throw New System.Exception(Msg & " -> " & ex.Message)
 		End Try
 
 		Return Intersect

@@ -221,7 +221,7 @@ Partial Public Class Mesh
                 ' capacity, not vertices.
                 ReDim Preserve Me.m_N3DVerticesNative(m_VerticesCount * 2)
             End If
-            m_N3DVerticesNative(m_VerticesCount).Values(X, Y) = Z
+            m_N3DVerticesNative(m_VerticesCount).set_Values(X, Y, Z)
             'aggiornamento del bounding (non aggiorna temp bound che lo fa all'occorrenza) 
             m_BoundNative.AddPoint(X, Y, Z)
         Catch ex As System.Exception
@@ -844,7 +844,7 @@ Partial Public Class Mesh
     ''' <param name="HIIndex">Index above the range.</param>
     ''' <param name="LOIndex">Index below the range.</param>
     ''' <remarks></remarks>
-    <CanExecActionAttribute("Smooth Normals", "", False, Nothing)> _
+    <CanExecAction("Smooth Normals", "", False, Nothing)> _
     Public Sub Get_Surface(Optional ByVal HIIndex As Int32 = 0, Optional ByVal LOIndex As Int32 = -1)
         ' Counts hold the last used index, so a value below 0 means there are no polygons or no
         ' vertices.
@@ -1030,7 +1030,7 @@ Partial Public Class Mesh
     '''   </code>
     ''' </example>
     ''' <param name="Angle">Maximum angle, in degrees, between the faces that are smoothed together.</param>
-    <CanExecActionAttribute("Smooth Normals Adaptive", "", False, New String() {"Angle;Single;30"})> _
+    <CanExecAction("Smooth Normals Adaptive", "", False, New String() {"Angle;Single;30"})> _
     Public Sub Get_SurfaceAdaptive(ByVal Angle As Single)
         If m_PoligonCount < 0 Or m_VerticesCount < 0 Then Exit Sub
 

@@ -346,7 +346,7 @@ Partial Public Class Mesh
             tmpElement = Nothing
         End If
 
-        v_scene.Objects.Add(newInstance)
+        v_scene.Objects.Add(CType(newInstance, BaseInstance))
 
 
         newInstance.Shape = Nothing
@@ -392,7 +392,7 @@ Partial Public Class Mesh
         Dim xyz2uv As New XYZ2UV()
         xyz2uv.MappingType = mapping_type
 
-        Dim renderSession As New Layout.RenderSession()
+        Dim renderSession As New RenderSession()
 
         ' One UV per vertex, with the same indices as the vertices. No vertices leaves an empty
         ' array and a count of -1.

@@ -242,7 +242,8 @@ Namespace Shape
             Return Me.GetType().IsSubclassOf(GetType(Mesh))
         End Function
 
-        Public Overrides Function get_Material(intersect As IntersectionPoint) As BaseMaterial
+        Public Overrides ReadOnly Property Material(intersect As IntersectionPoint) As BaseMaterial
+            Get
             Dim l_val As BaseMaterial
             ' Group numbers are 1-based. A triangle with group 0, or with a number above Count,
             ' falls back to the instance material, as does a group without its own material.
@@ -263,7 +264,8 @@ Namespace Shape
             End If
 
             Return l_val
-        End Function
+            End Get
+        End Property
 
         Public Function getGroupByPolyIndex(ByVal PolyIndex As Integer) As MeshGroup
             Dim c As Integer = m_N3DPoligons(PolyIndex).Group
@@ -649,7 +651,7 @@ Namespace Shape
 
 #Region "Undo"
 
-        Public Function PushActionStart(v_UndoAction As UndoAction) As Integer Implements IUndo(Of UndoAction).PushActionStart
+        Public Overloads Function PushActionStart(v_UndoAction As UndoAction) As Integer Implements IUndo(Of UndoAction).PushActionStart
             Return MyBase.PushActionStart(v_UndoAction)
         End Function
 

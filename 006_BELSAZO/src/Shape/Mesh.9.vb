@@ -173,7 +173,7 @@ Namespace Shape
                 RefreshStatus(100)
                 Application.DoEvents()
 
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw ex
             Finally
                 m_bRefreshProgress = False

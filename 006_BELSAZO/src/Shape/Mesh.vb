@@ -151,7 +151,7 @@ Namespace Shape
         ''' buffer fields are dropped. ReDim assigns a new array to the field only, so the
         ''' viewport's own buffers are left as they are.
         ''' </summary>
-        Private Sub BeforeDisposeSL(ByVal source As h, ByRef bCancel As Boolean) Handles Me.BeforeDispose
+        Private Sub BeforeDisposeSL(ByVal source As DisposableBase, ByRef bCancel As Boolean) Handles Me.BeforeDispose
 
             If bCancel = False Then
 
@@ -295,7 +295,7 @@ Namespace Shape
                         materialColor = m_objMaterial.OpacityMap.Get_Value(m_RenderSession)
                         ' The transparent colour is built from one minus each opacity channel. For
                         ' example, an opacity of 0.25 gives 0.75.
-                        materialColor.Values(1 - materialColor.R, 1 - materialColor.G) = 1 - materialColor.B
+                        materialColor.set_Values(1 - materialColor.R, 1 - materialColor.G, 1 - materialColor.B)
                     Else
                         materialColor = m_objMaterial.ColorMap.Get_Value(m_RenderSession)
                     End If

@@ -125,7 +125,7 @@ Namespace Shape
         Public Sub set_PoligonIndices(ByRef Value() As Integer)
             Me.m_PoligonIndices = Value
             If Not Me.m_ParentMeshGroups Is Nothing Then
-                Me.m_ParentMeshGroups.ParentMesh.set_GroupPolyIndices(Me.m_Index, Me.m_PoligonIndices)
+                Me.m_ParentMeshGroups.ParentMesh.GroupPolyIndices(Me.m_Index) = Me.m_PoligonIndices
             End If
         End Sub
         ''' <summary>
@@ -224,7 +224,7 @@ Namespace Shape
             Set(ByVal Value As MeshGroups)
                 Me.m_ParentMeshGroups = Value
                 If Not Me.m_ParentMeshGroups Is Nothing Then
-                    Me.m_ParentMeshGroups.ParentMesh.set_GroupPolyIndices(Me.m_Index, Me.m_PoligonIndices)
+                    Me.m_ParentMeshGroups.ParentMesh.GroupPolyIndices(Me.m_Index) = Me.m_PoligonIndices
                 End If
             End Set
         End Property

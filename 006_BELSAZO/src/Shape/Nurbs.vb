@@ -64,7 +64,7 @@ Namespace Shape
 
                 ReDim m_arCP(3, 3, 0)
                 ReDim m_Weights(3, 3, 0)
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw New BELSAZO.Exception.Exception(ex)
             End Try
         End Sub
@@ -73,7 +73,7 @@ Namespace Shape
             Try
                 MyBase.Clear()
                 Initialize()
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw New BELSAZO.Exception.Exception(ex)
             End Try
         End Sub

@@ -52,6 +52,15 @@ Partial Public MustInherit Class Path
     Private Const cstMaxClippingRange As Integer = 100000000
 #End Region
 
+    Public Property Shape() As BaseShape Implements IHasShape.Shape
+        Get
+            Return m_ShapeScanLine
+        End Get
+        Set(ByVal value As BaseShape)
+            m_ShapeScanLine = value
+        End Set
+    End Property
+
 #Region "Constructors & Initialize"
 
     Public Sub New()
@@ -210,7 +219,7 @@ Partial Public MustInherit Class Path
 
 #Region "Methods"
 
-    Public Sub Add_Path(ByVal lColor As Integer, ByVal v_Indexes() As Integer)
+    Public Sub Add_Path(ByVal lColor As Integer, ByVal ParamArray v_Indexes() As Integer)
 
         Try
 
@@ -294,7 +303,7 @@ Partial Public MustInherit Class Path
 
 #Region "WireframeRender"
 
-    Public Overrides Sub Gouraud(ByRef objInstance As BaseInstance, ByRef objCamera As BaseCamera, ByRef objViewPort As Viewport, ByRef colLights() As Light)
+    Public Overrides Sub Gouraud(ByRef objInstance As BaseInstance, ByRef objCamera As BaseCamera, ByRef objViewPort As Viewport, ByRef colLights() As Instance.Light)
 
         If Not m_ShapeScanLine Is Nothing Then
             m_ShapeScanLine.Gouraud(objInstance, objCamera, objViewPort, colLights)
@@ -302,7 +311,7 @@ Partial Public MustInherit Class Path
 
     End Sub
 
-    Public Overrides Sub Phong(ByRef objInstance As BaseInstance, ByRef objCamera As BaseCamera, ByRef objViewPort As Viewport, ByRef colLights() As Light)
+    Public Overrides Sub Phong(ByRef objInstance As BaseInstance, ByRef objCamera As BaseCamera, ByRef objViewPort As Viewport, ByRef colLights() As Instance.Light)
 
         If Not m_ShapeScanLine Is Nothing Then
             m_ShapeScanLine.Phong(objInstance, objCamera, objViewPort, colLights)

@@ -32,7 +32,7 @@ Namespace Shape
                 ' ShapeHitTest refers to the same Sphere(32) object as ShapeScanLine, so replacing
                 ' one without the other splits drawing from hit testing.
                 ShapeHitTest = MyBase.ShapeScanLine
-            Catch ex As Exception
+            Catch ex As System.Exception
                 ' Any failure is rewrapped in BELSAZO.Exception.Exception, so callers only see that
                 ' type from here.
                 Throw New BELSAZO.Exception.Exception(ex)
@@ -48,7 +48,7 @@ Namespace Shape
                 ' Initialize runs after MyBase.Clear so the six vertices, eight faces and the
                 ' sphere are rebuilt on the emptied shape.
                 Me.Initialize()
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw New BELSAZO.Exception.Exception(ex)
             End Try
         End Sub
@@ -138,7 +138,7 @@ Namespace Shape
         '******************************************************
         'Get_ShapeIntersectRay
         '******************************************************
-        Protected Overrides Function Get_ShapeIntersectRay(ByVal objInstance As Instance.BaseInstance, ByVal v_RTRay As Ray, ByVal RTParameters As Scene.RT_Parameters) As Shape.IntersectionPoint
+        Protected Overrides Function Get_ShapeIntersectRay(ByVal objInstance As Instance.BaseInstance, ByVal v_RTRay As Ray, ByVal RTParameters As Scene.RT_Parameters) As IntersectionPoint
             Dim intersectionPoint As New IntersectionPoint
 
             ' No intersection is computed, and the hit is always reported at the maximum ray

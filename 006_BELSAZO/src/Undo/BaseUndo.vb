@@ -4,7 +4,7 @@ Namespace Undo
     ''' PopUndo to restore it.
     ''' </summary>
     Public MustInherit Class BaseUndo
-        Inherits BaseObject
+        Inherits DisposableBase
 
         ''' <summary>
         ''' Only a placeholder value. The methods take [Enum], so each subclass passes its own

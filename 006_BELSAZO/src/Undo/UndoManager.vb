@@ -2,7 +2,7 @@ Option Compare Text
 
 Namespace Undo
     Public Class UndoManager
-        Inherits h
+        Inherits DisposableBase
         Implements System.Collections.IEnumerable
 
 
@@ -73,7 +73,7 @@ Namespace Undo
 
                 Me.m_Index = 1
 
-            Catch ex As Exception
+            Catch ex As System.Exception
             End Try
         End Sub
 
@@ -88,7 +88,7 @@ Namespace Undo
 
                 RaiseEvent onStepsListUpdated()
 
-            Catch ex As Exception
+            Catch ex As System.Exception
             End Try
         End Sub
 
@@ -400,13 +400,13 @@ Namespace Undo
             If TypeOf objInstance Is BELSAZO.Instance.BaseObject And Not TypeOf objInstance Is BELSAZO.Instance.Object.BasePrimitive Then
 
                 If objInstance.Shape IsNot Nothing Then
-                    PrevValue.UndoInstances.Add(objInstance.Shape.Key, New UndoInstance(Nothing))
+                    PrevValue.UndoInstances.Add(objInstance.Shape.Key, New UndoInstance())
                 End If
 
             End If
 
             For Each child As BELSAZO.Instance.BaseInstance In objInstance.Children
-                PrevValue.UndoInstances.Add(child.Key, New UndoInstance(Nothing))
+                PrevValue.UndoInstances.Add(child.Key, New UndoInstance())
                 Me.PushNullInstanceBefore(child)
             Next child
 
@@ -452,7 +452,7 @@ Namespace Undo
 
             For index2 As Integer = 2 To PrevBackup.UndoInstances.Count
                 Dim v_Key = PrevBackup.UndoInstances.Keys(index2 - 1)
-                NextBackup.UndoInstances.Add(v_Key, New UndoInstance(Nothing))
+                NextBackup.UndoInstances.Add(v_Key, New UndoInstance())
             Next
 
             Call UpdUIHashCode(NextBackup, PrevBackup)

@@ -1,5 +1,3 @@
-Imports BELSAZO.Interface
-
 Namespace List
 
     Partial Public Class MaterialList

@@ -27,7 +27,7 @@ Namespace Engine.AA
             Try
                 m_SimpleType = SimpleTypeEnum.AA4
 
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw New Exception.Exception(ex)
             End Try
         End Sub
@@ -37,7 +37,7 @@ Namespace Engine.AA
             Try
                 MyBase.Clear()
                 Initialize()
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw New Exception.Exception(ex)
             End Try
 
@@ -435,7 +435,7 @@ Namespace Engine.AA
 
                 Reset()
 
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw New Exception.Exception(ex)
             End Try
         End Sub
@@ -445,7 +445,7 @@ Namespace Engine.AA
             Try
                 MyBase.Clear()
                 Initialize()
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw New Exception.Exception(ex)
             End Try
 
@@ -509,7 +509,8 @@ Namespace Engine.AA
             Dim m_ClipIndex As Integer
             Dim vHalton(2) As Single
 
-            With v_RTParameters.ViewPort.ClipArea
+            Dim vClipArea As ClipArea = v_RTParameters.ViewPort.ClipArea
+            With vClipArea
                 .Right -= 1 'TEMP, to avoid out of range
                 .Down -= 1 'TEMP, to avoid out of range
             End With

@@ -77,7 +77,7 @@ Namespace Engine.AA
                 objConnection.SetValue(Me)
                 m_colOutConnection.Add(objConnection, "AAEngine", False)
 
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw New Exception.Exception(ex)
             End Try
         End Sub

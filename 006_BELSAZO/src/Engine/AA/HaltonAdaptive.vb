@@ -180,7 +180,7 @@ Namespace Engine.AA
                 ReDim m_arFilter(m_iFilterRes)
                 Filter = Filters.MitchellNetravali
 
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw New Exception.Exception(ex)
             End Try
         End Sub
@@ -193,7 +193,7 @@ Namespace Engine.AA
                 MyBase.Clear()
                 Initialize()
 
-            Catch ex As Exception
+            Catch ex As System.Exception
                 Throw New Exception.Exception(ex)
             End Try
         End Sub

@@ -118,7 +118,7 @@ Namespace Engine.Render
     ''' Cancel is passed ByRef so a handler can set it and the caller sees the value after
     ''' RaiseEvent returns.
     ''' </summary>
-    Protected Sub RiseOnRendering(ByVal v_RTParameters As Scene.RT_Parameters, ByVal Percentage As Single, ByRef Cancel As Boolean)
+    Protected Sub RiseOnRendering(ByVal v_RTParameters As Scene.RT_Parameters, ByVal Percentage As Single, Optional ByRef Cancel As Boolean = False)
       RaiseEvent onRendering(v_RTParameters, Percentage, Cancel)
     End Sub
 
@@ -157,7 +157,7 @@ Namespace Engine.Render
     <Category("Scene")> _
     <DisplayName("Sampler")> _
     <Browsable(True)> _
-    <DefaultValue(Nothing)> _
+    <DefaultValue(CType(Nothing, Object))> _
     Public Overridable Property AAEngine() As AA.BaseAAEngine
       Get
         Return m_AAEngine

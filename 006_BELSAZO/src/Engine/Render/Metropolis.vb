@@ -633,8 +633,8 @@ EndSub:
         ''' 62nd taking 2200. The last batch of the render is cut to what remains of m_NumSamples;
         ''' at zero an empty array is returned.
         ''' </summary>
-        Public Overrides Function getNextSamples(ByVal TaskIndex As Integer, ByVal v_RTParameters As Scene.RT_Parameters) As Sample()
-            Dim arSamples(-1) As Sample
+        Public Overrides Function getNextSamples(ByVal TaskIndex As Integer, ByVal v_RTParameters As Scene.RT_Parameters) As AA.Sample()
+            Dim arSamples(-1) As AA.Sample
             Dim nSamples As Integer = m_NumSampleRefresh
             If m_NumTasksForScreen > 0 AndAlso TaskIndex Mod m_NumTasksForScreen = 0 Then
                 nSamples = m_DrawingNumPixel - m_NumSampleRefresh * (m_NumTasksForScreen - 1)
@@ -647,19 +647,19 @@ EndSub:
             End If
             ReDim arSamples(nSamples - 1)
             For i As Integer = 1 To nSamples
-                arSamples(i - 1) = New Sample(New PointF2D(0, 0))
+                arSamples(i - 1) = New AA.Sample(New PointF2D(0, 0))
             Next
             ' m_SampleIndex is shared by all tasks, so it is advanced with Interlocked.Add.
             System.Threading.Interlocked.Add(m_SampleIndex, nSamples)
             Return arSamples
         End Function
 
-        Public Overrides Sub DrawSamples(ByVal v_RTParameters As Scene.RT_Parameters, ByRef arSamplesIn() As Sample, ByRef arSamplesOut() As Sample)
+        Public Overrides Sub DrawSamples(ByVal v_RTParameters As Scene.RT_Parameters, ByRef arSamplesIn() As AA.Sample, ByRef arSamplesOut() As AA.Sample)
 
             Dim multichannel As Drawing.Multichannel = v_RTParameters.ViewPort.Multichannel
 
             Dim m_TotalFilteredWeight As Single = 0.0F
-            For Each s As Sample In arSamplesOut
+            For Each s As AA.Sample In arSamplesOut
                 If m_Filter = Filters.None Then
                     multichannel.AddValue(CInt(Math.Floor(s.Position.X)), CInt(Math.Floor(s.Position.Y)), s.OriginalColor, 0.5, 1)
                 Else
@@ -693,7 +693,7 @@ EndSub:
         End Sub
         Private m_ParametersForScreen As Dictionary(Of Integer, ParametersForScreen)
 
-        Public Overrides Sub RenderSamples(ByVal TaskIndex As Integer, ByVal v_RTParameters As Scene.RT_Parameters, ByRef Samples() As Sample, ByRef Results() As Sample)
+        Public Overrides Sub RenderSamples(ByVal TaskIndex As Integer, ByVal v_RTParameters As Scene.RT_Parameters, ByRef Samples() As AA.Sample, ByRef Results() As AA.Sample)
             ' Sized for two results per GetMetroSamples call and ceil(1 / LargeProb) calls per
             ' input sample, the expected run before a large step ends it. Example: LargeProb 0.3
             ' gives 4 calls, so 8 slots per input sample. LargeProb must stay above zero. The
@@ -701,7 +701,7 @@ EndSub:
             ReDim Results(CInt(Samples.Count * 2 * Math.Ceiling(1 / Me.LargeProb)))
 
 
-            Dim oneSample(-1) As Sample
+            Dim oneSample(-1) As AA.Sample
 
 
             Dim id As Integer = -1
@@ -920,7 +920,7 @@ EndSub:
         ''' step, and RenderSamples uses that to end its inner loop. SampleIndex 0 always forces a
         ''' large step.
         ''' </summary>
-        Private Function GetMetroSamples(ByVal SampleIndex As Integer, ByRef largeStepPixelNum() As Integer, d() As Single, ByVal v_RTParameters As Scene.RT_Parameters, ByRef Samples() As Sample, ByVal NumGeneratedSamples As Integer, ByRef v_SampleCamera As MetroSampler6i, ByRef v_SampleLight As MetroSampler6i, ByRef v_Position As PointF2D, ByRef v_Radiance As RTColor, ByRef v_LumeRadiance As Single, ByRef v_RadianceW As Single, ByRef v_PDF As Single) As Boolean
+        Private Function GetMetroSamples(ByVal SampleIndex As Integer, ByRef largeStepPixelNum() As Integer, d() As Single, ByVal v_RTParameters As Scene.RT_Parameters, ByRef Samples() As AA.Sample, ByVal NumGeneratedSamples As Integer, ByRef v_SampleCamera As MetroSampler6i, ByRef v_SampleLight As MetroSampler6i, ByRef v_Position As PointF2D, ByRef v_Radiance As RTColor, ByRef v_LumeRadiance As Single, ByRef v_RadianceW As Single, ByRef v_PDF As Single) As Boolean
 
             'parto da una proposta a grande o piccolo salto e la valuto,
             'poi scelgo tra la proposta corrente e la nuova in base ai rispettivi contributi in luminosita
@@ -1008,12 +1008,12 @@ EndSub:
 
                 ' An infinite weight is not splatted.
                 If Single.IsInfinity(a) Then
-                    Samples(1) = Sample.Zero
+                    Samples(1) = AA.Sample.Zero
                 Else
-                    Samples(1) = New Sample(v_Position, v_Radiance, a, 1 - v_PDFnew, RTColor.Zero)
+                    Samples(1) = New AA.Sample(v_Position, v_Radiance, a, 1 - v_PDFnew, RTColor.Zero)
                 End If
             Else
-                Samples(1) = Sample.Zero
+                Samples(1) = AA.Sample.Zero
             End If
             ' The proposal is weighted a / Lnew, for example 0.25 / 0.2 = 1.25. A proposal with
             ' zero luminance gets no splat.
@@ -1023,12 +1023,12 @@ EndSub:
                     a *= v_RadianceWnew
                 End If
                 If Single.IsInfinity(a) Then
-                    Samples(1) = Sample.Zero
+                    Samples(1) = AA.Sample.Zero
                 Else
-                    Samples(2) = New Sample(v_Positionnew, v_Radiancenew, a, v_PDFnew, RTColor.Zero)
+                    Samples(2) = New AA.Sample(v_Positionnew, v_Radiancenew, a, v_PDFnew, RTColor.Zero)
                 End If
             Else
-                Samples(2) = Sample.Zero
+                Samples(2) = AA.Sample.Zero
 
             End If
 

@@ -463,7 +463,7 @@ Fine_Check:
             For i As Integer = 1 To nSamples
                 ' Positions are placeholders; RenderSamples picks the real screen position from
                 ' the chain.
-                getNextSamples(i - 1) = New AA.Sample(New PointF2D(0, 0))
+                getNextSamples.SetValue(New AA.Sample(New PointF2D(0, 0)), i - 1)
             Next
 
             m_SampleIndex += nSamples
@@ -1956,7 +1956,7 @@ Fine_Check:
                 m_Presets = GetHaltonPresets()
             End Sub
 
-            <Browsable(False), PresetsEnum()> Public Property Presets() As HaltonPresets Implements BELSAZO.Properties.Presets.iPresets.Presets
+            <Browsable(False), PresetsEnum()> Public Property Presets() As HaltonPresets
                 Get
                     Return m_Presets
                 End Get
@@ -2006,7 +2006,7 @@ Fine_Check:
             ''' <summary>
             ''' Always prints "Custom" followed by the count, whatever the preset.
             ''' </summary>
-            Public Overrides Function ToString() As String
+            Public Overrides Function ToString() As String Implements BELSAZO.Properties.Presets.iPresets.ToString
                 Return "Custom " & Me.m_NumSamples.ToString
             End Function
 
@@ -2093,7 +2093,7 @@ Fine_Check:
 
             Else
 
-                Samples(1) = Sample.Zero
+                Samples(1) = AA.Sample.Zero
 
             End If
 
@@ -2104,7 +2104,7 @@ Fine_Check:
 
             Else
 
-                Samples(2) = Sample.Zero
+                Samples(2) = AA.Sample.Zero
 
             End If
 

@@ -7,6 +7,9 @@ Imports BELSAZO.Map
 Imports BELSAZO.Material
 Imports BELSAZO.Node.Connection
 Imports BELSAZO.Shape
+Imports BaseInstance = BELSAZO.Instance.BaseInstance
+Imports BaseCamera = BELSAZO.Instance.BaseCamera
+Imports BaseShape = BELSAZO.Shape.BaseShape
 
 Namespace Engine.Render
 
@@ -195,7 +198,7 @@ Public Class MetropolisML6p
         ''' <summary>
         ''' Always "Custom" plus the count, whatever the preset.
         ''' </summary>
-        Public Overrides Function ToString() As String
+        Public Overrides Function ToString() As String Implements Properties.Presets.iPresets.ToString
             Return "Custom " + m_NumSamples.ToString
         End Function
 
@@ -601,7 +604,7 @@ Public Class MetropolisML6p
         Dim totalWeight As Single = 0!
 
         For Each oS In arSamplesOut
-            If Me.Filter = BaseRenderEngine.Filters.None Then
+            If Me.Filter = Filters.None Then
                 oMultiChannel.AddValue(CInt(Math.Floor(oS.Position.X)), CInt(Math.Floor(oS.Position.Y)), oS.OriginalColor, 0.5!, 1.0!)
             Else
                 oMultiChannel.AddValue(oS.Position.X, oS.Position.Y, oS.OriginalColor, m_arFilter, oS.Weight, oS.Weight2)

@@ -18,10 +18,10 @@ Public Class MetropolisML7
   Implements iMetropolis
 
   <Browsable(False)>
-  Public Property Status As Engine.AA.Sampling.RTStatus Implements iMetropolis.Status
+  Public Property Status As Engine.AA.Sampling.RTStatus
 
   <Browsable(False)>
-  Public Property SaveHDRBackUp As Boolean = True Implements iMetropolis.SaveHDRBackUp
+  Public Property SaveHDRBackUp As Boolean = True
 
 #Region ":: AMBIENTE"
 
@@ -301,11 +301,11 @@ Public Class MetropolisML7
       v_RTParameters.Channels.ResetBuffer(New Size(v_RTParameters.ViewPort.Width,
                                                    v_RTParameters.ViewPort.Height), v_RTParameters.BackGroundColor, v_RTParameters.ViewPort.Buffer)
 
-      v_RTParameters.Channels.SetDirectLightChannels(OpacityChannel:=OpacityDSChannel,
-                                                     DiffuseChannel:=DiffuseDSChannel,
-                                                     SpecularChannel:=SpecularDSChannel,
-                                                     EmissionChannel:=EmissionDSChannel,
-                                                     TransmissionChannel:=TransmissionDSChannel)
+      v_RTParameters.Channels.SetDirectLightChannels(v_OpacityChannel:=OpacityDSChannel,
+                                                     v_DirectDiffuseChannel:=DiffuseDSChannel,
+                                                     v_DirectSpecularChannel:=SpecularDSChannel,
+                                                     v_DirectEmissionChannel:=EmissionDSChannel,
+                                                     v_DirectTransmissionChannel:=TransmissionDSChannel)
       ' Pushes every clip-area pixel of the new channels to the viewport, then shows the image
       ' before Metropolis starts.
       For y As Integer = ClipArea.Top To ClipArea.Down
@@ -728,14 +728,14 @@ Public Class MetropolisML7
   End Sub
 
   <Browsable(False)>
-  Public Overrides ReadOnly Property SampleIndex As ULong Implements iMetropolis.SampleIndex
+  Public Overrides ReadOnly Property SampleIndex As ULong
     Get
       Return m_SamplesDone
     End Get
   End Property
 
   <Browsable(False)>
-  Public Overrides ReadOnly Property SampleNumber As ULong Implements iMetropolis.SampleNumber
+  Public Overrides ReadOnly Property SampleNumber As ULong
     Get
       Return m_NumSamples
     End Get
@@ -749,21 +749,21 @@ Public Class MetropolisML7
   ''' The higher this value is, the brighter the output will be.
   ''' </summary>
   <Browsable(False)>
-  Public Property ToneFactor As Single Implements iMetropolis.ToneFactor
+  Public Property ToneFactor As Single
 
   ''' <summary>
   ''' Percentage of samples per image for boot-straping
   ''' </summary>
   <Browsable(False)>
-  Public Property ToneMapPercSamples As Single Implements iMetropolis.ToneMapPercSamples
+  Public Property ToneMapPercSamples As Single
 
   ''' <summary>
   ''' Probability of a large step. Usually 0.1-0.5
   ''' </summary>
   <Browsable(False)>
-  Public Property LargeProb As Single Implements iMetropolis.LargeProb
+  Public Property LargeProb As Single
 
-  Public Sub ResetPixel() Implements iMetropolis.ResetPixel
+  Public Sub ResetPixel()
   End Sub
 
   Private largeStepPixelNum() As Integer
@@ -774,7 +774,7 @@ Public Class MetropolisML7
   ''' Builds the identity list 0 .. width*height-1 and shuffles it. Also stores the width and height
   ''' that new ParametersForScreen entries are built with, so it must run before RenderSamples.
   ''' </summary>
-  Public Sub ResetMetropolis(ByVal v_width As Integer, ByVal v_height As Integer) Implements iMetropolis.ResetMetropolis
+  Public Sub ResetMetropolis(ByVal v_width As Integer, ByVal v_height As Integer)
 
     ReDim largeStepPixelNum(v_width * v_height - 1)
 
@@ -1392,7 +1392,7 @@ Public Class MetropolisML7
 
     Dim R As Single
 
-    Dim newRay As Ray = RTRay.Clone
+    Dim newRay As New Ray(RTRay)
 
     Dim oldRay As Ray = Ray.Zero
 
@@ -2803,7 +2803,7 @@ Public Class MetropolisML7
       End Select
     End Function
 
-    Public Overrides Function ToString() As String
+    Public Overrides Function ToString() As String Implements Properties.Presets.iPresets.ToString
       Return "Custom " & m_NumSamples.ToString
     End Function
   End Structure

@@ -1869,7 +1869,7 @@ Public Class MetropolisML7d : Inherits MonteCarlo
         Dim objLightInstance As Instance.BaseInstance = LightData.objInstance
 
 
-        Dim objLightMaterial As Material.Surface = LightData.objMaterial
+        Dim objLightMaterial As Material.Surface = LightData.objLightMaterial
 
 
         Dim Sample1 As Shape.SampleType = Nothing
@@ -1968,7 +1968,7 @@ Public Class MetropolisML7d : Inherits MonteCarlo
         Dim DirectLightData As DirectLight = m_DirectLights(LightRay.ID)
 
         Dim objDirectInstance As Instance.BaseInstance = DirectLightData.objInstance
-        Dim LightMaterial As Material.Surface = DirectLightData.objMaterial
+        Dim LightMaterial As Material.Surface = DirectLightData.objLightMaterial
 
         Dim v_RenderSession1 As RenderSession
 
@@ -2615,7 +2615,7 @@ Public Class MetropolisML7d : Inherits MonteCarlo
 
         End Function
 
-        Public Overrides Function ToString() As String
+        Public Overrides Function ToString() As String Implements Properties.Presets.iPresets.ToString
             Return "Custom " & m_NumSamples.ToString
         End Function
 

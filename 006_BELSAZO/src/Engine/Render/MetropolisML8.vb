@@ -19,12 +19,12 @@ Namespace Engine.Render
         '''     Registro lo status per la lettura dei backup
         ''' </summary>
         <Browsable(False)>
-        Public Property Status As BELSAZO.Engine.AA.Sampling.RTStatus Implements iMetropolis.Status
+        Public Property Status As BELSAZO.Engine.AA.Sampling.RTStatus
 
         Private _SaveHDRBackUp As Boolean = True
 
         <Browsable(False)>
-        Public Property SaveHDRBackUp As Boolean Implements iMetropolis.SaveHDRBackUp
+        Public Property SaveHDRBackUp As Boolean
             Get
                 Return _SaveHDRBackUp
             End Get
@@ -154,10 +154,10 @@ Namespace Engine.Render
         End Property
 
         <Browsable(False)>
-        Public Overrides Property Mutual As Boolean = False Implements iMetropolis.Mutual
+        Public Overrides Property Mutual As Boolean = False
 
         <Browsable(False)>
-        Public Overrides Property PDFTryDirect As Integer = 100 Implements iMetropolis.PDFTryDirect
+        Public Overrides Property PDFTryDirect As Integer = 100
 
         <Browsable(False)>
         Public Overrides Property NoCausticByDiffusion As Boolean
@@ -208,7 +208,7 @@ Namespace Engine.Render
             Set(value As Integer)
                 ' Depth is clamped to 0..100. Sampler length is depth × 1.25 rounded half to even:
                 ' 10 gives CInt(12.5) = 12 and so 72 samples per vertex; 11 gives 14 and 84.
-                m_MaxDepth = Engine.Render.modCommons.Clamp(value, 0, 100)
+                m_MaxDepth = modCommons.Clamp(value, 0, 100)
                 'max sample per vertex in bidirectional
                 m_MaxSamples = CInt(m_MaxDepth * 1.25) * 6
                 'max samples for unidirectional path
@@ -556,14 +556,14 @@ Namespace Engine.Render
         Private m_ParametersForScreen As Dictionary(Of Integer, ParametersForScreen)
 
         <Browsable(False)>
-        Public Overrides ReadOnly Property SampleIndex As ULong Implements iMetropolis.SampleIndex
+        Public Overrides ReadOnly Property SampleIndex As ULong
             Get
                 Return (m_SamplesDone)
             End Get
         End Property
 
         <Browsable(False)>
-        Public Overrides ReadOnly Property SampleNumber As ULong Implements iMetropolis.SampleNumber
+        Public Overrides ReadOnly Property SampleNumber As ULong
             Get
                 Return (m_NumSamples)
             End Get
@@ -1139,7 +1139,7 @@ Namespace Engine.Render
 
         End Sub
 
-        Public Overrides Function ScanRaytracing(v_RTParameters As Scene.RT_Parameters, X As Single, Y As Single, Optional ByRef Sampler As Render.Sampler = Nothing, Optional ByRef Sampler2 As Render.Sampler = Nothing) As Color.RTColor
+        Public Overrides Function ScanRaytracing(v_RTParameters As Scene.RT_Parameters, X As Single, Y As Single, Optional ByRef Sampler As Sampler = Nothing, Optional ByRef Sampler2 As Sampler = Nothing) As Color.RTColor
             Return pathl(v_RTParameters, X, Y, Sampler, Sampler2)
         End Function
 
@@ -1289,7 +1289,7 @@ Namespace Engine.Render
             Dim l = m_DirectLights(lightidx)
 
             Dim objInstance = l.objInstance
-            Dim objMaterial = l.objMaterial
+            Dim objMaterial = l.objLightMaterial
 
             Dim samp As Shape.SampleType
             '8/1/2011: lo setto a nothing. Altriemnti creava problemi di altro tipo.
@@ -1804,7 +1804,7 @@ Namespace Engine.Render
             Dim DirectVertex As New PathVertex
             Dim light = m_DirectLights(LightRay.ID)
             Dim objInstance = light.objInstance
-            Dim objMaterial = light.objMaterial
+            Dim objMaterial = light.objLightMaterial
 
             Dim objRSLight = objRS.Clone()
             objRSLight.Ray = New Ray(Point3D.Zero, Point3D.Zero, Ray.RayType.Direct)
@@ -2339,7 +2339,7 @@ Namespace Engine.Render
                 End Select
             End Function
 
-            Public Overrides Function ToString() As String
+            Public Overrides Function ToString() As String Implements Properties.Presets.iPresets.ToString
                 ' Always reports "Custom" with the count, whatever the preset.
                 Return "Custom " & m_NumSamples.ToString()
             End Function
@@ -2571,7 +2571,7 @@ Namespace Engine.Render
         End Property
 
         <Browsable(False)>
-        Public ReadOnly Property NewMetropolis As Boolean
+        Public ReadOnly Property NewMetropolis As Boolean Implements iMetropolis.NewMetropolis
             Get
                 Return False
             End Get

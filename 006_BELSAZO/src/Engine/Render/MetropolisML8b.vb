@@ -162,7 +162,7 @@ Namespace Engine.Render
         ''' depth. Example: MaxDepth 10 gives CInt(12.5) = 12, because CInt rounds half to even, so
         ''' m_MaxDepth2 is 12 and m_MaxSamples is 72.
         ''' </summary>
-        <System.ComponentModel.Browsable(False)> Overridable Property MaxDepth As Integer Implements IMetropolis.MaxDepth
+        <System.ComponentModel.Browsable(False)> Overridable Property MaxDepth As Integer
             Get
                 Return m_MaxDepth
             End Get
@@ -1371,7 +1371,7 @@ Namespace Engine.Render
             Dim SurfacePoint As Point3D
 
             Dim LightInstance = RandLight.objInstance
-            Dim LightMaterial = RandLight.objMaterial
+            Dim LightMaterial = RandLight.objLightMaterial
             Dim LightSurface As Shape.SampleType = Nothing
 
             If RandLight.LightType = MonteCarlo.DirectLightType.Environment Then
@@ -1992,7 +1992,7 @@ Namespace Engine.Render
             Dim tmpLight As New LightRay
             Dim RandLight As MonteCarlo.DirectLight = m_DirectLights(nlight)
             Dim LightInstance As Instance.BaseInstance = RandLight.objInstance
-            Dim LightMaterial As Material.Surface = RandLight.objMaterial
+            Dim LightMaterial As Material.Surface = RandLight.objLightMaterial
             Dim LightSurface As Shape.SampleType = Nothing
 
             Dim vd As Point3D
@@ -2063,7 +2063,7 @@ Namespace Engine.Render
 
             Dim RandLight As MonteCarlo.DirectLight = m_DirectLights(LightRay.ID)
             Dim LightInstance As Instance.BaseInstance = RandLight.objInstance
-            Dim LightMaterial As Material.Surface = RandLight.objMaterial
+            Dim LightMaterial As Material.Surface = RandLight.objLightMaterial
 
             Dim rsDirect As RenderSession = rs.Clone
             rsDirect.Ray = New Ray(Point3D.Zero, Point3D.Zero, Ray.RayType.Direct)
@@ -2264,7 +2264,7 @@ Namespace Engine.Render
                 End Select
             End Function
 
-            Public Overrides Function ToString() As String
+            Public Overrides Function ToString() As String Implements BELSAZO.Properties.Presets.iPresets.ToString
                 Return "Custom " + Me.m_NumSamples.ToString
             End Function
 
@@ -2451,7 +2451,7 @@ Namespace Engine.Render
 
         End Function
 
-        <System.ComponentModel.Browsable(False)> Property EnvMapDebug() As Boolean Implements IMetropolis.EnvMapDebug
+        <System.ComponentModel.Browsable(False)> Property EnvMapDebug() As Boolean
             Get
                 Return g_bTestEnvMap
             End Get
@@ -2664,7 +2664,7 @@ Namespace Engine.Render
             MyBase.ReadAttributes(Attributes)
         End Sub
 
-        <System.ComponentModel.Browsable(False)> ReadOnly Property SaveBackUp() As Boolean
+        <System.ComponentModel.Browsable(False)> ReadOnly Property SaveBackUp() As Boolean Implements IMetropolis.SaveBackUp
             Get
                 Return SaveHDRBackUp
             End Get
@@ -3006,7 +3006,7 @@ Namespace Engine.Render
 
 #End Region
 
-        <System.ComponentModel.Browsable(False)> ReadOnly Property NewMetropolis As Boolean
+        <System.ComponentModel.Browsable(False)> ReadOnly Property NewMetropolis As Boolean Implements IMetropolis.NewMetropolis
             Get
                 Return False
             End Get

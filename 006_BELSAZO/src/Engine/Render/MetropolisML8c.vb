@@ -625,7 +625,7 @@ Public Class MetropolisML8c
                     lightWeight = InfiniteAreaLight_Sample_Li(pt.newRay, sampler.Get2D(), lightSampl, lightSamplPDF, sampled_TEMP, light.objInstance, v_RTParameters)
                 Else
                     lightWeight = DiffuseAreaLight_Sample_Li(pt.newRay, pt.objRenderSession.P, pt.N, sampler.Get2D(), lightSampl, lightSamplPDF, sampled_TEMP, light.objInstance,
-                                                             light.objMaterial, v_RTParameters)
+                                                             light.objLightMaterial, v_RTParameters)
                 End If
                 If ((lightSamplPDF > 0) And Not (lightWeight = Color.ColorF.Zero)) Then
                     '--- Add ray to path
@@ -1020,7 +1020,7 @@ Public Class MetropolisML8c
         '--- Select light source (environment or diffuse area light)
         Dim selectedLight As DirectLight = m_DirectLights(selectedLightNum)
         Dim selectedLightInstance As BELSAZO.Instance.BaseInstance = selectedLight.objInstance
-        Dim selectedLightMaterial As BELSAZO.Material.Surface = selectedLight.objMaterial
+        Dim selectedLightMaterial As BELSAZO.Material.Surface = selectedLight.objLightMaterial
 
         Dim RTRay As Ray = Nothing
         Dim nLight As New Point3D
@@ -1615,7 +1615,7 @@ Public Class MetropolisML8c
                     ' position and rotation.
                     newRay.Position = camera.Position
                     newRay.Rotation = camera.Rotation
-                    v_RTParameters.Scene.Objects.Add(newRay)
+                    v_RTParameters.Scene.Objects.Add(CType(newRay, BELSAZO.Instance.BaseInstance))
                 End If
                 multi.RefreshAllValues(1, 1, True)
                 RiseOnRendering(v_RTParameters, 100)
@@ -2047,7 +2047,7 @@ Public Class MetropolisML8c
     End Sub
 
     <Browsable(False)>
-    Public ReadOnly Property SamplePerPixel As Integer
+    Public ReadOnly Property SamplePerPixel As Integer Implements IMetropolis.SamplePerPixel
         Get
             Return Status.SamplePerPixel
         End Get
@@ -2139,7 +2139,7 @@ Public Class MetropolisML8c
             End Select
         End Function
 
-        Public Overrides Function ToString() As String
+        Public Overrides Function ToString() As String Implements BELSAZO.Properties.Presets.iPresets.ToString
             ' Always reads "Custom", whatever the preset.
             Return "Custom " & m_NumSamples.ToString
         End Function

@@ -31,7 +31,7 @@ Namespace Engine.Render
 
         Private _Status As Engine.AA.Sampling.RTStatus
         <Browsable(False)>
-        Public Property Status As Engine.AA.Sampling.RTStatus Implements IMetropolis.Status
+        Public Property Status As Engine.AA.Sampling.RTStatus
             Get
                 Status = _Status
             End Get
@@ -355,7 +355,7 @@ Namespace Engine.Render
                 End Select
             End Function
 
-            Public Overrides Function ToString() As String
+            Public Overrides Function ToString() As String Implements Properties.Presets.iPresets.ToString
                 ' Always labelled Custom, even when the count matches a named preset.
                 Return "Custom " & Me.m_NumSamples.ToString
             End Function
@@ -522,7 +522,7 @@ TheExit:
         Private m_NumSampleRefresh As Integer
         Private m_SampleIndex As ULong
 
-        Public Property NumSampleRefresh As Integer Implements IMetropolis.NumSampleRefresh
+        Public Property NumSampleRefresh As Integer
             Get
                 Return Me.m_NumSampleRefresh
             End Get
@@ -597,14 +597,14 @@ TheExit:
         End Sub
 
         <Browsable(False)>
-        Public Overrides ReadOnly Property SampleIndex As UInt64 Implements IMetropolis.SampleIndex
+        Public Overrides ReadOnly Property SampleIndex As UInt64
             Get
                 Return Me.m_SamplesDone
             End Get
         End Property
 
         <Browsable(False)>
-        Public Overrides ReadOnly Property SampleNumber As UInt64 Implements IMetropolis.SampleNumber
+        Public Overrides ReadOnly Property SampleNumber As UInt64
             Get
                 Return Me.m_NumSamples
             End Get
@@ -702,7 +702,7 @@ TheExit:
 
 
 #Region "scanrt"
-        Public Overrides Function ScanRaytracing(ByVal v_RTParameters As Scene.RT_Parameters, ByVal X As Single, ByVal Y As Single, Optional ByRef Sampler As BRDF.Sampler = Nothing, Optional ByRef Sampler2 As BRDF.Sampler = Nothing) As Color.RTColor
+        Public Overrides Function ScanRaytracing(ByVal v_RTParameters As Scene.RT_Parameters, ByVal X As Single, ByVal Y As Single, Optional ByRef Sampler As Sampler = Nothing, Optional ByRef Sampler2 As Sampler = Nothing) As Color.RTColor
             Dim Direction As Point3D
             Dim Origin As Point3D
             v_RTParameters.ViewPort.Camera.RT_GetPerspectiveRay(X, Y, Direction, Origin)
@@ -857,7 +857,7 @@ TheExit:
             path(0).I = Sampler.i 'in mutation path(0).sampler must remain in first pixel
             path(0).Opacity = ColorF.One 'in metropolis is updated (eye intersection is always opaque)
 
-            Dim newRenderSession As New BRDF.RenderSession
+            Dim newRenderSession As New RenderSession
             Dim RTColor As ColorF = ColorF.Null
             Dim length As Integer = -1
             For length = 0 To path.Length - 1
@@ -877,7 +877,7 @@ TheExit:
 
                 Dim objMaterial As Material.BaseMaterial = Nothing
                 If intersect.Instance IsNot Nothing Then objMaterial = intersect.Instance.Material
-                newRenderSession = New BRDF.RenderSession
+                newRenderSession = New RenderSession
                 newRenderSession.SetRTAttributes(v_RTParameters.ViewPort, v_RTParameters.Scene, intersect.Instance, objMaterial, Ray, Sampler)
 
                 newRenderSession.Intersections = intersect.IntersectionCount
@@ -984,7 +984,7 @@ TheExit:
 
                             'I generate a Ray simulating DirectLight to Camera
                             Dim diffuseRay As Ray = Ray.GetRayByNewDirection(newRenderSession, -newRenderSession.N, Ray.RayType.Diffuse)
-                            Dim newSession As BRDF.RenderSession = newRenderSession.Clone
+                            Dim newSession As RenderSession = newRenderSession.Clone
                             newSession.P = diffuseRay.O
                             newSession.V = -diffuseRay.D
                             newSession.Ray = diffuseRay
@@ -1020,7 +1020,7 @@ TheExit:
                         If bOpacityMap Then newRenderSession.N.Invert()
 
                         If bTransmission = True Then
-                            Dim ior_map As Map.Connection = objSurface.IORMap
+                            Dim ior_map As Map.Single = objSurface.IORMap
 
                             Dim ior_value As Single = ior_map.Get_Value(newRenderSession)
 
@@ -1030,7 +1030,7 @@ TheExit:
                             ' direction. When leaving it, the ray follows the refraction direction
                             ' with PDF 1.
                             If newRenderSession.Ray.Inside = False Then
-                                Dim newSession As BRDF.RenderSession = newRenderSession.Clone
+                                Dim newSession As RenderSession = newRenderSession.Clone
                                 If newSession.Ray.Inside = False Then
                                     newSession.V = -refractionRay.D
                                     newSession.N = -refractionRay.D
@@ -1085,7 +1085,7 @@ TheExit:
                                 specularRay = Ray.Reflection(newRenderSession)
                                 newRenderSession.N = tmpN
                             End If
-                            Dim newSession As BRDF.RenderSession = newRenderSession.Clone
+                            Dim newSession As RenderSession = newRenderSession.Clone
                             newSession.Ray = specularRay
 
                             Dim newSamples As New Material.Surface.RTBrdfSamples(1, newRenderSession.N)
@@ -1257,7 +1257,7 @@ TheExit:
                 Dim objLightInstance As Instance.BaseInstance = .objInstance
                 Dim objSurface As Material.Surface = .objMaterial
                 Dim objShape As Shape.BaseShape = .objShape
-                Dim lightRS As BRDF.RenderSession = r_RenderSession.Clone
+                Dim lightRS As RenderSession = r_RenderSession.Clone
                 ' The Direct ray type on lightRS tags the sampler values drawn for the light
                 ' point.
                 lightRS.Ray = New Ray(Point3D.Zero, Point3D.Zero, Ray.RayType.Direct)
@@ -1335,7 +1335,7 @@ TheExit:
         ''' 0.2: a value of 0.6 chooses specular, 0.95 chooses transmission, and 1.0 or more chooses
         ''' nothing. The chosen coefficient is set to 1 and the others to 0.
         ''' </summary>
-        Public Overrides Sub GetBRDFsCoefficients(ByVal objMatSurface As Material.Surface, ByVal r_RenderSession As BRDF.RenderSession, ByRef D As Single, ByRef S As Single, ByRef T As ColorF, ByRef CoeffT As Single, ByRef bD As Boolean, ByRef bS As Boolean, ByRef bT As Boolean, ByRef SpecularColorMapValue As ColorF, ByRef ColorMapValue As ColorF)
+        Public Overrides Sub GetBRDFsCoefficients(ByVal objMatSurface As Material.Surface, ByVal r_RenderSession As RenderSession, ByRef D As Single, ByRef S As Single, ByRef T As ColorF, ByRef CoeffT As Single, ByRef bD As Boolean, ByRef bS As Boolean, ByRef bT As Boolean, ByRef SpecularColorMapValue As ColorF, ByRef ColorMapValue As ColorF)
             Dim nD, nS, nT As Single
             Dim cT As ColorF
 
@@ -1430,7 +1430,7 @@ TheExit:
         ''' i, so the sampler holds the values that worked. If every attempt fails, the PDF stays 0.
         ''' The direction is flipped.
         ''' </summary>
-        Protected Overloads Overrides Sub Get_BrdfDSamples(ByRef r_RenderSession As BRDF.RenderSession, ByVal v_BRDFS As BaseBRDFD, ByRef BrdfSamples As Material.Surface.RTBrdfSamples)
+        Protected Overloads Overrides Sub Get_BrdfDSamples(ByRef r_RenderSession As RenderSession, ByVal v_BRDFS As BaseBRDFD, ByRef BrdfSamples As Material.Surface.RTBrdfSamples)
             Dim N As Point3D = r_RenderSession.N
             Dim V As Point3D = -r_RenderSession.V
             Dim oldV As Point3D = r_RenderSession.Ray.D
@@ -1493,7 +1493,7 @@ TheExit:
         ''' Uses the same retry scheme with PDFTryBRDF, but the PDF becomes f · |N·L| over the
         ''' sampled PDF. Patched slots are tagged with the ray type read before sampling.
         ''' </summary>
-        Protected Overloads Overrides Sub Get_BrdfSamples(ByRef r_RenderSession As BRDF.RenderSession, ByVal v_BRDFS As BRDF.iBRDFS, ByRef BrdfSamples As Material.Surface.RTBrdfSamples)
+        Protected Overloads Overrides Sub Get_BrdfSamples(ByRef r_RenderSession As RenderSession, ByVal v_BRDFS As BRDF.iBRDFS, ByRef BrdfSamples As Material.Surface.RTBrdfSamples)
             Dim N As Point3D = r_RenderSession.N
             Dim V As Point3D = r_RenderSession.V
 
@@ -1640,7 +1640,7 @@ TheExit:
         ''' <summary>
         ''' Uses the path's sampler when present, so the value belongs to the path's stored values.
         ''' </summary>
-        Protected Overrides Function CustomRandom(ByRef r_RenderSession As BRDF.RenderSession) As Single
+        Protected Overrides Function CustomRandom(ByRef r_RenderSession As RenderSession) As Single
             If r_RenderSession.Sampler IsNot Nothing Then
 
                 Return r_RenderSession.Sampler.valueNext(r_RenderSession.Ray.Type)
@@ -1651,7 +1651,7 @@ TheExit:
 #End Region
 #Region "METROPOLIS"
         Private _ToneFactor As Single
-        Public Property ToneFactor As Single Implements IMetropolis.ToneFactor
+        Public Property ToneFactor As Single
             Get
                 Return _ToneFactor
             End Get
@@ -1661,7 +1661,7 @@ TheExit:
         End Property
 
         Private _ToneMapPercSamples As Single
-        Public Property ToneMapPercSamples As Single Implements IMetropolis.ToneMapPercSamples
+        Public Property ToneMapPercSamples As Single
             Get
                 Return _ToneMapPercSamples
             End Get
@@ -1671,7 +1671,7 @@ TheExit:
         End Property
 
         Private _LargeProb As Single
-        Public Property LargeProb As Single Implements IMetropolis.LargeProb
+        Public Property LargeProb As Single
             Get
                 Return _LargeProb
             End Get
@@ -1695,7 +1695,7 @@ TheExit:
         ''' Builds the pixel indices 0..w·h - 1 and shuffles them; largeStepRate receives the
         ''' samples per pixel.
         ''' </summary>
-        Public Sub ResetMetropolis(ByVal v_largeStepRate As Integer, ByVal v_width As Integer, ByVal v_height As Integer) Implements IMetropolis.ResetMetropolis
+        Public Sub ResetMetropolis(ByVal v_largeStepRate As Integer, ByVal v_width As Integer, ByVal v_height As Integer)
 
             Me.largeStepRate = v_largeStepRate
 
@@ -1725,7 +1725,7 @@ TheExit:
             End Set
         End Property
 
-        Private Function GetMetroSamples(ByVal v_RTParameters As Scene.RT_Parameters, ByRef Samples() As Engine.AA.Sample, ByVal NumGeneratedSamples As Integer, ByRef v_Sample As MetroSampler3, ByRef v_Position As PointF2D, ByRef v_Radiance As RTColor, ByRef v_LumeRadiance As Single, ByRef v_RadianceW As Single) As Boolean Implements IMetropolis.GetMetroSamples
+        Private Function GetMetroSamples(ByVal v_RTParameters As Scene.RT_Parameters, ByRef Samples() As Engine.AA.Sample, ByVal NumGeneratedSamples As Integer, ByRef v_Sample As MetroSampler3, ByRef v_Position As PointF2D, ByRef v_Radiance As RTColor, ByRef v_LumeRadiance As Single, ByRef v_RadianceW As Single) As Boolean
 
             Dim v_LargeProb As Single
             Dim hitScreen As Boolean
@@ -1823,7 +1823,7 @@ TheExit:
 
         Protected m_Filter As Filters
         <Browsable(False)>
-        Public Property Filter As Filters Implements IMetropolis.Filter
+        Public Property Filter As Filters
             Get
                 Return m_Filter
             End Get

@@ -132,7 +132,7 @@ Namespace Engine.Render
                         Return HaltonPresets.Custom
                 End Select
             End Function
-            Public Overrides Function ToString() As String
+            Public Overrides Function ToString() As String Implements BELSAZO.Properties.Presets.iPresets.ToString
                 Return "Custom " & m_NumSamples.ToString
             End Function
 

@@ -110,11 +110,11 @@ Namespace Instance.Object
     End Sub
 
     Public Sub New(ByVal v_DetailsU As Integer, ByVal v_DetailsV As Integer)
-      MyBase.new(v_DetailsU, v_DetailsV)
+      MyBase.New()
     End Sub
 
     Public Sub New(ByVal v_Details As UVTessellation)
-      MyBase.new(v_Details.DetailsU, v_Details.DetailsV)
+      MyBase.New()
     End Sub
 
 #Region " Behavior implementation "

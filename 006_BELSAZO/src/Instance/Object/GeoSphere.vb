@@ -126,7 +126,7 @@ Public Class GeoSphere
             CreateTessellationShape(New BELSAZO.Shape.Primitive.GeoSphere(v_Details, v_Radius, v_GeoType))
             Name = "GeoSphere"
             ' Default green, given by RGB 85, 170, 85.
-            Me.Color = BELSAZO.Color.ColorF.BuildByColor(Drawing.Color.FromArgb(85, 170, 85))
+            Me.Color = BELSAZO.Color.ColorF.BuildByColor(System.Drawing.Color.FromArgb(85, 170, 85))
         Catch ex As System.Exception
             Throw New BELSAZO.Exception.Exception(ex)
         Finally

@@ -89,7 +89,7 @@ Public Class SpherePerfect
             'setup initial value
             Name = "PerfectSphere"
             ' The three-argument FromArgb takes red, green and blue, with alpha fixed at 255.
-            Color = ColorF.BuildByColor(Drawing.Color.FromArgb(85, 85, 43))
+            Color = ColorF.BuildByColor(System.Drawing.Color.FromArgb(85, 85, 43))
 
         Catch ex As System.Exception
 

@@ -579,8 +579,8 @@ Namespace Node.Connection
             ' m_ParentNameSpace, then from the default. The default is the same namespace used for
             ' the subconnections element.
             If objParentNode Is Nothing Then
-                If Me.m_ParentNameSpace.namespace <> "" Then
-                    strNameSpace = Me.m_ParentNameSpace.namespace
+                If Me.m_ParentNameSpace.hm <> "" Then
+                    strNameSpace = Me.m_ParentNameSpace.hm
                 Else
                     strNameSpace = "BELSAZO.Node.Connections"
                 End If
@@ -781,7 +781,7 @@ Namespace Node.Connection
         '''<param name="sKey">key to be adressed</param>
         '''<param name="bHide">true if connection should be hidden in GUIs</param>
         '''<returns>handle to added connection</returns>
-        Public Overloads Function Add(ByRef objConnection As BaseConnection,
+        Public Overloads Function Add(ByVal objConnection As BaseConnection,
                                       Optional ByRef sKey As String = "", Optional bHide As Boolean = False) As BaseConnection
             Try
                 ' sKey is ByRef, so the caller sees the substituted default key.
@@ -1085,10 +1085,10 @@ Namespace Node.Connection
     Public Class ConnectionParameter
 
         ''' <summary> Location of the Pixel in world coordinates </summary>
-        Public PointF2DValue As PointF2D
+        Public PointF2DValue As BELSAZO.PointF2D
 
         ''' <summary> Location of the voxel in world coordinates </summary>
-        Public Point3DValue As Point3D
+        Public Point3DValue As BELSAZO.Point3D
 
     End Class 'ConnectionParameter
 

@@ -339,7 +339,7 @@ Namespace Shape.Primitive
             ReDim Preserve NewPoint(nPoint)
             Add_TextureCoords(NewPoint)
             ReDim Preserve VIndex(PolyCount)
-            set_PolyTextCoords(VIndex)
+            PolyTextCoords = VIndex
             ReDim Preserve Poli(lCont)
             nPoliCount = 0
             Add_Poligons(Poli, nPoliCount)

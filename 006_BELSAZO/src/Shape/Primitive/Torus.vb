@@ -109,7 +109,7 @@ Public Class Torus
     V.Normalize()
   End Sub
 
-  Public Overrides Function getSemplifyShape() As BELSAZO.Shape.Primitive.Mesh
+  Public Overrides Function getSemplifyShape() As BELSAZO.Shape.Mesh
     Return New BELSAZO.Shape.Primitive.Torus
   End Function
 
