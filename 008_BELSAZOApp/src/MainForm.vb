@@ -223,13 +223,13 @@ Public Class MainForm
     End Sub
 
     Private Sub Picture_DragEnter(ByVal sender As Object, ByVal e As DragEventArgs) Handles m_Picture.DragEnter, m_Picture.DragOver
-        e.Effect = If(e.Data.GetDataPresent(GetType(String)), DragDropEffects.Copy, DragDropEffects.None)
+        e.Effect = If(e.Data.GetDataPresent(GetType(ListViewItem)), DragDropEffects.Link, DragDropEffects.None)
     End Sub
 
     ''' <summary> A material dropped from the material list goes on the object under the pointer. </summary>
     Private Sub Picture_DragDrop(ByVal sender As Object, ByVal e As DragEventArgs) Handles m_Picture.DragDrop
         Dim point As Point = m_Picture.PointToClient(New Point(e.X, e.Y))
-        Dim material As Material.BaseMaterial = m_Scene.Materials(CStr(e.Data.GetData(GetType(String))))
+        Dim material As Material.BaseMaterial = m_Scene.Materials(CStr(CType(e.Data.GetData(GetType(ListViewItem)), ListViewItem).Tag))
         Dim hits As List(Of InstanceHitted) = m_Viewport.Camera.HitTest(point.X, point.Y, New Point2D(m_Picture.Width, m_Picture.Height))
         For Each hit As InstanceHitted In hits
             If TypeOf hit.Instance Is Material.IHasMaterial Then
