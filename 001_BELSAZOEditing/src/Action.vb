@@ -11,6 +11,7 @@ Public MustInherit Class Action
 
     Private m_objViewPort As Viewport
     Private WithEvents m_EventControl As Control
+    Private m_UndoHandle As Integer
 
     Public Event onAction()
 
@@ -45,6 +46,8 @@ Public MustInherit Class Action
     Private Sub Action_MouseDown(ByVal sender As Object, ByVal e As Viewport.ViewportEventArgs) Handles MyBase.MouseDown
         m_objViewPort = e.Viewport
         m_EventControl = e.Viewport.EventControl
+        ' The drag is one undo step: what each move changes is recorded inside it.
+        m_UndoHandle = m_InstanceLinked.PushActionStart(Instance.BaseInstance.UndoAction.traslation)
         TopAction().StartAction(e, m_objViewPort, Me)
     End Sub
     Private Sub m_EventControl_MouseMove(ByVal sender As Object, ByVal e As MouseEventArgs) Handles m_EventControl.MouseMove
@@ -54,5 +57,6 @@ Public MustInherit Class Action
     End Sub
     Private Sub m_EventControl_MouseUp(ByVal sender As Object, ByVal e As MouseEventArgs) Handles m_EventControl.MouseUp
         m_EventControl = Nothing
+        m_InstanceLinked.PushActionEnd(m_UndoHandle)
     End Sub
 End Class

@@ -116,10 +116,10 @@ Public Class MainForm
         Undo.UndoModule.g_UndoManager.Clear()
         Dim s As New Scene
         Dim cam As New Camera
-        cam.Position = New Point3D(0, 0, 1000)
+        cam.Position = New Point3D(0, 0, 10000)
         s.Cameras.Add((cam), "")
         Dim light As New Light
-        light.Position = New Point3D(500, 500, 1000)
+        light.Position = New Point3D(5000, 5000, 10000)
         s.Lights.Add((light), "")
         SetScene(s)
     End Sub

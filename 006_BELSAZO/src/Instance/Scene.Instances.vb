@@ -282,7 +282,7 @@ Public Class Instances
     If Not objInstance Is Nothing Then
       If objInstance.Equals(m_SelectedItem) Then SelectedItem = Nothing
       'add start point undo
-      Dim UndoId As Integer = MyBase.PushActionStart(UndoAction.remove, Key)
+      Dim UndoId As Integer = MyBase.PushActionStart(UndoAction.remove, objInstance.Key)
       SearchItemToRemove(objInstance)
       'add end point undo
       PushActionEnd(UndoId)
