@@ -256,7 +256,7 @@ Public Class CPULimiter
         ' system overall ratio [%] = [1s = 100%*1000] * (actual - last total system time [ms]) / [1000ms] / [number of cpus]
         '-------------------------------------------------------------------------------
         Dim idleTime, kernelTime, userTime As Long
-        userTime = DateTime.UtcNow.Ticks * Environment.ProcessorCount
+        userTime = (DateTime.UtcNow - Process.GetCurrentProcess().StartTime.ToUniversalTime()).Ticks * Environment.ProcessorCount
         Dim tmpKernelTime, tmpExitTime, tmpCreationTime, tmpUserTime As Long
         tmpUserTime = Process.GetCurrentProcess().TotalProcessorTime.Ticks
         Dim actualTotalSystemTime As Long

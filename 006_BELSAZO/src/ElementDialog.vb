@@ -298,7 +298,7 @@ Public Class ElementDialog
         'Build Plugins types
         Try
             ' Only DLLs directly in StartupPath\PlugIns are read. A missing folder is ignored.
-            Dim myFiles = Directory.GetFiles(System.Windows.Forms.Application.StartupPath & "\PlugIns", "*.dll", SearchOption.TopDirectoryOnly)
+            Dim myFiles = Directory.GetFiles(Path.Combine(System.Windows.Forms.Application.StartupPath, "PlugIns"), "*.dll", SearchOption.TopDirectoryOnly)
             Me.ProgressBar1.Maximum = myFiles.Length
             Dim myProgress = 0
             For Each fileName As String In myFiles

@@ -435,6 +435,9 @@ Public Class MetroSampler8c
         sigma = v_sigma
         largeStepProbability = v_largeStepProbability
         streamCount = v_streamCount
+        ' Each chain draws from its own sequence, so a chain started from bootstrap index i
+        ' replays the path that gave that bootstrap weight.
+        m_Rng = New Random(rngSequenceIndex)
         Me.largeStep = True
         ' X starts empty and grows in EnsureReady. largeStep = True makes the first samples fully
         ' random.
@@ -452,7 +455,7 @@ Public Class MetroSampler8c
     Public Sub StartIteration()
         currentIteration += 1
         ' Each iteration is a large step with probability largeStepProbability.
-        largeStep = RandUnit() < largeStepProbability
+        largeStep = m_Rng.NextDouble() < largeStepProbability
     End Sub
     Public Sub Accept()
         ' Only an accepted large step moves lastLargeStepIteration, which resets older samples
@@ -465,13 +468,13 @@ Public Class MetroSampler8c
         Dim Xi As PrimarySample = X(index)
         ' Reset $\VEC{X}_i.\称{value}$ and $\VEC{X}_i.\pcd{lastModificationIteration}$ if necessary
         If Xi.lastModificationIteration < lastLargeStepIteration Then
-            Xi.value = RandUnit()
+            Xi.value = CSng(m_Rng.NextDouble())
             Xi.lastModificationIteration = lastLargeStepIteration
         End If
         ' Apply remaining sequence of mutations to _sample_
         Xi.Backup()
         If largeStep Then
-            Xi.value = RandUnit()
+            Xi.value = CSng(m_Rng.NextDouble())
         Else
             ' Small steps skipped while this sample went unused are folded into one Gaussian step,
             ' since n independent steps of sigma sum to one of sigma*sqrt(n). For example, sigma =
@@ -481,11 +484,11 @@ Public Class MetroSampler8c
 
             ' Sample the standard normal distribution $\VEC{N}(0, 1)$
 
-            Dim normalSample As Single = Math.Sqrt(2) * ErfInv(2 * RandUnit() - 1)
+            Dim normalSample As Single = Math.Sqrt(2) * ErfInv(2 * CSng(m_Rng.NextDouble()) - 1)
             ' An endpoint draw can make ErfInv infinite or NaN, so the draw repeats until it is
             ' finite.
             Do While Single.IsNaN(normalSample) Or Single.IsInfinity(normalSample)
-                normalSample = Math.Sqrt(2) * ErfInv(2 * RandUnit() - 1)
+                normalSample = Math.Sqrt(2) * ErfInv(2 * CSng(m_Rng.NextDouble()) - 1)
             Loop
 
             ' Compute the effective standard deviation and apply perturbation to
@@ -534,6 +537,7 @@ Public Class MetroSampler8c
     Private streamIndex As Integer, sampleIndex As Integer
     Private sigma As Single, largeStepProbability As Single
     Private streamCount As Integer
+    Private m_Rng As Random
 
     Public Sub StartPixel(ByVal p As Point2D)
         currentPixel = p

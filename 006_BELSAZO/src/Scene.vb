@@ -901,7 +901,18 @@ Public NotInheritable Class Scene
 
     Public Function Load(ByVal v_FileName As String) As Scene
 
-        Return MyBase.Load(v_FileName, True)
+        ' Reading is no edit: the values the file sets are not recorded, as the scene's own
+        ' transforms cannot be (they are hidden).
+        Dim UndoLock As Integer = Undo.UndoModule.g_UndoManager.LockPush()
+        Try
+            Load = MyBase.Load(v_FileName, True)
+            ' Only the materials that objects use are written; the loaded scene lists them again.
+            For Each objInstance As Instance.BaseInstance In Load.Objects
+                If objInstance.Material IsNot Nothing AndAlso Not Load.Materials.Contains(objInstance.Material) Then Load.Materials.Add((objInstance.Material), objInstance.Material.Name)
+            Next
+        Finally
+            Undo.UndoModule.g_UndoManager.UnLockPush(UndoLock)
+        End Try
 
     End Function
 

@@ -50,8 +50,8 @@ Public Class MainForm
                               Item("Redo", Sub() Undo.UndoModule.g_UndoManager.Redo()),
                               Item("Delete", Sub() If m_Scene.SelectedItem IsNot Nothing Then m_Scene.Remove(m_Scene.SelectedItem))))
         menu.Items.Add(MenuOf("Add", Item("Object...", Sub() AddElement("Object", GetType(BaseObject))),
-                              Item("Camera...", Sub() AddElement("Camera", GetType(BaseCamera))),
-                              Item("Light...", Sub() AddElement("Light", GetType(BaseLight))),
+                              Item("Camera...", Sub() AddElement("Camera", GetType(BaseCamera), GetType(Camera))),
+                              Item("Light...", Sub() AddElement("Light", GetType(BaseLight), GetType(Light))),
                               Item("Material...", Sub() AddElement("Material", GetType(Material.NewMaterial)))))
         Dim tools As ToolStripMenuItem = MenuOf("Tools", Item("Move", Sub() UseTool(New Editing.MoveXY(True))),
                               Item("Rotate", Sub() UseTool(New Editing.RotationXY(True))),
@@ -89,6 +89,12 @@ Public Class MainForm
         NewScene()
     End Sub
 
+    ''' <summary> The animation manager outlives the window: let it go. </summary>
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        m_AniManager = Nothing
+        MyBase.Dispose(disposing)
+    End Sub
+
     Public ReadOnly Property Scene As Scene
         Get
             Return m_Scene
@@ -113,7 +119,6 @@ Public Class MainForm
 
 #Region "Scene"
     Public Sub NewScene()
-        Undo.UndoModule.g_UndoManager.Clear()
         Dim s As New Scene
         Dim cam As New Camera
         cam.Position = New Point3D(0, 0, 10000)
@@ -121,6 +126,8 @@ Public Class MainForm
         Dim light As New Light
         light.Position = New Point3D(5000, 5000, 10000)
         s.Lights.Add((light), "")
+        ' The history starts with the new scene: its camera and light are not steps to undo.
+        Undo.UndoModule.g_UndoManager.Clear()
         SetScene(s)
     End Sub
 
@@ -167,9 +174,10 @@ Public Class MainForm
     End Sub
 
     ''' <summary> Adds an element picked in the core's ElementDialog: a type of the core or of PlugIns, or a file. </summary>
-    Private Sub AddElement(ByVal label As String, ByVal baseType As Type)
+    Private Sub AddElement(ByVal label As String, ByVal baseType As Type, Optional ByVal fileType As Type = Nothing)
         Dim elements As Element.BaseElements = If(baseType Is GetType(Material.NewMaterial), CType(m_Scene.Materials, Element.BaseElements), m_Scene.AllInstances)
-        Using dlg As New ElementDialog(label, baseType, baseType, elements, False, ElementDialog.DialogType.Full, Nothing)
+        ' A file is read by an element of fileType, which the abstract camera and light bases cannot make.
+        Using dlg As New ElementDialog(label, baseType, If(fileType, baseType), elements, False, ElementDialog.DialogType.Full, Nothing)
             dlg.ShowDialog()
             If dlg.ReturnElement Is Nothing Then Return
             If TypeOf dlg.ReturnElement Is Material.BaseMaterial Then
@@ -188,7 +196,8 @@ Public Class MainForm
     End Sub
 
     Private Sub Scene_onMaterials(ByVal item As Material.BaseMaterial) Handles m_Scene.onAddMaterial, m_Scene.onRemoveMaterial
-        m_MaterialList.BuildByMaterials(m_Scene.Materials)
+        ' A scene disposed by a plug-in that puts a new one in its place has no materials left to list.
+        If m_Scene.Materials IsNot Nothing Then m_MaterialList.BuildByMaterials(m_Scene.Materials)
     End Sub
 #End Region
 
@@ -243,8 +252,9 @@ Public Class MainForm
 
 #Region "Controls"
     Private Sub MaterialList_SelectChanged(ByVal sender As Object, ByVal e As Controls.List.MaterialList.MaterialListMouseClickEventArgs) Handles m_MaterialList.SelectChanged
-        m_Grid.SelectedObject = e.SelectionObject
+        ' The tree's build selects its last map; the material picked here is what the grid shows.
         If TypeOf e.SelectionObject Is Material.BaseMaterial Then m_ShaderTree.BuildByMaterial(CType(e.SelectionObject, Material.BaseMaterial))
+        m_Grid.SelectedObject = e.SelectionObject
     End Sub
 
     Private Sub ShaderTree_SelectChanged(ByVal sender As Object, ByVal e As Controls.Tree.ShaderTree.ShaderTreeMouseClickEventArgs) Handles m_ShaderTree.SelectChanged
@@ -288,10 +298,17 @@ Public Class MainForm
     Public Sub ExecAction(ByVal target As Object, ByVal method As MethodInfo, ByVal request As String, ByVal arguments() As String)
         If request <> "" AndAlso MessageBox.Show(request, method.Name, MessageBoxButtons.YesNo) <> DialogResult.Yes Then Return
         Dim values As New List(Of Object)
+        Dim parameters() As ParameterInfo = method.GetParameters
+        ' Actions that rebuild the selected instance (Transform to mesh) take the scene and the instance first.
+        If parameters.Length > 0 AndAlso parameters(0).ParameterType Is GetType(Scene) Then values.AddRange({m_Scene, m_Scene.SelectedItem})
         For Each argument As String In If(arguments, New String() {})
             Dim arg As New Scene.ActionArgument(argument)
             Dim answer As String = InputBox(arg.Name, method.Name, arg.DefaultValue)
-            values.Add(Convert.ChangeType(answer, Type.GetType("System." & arg.ArgType), BELSAZO.File.FileManager.EngCultureInfo))
+            values.Add(Convert.ChangeType(answer, parameters(values.Count).ParameterType, BELSAZO.File.FileManager.EngCultureInfo))
+        Next
+        ' Optional parameters that the attribute does not name keep their defaults.
+        For i As Integer = values.Count To parameters.Length - 1
+            values.Add(parameters(i).DefaultValue)
         Next
         method.Invoke(target, values.ToArray)
         Redraw()

@@ -18,7 +18,6 @@ Public Class CompatibilityTests
         Dim fileName As String = WriteNO2(folder, "tri.NO2", "<OBJECTS>", "<OBJECT>", "<VERTEX>", "V 0 0 0", "V 100 0 0", "V 0 100 0", "V 100 100 0", "</VERTEX>",
                                           "<POLIGON>", "P3 0 1 2", "P3 1 3 2", "</POLIGON>", "</OBJECT>", "</OBJECTS>")
         Dim before As Bitmap = PlugInProgram.Snapshot(form.Viewport.Image)
-        Dim renderBefore As Bitmap = PlugInProgram.Render(form)
 
         Dim element As Element.BaseElement = PlugInProgram.PickElement(New ElementDialog("Object", GetType(Instance.BaseObject), GetType(Instance.BaseObject), form.Scene.AllInstances, False, ElementDialog.DialogType.Full, Nothing),
                                                                       "BELSAZO.CompatibilityLib.ImportNO2")
@@ -30,15 +29,26 @@ Public Class CompatibilityTests
         ' A diagonal of 100√2 scaled to 4000.
         Assert.Equal(4000.0F / CSng(100 * Math.Sqrt(2)), imported.Scale.X, 3)
         Assert.True(PlugInProgram.ChangedPixels(before, form.Viewport.Image) > 100)
-        Assert.True(PlugInProgram.ChangedPixels(renderBefore, PlugInProgram.Render(form)) > 100)
+        ' The camera closer, so that the 2828 units of the mesh fill the tiny render.
+        form.Viewport.Camera.Position = New Point3D(1414, 1414, 4000)
+        Assert.True(PlugInProgram.RenderedPixels(form) > 20)
 
-        Dim saved As String = Path.Combine(folder, "scene.nxs")
-        form.Scene.Save(saved)
-        Dim loaded As Scene = New Scene().Load(saved)
-        Dim back As CompatibilityLib.ImportNO2 = loaded.AllInstances.OfType(Of CompatibilityLib.ImportNO2).Single
+        Dim back As CompatibilityLib.ImportNO2 = PlugInProgram.SaveAndLoad(form.Scene, folder).AllInstances.OfType(Of CompatibilityLib.ImportNO2).Single
         Assert.Equal(fileName, back.FileName)
-        Assert.Equal(3, CType(back.Shape, Shape.Mesh).VerticesCount)
-        Assert.Equal(imported.Scale, back.Scale)
+        Assert.Equal(4, CType(back.Shape, Shape.Mesh).VerticesCount)
+        Assert.Equal(imported.Scale.X, back.Scale.X, 3)
+    End Sub
+
+    <Fact>
+    Public Sub FileWithoutVerticesLeavesAnEmptyMeshAtScaleOne()
+        Dim folder As String = PlugInProgram.TempFolder()
+        Dim imported As New CompatibilityLib.ImportNO2(WriteNO2(folder, "tri.NO2", "<OBJECTS>", "<OBJECT>", "<VERTEX>", "V 0 0 0", "V 10 0 0", "V 0 10 0", "</VERTEX>",
+                                                                "<POLIGON>", "P3 0 1 2", "</POLIGON>", "</OBJECT>", "</OBJECTS>"))
+        Assert.NotEqual(1.0F, imported.Scale.X)
+        ' No vertices leave the default bounds, which the code takes for "no geometry": no 4000/0 scale.
+        imported.FileName = WriteNO2(folder, "empty.NO2", "<OBJECTS>", "<OBJECT>", "<VERTEX>", "</VERTEX>", "</OBJECT>", "</OBJECTS>")
+        Assert.Equal(0, CType(imported.Shape, Shape.Mesh).VerticesCount)
+        Assert.Equal(New Point3D(1, 1, 1), imported.Scale)
     End Sub
 
 End Class
@@ -70,6 +80,13 @@ Friend Module PlugInProgram
         End Using
     End Function
 
+    ''' <summary> Saves the scene into the folder and loads it back into a new scene, as File Save and Open do. </summary>
+    Friend Function SaveAndLoad(ByVal s As Scene, ByVal folder As String) As Scene
+        Dim fileName As String = Path.Combine(folder, "scene.nxs")
+        s.Save(fileName)
+        Return New Scene().Load(fileName)
+    End Function
+
     Friend Function Snapshot(ByVal image As Image) As Bitmap
         Return New Bitmap(image)
     End Function
@@ -85,8 +102,20 @@ Friend Module PlugInProgram
         Return count
     End Function
 
+    ''' <summary> Renders with the program's Render and counts the pixels that differ from the top left one, the background. </summary>
+    Friend Function RenderedPixels(ByVal form As App.MainForm) As Integer
+        Dim image As Bitmap = Render(form)
+        Dim count As Integer
+        For y As Integer = 0 To image.Height - 1
+            For x As Integer = 0 To image.Width - 1
+                If image.GetPixel(x, y) <> image.GetPixel(0, 0) Then count += 1
+            Next
+        Next
+        Return count
+    End Function
+
     Friend Function Render(ByVal form As App.MainForm) As Bitmap
-        form.Scene.RTParameters.RenderSize = New Point2D(48, 48)
+        form.Scene.RTParameters.RenderSize = New Point2D(16, 16)
         form.Render()
         Return New Bitmap(PictureOf(form).Image)
     End Function

@@ -1,34 +1,19 @@
 Imports System.Reflection
 Imports BELSAZO.Instance
 Imports Xunit
-Imports Xunit.Abstractions
 
-''' <summary> The editing tools (001) as the program joins them: a handle dragged in the viewport edits the selection. </summary>
+''' <summary>
+''' The editing tools (001) as the program joins them: MainForm.UseTool puts a tool on the selection, a handle
+''' dragged with the mouse in the viewport edits it, the viewport redraws on onAction, and one Undo takes the drag back.
+''' </summary>
 Public Class EditingTests
-    Private ReadOnly m_Out As ITestOutputHelper
-    Public Sub New(o As ITestOutputHelper)
-        m_Out = o
-    End Sub
 
     Private Shared Sub Mouse(ByVal c As Control, ByVal kind As String, ByVal x As Integer, ByVal y As Integer, ByVal b As MouseButtons)
         GetType(Control).GetMethod("OnMouse" & kind, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {New MouseEventArgs(b, 1, x, y, 0)})
     End Sub
 
-    Private Sub Map(vp As Viewport)
-        Dim counts As New Dictionary(Of String, Integer)
-        For y As Integer = 2 To vp.ScreenSize.Y - 2 Step 4
-            For x As Integer = 2 To vp.ScreenSize.X - 2 Step 4
-                Dim hits = vp.Camera.HitTest(x, y, vp.ScreenSize)
-                If hits.Count > 0 Then
-                    Dim n As String = hits(0).Instance.GetType.Name
-                    If counts.ContainsKey(n) Then counts(n) += 1 Else counts(n) = 1
-                End If
-            Next
-        Next
-        m_Out.WriteLine(vp.ScreenSize.X & "x" & vp.ScreenSize.Y & ": " & String.Join(", ", counts.Select(Function(k) k.Key & "=" & k.Value)))
-    End Sub
-
-    Private Function NewBoxProgram(ByRef box As BaseInstance) As App.MainForm
+    ''' <summary> The program with a box selected, in a small window. </summary>
+    Private Shared Function StartWithBox(ByRef box As BaseInstance) As App.MainForm
         Dim form As App.MainForm = StartProgram()
         form.Size = New Size(600, 450)
         box = New BELSAZO.Instance.[Object].Box(New Point3D(200, 200, 200))
@@ -37,21 +22,109 @@ Public Class EditingTests
         Return form
     End Function
 
-    <Fact>
-    Public Sub ProbeAll()
-        Dim box As BaseInstance = Nothing
-        For Each t As Func(Of Editing.Action) In {Function() New Editing.MoveXY(True), Function() New Editing.RotationXY(True), Function() New Editing.ScaleXYZ(True), Function() New Editing.Quaternion(True)}
-            Dim form As App.MainForm = NewBoxProgram(box)
-            form.UseTool(t())
-            Map(form.Viewport)
+    ''' <summary>
+    ''' Hovers and presses on the handle (where the selection is not hit, which would take the press), drags it by
+    ''' (dx, dy) in two moves and releases. Each move redraws the viewport. Returns the handle.
+    ''' </summary>
+    Private Shared Function Drag(ByVal form As App.MainForm, ByVal handle As String, ByVal dx As Integer, ByVal dy As Integer) As BaseInstance
+        Dim vp As Viewport = form.Viewport
+        For y As Integer = 2 To vp.ScreenSize.Y - 2 Step 3
+            For x As Integer = 2 To vp.ScreenSize.X - 2 Step 3
+                Dim hits As List(Of InstanceHitted) = vp.Camera.HitTest(x, y, vp.ScreenSize)
+                If hits.Count > 0 AndAlso hits(0).Instance.GetType.Name = handle AndAlso Not hits.Any(Function(h) h.Instance Is form.Scene.SelectedItem) Then
+                    Dim renders As Integer
+                    Dim onRender As Viewport.onRenderEventHandler = Sub() renders += 1
+                    Mouse(vp.EventControl, "Move", x, y, MouseButtons.None)
+                    Mouse(vp.EventControl, "Down", x, y, MouseButtons.Left)
+                    AddHandler vp.onRender, onRender
+                    Mouse(vp.EventControl, "Move", x + dx \ 2, y + dy \ 2, MouseButtons.Left)
+                    Mouse(vp.EventControl, "Move", x + dx, y + dy, MouseButtons.Left)
+                    RemoveHandler vp.onRender, onRender
+                    Mouse(vp.EventControl, "Up", x + dx, y + dy, MouseButtons.Left)
+                    Assert.True(renders >= 2, "the viewport redraws on each move of the drag")
+                    Return hits(0).Instance
+                End If
+            Next
         Next
-        Dim f2 As App.MainForm = NewBoxProgram(box)
-        f2.Viewport.Camera.Position = New Point3D(0, 0, 10000)
+        Throw New Xunit.Sdk.XunitException(handle & " is not in the viewport")
+    End Function
+
+    <Fact>
+    Public Sub MoveDragsAlongTheHandleAxisAndUndoTakesTheDragBack()
+        Dim box As BaseInstance = Nothing
+        Dim form As App.MainForm = StartWithBox(box)
+        form.UseTool(New Editing.MoveXY(True))
+        Drag(form, "MoveX", 20, 6)
+        ' MoveX: the screen drag, negated, through the camera onto the X axis only.
+        Dim delta As Point3D = form.Viewport.Camera.ScreenPointToObjectSpace(box, New Point2D(-20, -6), New Flag3D(True, False, False))
+        Assert.True(delta.X > 10)
+        Assert.Equal(delta.X, box.Position.X, 3)
+        Assert.Equal(0.0F, box.Position.Y)
+        Assert.Equal(0.0F, box.Position.Z)
+        Undo.UndoModule.g_UndoManager.Undo()
+        Assert.Equal(New Point3D(0, 0, 0), box.Position)
+    End Sub
+
+    <Fact>
+    Public Sub RotateTurnsADegreePerPixelAndUndoTakesTheDragBack()
+        Dim box As BaseInstance = Nothing
+        Dim form As App.MainForm = StartWithBox(box)
+        form.UseTool(New Editing.RotationXY(True))
+        Drag(form, "RotationZ", 20, 0)
+        ' RotationZ: 20 pixels right is -20 degrees about Z (340, which the rotation keeps in [-180, 180)).
+        Assert.Equal(New Point3D(0, 0, -20), box.Rotation)
+        Undo.UndoModule.g_UndoManager.Undo()
+        Assert.Equal(New Point3D(0, 0, 0), box.Rotation)
+    End Sub
+
+    <Fact>
+    Public Sub ScaleGrowsByAHundredthPerPixelAndUndoTakesTheDragBack()
+        Dim box As BaseInstance = Nothing
+        Dim form As App.MainForm = StartWithBox(box)
+        form.UseTool(New Editing.ScaleXYZ(True))
+        Drag(form, "ScaleX", -50, 0)
+        ' ScaleX: 50 pixels left is a factor 1 + 50/100 on X alone.
+        Assert.Equal(New Point3D(1.5F, 1, 1), box.Scale)
+        Undo.UndoModule.g_UndoManager.Undo()
+        Assert.Equal(New Point3D(1, 1, 1), box.Scale)
+    End Sub
+
+    <Fact>
+    Public Sub QuaternionTurnsAboutTheAxisAcrossTheDragAndUndoTakesTheDragBack()
+        Dim box As BaseInstance = Nothing
+        Dim form As App.MainForm = StartWithBox(box)
+        Dim start As BELSAZO.Quaternion = box.QuaternionTransform
+        form.UseTool(New Editing.Quaternion(True))
+        Drag(form, "QuaternionSelector", 30, 0)
+        ' 30 pixels right: 30 degrees about -Y, that is (cos 15°, 0, -sin 15°, 0).
+        Dim q As BELSAZO.Quaternion = box.QuaternionTransform
+        Assert.Equal(CSng(Math.Cos(Math.PI / 12)), q.W, 4)
+        Assert.Equal(0.0F, q.X, 4)
+        Assert.Equal(CSng(-Math.Sin(Math.PI / 12)), q.Y, 4)
+        Assert.Equal(0.0F, q.Z, 4)
+        Undo.UndoModule.g_UndoManager.Undo()
+        Assert.Equal(start.ToString, box.QuaternionTransform.ToString)
+    End Sub
+
+    <Fact>
+    Public Sub ZoomSetsTheCameraFieldOfViewAndUndoTakesTheDragBack()
+        Dim form As App.MainForm = StartProgram()
+        form.Size = New Size(600, 450)
+        ' A second camera seen from the side, so that its view axis lies across the screen; at a narrow field
+        ' the selector stands out of the camera's own outline, which would take the press.
         Dim cam As New Camera
         cam.Rotation = New Point3D(0, 90, 0)
-        f2.Scene.Cameras.Add(cam, "")
+        cam.FOV = 30
+        form.Scene.Cameras.Add((cam), "")
         cam.Selected = True
-        f2.UseTool(New Editing.Zoom())
-        Map(f2.Viewport)
+        Dim fov As Single = cam.FOV
+        form.UseTool(New Editing.Zoom())
+        Dim selector As BaseInstance = Drag(form, "ZoomSelector", -6, 0)
+        ' The selector moves along the camera's Z by the drag through the viewport's camera; 20 units are a degree.
+        Dim dz As Single = form.Viewport.Camera.ScreenPointToObjectSpace(selector, New Point2D(6, 0), Flag3D.True).Z
+        Assert.True(Math.Abs(dz) > 20)
+        Assert.Equal(fov + dz / 20, cam.FOV, 2)
+        Undo.UndoModule.g_UndoManager.Undo()
+        Assert.Equal(fov, cam.FOV)
     End Sub
 End Class

@@ -1,3 +1,4 @@
+Imports System.IO
 Imports Xunit
 
 ' The scene, the undo and animation managers and the registry are process-wide, as in the program.
@@ -6,12 +7,23 @@ Imports Xunit
 ''' <summary> The program as the tests start it: its main window, which builds the scene and joins the parts. </summary>
 Friend Module TestProgram
     Private m_Started As Boolean
+    Private m_Program As App.MainForm
+
+    <Runtime.InteropServices.DllImport("__Internal", EntryPoint:="mono_runtime_set_main_args")>
+    Private Function SetMainArgs(ByVal argc As Integer, ByVal argv() As String) As Integer
+    End Function
 
     Friend Function StartProgram() As App.MainForm
         If Not m_Started Then
+            ' Under the test host Application.StartupPath is the host's folder, where PlugIns (the parts, their
+            ' schemas) are not: Mono takes it from the process's first argument, set to the program beside the tests.
+            SetMainArgs(1, New String() {Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "BELSAZO.App.exe")})
             AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf App.MainForm.ResolvePlugIn
             m_Started = True
         End If
-        Return New App.MainForm
+        ' One program at a time, as when it runs: the window of the test before is closed.
+        If m_Program IsNot Nothing Then m_Program.Dispose()
+        m_Program = New App.MainForm
+        Return m_Program
     End Function
 End Module

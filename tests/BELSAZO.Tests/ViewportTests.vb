@@ -1,50 +1,115 @@
-
+Imports System.Reflection
 Imports BELSAZO.Instance
 Imports Xunit
-Imports Xunit.Abstractions
 
+''' <summary>
+''' The viewport as the program joins it: MainForm draws the scene into Viewport.Image (Phong, or wireframe from
+''' the Render menu), and a press on the picture box, the viewport's EventControl, picks the instance under it.
+''' </summary>
 Public Class ViewportTests
-    Private ReadOnly m_Out As ITestOutputHelper
-    Public Sub New(o As ITestOutputHelper)
-        m_Out = o
+
+    Private Shared Function MenuItem(ByVal form As App.MainForm, ByVal menu As String, ByVal item As String) As ToolStripMenuItem
+        Dim top As ToolStripMenuItem = form.MainMenuStrip.Items.OfType(Of ToolStripMenuItem).First(Function(m) m.Text = menu)
+        Return top.DropDownItems.OfType(Of ToolStripMenuItem).First(Function(m) m.Text = item)
+    End Function
+
+    Private Shared Function Draw(ByVal form As App.MainForm, ByVal mode As String) As Integer(,)
+        Select Case mode
+            Case "Gouraud"
+                form.Viewport.RenderScanLine(form.Scene, Viewport.RenderScanLineType.Gouraud, False, False, False, False, False, False, True)
+            Case Else
+                form.Redraw()
+        End Select
+        Dim image As Bitmap = CType(form.Viewport.Image, Bitmap)
+        Dim pixels(image.Width - 1, image.Height - 1) As Integer
+        For y As Integer = 0 To image.Height - 1
+            For x As Integer = 0 To image.Width - 1
+                pixels(x, y) = image.GetPixel(x, y).ToArgb
+            Next
+        Next
+        Return pixels
+    End Function
+
+    <Theory>
+    <InlineData("Wireframe")>
+    <InlineData("Gouraud")>
+    <InlineData("Phong")>
+    Public Sub AnInstanceIsDrawnWhereItStandsAndNowhereElse(ByVal mode As String)
+        Dim form As App.MainForm = StartProgram()
+        form.Size = New Size(500, 400)
+        If mode = "Wireframe" Then MenuItem(form, "Render", "Wireframe").PerformClick()
+        Dim before(,) As Integer = Draw(form, mode)
+        ' A box of side 4000 at the origin: from the camera 10000 away its front face, 8000 away, covers a square
+        ' of half side f / 4 around the centre, where f is half the shorter side of the view (90 degrees lens).
+        Dim box As BaseInstance = New [Object].Box()
+        form.Scene.Objects.Add(box, "")
+        Dim after(,) As Integer = Draw(form, mode)
+
+        Dim vp As Viewport = form.Viewport
+        Dim cx As Integer = vp.Width \ 2, cy As Integer = vp.Height \ 2
+        Dim half As Integer = Math.Min(vp.Width, vp.Height) \ 8
+        Dim changed = Function(x As Integer, y As Integer) before(x, y) <> after(x, y)
+        For y As Integer = 0 To vp.Height - 1
+            For x As Integer = 0 To vp.Width - 1
+                If Math.Abs(x - cx) > half + 2 OrElse Math.Abs(y - cy) > half + 2 Then
+                    Assert.False(changed(x, y), $"pixel ({x}, {y}) outside the box changed")
+                End If
+            Next
+        Next
+        If mode = "Wireframe" Then
+            ' The outline: each side of the square has drawn pixels where it should be.
+            For Each side As Point In {New Point(half, 0), New Point(-half, 0), New Point(0, half), New Point(0, -half)}
+                Dim found As Boolean = False
+                For d As Integer = -2 To 2
+                    If side.Y = 0 Then found = found OrElse changed(cx + side.X + d, cy + half \ 2)
+                    If side.X = 0 Then found = found OrElse changed(cx + half \ 2, cy + side.Y + d)
+                Next
+                Assert.True(found, $"no edge drawn near {side}")
+            Next
+        Else
+            For Each inside As Point In {New Point(0, 0), New Point(half - 3, half - 3), New Point(3 - half, 3 - half)}
+                Assert.True(changed(cx + inside.X, cy + inside.Y), $"the box face is not drawn at {inside}")
+            Next
+        End If
     End Sub
 
     <Fact>
-    Public Sub ProbeAllPrimitives()
+    Public Sub APressOnTheViewportSelectsTheInstanceUnderThePointer()
         Dim form As App.MainForm = StartProgram()
-        m_Out.WriteLine("viewport " & form.Viewport.Width & "x" & form.Viewport.Height)
-        Dim prims As BaseObject() = {New [Object].Box(New Point3D(200, 200, 200)), New [Object].Cube(New Point3D(200, 200, 200)),
-            New [Object].Sphere(16, 150), New [Object].SpherePerfect(150), New [Object].GeoSphere(2), New [Object].Cone(),
-            New [Object].Cylinder(), New [Object].Disc(150.0F), New [Object].Plane(New PointF2D(300, 300)), New [Object].Torus()}
-        For Each p As BaseObject In prims
-            Try
-                form.Scene.AllInstances.Add((p), "")
-                For Each mode As Integer In {0, 1, 2}
-                    Try
-                        Dim vp As Viewport = form.Viewport
-                        If mode = 0 Then
-                            vp.RenderWireframe(form.Scene, System.Drawing.Color.White, False)
-                        Else
-                            vp.RenderScanLine(form.Scene, CType(mode, Viewport.RenderScanLineType), False, False, False, False, False, False, True)
-                        End If
-                        Dim bmp As System.Drawing.Bitmap = CType(vp.Image, System.Drawing.Bitmap)
-                        Dim bg As System.Drawing.Color = bmp.GetPixel(0, 0)
-                        Dim n As Integer = 0
-                        For y As Integer = 0 To bmp.Height - 1
-                            For x As Integer = 0 To bmp.Width - 1
-                                If bmp.GetPixel(x, y) <> bg Then n += 1
-                            Next
-                        Next
-                        m_Out.WriteLine(p.GetType.Name & " mode " & mode & ": " & n & " pixels differ, bg " & bg.ToString)
-                        bmp.Save("/tmp/probe/" & p.GetType.Name & mode & ".png")
-                    Catch ex As System.Exception
-                        m_Out.WriteLine(p.GetType.Name & " mode " & mode & " FAIL " & ex.ToString)
-                    End Try
-                Next
-                form.Scene.Remove(p)
-            Catch ex As System.Exception
-                m_Out.WriteLine(p.GetType.Name & " FAIL add " & ex.ToString)
-            End Try
-        Next
+        form.Size = New Size(800, 600)
+        ' A ball of radius 1000 left of the centre and a box right of it, both 10000 from the camera.
+        Dim ball As BaseInstance = New [Object].Sphere(16, 1000)
+        ball.Position = New Point3D(-2500, 0, 0)
+        Dim box As BaseInstance = New [Object].Box(New Point3D(2000, 2000, 2000))
+        box.Position = New Point3D(2500, 0, 0)
+        form.Scene.Objects.Add(ball, "")
+        form.Scene.Objects.Add(box, "")
+        form.Redraw()
+
+        Dim vp As Viewport = form.Viewport
+        Dim selected As New List(Of BaseInstance)
+        Dim nothingSelected As Integer
+        AddHandler vp.InstanceSelected, Sub(instance As BaseInstance, hits As List(Of InstanceHitted), e As MouseEventArgs) selected.Add(instance)
+        AddHandler vp.NoInstanceSelected, Sub(e As MouseEventArgs) nothingSelected += 1
+        Dim press = Sub(x As Double, y As Double)
+                        Dim args As New MouseEventArgs(MouseButtons.Left, 1, CInt(x), CInt(y), 0)
+                        GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(vp.EventControl, {args})
+                        GetType(Control).GetMethod("OnMouseUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(vp.EventControl, {args})
+                    End Sub
+        ' One unit of world X at the objects' depth is f / 10000 pixels; the ball's outline has radius f / 10.
+        Dim f As Double = Math.Min(vp.Width, vp.Height) / 2
+        Dim cx As Double = vp.Width / 2, cy As Double = vp.Height / 2
+
+        press(cx - f / 4, cy)
+        Assert.Same(ball, form.Scene.SelectedItem)
+        press(cx + f / 4, cy)
+        Assert.Same(box, form.Scene.SelectedItem)
+        Assert.Equal({ball, box}, selected)
+        ' Inside the ball's bounding square but outside its outline: nothing is hit, the selection is dropped.
+        press(cx - f / 4 + f * 0.085, cy - f * 0.085)
+        Assert.Null(form.Scene.SelectedItem)
+        Assert.Equal(1, nothingSelected)
+        Assert.Equal(2, selected.Count)
     End Sub
+
 End Class

@@ -205,9 +205,10 @@ Namespace Node
 
         Private m_Image As ImageBase
         ''' <summary>
-        ''' Final scale on every channel, applied just before clamping at zero.
+        ''' Final scale on every channel, applied just before clamping at zero. The images already
+        ''' give colours in 0..1 (radiance for HDR), so no byte scale is left to undo.
         ''' </summary>
-        Private cstColorCoeff As Single = 3.921569E-03
+        Private cstColorCoeff As Single = 1.0F
         ''' <summary>
         ''' True only while ReadAttributes loads a non-zero saved prefilter, so the FileName setter
         ''' keeps those coefficients instead of refitting them from the image.

@@ -762,9 +762,9 @@ Puke:
                         ' of 128 or less as a literal count.
                         If BytesWritten > 128 Then BytesWritten = 128
                         myFile.Write(CByte(BytesWritten))
-                        For K = 1 To BytesWritten
-                            myFile.Write(m_arHDR(I + (K - 1), Y, Comp))
-                        Next K
+                        For L As Integer = 1 To BytesWritten
+                            myFile.Write(m_arHDR(I + (L - 1), Y, Comp))
+                        Next L
                         I += BytesWritten
                     End While
                 End If

@@ -619,9 +619,9 @@ Namespace Drawing
                     m_AlphaChannel.SetValue(kx, ky, New Color.ColorF(m_arAlphaChannel(kx, ky) * ToneWeight))
                     m_DiffuseChannel.SetValue(kx, ky, m_arDiffuseChannel(kx, ky) * ToneWeight)
                     m_EmissionChannel.SetValue(kx, ky, m_arEmissionChannel(kx, ky) * ToneWeight)
-                    If bRefreshOpacity Then
+                    If bRefreshOpacity AndAlso m_arAntiAliasingChannel(kx, ky) > 0 Then
                         ' Filter-weighted average of the accumulated opacity. A pixel that
-                        ' received no filter weight divides by zero here. Pass bRefreshOpacity
+                        ' received no filter weight keeps its opacity. Pass bRefreshOpacity
                         ' False to keep the opacity layer as it is, for instance one supplied
                         ' through SetDirectLightChannels.
                         m_OpacityChannel.SetValue(kx, ky, m_arOpacityChannel(kx, ky) / m_arAntiAliasingChannel(kx, ky))

@@ -206,7 +206,9 @@ Namespace Element
         Public Overrides Function GetHashCode() As Integer
             ' The first result is kept, so the hash stays the same for the object's lifetime.
             If m_HashCode = 0 Then
-                m_HashCode = MyBase.GetHashCode()
+                ' Kept positive as on .NET, where object hash codes are: undo takes a hash above zero
+                ' for a known identity, and Mono's can be negative.
+                m_HashCode = MyBase.GetHashCode() And Integer.MaxValue
             End If
             Return m_HashCode
         End Function

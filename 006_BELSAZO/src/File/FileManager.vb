@@ -86,13 +86,14 @@ Public NotInheritable Class FileManager
             Next
 
             For i = 0 To CInt(ar_strFatherNew.Length - 1)
-                If ar_strFatherNew(i) <> "" Then
-                    strFile &= ar_strFatherNew(i) & "\"
+                ' An empty first segment is the root of a path such as "/home/models".
+                If ar_strFatherNew(i) <> "" Or i = 0 Then
+                    strFile &= ar_strFatherNew(i) & IO.Path.DirectorySeparatorChar
                 End If
             Next
             For i = index To CInt(ar_strSrcRelative.Length - 1 - 1)
                 If ar_strSrcRelative(i) <> "" Then
-                    strFile &= ar_strSrcRelative(i) & "\"
+                    strFile &= ar_strSrcRelative(i) & IO.Path.DirectorySeparatorChar
                 End If
             Next
             strFile &= ar_strSrcRelative(ar_strSrcRelative.Length - 1)

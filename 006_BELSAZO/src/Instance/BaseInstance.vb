@@ -2759,7 +2759,7 @@ Namespace Instance
 
                             Else
                                 objAssemblyInformation = "Error loading Assembly " & vAssemblyName
-                                objAssembly = System.Reflection.Assembly.LoadFile(System.Windows.Forms.Application.StartupPath & "\PlugIns\" & vAssemblyName)
+                                objAssembly = System.Reflection.Assembly.LoadFile(System.IO.Path.Combine(System.Windows.Forms.Application.StartupPath, "PlugIns", vAssemblyName))
 
                             End If
 

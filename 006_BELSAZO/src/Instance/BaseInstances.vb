@@ -353,10 +353,11 @@ Namespace Instance
                             If TypeOf Me.Parent Is Scene = True Then
                                 Dim UndoGuoup As Integer
                                 UndoGuoup = UndoModule.g_UndoManager.LockPush()
-                                Me.Parent.Children.Remove(CType(Me.m_colElement.Item(iIndex), BaseElement))
+                                Me.Parent.Children.Remove(CType(objInstance, BaseElement))
                                 UndoModule.g_UndoManager.UnLockPush(UndoGuoup)
                             End If
-                            MyBase.Remove(iIndex)
+                            MyBase.Remove(CType(objInstance, BaseElement))
+                            Exit For
                         End If
 
                         iIndex += 1

@@ -201,8 +201,8 @@ Namespace Instance
       ' A missing value or colour keeps the defaults from Initialize. Value goes through the
       ' overridable property so a derived light sees the loaded value, while the colour is stored
       ' straight into the field.
-      If (Attributes.Contains("value")) Then Value = Single.Parse(Attributes.Read("value", True), File.FileManager.EngCultureInfo)
-      If (Attributes.Contains("color")) Then m_ColorLight = m_ColorLight.Parse(Attributes.Read("color", True))
+      If Not (Attributes.Contains("value")) Then Value = Single.Parse(Attributes.Read("value", True), File.FileManager.EngCultureInfo)
+      If Not (Attributes.Contains("color")) Then m_ColorLight = m_ColorLight.Parse(Attributes.Read("color", True))
 
       ' Lookups are by attribute name, and the base attributes are read after the light's own, the
       ' opposite of the write order.

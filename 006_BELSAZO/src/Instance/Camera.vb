@@ -433,7 +433,7 @@ Public Class Camera
   Overrides Sub ReadAttributes(ByRef Attributes As XML.Attributes)
     ' A missing attribute keeps the current mode. An unknown name makes Enum.Parse throw
     ' ArgumentException, and a numeric string is accepted as the matching value.
-    If Attributes.Contains("cameratype") Then m_CameraType = [Enum].Parse(GetType(CameraType), Attributes.Read("cameratype", True))
+    If Not Attributes.Contains("cameratype") Then m_CameraType = [Enum].Parse(GetType(CameraType), Attributes.Read("cameratype", True))
     MyBase.ReadAttributes(Attributes)
   End Sub
 

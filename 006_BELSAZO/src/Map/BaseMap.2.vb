@@ -123,8 +123,8 @@ Public MustInherit Class BaseMap(Of T)
     End Function
 
     ''' <summary>
-    ''' Same flipping as Get_Value, but without intensity and without the cache check. It still
-    ''' overwrites LastValue.
+    ''' Same flipping as Get_Value, but without intensity and without the cache check. LastValue,
+    ''' which Get_Value returns from its cache, is left as it is.
     ''' </summary>
     Public Function Get_ValueNoIntensity(ByVal r_RenderSession As RenderSession) As T
 
@@ -135,8 +135,6 @@ Public MustInherit Class BaseMap(Of T)
         End If
 
         Dim v_val As T = Me.m_InConnectionT.GetValue(r_RenderSession)
-
-        m_LastValue = v_val
 
         If m_Flip <> Flag3D.False Then
             r_RenderSession.P = r_RenderSession.P * m_Flip

@@ -300,6 +300,7 @@ Namespace Map
 
         Public Sub New()
             MyBase.New(New Node.Connection.Point3D(Nothing))
+            Initialize()
         End Sub
 
         ''' <summary>
@@ -404,6 +405,7 @@ Namespace Map
 
         Public Sub New()
             MyBase.New(New Node.Connection.Single(CType(Nothing, Node.BaseNode)))
+            Initialize()
         End Sub
 
         ''' <summary>
@@ -509,6 +511,7 @@ Namespace Map
 
         Public Sub New()
             MyBase.New(New Node.Connection.Color(Nothing))
+            Initialize()
         End Sub
 
         ''' <summary>

@@ -372,7 +372,7 @@ Public Class BaseNode
                     If v_AssemblyName <> "" Then
                         ' The trailing separator is forced so that the prefix test below cannot
                         ' accept a sibling folder whose name merely starts with "plugins".
-                        Dim v_PluginsDir As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(System.Windows.Forms.Application.StartupPath, "plugins")).TrimEnd(System.IO.Path.DirectorySeparatorChar) & System.IO.Path.DirectorySeparatorChar
+                        Dim v_PluginsDir As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(System.Windows.Forms.Application.StartupPath, "PlugIns")).TrimEnd(System.IO.Path.DirectorySeparatorChar) & System.IO.Path.DirectorySeparatorChar
                         Dim v_AssemblyPath As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(v_PluginsDir, v_AssemblyName))
                         ' GetFullPath resolves ".." and rooted names, so any assembly that
                         ' resolves outside the plugins folder is rejected before it is loaded.

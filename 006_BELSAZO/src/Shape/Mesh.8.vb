@@ -84,9 +84,9 @@ Namespace Shape
             If Not Me.m_bFinishComputed Then
                 m_bFinishComputed = True
 
-                ' With zero or negative counts the native bounds go back to the default box. The
-                ' arrays are still trimmed below.
-                If m_VerticesCount <= 0 Or m_PoligonCount <= 0 Then
+                ' With no vertices or no polygons (the counts are last indices, -1 when empty) the
+                ' native bounds go back to the default box. The arrays are still trimmed below.
+                If m_VerticesCount < 0 Or m_PoligonCount < 0 Then
                     m_BoundNative = BoundingBox.Default
                 End If
 
