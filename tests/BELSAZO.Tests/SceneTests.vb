@@ -20,6 +20,8 @@ Public Class SceneTests
         Dim t As New Timer With {.Interval = 50}
         AddHandler t.Tick, Sub()
                                For Each f As Form In Application.OpenForms.Cast(Of Form).ToList
+                                   ' A prompt already answered may still be open at the next tick.
+                                   If Not f.Modal OrElse f.DialogResult <> DialogResult.None Then Continue For
                                    Dim box As TextBox = f.Controls.OfType(Of TextBox).FirstOrDefault
                                    If box IsNot Nothing Then box.Text = pending.Dequeue
                                    f.DialogResult = If(box IsNot Nothing, DialogResult.OK, DialogResult.Yes)
@@ -47,20 +49,19 @@ Public Class SceneTests
         Dim lightPosition As Point3D = light.Position
         Dim camera As BaseCamera = CType(form.Scene.Cameras(1), BaseCamera)
         camera.LensRadius = 1.5F
-        Using AnswerDialogs("2", "2", "99", "2", "2", "1", "2")
+        Using AnswerDialogs("2", "1", "1", "1", "99", "2", "2")
             ClickAction(form, "Scale world")
             Assert.Equal(New Point3D(6, 12, 0), boxes(2).Position)
             Assert.Equal(New Point3D(2, 2, 2), boxes(2).Scale)
             Assert.Equal(lightPosition * 2, light.Position)
             Assert.Equal(3.0F, camera.LensRadius)
-            ClickAction(form, "Disable massive")
-            Assert.Equal({True, False, False}, boxes.Select(Function(b) b.Visible).ToArray)
-            ClickAction(form, "Enable massive")
-            Assert.Equal({True, True, False}, boxes.Select(Function(b) b.Visible).ToArray)
             ClickAction(form, "Remove massive")
+            Assert.Equal({boxes(1), boxes(2)}, form.Scene.Objects.Cast(Of BaseInstance).ToArray)
+            ClickAction(form, "Disable massive")
+            Assert.Equal({False, False}, {boxes(1).Visible, boxes(2).Visible})
+            ClickAction(form, "Enable massive")
+            Assert.Equal({False, True}, {boxes(1).Visible, boxes(2).Visible})
         End Using
-        Assert.Equal(1, form.Scene.Objects.Count)
-        Assert.Same(boxes(2), form.Scene.Objects(1))
         Assert.Same(camera, form.Scene.Cameras(1))
         Assert.Throws(Of System.Exception)(Sub() form.Scene.ScaleWorld(0))
     End Sub
