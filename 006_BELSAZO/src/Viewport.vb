@@ -602,21 +602,14 @@ Public NotInheritable Class Viewport
 
     Friend Sub Init_Buffer()
 
-        ' The array is pinned so the address given to FillMemory stays fixed until Free. Every
-        ' colour byte is set to 255 whatever BackGround holds.
-        Dim Handle1 As GCHandle = GCHandle.Alloc(Buffer, GCHandleType.Pinned)
-
+        ' Every colour byte is set to 255 whatever BackGround holds.
         For i As Integer = 0 To Buffer.Length - 1 : Buffer(i) = 255 : Next
-        Handle1.Free()
-
-        Dim Handle2 As GCHandle = GCHandle.Alloc(ZBuffer, GCHandleType.Pinned)
 
         ' Each Single takes 4 bytes, so every byte of every depth entry gets 254. Get_ZBuffer
         ' treats entries not above MinZBuffer as empty pixels, so this fill byte and that
         ' constant must be changed together.
         Dim sFill As Single = BitConverter.ToSingle(New Byte() {254, 254, 254, 254}, 0)
         For i As Integer = 0 To ZBuffer.Length - 1 : ZBuffer(i) = sFill : Next
-        Handle2.Free()
 
         ' The transparent depth buffer starts as a copy of the cleared opaque one, so both
         ' begin with every pixel empty.

@@ -178,11 +178,7 @@ Public Class Bitmap : Inherits ImageBase
         ' must already exist.
         Dim v As Byte = CByte(v_BackColor.Average())
 
-        ' Pinned so the array cannot move while it is filled through a raw address; the handle is
-        ' freed right after.
-        Dim Handle As GCHandle = System.Runtime.InteropServices.GCHandle.Alloc(Buffer, System.Runtime.InteropServices.GCHandleType.Pinned)
         For i As Integer = 0 To Buffer.Length - 1 : Buffer(i) = v : Next
-        Handle.Free()
     End Sub
 
 
