@@ -42,13 +42,13 @@ Public Class AffinityMask
             l_retStr = tmp
         Next
         m_retValue = New IntPtr(Convert.ToInt32(l_retStr, 2))
-        Me.Hide()
+        Me.DialogResult = DialogResult.OK
     End Sub
 
     ''' <summary>
     ''' Cancel leaves m_retValue as it was passed in.
     ''' </summary>
     Private Sub cmdKO_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdKO.Click
-        Me.Hide()
+        Me.DialogResult = DialogResult.Cancel
     End Sub
 End Class

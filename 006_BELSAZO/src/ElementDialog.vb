@@ -3,8 +3,8 @@ Imports Microsoft.Win32
 Imports System.IO
 ''' <summary>
 ''' Lets the user pick an element from a kernel or plug-in type, from the scene, or from a validated
-''' file. The caller reads the result from ReturnElement and ReturnFile after the form hides.
-''' DialogResult is never set here.
+''' file. The caller reads the result from ReturnElement and ReturnFile after the form closes.
+''' OK and Cancel end the form by DialogResult, which under Mono also gives its owner back.
 ''' </summary>
 Public Class ElementDialog
     Public ReturnElement As Element.BaseElement
@@ -415,7 +415,7 @@ Public Class ElementDialog
                     ReturnFile = sFile
                     myElement.Dispose()
                 Catch ex As System.Exception
-                    ' After an error the dialog still hides, with ReturnElement left Nothing, so
+                    ' After an error the dialog still closes, with ReturnElement left Nothing, so
                     ' callers must check for Nothing.
                     MsgBox(ex.Message)
                 End Try
@@ -456,7 +456,7 @@ Public Class ElementDialog
         Me.Cursor = Cursors.Default
         Windows.Forms.Application.DoEvents()
         Me.Enabled = True
-        Me.Hide()
+        Me.DialogResult = DialogResult.OK
     End Sub
     Private Sub lvwFiles_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles lvwFiles.DoubleClick
         Me.cmdOk_Click(Nothing, Nothing)
@@ -467,7 +467,7 @@ Public Class ElementDialog
     Private Sub cmdKO_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdKO.Click
         Me.m_Exit = True
         Windows.Forms.Application.DoEvents()
-        Me.Hide()
+        Me.DialogResult = DialogResult.Cancel
     End Sub
 
     Protected Overridable Function GetReturnElement(ByVal LoadedElement As Element.BaseElement) As Element.BaseElement

@@ -5,6 +5,7 @@ Imports BELSAZO.File
 ''' Single-precision vector that is copied by value. Point3DDouble is its Double twin. The text
 ''' form is "X Y Z" separated by single spaces.
 ''' </summary>
+<ComponentModel.TypeConverter(GetType(Point3DConverter))>
 Public Structure Point3D
     Implements IFormattable, IParseable(Of Point3D)
 

@@ -1297,7 +1297,9 @@ Public NotInheritable Class Scene
     ''' </summary>
     ''' <param name="objInstance">Istanza generica di una scena</param>
     Public Overloads Sub Remove(ByVal objInstance As Instance.BaseInstance)
-        m_colMainInstance.Remove(objInstance)
+        ' By its key: that removal also takes the instance out of the scene's children, which are
+        ' saved, and keeps it for Undo.
+        m_colMainInstance.Remove((objInstance.Key))
     End Sub
 
     <CanExecAction("Scale world", "", New String() {"Scale;Single;1"})> _

@@ -1358,10 +1358,11 @@ a:
         If Instances.Count > 0 Then
 
             'previousSelection stuff
-            If Not m_Camera.Scene.AllInstances.SelectedItem Is Nothing Then
+            If Not m_Camera.Scene.AllInstances.SelectedItem Is Nothing AndAlso Instances.Item(0).ZOrder <= m_Camera.Scene.AllInstances.SelectedItem.ZOrder Then
 
                 ' A hit on the instance that is already selected wins over the frontmost hit,
-                ' so clicking stacked objects keeps the current selection.
+                ' so clicking stacked objects keeps the current selection. A hit of a higher
+                ' ZOrder, an editor's handle over the selection, keeps the press.
                 For Each i As InstanceHitted In Instances
                     If m_Camera.Scene.AllInstances.SelectedItem.Equals(i.Instance) Then
 

@@ -23,15 +23,15 @@ Public Class EditingTests
     End Function
 
     ''' <summary>
-    ''' Hovers and presses on the handle (where the selection is not hit, which would take the press), drags it by
-    ''' (dx, dy) in two moves and releases. Each move redraws the viewport. Returns the handle.
+    ''' Hovers and presses on the handle (where the selection is not hit, or with overSelection where it is), drags
+    ''' it by (dx, dy) in two moves and releases. Each move redraws the viewport. Returns the handle.
     ''' </summary>
-    Private Shared Function Drag(ByVal form As App.MainForm, ByVal handle As String, ByVal dx As Integer, ByVal dy As Integer) As BaseInstance
+    Private Shared Function Drag(ByVal form As App.MainForm, ByVal handle As String, ByVal dx As Integer, ByVal dy As Integer, Optional ByVal overSelection As Boolean = False) As BaseInstance
         Dim vp As Viewport = form.Viewport
         For y As Integer = 2 To vp.ScreenSize.Y - 2 Step 3
             For x As Integer = 2 To vp.ScreenSize.X - 2 Step 3
                 Dim hits As List(Of InstanceHitted) = vp.Camera.HitTest(x, y, vp.ScreenSize)
-                If hits.Count > 0 AndAlso hits(0).Instance.GetType.Name = handle AndAlso Not hits.Any(Function(h) h.Instance Is form.Scene.SelectedItem) Then
+                If hits.Count > 0 AndAlso hits(0).Instance.GetType.Name = handle AndAlso hits.Any(Function(h) h.Instance Is form.Scene.SelectedItem) = overSelection Then
                     Dim renders As Integer
                     Dim onRender As Viewport.onRenderEventHandler = Sub() renders += 1
                     Mouse(vp.EventControl, "Move", x, y, MouseButtons.None)
@@ -126,5 +126,26 @@ Public Class EditingTests
         Assert.Equal(fov + dz / 20, cam.FOV, 2)
         Undo.UndoModule.g_UndoManager.Undo()
         Assert.Equal(fov, cam.FOV)
+    End Sub
+    <Fact>
+    Public Sub HandlesOverTheSelectionTakeThePress()
+        Dim form As App.MainForm = StartProgram()
+        form.Size = New Size(600, 450)
+        ' A box of the default size, which the handles stand over.
+        Dim box As BaseInstance = New BELSAZO.Instance.[Object].Box()
+        form.Scene.Objects.Add(box, "")
+        box.Selected = True
+        form.UseTool(New Editing.RotationXY(True))
+        Drag(form, "RotationX", 20, 0, True)
+        Assert.Equal(New Point3D(0, -20, 0), box.Rotation)
+        ' Each drag is taken back, so that the next tool's handles stand where they first did.
+        Undo.UndoModule.g_UndoManager.Undo()
+        form.UseTool(New Editing.ScaleXYZ(True))
+        Drag(form, "ScaleX", -50, 0, True)
+        Assert.Equal(New Point3D(1.5F, 1, 1), box.Scale)
+        Undo.UndoModule.g_UndoManager.Undo()
+        form.UseTool(New Editing.MoveXY(True))
+        Drag(form, "MoveX", 20, 6, True)
+        Assert.NotEqual(0.0F, box.Position.X)
     End Sub
 End Class

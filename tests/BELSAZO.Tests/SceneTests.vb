@@ -260,6 +260,105 @@ Public Class SceneTests
             End Using
         End Using
     End Sub
+
+    ''' <summary> Once the shown element dialog lists an item that fits, selects it and presses the button. </summary>
+    Private Shared Function PressWhenListed(ByVal fits As Func(Of ListViewItem, Boolean), ByVal button As String) As Timer
+        Dim t As New Timer With {.Interval = 50}
+        AddHandler t.Tick, Sub()
+                               Dim dlg As ElementDialog = Application.OpenForms.OfType(Of ElementDialog).FirstOrDefault
+                               If dlg Is Nothing Then Return
+                               Dim item As ListViewItem = List(dlg, "lvwLibraries").Items.Cast(Of ListViewItem).FirstOrDefault(fits)
+                               If item Is Nothing Then Return
+                               t.Stop()
+                               item.Selected = True
+                               CType(dlg.Controls.Find(button, True)(0), Button).PerformClick()
+                           End Sub
+        t.Start()
+        Return t
+    End Function
+
+    <Fact>
+    Public Sub TheMainWindowTakesInputAgainAfterTheElementDialogEndsWithCancelOrOk()
+        Dim form As App.MainForm = StartProgram()
+        form.Show()
+        Dim addObject As ToolStripMenuItem = CType(form.MainMenuStrip.Items.Cast(Of ToolStripMenuItem).Single(Function(m) m.Text = "Add").DropDownItems(0), ToolStripMenuItem)
+        For Each button As String In {"cmdKO", "cmdOk"}
+            Using PressWhenListed(Function(i) i.Text = "BELSAZO.Instance.Object.Sphere", button)
+                addObject.PerformClick()
+            End Using
+            Assert.True(form.Enabled, "the main window is enabled again after " & button)
+        Next
+        Assert.IsType(Of Instance.Object.Sphere)(form.Scene.Objects.Cast(Of BaseInstance).Single)
+        form.Close()
+    End Sub
+
+    <Fact>
+    Public Sub DeleteTakesTheSelectionOutOfTheSceneAndItsFileAndUndoBringsItBack()
+        Dim form As App.MainForm = StartProgram()
+        Dim box As BaseInstance = New Instance.Object.Box(New Point3D(100, 100, 100)) With {.Position = New Point3D(1, 2, 3)}
+        form.Scene.AllInstances.Add(box, "")
+        form.Scene.SelectedItem = box
+        Dim edit As ToolStripMenuItem = form.MainMenuStrip.Items.Cast(Of ToolStripMenuItem).Single(Function(m) m.Text = "Edit")
+        edit.DropDownItems.Cast(Of ToolStripItem).Single(Function(i) i.Text = "Delete").PerformClick()
+        Assert.Empty(form.Scene.Objects.Cast(Of BaseInstance))
+        Dim file As String = TempFile("scene.nxs")
+        form.Scene.Save(file)
+        Assert.Empty(New Scene().Load(file).Objects.Cast(Of BaseInstance))
+
+        edit.DropDownItems.Cast(Of ToolStripItem).Single(Function(i) i.Text = "Undo").PerformClick()
+        Dim back As BaseInstance = form.Scene.Objects.Cast(Of BaseInstance).Single
+        Assert.Equal(New Point3D(1, 2, 3), back.Position)
+        form.Scene.Save(file)
+        Assert.Equal(New Point3D(1, 2, 3), New Scene().Load(file).Objects.Cast(Of BaseInstance).Single.Position)
+    End Sub
+
+    Private Shared Function Grid(ByVal form As App.MainForm) As PropertyGrid
+        Return CType(form.GetType.GetField("m_Grid", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form), PropertyGrid)
+    End Function
+
+    ''' <summary> The row of the program's property grid with the given label: the grid's own entry, which takes typed text. </summary>
+    Private Shared Function GridRow(ByVal form As App.MainForm, ByVal label As String) As GridItem
+        Dim root As GridItem = Grid(form).SelectedGridItem
+        While root.Parent IsNot Nothing
+            root = root.Parent
+        End While
+        Dim rows As Func(Of GridItem, IEnumerable(Of GridItem)) = Nothing
+        rows = Function(item) {item}.Concat(item.GridItems.Cast(Of GridItem).SelectMany(rows))
+        Return rows(root).First(Function(r) r.Label = label)
+    End Function
+
+    <Fact>
+    Public Sub APositionTypedInThePropertyGridMovesTheSelection()
+        Dim form As App.MainForm = StartProgram()
+        Dim box As BaseInstance = New Instance.Object.Box(New Point3D(100, 100, 100)) With {.Position = New Point3D(1, 2, 3)}
+        form.Scene.AllInstances.Add(box, "")
+        form.Scene.SelectedItem = box
+        Dim row As GridItem = GridRow(form, "Position")
+        Assert.Equal("1 2 3", row.GetType.GetProperty("ValueText").GetValue(row))
+        Assert.False(CBool(row.GetType.GetProperty("IsReadOnly").GetValue(row)))
+        row.GetType.GetMethod("SetValue").Invoke(row, {"-4.5 0 12", Nothing})
+        Assert.Equal(New Point3D(-4.5F, 0, 12), box.Position)
+    End Sub
+
+    <Fact>
+    Public Sub AShapeOfTheSceneChosenInTheGridGoesOnAMeshInstance()
+        Dim form As App.MainForm = StartProgram()
+        Dim box As BaseInstance = New Instance.Object.Box(New Point3D(100, 100, 100))
+        form.Scene.AllInstances.Add(box, "")
+        ' The part's MeshInstance, picked as Add > Object... does (the test names no type of the part).
+        Dim copies As BaseInstance = CType(PlugInProgram.PickElement(New ElementDialog("Object", GetType(BaseObject), GetType(BaseObject), form.Scene.AllInstances, False, ElementDialog.DialogType.Full, Nothing), "BELSAZO.PrimitivesLib.MeshInstance"), BaseInstance)
+        form.Scene.AllInstances.Add(copies, "")
+        form.Scene.SelectedItem = copies
+        Dim row As GridItem = GridRow(form, "ShapeInstance")
+        ' The grid's view is the editor service that shows the dialog.
+        Dim controls As Func(Of Control, IEnumerable(Of Control)) = Nothing
+        controls = Function(c) {c}.Concat(c.Controls.Cast(Of Control).SelectMany(controls))
+        Dim view As Object = controls(Grid(form)).OfType(Of Windows.Forms.Design.IWindowsFormsEditorService).First
+        Using PressWhenListed(Function(i) CStr(i.Tag) = "Elements:" & box.Shape.GetHashCode, "cmdOk")
+            Assert.True(CBool(row.GetType.GetMethod("EditValue").Invoke(row, {view})))
+        End Using
+        Assert.Same(box.Shape, row.Value)
+    End Sub
 #End Region
 
 End Class

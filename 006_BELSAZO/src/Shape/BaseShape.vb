@@ -782,7 +782,7 @@ Namespace Shape
                         ' Only scene objects that have a shape are listed, and each shape appears
                         ' once.
                         If TypeOf (objSceneInst) Is BaseObject AndAlso objSceneInst.Shape IsNot Nothing AndAlso colShapes.Contains(objSceneInst.Shape) = False Then
-                            colShapes.Add(objSceneInst.Shape, "")
+                            colShapes.Add((objSceneInst.Shape), "")
                         End If
                     Next
                 End If
