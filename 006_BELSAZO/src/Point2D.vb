@@ -1,8 +1,10 @@
+Imports System.ComponentModel
 Imports BELSAZO.File
 
 ''' <summary>
 ''' Integer 2D point or size in pixels (screen and render sizes). The text form is "X Y".
 ''' </summary>
+<TypeConverter(GetType(Point2DConverter))>
 Public Structure Point2D
     Implements IFormattable, IParseable(Of Point2D)
 
@@ -58,3 +60,18 @@ Public Structure Point2D
     End Function
 
 End Structure
+
+''' <summary>
+''' Lets a property editor take the "X Y" text typed by the user, as ClipAreaConverter does for ClipArea.
+''' </summary>
+Friend Class Point2DConverter
+    Inherits TypeConverter
+
+    Public Overrides Function CanConvertFrom(ByVal context As ITypeDescriptorContext, ByVal sourceType As System.Type) As Boolean
+        Return sourceType Is GetType(String) OrElse MyBase.CanConvertFrom(context, sourceType)
+    End Function
+
+    Public Overrides Function ConvertFrom(ByVal context As ITypeDescriptorContext, ByVal culture As System.Globalization.CultureInfo, ByVal value As Object) As Object
+        Return New Point2D().Parse(CStr(value))
+    End Function
+End Class

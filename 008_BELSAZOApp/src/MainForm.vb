@@ -45,9 +45,9 @@ Public Class MainForm
         Size = New Size(1100, 750)
         Dim menu As New MenuStrip
         menu.Items.Add(MenuOf("File", Item("New", AddressOf NewScene), Item("Open...", AddressOf OpenScene),
-                              Item("Save...", AddressOf SaveScene), Item("Save render...", AddressOf SaveRender)))
-        menu.Items.Add(MenuOf("Edit", Item("Undo", Sub() Undo.UndoModule.g_UndoManager.Undo()),
-                              Item("Redo", Sub() Undo.UndoModule.g_UndoManager.Redo()),
+                              Item("Save...", AddressOf SaveScene), Item("Save element...", AddressOf SaveElement), Item("Save render...", AddressOf SaveRender)))
+        menu.Items.Add(MenuOf("Edit", Item("Undo", Sub() UndoStep(False)),
+                              Item("Redo", Sub() UndoStep(True)),
                               Item("Delete", Sub() If m_Scene.SelectedItem IsNot Nothing Then m_Scene.Remove(m_Scene.SelectedItem))))
         menu.Items.Add(MenuOf("Add", Item("Object...", Sub() AddElement("Object", GetType(BaseObject))),
                               Item("Camera...", Sub() AddElement("Camera", GetType(BaseCamera), GetType(Camera))),
@@ -61,12 +61,15 @@ Public Class MainForm
         AddHandler tools.DropDownOpening, AddressOf BuildActions
         menu.Items.Add(tools)
         menu.Items.Add(MenuOf("Render", Item("Render", AddressOf Render), Item("Stop", Sub() m_Scene.StopRendering()),
-                              Item("Render animation", AddressOf RenderAnimation), m_Wireframe))
+                              Item("Render animation", AddressOf RenderAnimation), m_Wireframe,
+                              Item("Settings...", Sub() m_Grid.SelectedObject = m_Scene.RTParameters),
+                              Item("Animation settings...", Sub() m_Grid.SelectedObject = m_Scene.AniRTParameters)))
         Dim autoKey As New ToolStripMenuItem("AutoKey") With {.CheckOnClick = True}
         AddHandler autoKey.Click, Sub() m_AniManager.AutoKey = autoKey.Checked
         menu.Items.Add(MenuOf("Animation", Item("Play", Sub() m_AniManager.Animate()), Item("Stop", Sub() m_AniManager.StopAnimation()), autoKey))
         menu.Items.Add(m_PlugIns)
         AddHandler m_Wireframe.Click, Sub() Redraw()
+        AddHandler m_Grid.PropertyValueChanged, Sub() Redraw()
 
         Dim side As New SplitContainer With {.Dock = DockStyle.Fill, .Orientation = Orientation.Horizontal}
         Dim lists As New SplitContainer With {.Dock = DockStyle.Fill, .Orientation = Orientation.Horizontal}
@@ -107,8 +110,16 @@ Public Class MainForm
         End Get
     End Property
 
+    ''' <summary> A menu entry; a mistake its action reports is shown, and the program goes on with its scene. </summary>
     Private Shared Function Item(ByVal text As String, ByVal action As EventHandler) As ToolStripMenuItem
-        Return New ToolStripMenuItem(text, Nothing, action)
+        Return New ToolStripMenuItem(text, Nothing, Sub(sender As Object, e As EventArgs)
+                                                        Try
+                                                            action(sender, e)
+                                                        Catch ex As System.Exception
+                                                            ' An action run through reflection reports its own mistake inside.
+                                                            MsgBox(If(TypeOf ex Is TargetInvocationException, ex.InnerException, ex).Message)
+                                                        End Try
+                                                    End Sub)
     End Function
 
     Private Shared Function MenuOf(ByVal text As String, ByVal ParamArray items() As ToolStripItem) As ToolStripMenuItem
@@ -139,6 +150,7 @@ Public Class MainForm
         m_Viewport.EventControl = m_Picture
         SizeViewport()
         m_MaterialList.BuildByMaterials(s.Materials)
+        m_ShaderTree.BuildByMap(Nothing)
         m_Grid.SelectedObject = s
         Redraw()
     End Sub
@@ -161,8 +173,9 @@ Public Class MainForm
     Private Sub OpenScene()
         Using dlg As New OpenFileDialog With {.Filter = "Scene (*.nxs;*.xml)|*.nxs;*.xml"}
             If dlg.ShowDialog = DialogResult.OK Then
+                Dim s As Scene = New Scene().Load(dlg.FileName)
                 Undo.UndoModule.g_UndoManager.Clear()
-                SetScene(New Scene().Load(dlg.FileName))
+                SetScene(s)
             End If
         End Using
     End Sub
@@ -171,6 +184,24 @@ Public Class MainForm
         Using dlg As New SaveFileDialog With {.Filter = "Scene (*.nxs)|*.nxs"}
             If dlg.ShowDialog = DialogResult.OK Then m_Scene.Save(dlg.FileName)
         End Using
+    End Sub
+
+    ''' <summary> Saves what the grid shows with its own Save, to the extension ElementDialog lists for its type. </summary>
+    Private Sub SaveElement()
+        Dim element As Element.BaseElement = TryCast(m_Grid.SelectedObject, Element.BaseElement)
+        If element Is Nothing Then Return
+        Dim extension As String = If(TypeOf element Is Scene, "nxs", If(TypeOf element Is BaseCamera, "nxc", If(TypeOf element Is BaseLight, "nxl",
+                                  If(TypeOf element Is BaseInstance, "nxo", If(TypeOf element Is Material.BaseMaterial, "nxm", "nxh")))))
+        Using dlg As New SaveFileDialog With {.Filter = element.GetType.Name & " (*." & extension & ")|*." & extension}
+            If dlg.ShowDialog = DialogResult.OK Then element.Save(dlg.FileName)
+        End Using
+    End Sub
+
+    ''' <summary> Edit > Undo and Redo: the picture and the grid show the model the step leaves. </summary>
+    Private Sub UndoStep(ByVal redo As Boolean)
+        If redo Then Undo.UndoModule.g_UndoManager.Redo() Else Undo.UndoModule.g_UndoManager.Undo()
+        m_Grid.Refresh()
+        Redraw()
     End Sub
 
     ''' <summary> Adds an element picked in the core's ElementDialog: a type of the core or of PlugIns, or a file. </summary>
@@ -286,9 +317,9 @@ Public Class MainForm
                 Dim shapeAction As Shape.CanExecAction = CType(Attribute.GetCustomAttribute(method, GetType(Shape.CanExecAction)), Shape.CanExecAction)
                 Dim t As Object = target, m As MethodInfo = method
                 If sceneAction IsNot Nothing Then
-                    m_Actions.DropDownItems.Add(sceneAction.Name, Nothing, Sub() ExecAction(t, m, sceneAction.Request, sceneAction.Arguments))
+                    m_Actions.DropDownItems.Add(Item(sceneAction.Name, Sub() ExecAction(t, m, sceneAction.Request, sceneAction.Arguments)))
                 ElseIf shapeAction IsNot Nothing AndAlso shapeAction.IsEnabled(CType(target, Shape.BaseShape)) Then
-                    m_Actions.DropDownItems.Add(shapeAction.Name, Nothing, Sub() ExecAction(t, m, shapeAction.Request, shapeAction.Arguments))
+                    m_Actions.DropDownItems.Add(Item(shapeAction.Name, Sub() ExecAction(t, m, shapeAction.Request, shapeAction.Arguments)))
                 End If
             Next
         Next
@@ -364,7 +395,7 @@ Public Class MainForm
 #End Region
 
 #Region "Plug-ins"
-    ''' <summary> Every iPlugInScene in PlugIns gets a menu entry; every iPlugInRender is told of saved renders. </summary>
+    ''' <summary> Every iPlugInScene in PlugIns gets a menu entry that runs a new one; every iPlugInRender is told of saved renders. </summary>
     Private Sub LoadPlugIns()
         Dim folder As String = Path.Combine(Application.StartupPath, "PlugIns")
         If Not Directory.Exists(folder) Then Return
@@ -372,7 +403,7 @@ Public Class MainForm
             For Each t As Type In Assembly.LoadFile(fileName).GetTypes
                 If t.IsClass AndAlso Not t.IsAbstract AndAlso GetType(iPlugInScene).IsAssignableFrom(t) Then
                     Dim plugIn As iPlugInScene = CType(Activator.CreateInstance(t), iPlugInScene)
-                    m_PlugIns.DropDownItems.Add(plugIn.Name, Nothing, Sub() RunPlugIn(plugIn))
+                    m_PlugIns.DropDownItems.Add(Item(plugIn.Name, Sub() RunPlugIn(CType(Activator.CreateInstance(t), iPlugInScene))))
                 ElseIf t.IsClass AndAlso Not t.IsAbstract AndAlso GetType(iPlugInRender).IsAssignableFrom(t) Then
                     m_PlugInsRender.Add(CType(Activator.CreateInstance(t), iPlugInRender))
                 End If
