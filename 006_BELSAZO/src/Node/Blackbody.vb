@@ -148,9 +148,9 @@ Public NotInheritable Class Blackbody
 
         Else
 
-            ' The fallback is four fixed wavelengths from 450 to 700. A colour made outside a
-            ' render, such as a preview, is sampled at these instead of the session's.
-            l = New SampledWavelengths(New Single() {450.0F, 533.0F, 616.0F, 700.0F})
+            ' The fallback is four fixed wavelengths, those of R, G and B first, then 700. A colour
+            ' made outside a render, such as a preview, is sampled at these and read as RGB.
+            l = New SampledWavelengths(New Single() {616.0F, 533.0F, 450.0F, 700.0F})
 
         End If
 
