@@ -129,7 +129,7 @@ Friend Class BlackbodySpectrumConverter : Inherits TypeConverter
     If destinationType Is GetType(BlackbodySpectrum) Then
       Return True
     Else
-      CanConvertTo = MyBase.CanConvertFrom(context, destinationType)
+      CanConvertTo = MyBase.CanConvertTo(context, destinationType)
 
     End If
   End Function

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Reflection
 Imports Xunit
 
 ''' <summary>
@@ -161,6 +162,99 @@ Public Class NodeTests
         Assert.Contains("BELSAZO.ShadersLib.SurfaceBitmap", items)
         Assert.DoesNotContain(GetType(Node.ColorToSingle).FullName, items)
         Assert.DoesNotContain(GetType(Node.RayPoint).FullName, items)
+    End Sub
+
+    Private Shared Function Find(Of T As Control)(ByVal parent As Control) As T
+        For Each c As Control In parent.Controls
+            If TypeOf c Is T AndAlso c.Visible Then Return CType(c, T)
+            Dim inner As T = Find(Of T)(c)
+            If inner IsNot Nothing Then Return inner
+        Next
+        Return Nothing
+    End Function
+
+    Private Shared Sub Raise(ByVal target As Object, ByVal method As String, ByVal e As EventArgs)
+        target.GetType.GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, {e})
+    End Sub
+
+    ''' <summary> The grid's row of that label: among all its rows, or among the children of the given one. </summary>
+    Private Shared Function Row(ByVal grid As PropertyGrid, ByVal label As String) As GridItem
+        Dim root As GridItem = grid.SelectedGridItem
+        Do While root.Parent IsNot Nothing
+            root = root.Parent
+        Loop
+        Return Row(root, label)
+    End Function
+
+    Private Shared Function Row(ByVal parent As GridItem, ByVal label As String) As GridItem
+        For Each item As GridItem In parent.GridItems
+            If item.Label = label Then Return item
+            Dim inner As GridItem = Row(item, label)
+            If inner IsNot Nothing Then Return inner
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' The scene's environment and the colour map picked in the shader tree show a Node row in the grid; its "..." opens
+    ''' the NodeDialog, where Blackbody is picked, and the row expanded sets the node's temperature to 1500 K: the ball
+    ''' renders red-orange.
+    ''' </summary>
+    <Fact>
+    Public Sub NodePickedFromTheGridPaintsTheMaterial()
+        Dim form As App.MainForm = StartProgram()
+        form.Show()
+        ' The scene, shown first, has a Node row in its environment's.
+        Dim grid As PropertyGrid = Find(Of PropertyGrid)(form)
+        Dim environment As GridItem = Row(grid, "EnvironmentMap")
+        environment.Expanded = True
+        Assert.NotNull(Row(environment, "Node"))
+
+        Dim m As New Material.Diffuse With {.Name = "Glow"}
+        ' 1500 K gives under 1% of its peak in the visible: the map's intensity brings it up to be seen.
+        m.ColorMap.Intensity = 100
+        form.Scene.Materials.Add((m), "")
+        Dim list As Controls.List.MaterialList = Find(Of Controls.List.MaterialList)(form)
+        list.Items.Cast(Of ListViewItem).First(Function(i) CStr(i.Tag) = m.Key).Selected = True
+        Raise(list, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+        Dim tree As TreeView = Find(Of TreeView)(Find(Of Controls.Tree.ShaderTree)(form))
+        Dim mapItem As TreeNode = tree.Nodes.Cast(Of TreeNode).Single(Function(n) n.Text = m.ColorMap.Name)
+        Raise(tree, "OnNodeMouseClick", New TreeNodeMouseClickEventArgs(mapItem, MouseButtons.Left, 1, 0, 0))
+        Assert.Same(m.ColorMap, grid.SelectedObject)
+
+        Dim nodeRow As GridItem = Row(grid, "Node")
+        nodeRow.Select()
+        Dim answer As New Timer With {.Interval = 50}
+        AddHandler answer.Tick, Sub()
+                                    Dim dlg As Form = Application.OpenForms.OfType(Of Node.NodeDialog).FirstOrDefault
+                                    If dlg Is Nothing Then Return
+                                    Dim found As ListViewItem = CType(dlg.Controls.Find("lvwLibraries", True)(0), ListView).Items.Cast(Of ListViewItem).FirstOrDefault(Function(i) i.Text = GetType(Node.Blackbody).FullName)
+                                    If found Is Nothing Then Return
+                                    answer.Stop()
+                                    found.Selected = True
+                                    CType(dlg.Controls.Find("cmdOk", True)(0), Button).PerformClick()
+                                End Sub
+        answer.Start()
+        Find(Of Button)(grid).PerformClick()
+        answer.Dispose()
+        Assert.IsType(Of Node.Blackbody)(m.ColorMap.InConnectionLinked.Node)
+
+        nodeRow.Expanded = True
+        Row(nodeRow, "iy").Select()
+        Dim text As TextBox = Find(Of TextBox)(grid)
+        text.Text = "1500"
+        ' The Enter key goes up from the box to the grid, which sets the value.
+        GetType(TextBox).GetMethod("ProcessDialogKey", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(text, {Keys.Enter})
+        ' Picked again, the row shows the temperature the node now has.
+        Row(nodeRow, "Name").Select()
+        Row(nodeRow, "iy").Select()
+        Assert.Equal("1500", Find(Of TextBox)(grid).Text)
+
+        Dim sphere As New Instance.Object.Sphere(16, 5000)
+        form.Scene.Objects.Add((sphere), "")
+        sphere.Material = m
+        Dim c As Double() = Ball(PlugInProgram.Render(form))
+        Assert.True(c(0) > 10 AndAlso c(0) > 4 * c(1) AndAlso c(1) >= c(2), String.Join(",", c))
     End Sub
 
     ''' <summary> A graph linked into a material's map is saved with the scene and loaded back linked, with its settings. </summary>

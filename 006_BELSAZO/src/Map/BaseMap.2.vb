@@ -155,7 +155,7 @@ End Class
 
 
 Friend Class MapConverter
-    Inherits TypeConverter
+    Inherits ExpandableObjectConverter
     Public Overrides Function ConvertTo(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal culture As System.Globalization.CultureInfo, ByVal value As Object, ByVal destinationType As System.Type) As Object
 
         If destinationType Is GetType(String) AndAlso TypeOf (value) Is BaseMap Then

@@ -155,7 +155,7 @@ Namespace Map
             End Get
         End Property
 
-        <Browsable(False), TypeConverter(GetType(Node.Connection.ConnectionConverter)),
+        <TypeConverter(GetType(Node.Connection.ConnectionConverter)),
         Editor(GetType(Node.Connection.ConnectionEditor), GetType(UITypeEditor)),
         DisplayName("Node"), DefaultValue(CStr(Nothing)), RefreshProperties(RefreshProperties.Repaint)>
         Public Property InConnectionLinked() As Node.Connection.BaseConnection

@@ -1023,6 +1023,16 @@ Namespace Node.Connection
         Public Overrides Function CanConvertTo(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal destinationType As System.Type) As Boolean
             Return True
         End Function
+
+        '''<summary>
+        ''' Expanded, the linked connection shows its node's parameters; the association lets the grid,
+        ''' which sets them on the connection, reach the node.
+        '''</summary>
+        Public Overrides Function GetProperties(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal value As Object, ByVal attributes() As System.Attribute) As PropertyDescriptorCollection
+            Dim node As BaseNode = DirectCast(value, BaseConnection).Node
+            If TypeDescriptor.GetAssociation(node.GetType, value) IsNot node Then TypeDescriptor.CreateAssociation(value, node)
+            Return TypeDescriptor.GetProperties(node, attributes)
+        End Function
     End Class
 
     '''<summary>
