@@ -456,7 +456,7 @@ Public Class ElementDialog
         Me.Cursor = Cursors.Default
         Windows.Forms.Application.DoEvents()
         Me.Enabled = True
-        Me.Hide()
+        Me.Close()
     End Sub
     Private Sub lvwFiles_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles lvwFiles.DoubleClick
         Me.cmdOk_Click(Nothing, Nothing)
@@ -467,7 +467,7 @@ Public Class ElementDialog
     Private Sub cmdKO_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdKO.Click
         Me.m_Exit = True
         Windows.Forms.Application.DoEvents()
-        Me.Hide()
+        Me.Close()
     End Sub
 
     Protected Overridable Function GetReturnElement(ByVal LoadedElement As Element.BaseElement) As Element.BaseElement
