@@ -248,7 +248,8 @@ Public Class MainForm
     End Sub
 
     Private Sub Viewport_InstanceSelected(ByVal instance As BaseInstance, ByVal instances As List(Of InstanceHitted), ByVal e As MouseEventArgs) Handles m_Viewport.InstanceSelected
-        m_Grid.SelectedObject = instance
+        ' A pressed handle of an editing tool leaves the grid on the selection.
+        If instance.CanSelect Then m_Grid.SelectedObject = instance
     End Sub
 
     Private Sub Viewport_NoInstanceSelected(ByVal e As MouseEventArgs) Handles m_Viewport.NoInstanceSelected
@@ -296,6 +297,8 @@ Public Class MainForm
 #Region "Tools"
     ''' <summary> Puts an editing tool on the selected instance; its handles are editors of the scene. </summary>
     Public Sub UseTool(ByVal tool As Editing.Action)
+        ' Taking up a tool is no step to undo: a removed tool can't be made again.
+        Dim lock As Integer = Undo.UndoModule.g_UndoManager.LockPush()
         If m_Tool IsNot Nothing Then m_Scene.Remove(m_Tool)
         m_Tool = tool
         ' Each tool declares its own onAction, which also carries its handles' drags.
@@ -303,6 +306,7 @@ Public Class MainForm
         onAction.AddEventHandler(tool, [Delegate].CreateDelegate(onAction.EventHandlerType, Me, "Redraw"))
         tool.InstanceLinked = m_Scene.SelectedItem
         m_Scene.Editors.Add((tool), "")
+        Undo.UndoModule.g_UndoManager.UnLockPush(lock)
         Redraw()
     End Sub
 

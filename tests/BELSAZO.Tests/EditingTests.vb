@@ -148,4 +148,15 @@ Public Class EditingTests
         Drag(form, "MoveX", 20, 6, True)
         Assert.NotEqual(0.0F, box.Position.X)
     End Sub
+
+    <Fact>
+    Public Sub UndoAfterAnotherToolIsTakenUpTakesTheDragBack()
+        Dim box As BaseInstance = Nothing
+        Dim form As App.MainForm = StartWithBox(box)
+        form.UseTool(New Editing.RotationXY(True))
+        Drag(form, "RotationZ", 20, 0)
+        form.UseTool(New Editing.MoveXY(True))
+        Undo.UndoModule.g_UndoManager.Undo()
+        Assert.Equal(New Point3D(0, 0, 0), box.Rotation)
+    End Sub
 End Class
