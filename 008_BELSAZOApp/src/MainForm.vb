@@ -146,6 +146,8 @@ Public Class MainForm
     Public Sub SetScene(ByVal s As Scene)
         m_Scene = s
         m_Tool = Nothing
+        ' A scene that comes without a camera, as a PBRT file may, is seen through a default one.
+        If s.Cameras.Count = 0 Then s.Cameras.Add((New Camera), "")
         m_Viewport = New Viewport(CType(s.Cameras(1), BaseCamera))
         m_Viewport.EventControl = m_Picture
         SizeViewport()
