@@ -184,14 +184,16 @@ Public Class WindowTests
         Dim size As Point2D = form.Scene.RTParameters.RenderSize
         Dim camera As String = "Camera ""perspective"" ""float fov"" [45]" & vbCrLf
         Dim world As String = "WorldBegin" & vbCrLf & "Shape ""sphere"" ""float radius"" [0.5]" & vbCrLf
-        Using New Prompts(WriteText("film.pbrt", camera & "Film ""rgb"" ""integer xresolution"" [40] ""integer yresolution"" [30]" & vbCrLf & world),
+        Using prompts As New Prompts(WriteText("film.pbrt", camera & "Film ""rgb"" ""integer xresolution"" [40] ""integer yresolution"" [30]" & vbCrLf & world),
                           WriteText("plain.pbrt", world))
             Click(form, "Plug-ins", "Import PBRT4")
             Assert.Equal(New Point2D(40, 30), form.Scene.RTParameters.RenderSize)
             Click(form, "Plug-ins", "Import PBRT4")
+            Assert.Empty(prompts.Messages)
         End Using
         ' The second file sets no film size and no camera, and its importer has none from the first file.
         Assert.Equal(size, form.Scene.RTParameters.RenderSize)
+        Assert.Same(form.Scene, form.Viewport.Camera.Scene)
     End Sub
 
     <Fact>
