@@ -140,6 +140,20 @@ Public Class PrimitivesTests
     End Sub
 
     <Fact>
+    Public Sub PbrtSphereAndDiskKeepTheirScaleThroughSaveAndLoad()
+        Dim fileName As String = WritePbrt("scale.pbrt", "LookAt 0 0 5  0 0 0  0 1 0", "Camera ""perspective"" ""float fov"" [45]", "WorldBegin",
+            "AttributeBegin", "Translate 1 0 0", "Shape ""sphere"" ""float radius"" [0.5]", "AttributeEnd", "Shape ""disk"" ""float radius"" [0.5]")
+        Dim s As Scene = form.Scene
+        Call New PrimitivesLib.ImportPBRT4().Load(fileName, s)
+        form.SetScene(s)
+        ' The importer scales the file's units up to the program's, past the 500 that the size limit allows a shape of the default radius 2000.
+        Dim scales = Function(sc As Scene) sc.Objects.Cast(Of Instance.BaseObject).Select(Function(o) Math.Round(o.Scale.X, 1)).ToArray
+        Assert.Equal(2, scales(s).Count(Function(x) x > 500))
+
+        Assert.Equal(scales(s), scales(PlugInProgram.SaveAndLoad(s, folder)))
+    End Sub
+
+    <Fact>
     Public Sub Pbrt4SettingsFormTurnsOnTheInstancesTheImporterPlaces()
         Dim fileName As String = WritePbrt("i.pbrt", "Camera ""perspective"" ""float fov"" [45]", "WorldBegin",
             "ObjectBegin ""tri""", "Material ""diffuse"" ""rgb reflectance"" [0.8 0.2 0.2]",

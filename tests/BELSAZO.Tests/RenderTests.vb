@@ -138,6 +138,25 @@ Public Class RenderTests
     End Sub
 
     <Fact>
+    Public Sub MultiplexedMltFromTheRenderMenuIsLitByAnObjectWithTheLightMaterial()
+        Dim form As App.MainForm = StartWithScene(New Material.Diffuse)
+        ' The glowing ball takes the Light material in place of its Phong.
+        Dim glow As New Material.Light
+        glow.LightMap.Intensity = 1500
+        form.Scene.Materials.Add((glow), "")
+        CType(form.Scene.Objects.Cast(Of BaseInstance).Last, BaseObject).Material = glow
+        form.Scene.RenderEngine = MakeEngine("MultiplexedMLT")
+
+        MenuItem(form, "Render", "Render").PerformClick()
+
+        Dim image As Bitmap = Shown(form)
+        Assert.Equal(New Size(32, 32), image.Size)
+        Dim background As Double = Brightness(image, 0, 0, 31, 3)
+        Dim lit As Double = Brightness(image, 6, 7, 13, 10)
+        Assert.True(lit > background + 20, $"lit backdrop {lit:0} is brighter than the background {background:0}")
+    End Sub
+
+    <Fact>
     Public Sub StopEndsTheRenderEarly()
         Dim form As App.MainForm = StartWithScene(New Material.Phong)
         form.Scene.RenderEngine = New Engine.Render.MonteCarlo

@@ -291,9 +291,10 @@ Namespace Shape.Primitive
 
             strValue = Attributes.Read("radius", False)
             ' With no radius attribute, the radius keeps its current value. The field is set
-            ' directly, which bypasses clamping, undo and refresh. A malformed value makes
-            ' Single.Parse throw.
+            ' directly, which bypasses clamping and undo. A malformed value makes Single.Parse
+            ' throw. The disc is built at once, as its instance links it before AfterReadXml.
             If strValue IsNot Nothing Then m_Radius = Single.Parse(strValue, FileManager.EngCultureInfo)
+            Refresh()
         End Sub
 #End Region
 

@@ -510,9 +510,11 @@ Namespace Shape.Primitive
 
             Dim mValue As String
             mValue = Attributes.Read("radius", False)
-            ' Written to the field directly, so there is no clamp, undo entry or refresh here;
-            ' BuildShape clamps it later.
+            ' Written to the field directly, so there is no clamp or undo entry here; BuildShape
+            ' clamps it. The shape is built at once: its instance links it before AfterReadXml and
+            ' checks its scale against this bound.
             If mValue IsNot Nothing Then m_Radius = Single.Parse(mValue, File.FileManager.EngCultureInfo)
+            Refresh()
             mValue = Attributes.Read("invert_normal", False)
             ' Set through the property so the existing mesh normals follow the file value.
             If mValue IsNot Nothing Then InvertNormal = Boolean.Parse(mValue)
