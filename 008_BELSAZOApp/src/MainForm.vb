@@ -148,6 +148,8 @@ Public Class MainForm
         m_Tool = Nothing
         ' A scene that comes without a camera, as a PBRT file may, is seen through a default one.
         If s.Cameras.Count = 0 Then s.Cameras.Add((New Camera), "")
+        ' The old scene's viewport lets the picture go: its scene may be disposed.
+        If m_Viewport IsNot Nothing Then m_Viewport.EventControl = Nothing
         m_Viewport = New Viewport(CType(s.Cameras(1), BaseCamera))
         m_Viewport.EventControl = m_Picture
         SizeViewport()

@@ -194,6 +194,8 @@ Public Class WindowTests
         ' The second file sets no film size and no camera, and its importer has none from the first file.
         Assert.Equal(size, form.Scene.RTParameters.RenderSize)
         Assert.Same(form.Scene, form.Viewport.Camera.Scene)
+        ' Only the new scene's viewport answers the pointer: the old one went with its scene.
+        GetType(Control).GetMethod("OnMouseMove", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form.Viewport.EventControl, {New MouseEventArgs(MouseButtons.None, 0, 10, 10, 0)})
     End Sub
 
     <Fact>
