@@ -2,7 +2,7 @@ Imports BELSAZO.Animation
 
 ''' <summary>
 ''' The animation timeline: one step per frame of g_AniManager at FramesPerSecond, one tick per
-''' second. Moving it animates the scene to that frame.
+''' second, up to ten seconds past the last key. Moving it animates the scene to that frame.
 ''' </summary>
 Public Class AniTrackBar
     Inherits System.Windows.Forms.TrackBar
@@ -26,7 +26,7 @@ Public Class AniTrackBar
 
     Public Sub ReBuild()
         Me.TickFrequency = m_FramesPerSecond
-        Me.Maximum = m_AniManager.TotalFrames(m_FramesPerSecond)
+        Me.Maximum = m_AniManager.TotalFrames(m_FramesPerSecond) + 10 * m_FramesPerSecond
         Me.Value = Math.Min(CInt(m_AniManager.Frame * m_FramesPerSecond), Me.Maximum)
     End Sub
 

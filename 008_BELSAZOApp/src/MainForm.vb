@@ -64,7 +64,8 @@ Public Class MainForm
                               Item("Render animation", AddressOf RenderAnimation), m_Wireframe))
         Dim autoKey As New ToolStripMenuItem("AutoKey") With {.CheckOnClick = True}
         AddHandler autoKey.Click, Sub() m_AniManager.AutoKey = autoKey.Checked
-        menu.Items.Add(MenuOf("Animation", Item("Play", Sub() m_AniManager.Animate()), Item("Stop", Sub() m_AniManager.StopAnimation()), autoKey))
+        ' Play starts once its menu has closed: under Mono no menu opens (for Stop) while a menu's click runs.
+        menu.Items.Add(MenuOf("Animation", Item("Play", Sub() BeginInvoke(New MethodInvoker(Sub() m_AniManager.Animate()))), Item("Stop", Sub() m_AniManager.StopAnimation()), autoKey))
         menu.Items.Add(m_PlugIns)
         AddHandler m_Wireframe.Click, Sub() Redraw()
 
@@ -128,6 +129,7 @@ Public Class MainForm
         s.Lights.Add((light), "")
         ' The history starts with the new scene: its camera and light are not steps to undo.
         Undo.UndoModule.g_UndoManager.Clear()
+        m_AniManager.Clear()
         SetScene(s)
     End Sub
 
@@ -162,6 +164,7 @@ Public Class MainForm
         Using dlg As New OpenFileDialog With {.Filter = "Scene (*.nxs;*.xml)|*.nxs;*.xml"}
             If dlg.ShowDialog = DialogResult.OK Then
                 Undo.UndoModule.g_UndoManager.Clear()
+                m_AniManager.Clear()
                 SetScene(New Scene().Load(dlg.FileName))
             End If
         End Using
@@ -212,8 +215,14 @@ Public Class MainForm
         m_Picture.Refresh()
     End Sub
 
-    Private Sub Viewport_RefreshViewport() Handles m_Viewport.RefreshViewport, m_AniManager.onAnimate, m_ShaderTree.Changed
+    Private Sub Viewport_RefreshViewport() Handles m_Viewport.RefreshViewport, m_ShaderTree.Changed
         Redraw()
+    End Sub
+
+    ''' <summary> Playback runs on the window's thread: each step redraws, then handles the clicks that came (Animation > Stop). </summary>
+    Private Sub AniManager_onAnimate(ByVal frame As Single) Handles m_AniManager.onAnimate
+        Redraw()
+        Application.DoEvents()
     End Sub
 
     Private Sub Viewport_InstanceSelected(ByVal instance As BaseInstance, ByVal instances As List(Of InstanceHitted), ByVal e As MouseEventArgs) Handles m_Viewport.InstanceSelected
@@ -329,7 +338,7 @@ Public Class MainForm
     ''' <summary> Renders the frames that AniRTParameters describes into its folder and file format. </summary>
     Public Sub RenderAnimation()
         Dim p As Scene.AniRT_Parameters = m_Scene.AniRTParameters
-        For frame As Integer = p.FrameStart To p.TotalFrames
+        For frame As Integer = p.FrameStart To p.TotalFrames + 1
             m_AniManager.Animate(CSng((frame - 1) / p.FramesPerSecond.FramesPerSecond))
             Render()
             If m_Scene.RTParameters.RenderEngine Is Nothing Then Exit For

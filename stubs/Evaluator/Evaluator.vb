@@ -59,8 +59,10 @@ End Class
 
 Public Class CompilationException : Inherits Exception
 
+    ' The method code starts with the Function header that the caller wraps around the script: its line N + 1 is the
+    ' script's line N.
     Public Sub New(ByVal errors As IEnumerable(Of Diagnostic))
-        MyBase.New(String.Join(Environment.NewLine, errors.Select(Function(d) "Line " & d.Location.GetLineSpan.StartLinePosition.Line & ": " & d.Id & ": " & d.GetMessage)))
+        MyBase.New(String.Join(Environment.NewLine, errors.Select(Function(d) "Line " & (d.Location.GetLineSpan.StartLinePosition.Line - 1) & ": " & d.Id & ": " & d.GetMessage)))
     End Sub
 
     ' Lists the compiler errors, one a line.

@@ -118,8 +118,8 @@ Public Class ControlsTests
         box.Position = New Point3D(1000, 0, 0)
         g_AniManager.AutoKey = False
         Dim timeline As AniTrackBar = Find(Of AniTrackBar)(form)
-        ' Keys at 0 and 2 seconds: 50 frames at 25 a second.
-        Assert.Equal(50, timeline.Maximum)
+        ' Keys at 0 and 2 seconds and ten seconds past them: 300 frames at 25 a second.
+        Assert.Equal(300, timeline.Maximum)
         Dim renders As Integer
         AddHandler form.Viewport.onRender, Sub() renders += 1
         timeline.Value = 25
@@ -127,6 +127,35 @@ Public Class ControlsTests
         Assert.Equal(1.0F, g_AniManager.Frame)
         Assert.Equal(New Point3D(500, 0, 0), box.Position)
         Assert.True(renders > 0, "the viewport redraws the animated scene")
+        form.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub OnANewSceneTheTimelineGoesToLaterFramesToKeyThere()
+        Dim form As App.MainForm = StartProgram()
+        form.Show()
+        Dim box As New Instance.Object.Box(New Point3D(2000, 2000, 2000))
+        form.Scene.Objects.Add((box), "")
+        g_AniManager.AutoKey = True
+        Dim timeline As AniTrackBar = Find(Of AniTrackBar)(form)
+        For Each x As Integer In {1, 2}
+            timeline.Value = 25 * x
+            Raise(timeline, "OnScroll", EventArgs.Empty)
+            box.Position = New Point3D(1000 * x, 0, 0)
+        Next
+        g_AniManager.AutoKey = False
+        Assert.Equal(New Single() {0, 1, 2}, g_AniManager.FramesByNode(box).ToArray)
+        ' Back to the first key, Play runs between the two.
+        timeline.Value = 25
+        Raise(timeline, "OnScroll", EventArgs.Empty)
+        Dim xs As New List(Of Single)
+        Dim onAnimate As AniManager.onAnimateEventHandler = Sub(frame As Single) xs.Add(box.Position.X)
+        AddHandler g_AniManager.onAnimate, onAnimate
+        form.MainMenuStrip.Items.OfType(Of ToolStripMenuItem).First(Function(m) m.Text = "Animation").DropDownItems(0).PerformClick()
+        Application.DoEvents()
+        RemoveHandler g_AniManager.onAnimate, onAnimate
+        Assert.Contains(xs, Function(x) x > 1000 AndAlso x < 2000)
+        Assert.Equal(2000.0F, box.Position.X)
         form.Dispose()
     End Sub
 End Class

@@ -47,9 +47,10 @@ Public Class ScriptTests
     Public Sub ScriptThatDoesNotCompileLogsTheCompileErrors()
         Dim form As App.MainForm = StartProgram()
         Dim frm As Form = OpenScript(form)
-        Dim log As String = Run(frm, "Return undefinedThing")
+        Dim log As String = Run(frm, "Dim count As Integer = 1" & vbCrLf & "Return undefinedThing")
         Assert.StartsWith("Compilation Errors:", log)
-        Assert.Contains("undefinedThing", log)
+        ' The error is on the script's own line 2.
+        Assert.Contains("Line 2: BC30451: 'undefinedThing'", log)
         frm.Close()
     End Sub
 

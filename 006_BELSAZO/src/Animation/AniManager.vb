@@ -9,6 +9,12 @@ Namespace Animation
     End Sub
 
     Private Sub Initialize()
+      ' No keys, no connections, frame 0: a new scene's timeline.
+      Me.m_FramedValues.Clear()
+      Me.m_Connections.Clear()
+      Me.m_Frame = 0
+      GetMinMaxFrame()
+      RaiseEvent onChangeFrames()
     End Sub
     Public Overridable Sub Clear()
       Try

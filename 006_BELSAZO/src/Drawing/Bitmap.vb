@@ -142,7 +142,11 @@ Public Class Bitmap : Inherits ImageBase
         Marshal.Copy(Buffer, 0, bmdat.Scan0, Buffer.Length)
         Bitmap.UnlockBits(bmdat)
 
-        Bitmap.Save(strFileName, System.Drawing.Imaging.ImageFormat.Bmp)
+        Select Case Path.GetExtension(strFileName).ToUpper()
+            Case ".PNG" : Bitmap.Save(strFileName, System.Drawing.Imaging.ImageFormat.Png)
+            Case ".JPG", ".JPEG" : Bitmap.Save(strFileName, System.Drawing.Imaging.ImageFormat.Jpeg)
+            Case Else : Bitmap.Save(strFileName, System.Drawing.Imaging.ImageFormat.Bmp)
+        End Select
     End Sub
 
     'return color (R,G,B) component (0-1)
