@@ -66,7 +66,8 @@ Public Class MainForm
                               Item("Animation settings...", Sub() m_Grid.SelectedObject = m_Scene.AniRTParameters)))
         Dim autoKey As New ToolStripMenuItem("AutoKey") With {.CheckOnClick = True}
         AddHandler autoKey.Click, Sub() m_AniManager.AutoKey = autoKey.Checked
-        menu.Items.Add(MenuOf("Animation", Item("Play", Sub() m_AniManager.Animate()), Item("Stop", Sub() m_AniManager.StopAnimation()), autoKey))
+        ' Play starts once its menu has closed: under Mono no menu opens (for Stop) while a menu's click runs.
+        menu.Items.Add(MenuOf("Animation", Item("Play", Sub() BeginInvoke(New MethodInvoker(Sub() m_AniManager.Animate()))), Item("Stop", Sub() m_AniManager.StopAnimation()), autoKey))
         menu.Items.Add(m_PlugIns)
         AddHandler m_Wireframe.Click, Sub() Redraw()
         AddHandler m_Grid.PropertyValueChanged, Sub() Redraw()
@@ -139,6 +140,7 @@ Public Class MainForm
         s.Lights.Add((light), "")
         ' The history starts with the new scene: its camera and light are not steps to undo.
         Undo.UndoModule.g_UndoManager.Clear()
+        m_AniManager.Clear()
         SetScene(s)
     End Sub
 
@@ -177,6 +179,7 @@ Public Class MainForm
     Private Sub OpenScene()
         Using dlg As New OpenFileDialog With {.Filter = "Scene (*.nxs;*.xml)|*.nxs;*.xml"}
             If dlg.ShowDialog = DialogResult.OK Then
+                m_AniManager.Clear()
                 Dim s As Scene = New Scene().Load(dlg.FileName)
                 Undo.UndoModule.g_UndoManager.Clear()
                 SetScene(s)
@@ -247,8 +250,14 @@ Public Class MainForm
         m_Picture.Refresh()
     End Sub
 
-    Private Sub Viewport_RefreshViewport() Handles m_Viewport.RefreshViewport, m_AniManager.onAnimate, m_ShaderTree.Changed
+    Private Sub Viewport_RefreshViewport() Handles m_Viewport.RefreshViewport, m_ShaderTree.Changed
         Redraw()
+    End Sub
+
+    ''' <summary> Playback runs on the window's thread: each step redraws, then handles the clicks that came (Animation > Stop). </summary>
+    Private Sub AniManager_onAnimate(ByVal frame As Single) Handles m_AniManager.onAnimate
+        Redraw()
+        Application.DoEvents()
     End Sub
 
     Private Sub Viewport_InstanceSelected(ByVal instance As BaseInstance, ByVal instances As List(Of InstanceHitted), ByVal e As MouseEventArgs) Handles m_Viewport.InstanceSelected
@@ -368,7 +377,7 @@ Public Class MainForm
     ''' <summary> Renders the frames that AniRTParameters describes into its folder and file format. </summary>
     Public Sub RenderAnimation()
         Dim p As Scene.AniRT_Parameters = m_Scene.AniRTParameters
-        For frame As Integer = p.FrameStart To p.TotalFrames
+        For frame As Integer = p.FrameStart To p.TotalFrames + 1
             m_AniManager.Animate(CSng((frame - 1) / p.FramesPerSecond.FramesPerSecond))
             Render()
             If m_Scene.RTParameters.RenderEngine Is Nothing Then Exit For
