@@ -110,6 +110,18 @@ Public Class SceneTests
     End Function
 
     <Fact>
+    Public Sub EachElementKeepsAnIdentityOfItsOwnAcrossCollections()
+        ' The hash is what saving, loading and undo know an element by; the collector moves and frees objects between.
+        Dim boxes As New List(Of BaseInstance)
+        For i As Integer = 1 To 100
+            boxes.Add(New BELSAZO.Instance.[Object].Box(New Point3D(1, 1, 1)))
+            boxes(boxes.Count - 1).GetHashCode()
+            If i Mod 10 = 0 Then GC.Collect()
+        Next
+        Assert.Equal(boxes.Count, boxes.Select(Function(b) b.GetHashCode).Distinct.Count)
+    End Sub
+
+    <Fact>
     Public Sub SavedSceneLoadsBackWithItsInstancesMaterialsMapsAndRenderSettings()
         Dim form As App.MainForm = StartProgram()
         Dim s As Scene = form.Scene

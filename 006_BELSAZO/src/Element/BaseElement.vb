@@ -74,6 +74,7 @@ Namespace Element
         ''' 0 means not yet computed.
         ''' </summary>
         Private m_HashCode As Integer = 0
+        Private Shared s_LastHashCode As Integer = 0
 
 #End Region
 
@@ -206,9 +207,10 @@ Namespace Element
         Public Overrides Function GetHashCode() As Integer
             ' The first result is kept, so the hash stays the same for the object's lifetime.
             If m_HashCode = 0 Then
-                ' Kept positive as on .NET, where object hash codes are: undo takes a hash above zero
-                ' for a known identity, and Mono's can be negative.
-                m_HashCode = MyBase.GetHashCode() And Integer.MaxValue
+                ' The hash is the element's identity (undo, saved links, lists of what is saved), so
+                ' each element gets a number of its own, above zero: Mono gives the object hash of a
+                ' collected object to new ones, and its hashes can be negative.
+                m_HashCode = Threading.Interlocked.Increment(s_LastHashCode)
             End If
             Return m_HashCode
         End Function
