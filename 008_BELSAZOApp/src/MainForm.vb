@@ -316,10 +316,16 @@ Public Class MainForm
         m_Tool = tool
         ' Each tool declares its own onAction, which also carries its handles' drags.
         Dim onAction As EventInfo = tool.GetType.GetEvent("onAction")
-        onAction.AddEventHandler(tool, [Delegate].CreateDelegate(onAction.EventHandlerType, Me, "Redraw"))
+        onAction.AddEventHandler(tool, [Delegate].CreateDelegate(onAction.EventHandlerType, Me, "ToolAction"))
         tool.InstanceLinked = m_Scene.SelectedItem
         m_Scene.Editors.Add((tool), "")
         Undo.UndoModule.g_UndoManager.UnLockPush(lock)
+        Redraw()
+    End Sub
+
+    ''' <summary> A tool's drag: the picture and the grid show the edit. </summary>
+    Private Sub ToolAction()
+        m_Grid.Refresh()
         Redraw()
     End Sub
 
