@@ -18,20 +18,6 @@ Public Class ControlsTests
         Next
     End Sub
 
-    ''' <summary> The window's control of type T (its controls are its own). </summary>
-    Private Shared Function Find(Of T As Control)(ByVal parent As Control) As T
-        For Each c As Control In parent.Controls
-            If TypeOf c Is T Then Return CType(c, T)
-            Dim inner As T = Find(Of T)(c)
-            If inner IsNot Nothing Then Return inner
-        Next
-        Return Nothing
-    End Function
-
-    Private Shared Sub Raise(ByVal target As Object, ByVal method As String, ByVal e As EventArgs)
-        target.GetType.GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, {e})
-    End Sub
-
     Private Shared Function Names(ByVal list As ListView) As String()
         Return list.Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToArray
     End Function

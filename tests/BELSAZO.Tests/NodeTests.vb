@@ -173,10 +173,6 @@ Public Class NodeTests
         Return Nothing
     End Function
 
-    Private Shared Sub Raise(ByVal target As Object, ByVal method As String, ByVal e As EventArgs)
-        target.GetType.GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, {e})
-    End Sub
-
     ''' <summary> The grid's row of that label: among all its rows, or among the children of the given one. </summary>
     Private Shared Function Row(ByVal grid As PropertyGrid, ByVal label As String) As GridItem
         Dim root As GridItem = grid.SelectedGridItem

@@ -26,4 +26,19 @@ Friend Module TestProgram
         m_Program = New App.MainForm
         Return m_Program
     End Function
+
+    ''' <summary> The window's control of type T (its controls are its own). </summary>
+    Friend Function Find(Of T As Control)(ByVal parent As Control) As T
+        For Each c As Control In parent.Controls
+            If TypeOf c Is T Then Return CType(c, T)
+            Dim inner As T = Find(Of T)(c)
+            If inner IsNot Nothing Then Return inner
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary> Raises a control's event as a user's action does, through its protected On method. </summary>
+    Friend Sub Raise(ByVal target As Object, ByVal method As String, ByVal e As EventArgs)
+        target.GetType.GetMethod(method, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(target, {e})
+    End Sub
 End Module

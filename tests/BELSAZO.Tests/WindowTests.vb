@@ -86,15 +86,6 @@ Public Class WindowTests
         top.DropDownItems.OfType(Of ToolStripMenuItem).First(Function(m) m.Text = item).PerformClick()
     End Sub
 
-    Private Shared Function Find(Of T As Control)(ByVal parent As Control) As T
-        For Each c As Control In parent.Controls
-            If TypeOf c Is T Then Return CType(c, T)
-            Dim inner As T = Find(Of T)(c)
-            If inner IsNot Nothing Then Return inner
-        Next
-        Return Nothing
-    End Function
-
     ''' <summary> The grid's row for the property, under its category. </summary>
     Private Shared Function Row(ByVal items As GridItemCollection, ByVal label As String) As GridItem
         For Each item As GridItem In items
