@@ -173,24 +173,6 @@ Public Class NodeTests
         Return Nothing
     End Function
 
-    ''' <summary> The grid's row of that label: among all its rows, or among the children of the given one. </summary>
-    Private Shared Function Row(ByVal grid As PropertyGrid, ByVal label As String) As GridItem
-        Dim root As GridItem = grid.SelectedGridItem
-        Do While root.Parent IsNot Nothing
-            root = root.Parent
-        Loop
-        Return Row(root, label)
-    End Function
-
-    Private Shared Function Row(ByVal parent As GridItem, ByVal label As String) As GridItem
-        For Each item As GridItem In parent.GridItems
-            If item.Label = label Then Return item
-            Dim inner As GridItem = Row(item, label)
-            If inner IsNot Nothing Then Return inner
-        Next
-        Return Nothing
-    End Function
-
     ''' <summary>
     ''' The scene's environment and the colour map picked in the shader tree show a Node row in the grid; its "..." opens
     ''' the NodeDialog, where Blackbody is picked, and the row expanded sets the node's temperature to 1500 K: the ball
@@ -202,9 +184,9 @@ Public Class NodeTests
         form.Show()
         ' The scene, shown first, has a Node row in its environment's.
         Dim grid As PropertyGrid = Find(Of PropertyGrid)(form)
-        Dim environment As GridItem = Row(grid, "EnvironmentMap")
+        Dim environment As GridItem = GridRow(grid, "EnvironmentMap")
         environment.Expanded = True
-        Assert.NotNull(Row(environment, "Node"))
+        Assert.NotNull(GridRow(environment, "Node"))
 
         Dim m As New Material.Diffuse With {.Name = "Glow"}
         ' 1500 K gives under 1% of its peak in the visible: the map's intensity brings it up to be seen.
@@ -218,7 +200,7 @@ Public Class NodeTests
         Raise(tree, "OnNodeMouseClick", New TreeNodeMouseClickEventArgs(mapItem, MouseButtons.Left, 1, 0, 0))
         Assert.Same(m.ColorMap, grid.SelectedObject)
 
-        Dim nodeRow As GridItem = Row(grid, "Node")
+        Dim nodeRow As GridItem = GridRow(grid, "Node")
         nodeRow.Select()
         Dim answer As New Timer With {.Interval = 50}
         AddHandler answer.Tick, Sub()
@@ -236,14 +218,14 @@ Public Class NodeTests
         Assert.IsType(Of Node.Blackbody)(m.ColorMap.InConnectionLinked.Node)
 
         nodeRow.Expanded = True
-        Row(nodeRow, "iy").Select()
+        GridRow(nodeRow, "iy").Select()
         Dim text As TextBox = Find(Of TextBox)(grid)
         text.Text = "1500"
         ' The Enter key goes up from the box to the grid, which sets the value.
         GetType(TextBox).GetMethod("ProcessDialogKey", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(text, {Keys.Enter})
         ' Picked again, the row shows the temperature the node now has.
-        Row(nodeRow, "Name").Select()
-        Row(nodeRow, "iy").Select()
+        GridRow(nodeRow, "Name").Select()
+        GridRow(nodeRow, "iy").Select()
         Assert.Equal("1500", Find(Of TextBox)(grid).Text)
 
         Dim sphere As New Instance.Object.Sphere(16, 5000)

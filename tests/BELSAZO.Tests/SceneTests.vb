@@ -328,24 +328,13 @@ Public Class SceneTests
         Return CType(form.GetType.GetField("m_Grid", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form), PropertyGrid)
     End Function
 
-    ''' <summary> The row of the program's property grid with the given label: the grid's own entry, which takes typed text. </summary>
-    Private Shared Function GridRow(ByVal form As App.MainForm, ByVal label As String) As GridItem
-        Dim root As GridItem = Grid(form).SelectedGridItem
-        While root.Parent IsNot Nothing
-            root = root.Parent
-        End While
-        Dim rows As Func(Of GridItem, IEnumerable(Of GridItem)) = Nothing
-        rows = Function(item) {item}.Concat(item.GridItems.Cast(Of GridItem).SelectMany(rows))
-        Return rows(root).First(Function(r) r.Label = label)
-    End Function
-
     <Fact>
     Public Sub APositionTypedInThePropertyGridMovesTheSelection()
         Dim form As App.MainForm = StartProgram()
         Dim box As BaseInstance = New Instance.Object.Box(New Point3D(100, 100, 100)) With {.Position = New Point3D(1, 2, 3)}
         form.Scene.AllInstances.Add(box, "")
         form.Scene.SelectedItem = box
-        Dim row As GridItem = GridRow(form, "Position")
+        Dim row As GridItem = GridRow(Grid(form), "Position")
         Assert.Equal("1 2 3", row.GetType.GetProperty("ValueText").GetValue(row))
         Assert.False(CBool(row.GetType.GetProperty("IsReadOnly").GetValue(row)))
         row.GetType.GetMethod("SetValue").Invoke(row, {"-4.5 0 12", Nothing})
@@ -361,7 +350,7 @@ Public Class SceneTests
         Dim copies As BaseInstance = CType(PlugInProgram.PickElement(New ElementDialog("Object", GetType(BaseObject), GetType(BaseObject), form.Scene.AllInstances, False, ElementDialog.DialogType.Full, Nothing), "BELSAZO.PrimitivesLib.MeshInstance"), BaseInstance)
         form.Scene.AllInstances.Add(copies, "")
         form.Scene.SelectedItem = copies
-        Dim row As GridItem = GridRow(form, "ShapeInstance")
+        Dim row As GridItem = GridRow(Grid(form), "ShapeInstance")
         ' The grid's view is the editor service that shows the dialog.
         Dim controls As Func(Of Control, IEnumerable(Of Control)) = Nothing
         controls = Function(c) {c}.Concat(c.Controls.Cast(Of Control).SelectMany(controls))

@@ -41,4 +41,24 @@ Friend Module TestProgram
     Friend Sub Raise(ByVal target As Object, ByVal method As String, ByVal e As EventArgs)
         target.GetType.GetMethod(method, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(target, {e})
     End Sub
+
+    ''' <summary> The grid's row of that label, the nearest to the top: among all its rows, or below the given one. </summary>
+    Friend Function GridRow(ByVal grid As PropertyGrid, ByVal label As String) As GridItem
+        Dim root As GridItem = grid.SelectedGridItem
+        Do While root.Parent IsNot Nothing
+            root = root.Parent
+        Loop
+        Return GridRow(root, label)
+    End Function
+
+    Friend Function GridRow(ByVal parent As GridItem, ByVal label As String) As GridItem
+        ' Level by level: a row's own rows (the render settings' Camera) are read only when it is not found above.
+        Dim level As List(Of GridItem) = parent.GridItems.Cast(Of GridItem).ToList
+        Do While level.Count > 0
+            Dim found As GridItem = level.FirstOrDefault(Function(i) i.Label = label)
+            If found IsNot Nothing Then Return found
+            level = level.SelectMany(Function(i) i.GridItems.Cast(Of GridItem)).ToList
+        Loop
+        Return Nothing
+    End Function
 End Module

@@ -86,22 +86,9 @@ Public Class WindowTests
         top.DropDownItems.OfType(Of ToolStripMenuItem).First(Function(m) m.Text = item).PerformClick()
     End Sub
 
-    ''' <summary> The grid's row for the property, under its category. </summary>
-    Private Shared Function Row(ByVal items As GridItemCollection, ByVal label As String) As GridItem
-        For Each item As GridItem In items
-            Dim found As GridItem = If(item.Label = label, item, If(item.GridItemType = GridItemType.Category, Row(item.GridItems, label), Nothing))
-            If found IsNot Nothing Then Return found
-        Next
-        Return Nothing
-    End Function
-
     ''' <summary> Types the text into the grid's row for the property and commits it, as the grid does on Enter. </summary>
     Private Shared Sub EditInGrid(ByVal form As App.MainForm, ByVal label As String, ByVal text As String)
-        Dim root As GridItem = Find(Of PropertyGrid)(form).SelectedGridItem
-        Do While root.Parent IsNot Nothing
-            root = root.Parent
-        Loop
-        Dim item As GridItem = Row(root.GridItems, label)
+        Dim item As GridItem = GridRow(Find(Of PropertyGrid)(form), label)
         Dim args() As Object = {text, Nothing}
         Assert.True(CBool(item.GetType.GetMethod("SetValue").Invoke(item, args)), CStr(args(1)))
     End Sub
