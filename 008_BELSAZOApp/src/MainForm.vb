@@ -207,8 +207,7 @@ Public Class MainForm
     ''' <summary> Edit > Undo and Redo: the picture and the grid show the model the step leaves. </summary>
     Private Sub UndoStep(ByVal redo As Boolean)
         If redo Then Undo.UndoModule.g_UndoManager.Redo() Else Undo.UndoModule.g_UndoManager.Undo()
-        m_Grid.Refresh()
-        Redraw()
+        ShowEdit()
     End Sub
 
     ''' <summary> Adds an element picked in the core's ElementDialog: a type of the core or of PlugIns, or a file. </summary>
@@ -316,15 +315,15 @@ Public Class MainForm
         m_Tool = tool
         ' Each tool declares its own onAction, which also carries its handles' drags.
         Dim onAction As EventInfo = tool.GetType.GetEvent("onAction")
-        onAction.AddEventHandler(tool, [Delegate].CreateDelegate(onAction.EventHandlerType, Me, "ToolAction"))
+        onAction.AddEventHandler(tool, [Delegate].CreateDelegate(onAction.EventHandlerType, Me, "ShowEdit"))
         tool.InstanceLinked = m_Scene.SelectedItem
         m_Scene.Editors.Add((tool), "")
         Undo.UndoModule.g_UndoManager.UnLockPush(lock)
         Redraw()
     End Sub
 
-    ''' <summary> A tool's drag: the picture and the grid show the edit. </summary>
-    Private Sub ToolAction()
+    ''' <summary> The picture and the grid show an edit made outside the grid: a tool's drag, an undo step. </summary>
+    Private Sub ShowEdit()
         m_Grid.Refresh()
         Redraw()
     End Sub
