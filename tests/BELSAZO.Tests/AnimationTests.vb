@@ -21,17 +21,6 @@ Public Class AnimationTests
         DeleteKeys()
     End Sub
 
-    Private Shared Sub DeleteKeys()
-        For Each frame As Single In g_AniManager.FramedValues.Keys.ToList
-            g_AniManager.DeleteFrame(frame)
-        Next
-    End Sub
-
-    Private Shared Function MenuItem(ByVal form As App.MainForm, ByVal menu As String, ByVal item As String) As ToolStripMenuItem
-        Dim top As ToolStripMenuItem = form.MainMenuStrip.Items.OfType(Of ToolStripMenuItem).First(Function(m) m.Text = menu)
-        Return top.DropDownItems.OfType(Of ToolStripMenuItem).First(Function(m) m.Text = item)
-    End Function
-
     ''' <summary> A box on the program's scene, moved with AutoKey on at the given second: keys at 0 and there. </summary>
     Private Shared Function KeyedBox(ByVal form As App.MainForm, ByVal second As Single) As Instance.BaseInstance
         Dim box As New Instance.Object.Box(New Point3D(100, 100, 100))

@@ -13,9 +13,7 @@ Public Class ControlsTests
     Public Sub Dispose() Implements IDisposable.Dispose
         g_AniManager.AutoKey = False
         g_AniManager.Frame = 0
-        For Each frame As Single In g_AniManager.FramedValues.Keys.ToList
-            g_AniManager.DeleteFrame(frame)
-        Next
+        DeleteKeys()
     End Sub
 
     Private Shared Function Names(ByVal list As ListView) As String()

@@ -102,11 +102,6 @@ Public Class RenderTests
         Return sum / ((right - left + 1) * (bottom - top + 1))
     End Function
 
-    Private Shared Function MenuItem(ByVal form As App.MainForm, ByVal menu As String, ByVal item As String) As ToolStripMenuItem
-        Dim top As ToolStripMenuItem = form.MainMenuStrip.Items.OfType(Of ToolStripMenuItem).First(Function(m) m.Text = menu)
-        Return top.DropDownItems.OfType(Of ToolStripMenuItem).First(Function(m) m.Text = item)
-    End Function
-
     <Theory>
     <InlineData("RayTracing", "Pixel")>
     <InlineData("RayTracing", "Simple")>

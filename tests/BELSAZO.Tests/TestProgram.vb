@@ -61,4 +61,17 @@ Friend Module TestProgram
         Loop
         Return Nothing
     End Function
+
+    ''' <summary> The entry of the window's menu, as a user finds it. </summary>
+    Friend Function MenuItem(ByVal form As App.MainForm, ByVal menu As String, ByVal item As String) As ToolStripMenuItem
+        Dim top As ToolStripMenuItem = form.MainMenuStrip.Items.OfType(Of ToolStripMenuItem).First(Function(m) m.Text = menu)
+        Return top.DropDownItems.OfType(Of ToolStripMenuItem).First(Function(m) m.Text = item)
+    End Function
+
+    ''' <summary> Deletes the keys of the program's single animation manager, which outlives each window. </summary>
+    Friend Sub DeleteKeys()
+        For Each frame As Single In Animation.AniModule.g_AniManager.FramedValues.Keys.ToList
+            Animation.AniModule.g_AniManager.DeleteFrame(frame)
+        Next
+    End Sub
 End Module

@@ -8,11 +8,6 @@ Imports Xunit
 ''' </summary>
 Public Class ViewportTests
 
-    Private Shared Function MenuItem(ByVal form As App.MainForm, ByVal menu As String, ByVal item As String) As ToolStripMenuItem
-        Dim top As ToolStripMenuItem = form.MainMenuStrip.Items.OfType(Of ToolStripMenuItem).First(Function(m) m.Text = menu)
-        Return top.DropDownItems.OfType(Of ToolStripMenuItem).First(Function(m) m.Text = item)
-    End Function
-
     Private Shared Function Draw(ByVal form As App.MainForm, ByVal mode As String) As Integer(,)
         Select Case mode
             Case "Gouraud"

@@ -17,9 +17,7 @@ Public Class WindowTests
     Public Sub Dispose() Implements IDisposable.Dispose
         g_AniManager.AutoKey = False
         g_AniManager.Frame = 0
-        For Each frame As Single In g_AniManager.FramedValues.Keys.ToList
-            g_AniManager.DeleteFrame(frame)
-        Next
+        DeleteKeys()
     End Sub
 
     ''' <summary>
@@ -77,13 +75,13 @@ Public Class WindowTests
     End Class
 
     Private Shared Sub Click(ByVal form As App.MainForm, ByVal menu As String, ByVal item As String)
-        Dim top As ToolStripMenuItem = form.MainMenuStrip.Items.OfType(Of ToolStripMenuItem).First(Function(m) m.Text = menu)
         If menu = "Tools" Then
             ' The actions are listed as the menu opens.
             form.GetType.GetMethod("BuildActions", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, {Nothing, EventArgs.Empty})
-            top = top.DropDownItems.OfType(Of ToolStripMenuItem).First(Function(m) m.Text = "Actions")
+            MenuItem(form, menu, "Actions").DropDownItems.OfType(Of ToolStripMenuItem).First(Function(m) m.Text = item).PerformClick()
+        Else
+            MenuItem(form, menu, item).PerformClick()
         End If
-        top.DropDownItems.OfType(Of ToolStripMenuItem).First(Function(m) m.Text = item).PerformClick()
     End Sub
 
     ''' <summary> Types the text into the grid's row for the property and commits it, as the grid does on Enter. </summary>
