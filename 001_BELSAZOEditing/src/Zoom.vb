@@ -68,6 +68,7 @@ Public Class Zoom : Inherits Action
         End Set
     End Property
     Friend Overrides Sub StartAction(ByVal EventArgs As System.EventArgs, ByVal objViewPort As Viewport, ByVal Source As Element.BaseElement)
+        If Not TypeOf (m_InstanceLinked) Is Instance.BaseCamera Then Exit Sub
         ' Stored before routing, because SetAction reads the viewport's ScreenSize. SetAction
         ' must therefore come after a StartAction.
         m_objViewPort = objViewPort
@@ -85,6 +86,7 @@ Public Class Zoom : Inherits Action
         End If
     End Sub
     Friend Overrides Sub SetAction(ByVal EventArgs As System.EventArgs, ByVal Source As Element.BaseElement)
+        If Not TypeOf (m_InstanceLinked) Is Instance.BaseCamera Then Exit Sub
         If (Source.Equals(m_ZoomSelector) = True) Then
             m_ZoomSelector.SetAction(EventArgs, Source)
             With CType(Me.m_Shape, ZoomShape)

@@ -127,6 +127,16 @@ Public Class EditingTests
         Undo.UndoModule.g_UndoManager.Undo()
         Assert.Equal(fov, cam.FOV)
     End Sub
+
+    <Fact>
+    Public Sub ZoomOnANonCameraDoesNothing()
+        Dim box As BaseInstance = Nothing
+        Dim form As App.MainForm = StartWithBox(box)
+        form.UseTool(New Editing.Zoom())
+        ' Zoom edits only a camera's field of view: the press and drag on a box pass without a fault.
+        Drag(form, "ZoomSelector", -6, 0)
+        Assert.Equal(New Point3D(0, 0, 0), box.Position)
+    End Sub
     <Fact>
     Public Sub HandlesOverTheSelectionTakeThePress()
         Dim form As App.MainForm = StartProgram()
