@@ -179,8 +179,21 @@ Public Class MainForm
     Private Sub OpenScene()
         Using dlg As New OpenFileDialog With {.Filter = "Scene (*.nxs;*.xml)|*.nxs;*.xml"}
             If dlg.ShowDialog = DialogResult.OK Then
+                ' Loading registers the file's keys; a file that can't be read gives the scene back its own.
+                Dim frame As Single = m_AniManager.Frame
+                Dim keys As New Dictionary(Of Single, List(Of Node.Connection.BaseConnection))(m_AniManager.FramedValues)
                 m_AniManager.Clear()
-                Dim s As Scene = New Scene().Load(dlg.FileName)
+                Dim s As Scene
+                Try
+                    s = New Scene().Load(dlg.FileName)
+                Catch
+                    m_AniManager.Clear()
+                    m_AniManager.Frame = frame
+                    For Each key As Single In keys.Keys
+                        keys(key).ForEach(Sub(c) m_AniManager.addFrameConnection(c, key))
+                    Next
+                    Throw
+                End Try
                 Undo.UndoModule.g_UndoManager.Clear()
                 SetScene(s)
             End If
@@ -220,7 +233,10 @@ Public Class MainForm
             If TypeOf dlg.ReturnElement Is Material.BaseMaterial Then
                 m_Scene.Materials.Add(CType(dlg.ReturnElement, Material.BaseMaterial), "")
             Else
-                m_Scene.AllInstances.Add(CType(dlg.ReturnElement, BaseInstance), "")
+                Dim instance As BaseInstance = CType(dlg.ReturnElement, BaseInstance)
+                m_Scene.AllInstances.Add(instance, "")
+                ' As Scene.Load does: the scene lists the object's material.
+                If instance.Material IsNot Nothing AndAlso Not m_Scene.Materials.Contains(instance.Material) Then m_Scene.Materials.Add((instance.Material), instance.Material.Name)
             End If
         End Using
         Redraw()
@@ -290,7 +306,7 @@ Public Class MainForm
                 Exit For
             End If
         Next
-        Redraw()
+        ShowEdit()
     End Sub
 #End Region
 
@@ -322,7 +338,7 @@ Public Class MainForm
         Redraw()
     End Sub
 
-    ''' <summary> The picture and the grid show an edit made outside the grid: a tool's drag, an undo step. </summary>
+    ''' <summary> The picture and the grid show an edit made outside the grid: a tool's drag, an undo step, a dropped material. </summary>
     Private Sub ShowEdit()
         m_Grid.Refresh()
         Redraw()

@@ -137,6 +137,8 @@ Public Class WindowTests
             Using answers As New Prompts(WriteText("text.nxs", "not a scene"), "abc", WriteText("bad.obj", "v 0 0 0" & vbLf & "f 5 6 x 8" & vbLf))
                 Click(form, "File", "Open...")
                 Assert.StartsWith("XML file type mismatch!", answers.Messages.Last)
+                Assert.Equal(New Single() {0, 0.04F}, g_AniManager.FramesByNode(box).ToArray)
+                Assert.Equal(0.04F, g_AniManager.Frame)
                 Assert.Equal(steps, g_UndoManager.Count)
                 Click(form, "Tools", "Enable massive")
                 Assert.Equal("Input string was not in a correct format.", answers.Messages.Last)
@@ -200,30 +202,37 @@ Public Class WindowTests
     End Sub
 
     <Fact>
-    Public Sub ASavedMaterialAndLightAreAddedBackThroughTheAddMenu()
+    Public Sub ASavedMaterialLightAndObjectAreAddedBackThroughTheAddMenu()
         Dim form As App.MainForm = StartProgram()
         form.Show()
         Dim material As New Material.Diffuse With {.Name = "Painted"}
         form.Scene.Materials.Add((material), "")
         Dim light As Light = CType(form.Scene.Lights(1), Light)
         light.Value = 7
+        Dim box As New [Object].Box With {.Material = New Material.Diffuse With {.Name = "Own"}}
+        box.Save(Path.Combine(folder, "own.nxo"))
         ' The element dialog lists the files of the folder the program keeps for each type.
         Dim settings As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE").CreateSubKey("Now3D2").CreateSubKey("ElementDialog")
         settings.SetValue("NewMaterial_Path", folder)
         settings.SetValue("BaseLight_Path", folder)
+        settings.SetValue("BaseObject_Path", folder)
         Try
-            Using New Prompts(Path.Combine(folder, "painted"), Path.Combine(folder, "bright"), "painted.nxm", "bright.nxl")
+            Using New Prompts(Path.Combine(folder, "painted"), Path.Combine(folder, "bright"), "own.nxo", "painted.nxm", "bright.nxl")
                 PickMaterial(form, material)
                 Click(form, "File", "Save element...")
                 form.Scene.SelectedItem = light
                 Click(form, "File", "Save element...")
+                Click(form, "Add", "Object...")
                 Click(form, "Add", "Material...")
                 Click(form, "Add", "Light...")
             End Using
         Finally
             settings.DeleteValue("NewMaterial_Path")
             settings.DeleteValue("BaseLight_Path")
+            settings.DeleteValue("BaseObject_Path")
         End Try
+        ' The object's own material is listed, as when the scene is read from a file.
+        Assert.Contains(form.Scene.Objects.Cast(Of BaseInstance).Single.Material, form.Scene.Materials.Cast(Of Material.BaseMaterial))
         Dim added As Material.BaseMaterial = form.Scene.Materials.Cast(Of Material.BaseMaterial).Last
         Assert.NotSame(material, added)
         Assert.Equal("Painted", Assert.IsType(Of Material.Diffuse)(added).Name)
