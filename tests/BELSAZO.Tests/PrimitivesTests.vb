@@ -270,4 +270,19 @@ Public Class PrimitivesTests
         Assert.IsType(Of PrimitivesLib.Shape.ImportPLY)(back.ShapeMesh)
         Assert.Equal(CType(copies.Shape, Shape.Mesh).PoligonsCount, CType(back.Shape, Shape.Mesh).PoligonsCount)
     End Sub
+
+    <Fact>
+    Public Sub MeshInstanceKeepsItsScaleThroughSaveAndLoad()
+        Dim no2 = Function(name As String, rows As String) WriteText(name, ("<OBJECTS>|<OBJECT>|<VERTEX>|" & rows & "|</POLIGON>|</OBJECT>|</OBJECTS>|").Replace("|", vbCrLf))
+        Dim box As New CompatibilityLib.ImportNO2(no2("box.NS2", "V 0 0 0|V 100 0 0|V 100 100 0|V 0 100 0|V 0 0 100|V 100 0 100|V 100 100 100|V 0 100 100|</VERTEX>|<POLIGON>|P4 0 1 2 3|P4 4 5 6 7"))
+        Dim tetra As New CompatibilityLib.ImportNO2(no2("tetra.NO2", "V 0 0 0|V 10 0 0|V 0 10 0|V 0 0 10|</VERTEX>|<POLIGON>|P3 0 1 2|P3 0 1 3|P3 0 2 3|P3 1 2 3"))
+        Dim copies As New PrimitivesLib.MeshInstance With {.ShapeMesh = box.Shape, .ShapeInstance = tetra.Shape, .Scale = New Point3D(1, 1, 1)}
+        For Each o As Instance.BaseInstance In {box, tetra, copies}
+            form.Scene.AllInstances.Add(o, "")
+        Next
+
+        ' The box mesh is linked as the scene loads, before it is built: the copies came back at a tenth of their size.
+        Dim back As PrimitivesLib.MeshInstance = PlugInProgram.SaveAndLoad(form.Scene, folder).AllInstances.OfType(Of PrimitivesLib.MeshInstance).Single
+        Assert.Equal({copies.Scale, copies.Size}, {back.Scale, back.Size})
+    End Sub
 End Class

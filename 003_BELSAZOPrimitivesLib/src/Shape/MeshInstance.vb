@@ -1033,7 +1033,10 @@ Namespace Shape
             End If
             Me.m_ShapeMesh = objNewNodeShape
 
-            If Not Me.m_ShapeMesh Is Nothing Then
+            ' A mesh linked as a scene loads is not built until its AfterReadXml: its default bound
+            ' would make a box 2e7 across, and the instance would clamp its scale to it. The node
+            ' stays empty until the mesh's ShapeUpdated builds the box.
+            If Not Me.m_ShapeMesh Is Nothing AndAlso Me.m_ShapeMesh.BoundNative <> BoundingBox.Default Then
                 MyBase.BuildFromMesh(New BELSAZO.Shape.Primitive.Box(New BELSAZO.Shape.UVTessellation(1, 1), Me.m_ShapeMesh.BoundNative.Size))
             Else
                 ' The name is restored after MyBase.Clear, so unlinking the mesh keeps the node's
