@@ -39,15 +39,6 @@ Public Class ControlsTests
         Assert.DoesNotContain("Red", Names(list))
     End Sub
 
-    ''' <summary> Picks a material in the list as a click does: selects its item and raises the mouse-up. </summary>
-    Private Shared Function PickMaterial(ByVal form As App.MainForm, ByVal material As Material.BaseMaterial) As ListViewItem
-        Dim list As List.MaterialList = Find(Of List.MaterialList)(form)
-        Dim item As ListViewItem = list.Items.Cast(Of ListViewItem).First(Function(i) CStr(i.Tag) = material.Key)
-        item.Selected = True
-        Raise(list, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
-        Return item
-    End Function
-
     <Fact>
     Public Sub ShaderTreeShowsTheNodesLinkedToTheMapsAndAPickedNodeGoesToTheGrid()
         Dim form As App.MainForm = StartProgram()
@@ -135,7 +126,7 @@ Public Class ControlsTests
         Dim xs As New List(Of Single)
         Dim onAnimate As AniManager.onAnimateEventHandler = Sub(frame As Single) xs.Add(box.Position.X)
         AddHandler g_AniManager.onAnimate, onAnimate
-        form.MainMenuStrip.Items.OfType(Of ToolStripMenuItem).First(Function(m) m.Text = "Animation").DropDownItems(0).PerformClick()
+        MenuItem(form, "Animation", "Play").PerformClick()
         Application.DoEvents()
         RemoveHandler g_AniManager.onAnimate, onAnimate
         Assert.Contains(xs, Function(x) x > 1000 AndAlso x < 2000)

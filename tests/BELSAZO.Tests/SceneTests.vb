@@ -293,7 +293,7 @@ Public Class SceneTests
     Public Sub TheMainWindowTakesInputAgainAfterTheElementDialogEndsWithCancelOrOk()
         Dim form As App.MainForm = StartProgram()
         form.Show()
-        Dim addObject As ToolStripMenuItem = CType(form.MainMenuStrip.Items.Cast(Of ToolStripMenuItem).Single(Function(m) m.Text = "Add").DropDownItems(0), ToolStripMenuItem)
+        Dim addObject As ToolStripMenuItem = MenuItem(form, "Add", "Object...")
         For Each button As String In {"cmdKO", "cmdOk"}
             Using PressWhenListed(Function(i) i.Text = "BELSAZO.Instance.Object.Sphere", button)
                 addObject.PerformClick()
@@ -310,23 +310,18 @@ Public Class SceneTests
         Dim box As BaseInstance = New Instance.Object.Box(New Point3D(100, 100, 100)) With {.Position = New Point3D(1, 2, 3)}
         form.Scene.AllInstances.Add(box, "")
         form.Scene.SelectedItem = box
-        Dim edit As ToolStripMenuItem = form.MainMenuStrip.Items.Cast(Of ToolStripMenuItem).Single(Function(m) m.Text = "Edit")
-        edit.DropDownItems.Cast(Of ToolStripItem).Single(Function(i) i.Text = "Delete").PerformClick()
+        MenuItem(form, "Edit", "Delete").PerformClick()
         Assert.Empty(form.Scene.Objects.Cast(Of BaseInstance))
         Dim file As String = TempFile("scene.nxs")
         form.Scene.Save(file)
         Assert.Empty(New Scene().Load(file).Objects.Cast(Of BaseInstance))
 
-        edit.DropDownItems.Cast(Of ToolStripItem).Single(Function(i) i.Text = "Undo").PerformClick()
+        MenuItem(form, "Edit", "Undo").PerformClick()
         Dim back As BaseInstance = form.Scene.Objects.Cast(Of BaseInstance).Single
         Assert.Equal(New Point3D(1, 2, 3), back.Position)
         form.Scene.Save(file)
         Assert.Equal(New Point3D(1, 2, 3), New Scene().Load(file).Objects.Cast(Of BaseInstance).Single.Position)
     End Sub
-
-    Private Shared Function Grid(ByVal form As App.MainForm) As PropertyGrid
-        Return CType(form.GetType.GetField("m_Grid", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form), PropertyGrid)
-    End Function
 
     <Fact>
     Public Sub APositionTypedInThePropertyGridMovesTheSelection()
@@ -334,7 +329,7 @@ Public Class SceneTests
         Dim box As BaseInstance = New Instance.Object.Box(New Point3D(100, 100, 100)) With {.Position = New Point3D(1, 2, 3)}
         form.Scene.AllInstances.Add(box, "")
         form.Scene.SelectedItem = box
-        Dim row As GridItem = GridRow(Grid(form), "Position")
+        Dim row As GridItem = GridRow(Find(Of PropertyGrid)(form), "Position")
         Assert.Equal("1 2 3", row.GetType.GetProperty("ValueText").GetValue(row))
         Assert.False(CBool(row.GetType.GetProperty("IsReadOnly").GetValue(row)))
         row.GetType.GetMethod("SetValue").Invoke(row, {"-4.5 0 12", Nothing})
@@ -350,11 +345,11 @@ Public Class SceneTests
         Dim copies As BaseInstance = CType(PlugInProgram.PickElement(New ElementDialog("Object", GetType(BaseObject), GetType(BaseObject), form.Scene.AllInstances, False, ElementDialog.DialogType.Full, Nothing), "BELSAZO.PrimitivesLib.MeshInstance"), BaseInstance)
         form.Scene.AllInstances.Add(copies, "")
         form.Scene.SelectedItem = copies
-        Dim row As GridItem = GridRow(Grid(form), "ShapeInstance")
+        Dim row As GridItem = GridRow(Find(Of PropertyGrid)(form), "ShapeInstance")
         ' The grid's view is the editor service that shows the dialog.
         Dim controls As Func(Of Control, IEnumerable(Of Control)) = Nothing
         controls = Function(c) {c}.Concat(c.Controls.Cast(Of Control).SelectMany(controls))
-        Dim view As Object = controls(Grid(form)).OfType(Of Windows.Forms.Design.IWindowsFormsEditorService).First
+        Dim view As Object = controls(Find(Of PropertyGrid)(form)).OfType(Of Windows.Forms.Design.IWindowsFormsEditorService).First
         Using PressWhenListed(Function(i) CStr(i.Tag) = "Elements:" & box.Shape.GetHashCode, "cmdOk")
             Assert.True(CBool(row.GetType.GetMethod("EditValue").Invoke(row, {view})))
         End Using

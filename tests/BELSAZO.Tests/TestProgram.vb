@@ -42,6 +42,15 @@ Friend Module TestProgram
         target.GetType.GetMethod(method, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(target, {e})
     End Sub
 
+    ''' <summary> Picks a material in the list as a click does: selects its item and raises the mouse-up. </summary>
+    Friend Function PickMaterial(ByVal form As App.MainForm, ByVal material As Material.BaseMaterial) As ListViewItem
+        Dim list As Controls.List.MaterialList = Find(Of Controls.List.MaterialList)(form)
+        Dim item As ListViewItem = list.Items.Cast(Of ListViewItem).First(Function(i) CStr(i.Tag) = material.Key)
+        item.Selected = True
+        Raise(list, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+        Return item
+    End Function
+
     ''' <summary> The grid's row of that label, the nearest to the top: among all its rows, or below the given one. </summary>
     Friend Function GridRow(ByVal grid As PropertyGrid, ByVal label As String) As GridItem
         Dim root As GridItem = grid.SelectedGridItem

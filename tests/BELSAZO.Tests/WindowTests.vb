@@ -194,13 +194,6 @@ Public Class WindowTests
         form.Dispose()
     End Sub
 
-    ''' <summary> Picks a material in the list as a click does; the grid and the shader tree show it. </summary>
-    Private Shared Sub PickMaterial(ByVal form As App.MainForm, ByVal material As Material.BaseMaterial)
-        Dim list As BELSAZO.Controls.List.MaterialList = Find(Of BELSAZO.Controls.List.MaterialList)(form)
-        list.Items.Cast(Of ListViewItem).First(Function(i) CStr(i.Tag) = material.Key).Selected = True
-        list.GetType.GetMethod("OnMouseUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(list, {New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0)})
-    End Sub
-
     <Fact>
     Public Sub ASavedMaterialLightAndObjectAreAddedBackThroughTheAddMenu()
         Dim form As App.MainForm = StartProgram()
