@@ -410,10 +410,16 @@ Public Class ElementDialog
                     End If
                     ' A temporary element of that class loads the file. The loaded result is
                     ' returned, and the temporary one is disposed.
-                    Dim myElement As Element.BaseElement = CType(myAssembly.CreateInstance(myName), Element.BaseElement)
-                    ReturnElement = Me.GetReturnElement(CType(myElement.Load(sFile, True), Element.BaseElement))
-                    ReturnFile = sFile
-                    myElement.Dispose()
+                    ' Reading is no edit, as in Scene.Load: what the temporary element and the file set is not recorded.
+                    Dim UndoLock As Integer = Undo.UndoModule.g_UndoManager.LockPush()
+                    Try
+                        Dim myElement As Element.BaseElement = CType(myAssembly.CreateInstance(myName), Element.BaseElement)
+                        ReturnElement = Me.GetReturnElement(CType(myElement.Load(sFile, True), Element.BaseElement))
+                        ReturnFile = sFile
+                        myElement.Dispose()
+                    Finally
+                        Undo.UndoModule.g_UndoManager.UnLockPush(UndoLock)
+                    End Try
                 Catch ex As System.Exception
                     ' After an error the dialog still closes, with ReturnElement left Nothing, so
                     ' callers must check for Nothing.

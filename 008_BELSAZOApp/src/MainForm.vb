@@ -235,8 +235,12 @@ Public Class MainForm
             Else
                 Dim instance As BaseInstance = CType(dlg.ReturnElement, BaseInstance)
                 m_Scene.AllInstances.Add(instance, "")
-                ' As Scene.Load does: the scene lists the object's material.
-                If instance.Material IsNot Nothing AndAlso Not m_Scene.Materials.Contains(instance.Material) Then m_Scene.Materials.Add((instance.Material), instance.Material.Name)
+                ' As Scene.Load does: the scene lists the object's material, renamed only where its name is taken.
+                If instance.Material IsNot Nothing AndAlso Not m_Scene.Materials.Contains(instance.Material) Then
+                    Dim key As String = instance.Material.Name
+                    m_Scene.Materials.Add((instance.Material), key)
+                    If key <> instance.Material.Name Then instance.Material.Name = key
+                End If
             End If
         End Using
         Redraw()

@@ -215,7 +215,10 @@ Public Class WindowTests
                 Click(form, "File", "Save element...")
                 form.Scene.SelectedItem = light
                 Click(form, "File", "Save element...")
+                Dim steps As Integer = g_UndoManager.Count
                 Click(form, "Add", "Object...")
+                ' Reading the file is no edit: the history holds the add and the object's material alone.
+                Assert.Equal(steps + 2, g_UndoManager.Count)
                 Click(form, "Add", "Material...")
                 Click(form, "Add", "Light...")
             End Using
@@ -231,6 +234,11 @@ Public Class WindowTests
         Assert.Equal("Painted", Assert.IsType(Of Material.Diffuse)(added).Name)
         Assert.Equal(2, form.Scene.Lights.Count)
         Assert.Equal(7.0F, CType(form.Scene.Lights(2), Light).Value)
+        ' Undo takes off the three adds and the object's material, and Redo brings them back.
+        For i As Integer = 1 To 4 : Click(form, "Edit", "Undo") : Next
+        Assert.Equal({0, 1, 1}, {form.Scene.Objects.Count, form.Scene.Materials.Count, form.Scene.Lights.Count})
+        For i As Integer = 1 To 4 : Click(form, "Edit", "Redo") : Next
+        Assert.Equal({1, 3, 2}, {form.Scene.Objects.Count, form.Scene.Materials.Count, form.Scene.Lights.Count})
         form.Dispose()
     End Sub
 
