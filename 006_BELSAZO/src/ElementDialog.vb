@@ -410,7 +410,8 @@ Public Class ElementDialog
                     End If
                     ' A temporary element of that class loads the file. The loaded result is
                     ' returned, and the temporary one is disposed.
-                    ' Reading is no edit, as in Scene.Load: what the temporary element and the file set is not recorded.
+                    ' Reading is no edit, as in Scene.Load: what the temporary element and the file
+                    ' set is not recorded.
                     Dim UndoLock As Integer = Undo.UndoModule.g_UndoManager.LockPush()
                     Try
                         Dim myElement As Element.BaseElement = CType(myAssembly.CreateInstance(myName), Element.BaseElement)
