@@ -44,7 +44,7 @@ Public Class ZoomSelector
 
         ' Snap to the current FOV first so that m_sPosZ is the base the drag offsets are added to.
         SetZPositionByZoom()
-        m_sZoom = CType(m_InstanceLinked, Instance.BaseCamera).FOV
+        If TypeOf (m_InstanceLinked) Is Instance.BaseCamera Then m_sZoom = CType(m_InstanceLinked, Instance.BaseCamera).FOV
         m_sPosX = Position.X
         m_sPosY = Position.Y
         m_sPosZ = Position.Z
