@@ -67,10 +67,10 @@ Namespace Shape
         Return m_strFileName
       End Get
       Set(strFileName As String)
-        ' The new name is compared with the last file actually loaded, not with m_strFileName.
+        ' The new name is compared with both m_strFileName and the last file actually loaded.
         ' Choosing again a name that failed to load therefore still records an undo step and
         ' refreshes.
-        If (strFileName <> m_strFileLoaded) Then
+        If (strFileName <> m_strFileName Or strFileName <> m_strFileLoaded) Then
           ' The undo step is opened before the assignment, so PushUndo stores the previous file
           ' name.
           Dim index As Integer = PushActionStart(UndoAction.filename)
@@ -106,7 +106,7 @@ Namespace Shape
         'File Load
         LoadFile(strFileName)
         Do
-          GetRowFile(rowElements)
+          If (GetRowFile(rowElements)) Then Exit Do
         Loop Until (Not Tag_CheckOpen("CAMERA", rowElements) _
          Or Not Tag_CheckOpen("LIGHT", rowElements) _
          Or Not Tag_CheckOpen("MATERIAL", rowElements) _
@@ -347,7 +347,13 @@ Namespace Shape
             ' i starts at -1, so the first NS row fills polygon 0. Each NS row holds nine values
             ' read in order: corner 1 XYZ, corner 2 XYZ, corner 3 XYZ.
             i += 1
-            With m_N3DNormalsSmoothNative(i)
+            Dim iFirst As Integer = i
+            Dim iThird As Integer = 2 * (1 + n) + i
+            If (m_NormalInverted) Then
+              iFirst = iThird
+              iThird = i
+            End If
+            With m_N3DNormalsSmoothNative(iFirst)
               .X = CSng(GetImportValue(rowElements, modFile.N3DImportValue.N3DNumericSingle)) * SmoothInvert
               .Y = CSng(GetImportValue(rowElements, modFile.N3DImportValue.N3DNumericSingle)) * SmoothInvert
               .Z = CSng(GetImportValue(rowElements, modFile.N3DImportValue.N3DNumericSingle)) * SmoothInvert
@@ -357,7 +363,7 @@ Namespace Shape
               .Y = CSng(GetImportValue(rowElements, modFile.N3DImportValue.N3DNumericSingle)) * SmoothInvert
               .Z = CSng(GetImportValue(rowElements, modFile.N3DImportValue.N3DNumericSingle)) * SmoothInvert
             End With
-            With m_N3DNormalsSmoothNative(2 * (1 + n) + i)
+            With m_N3DNormalsSmoothNative(iThird)
               .X = CSng(GetImportValue(rowElements, modFile.N3DImportValue.N3DNumericSingle)) * SmoothInvert
               .Y = CSng(GetImportValue(rowElements, modFile.N3DImportValue.N3DNumericSingle)) * SmoothInvert
               .Z = CSng(GetImportValue(rowElements, modFile.N3DImportValue.N3DNumericSingle)) * SmoothInvert
