@@ -59,11 +59,10 @@ Public Class ImportNurbs
                 Throw New BELSAZO.Exception.Exception(ex)
             Finally
                 Undo.UndoModule.g_UndoManager.UnLockPush(iLock)
+                ' The entry is closed only after the lock is released, so the whole change appears
+                ' as a single filename action.
+                MyBase.PushActionEnd(UndoStart)
             End Try
-
-            ' The entry is closed only after the lock is released, so the whole change appears
-            ' as a single filename action.
-            MyBase.PushActionEnd(UndoStart)
         End Set
     End Property
 
