@@ -96,16 +96,16 @@ Public Class MeshInstance
 			Return DirectCast(MyBase.Shape, BELSAZO.PrimitivesLib.Shape.MeshInstance).ShapeMesh
 		End Get
 		Set(ByVal Value As BELSAZO.Shape.BaseShape)
-			DirectCast(MyBase.Shape, BELSAZO.PrimitivesLib.Shape.MeshInstance).ShapeMesh = Value
-
 			If Not (Value Is Nothing) Then
 				' Only a Mesh or an ICanReturnMesh is accepted here. Any other shape raises
 				' ShapeNotMesh.
 				If Not ((TypeOf Value Is BELSAZO.Shape.Mesh) Or (TypeOf Value Is BELSAZO.Shape.ICanReturnMesh)) Then
 					Throw New ShapeNotMesh
 				End If
+				DirectCast(MyBase.Shape, BELSAZO.PrimitivesLib.Shape.MeshInstance).ShapeMesh = Value
 				m_ConnShapeMesh.LinkedConnection = Value.OutConnections("Shape")
 			Else
+				DirectCast(MyBase.Shape, BELSAZO.PrimitivesLib.Shape.MeshInstance).ShapeMesh = Value
 				m_ConnShapeMesh.LinkedConnection = Nothing
 			End If
 		End Set
@@ -259,7 +259,7 @@ Public Class MeshInstance
 		l_SchemaMeshInstance.InnerSchemas.Add(New XML.SchemaType("BELSAZO.Node.Connection.Shape", "Schemas/BELSAZO.Node.Connection.Shape.v1.0.xsd", Nothing, 1.0, ""))
 		l_SchemaMeshInstance.InnerSchemas.Add(New XML.SchemaType("BELSAZO.Node.Connection.Material", "Schemas/BELSAZO.Node.Connection.Material.v1.0.xsd", Nothing, 1.0, ""))
 		l_SchemaMeshInstance.InnerSchemas.Add(New XML.SchemaType("BELSAZO.Instance.Object", "Schemas/BELSAZO.Instance.Object.v2.0.xsd", Nothing, 2.0, ""))
-		l_SchemaMeshInstance.InnerSchemas.Add(New XML.SchemaType("BELSAZO.Instance.Object.Primitive", "Schemas/BELSAZO.Instance.Object.Primitive.v1.0.xsd", Nothing, 2.0, ""))
+		l_SchemaMeshInstance.InnerSchemas.Add(New XML.SchemaType("BELSAZO.Instance.Object.Primitive", "Schemas/BELSAZO.Instance.Object.Primitive.v1.0.xsd", Nothing, 1.0, ""))
 		Schemas.Add(l_SchemaMeshInstance)
 	End Sub
 
