@@ -10,16 +10,20 @@ Public Class PBRT4
     End Sub
 
     Friend Sub init_PBRT4()
-        ' Creates the key path on first use.
-        Dim keyPlugins As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE").CreateSubKey("Now3D2").CreateSubKey("Plugins").CreateSubKey("PBRT4")
-        ' A missing value defaults to "false". Any text other than "true" or "false" (ignoring
-        ' case and surrounding spaces) makes Boolean.Parse throw.
-        g_pbrt4_instances = Boolean.Parse(CStr(keyPlugins.GetValue("instances", "false")))
+        ' Opens the key path read-only when it exists.
+        Using keyPlugins As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Now3D2\Plugins\PBRT4")
+            ' A missing value defaults to "false". Any text other than "true" or "false" (ignoring
+            ' case and surrounding spaces) makes Boolean.Parse throw.
+            Dim value As Object = "false"
+            If keyPlugins IsNot Nothing Then value = keyPlugins.GetValue("instances", "false")
+            g_pbrt4_instances = Boolean.Parse(CStr(value))
+        End Using
     End Sub
 
     Public Function ExecutePlugIn(ByRef v_objScene As BELSAZO.Scene) As BELSAZO.iPlugInScene.PlugInActionResult Implements BELSAZO.iPlugInScene.ExecutePlugIn
         m_frmPBRT4 = New frmPBRT4(Me)
         m_frmPBRT4.ShowDialog()
+        m_frmPBRT4.Dispose()
         Return iPlugInScene.PlugInActionResult.None
     End Function
 
