@@ -68,9 +68,10 @@ Namespace Shape
       End Get
       Set(ByVal Value As String)
         ' se il file è cambiato rispetto all'ultimo caricato
-        If Value <> m_strFileLoaded Then
-          ' The new value is compared with the last file that loaded, not with the current field.
-          ' Setting the loaded file again therefore records no undo entry and does not reload.
+        If Value <> m_strFileName OrElse Value <> m_strFileLoaded Then
+          ' The new value is compared with the current field and with the last file that loaded.
+          ' Setting the current name again when it is already loaded records no undo entry and
+          ' does not reload.
           ' PushActionStart comes before the assignment so the entry can hold the old name.
           Dim nUndoAction As Integer = PushActionStart(UndoAction.filename)
 
@@ -128,12 +129,12 @@ Namespace Shape
           word = LTrim(RTrim(word))
 
           If (word <> "") Then
-            i += 1
             ' A point is three values separated by single spaces. Val reads '.' as the decimal
             ' separator on any locale, and each value is scaled by 500, so "0.5 1 0" gives (250,
             ' 500, 0).
             lines = Split(word, Chr(32))
             If (lines.Length = 3) Then
+              i += 1
               p(i).X = Val(lines(0)) * 500
               p(i).Y = Val(lines(1)) * 500
               p(i).Z = Val(lines(2)) * 500
@@ -149,7 +150,9 @@ Namespace Shape
                 i = 0
               End If
             Else
-              System.Diagnostics.Debugger.Break()
+              If System.Diagnostics.Debugger.IsAttached Then
+                System.Diagnostics.Debugger.Break()
+              End If
             End If
           End If
 
