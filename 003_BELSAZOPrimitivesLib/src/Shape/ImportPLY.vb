@@ -865,11 +865,17 @@ Namespace Shape
                         ' These elements are read and discarded only to move the byte position
                         ' past them.
                         Case enumPropType.Prop_multi_texture_vertex, enumPropType.Prop_Unknow
-                            Dim elCount As Integer = 0
+                            Dim elCount As Integer = -1
                             While v_File.ByteIndex < v_File.Length And Not g_bEnd And elCount < objElement.Elements
                                 Dim Readed As Object
                                 For prop = 0 To objElement.Properties.Length - 1
-                                    Readed = getBinaryValue(v_File, objElement.Properties(prop).ValueType)
+                                    If objElement.Properties(prop).ValueType = enumPropValueType.PropValue_list Then
+                                        For elem = 1 To CInt(getBinaryValue(v_File, objElement.Properties(prop).NumType))
+                                            getBinaryReadNext(v_File, objElement.Properties(prop).ListType)
+                                        Next
+                                    Else
+                                        Readed = getBinaryValue(v_File, objElement.Properties(prop).ValueType)
+                                    End If
                                 Next
                                 elCount += 1
 
@@ -978,7 +984,7 @@ Namespace Shape
                                 ' Points are swapped for the current culture's decimal separator
                                 ' so that CSng, which parses with the current culture, reads "0.5"
                                 ' correctly on machines that use a comma.
-                                VerArr = Split(Replace(strLine, ".", System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator), " ")
+                                VerArr = Split(Replace(strLine.TrimEnd(" "c), ".", System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator), " ")
 
                                 If m_lVertIndex + 2 > arVert.Length - 1 Then
                                     ReDim Preserve arVert((m_lVertIndex + 2) * 2)
@@ -994,11 +1000,10 @@ Namespace Shape
                                     End If
                                 End If
 
-                                ' Each vertex line must split into one more token than there are
-                                ' properties. In practice that means a trailing space. For
-                                ' example, "1.0 2.0 3.0 " splits into four tokens for three
-                                ' properties, and the empty last token is never read.
-                                If VerArr.Length <> objElement.Properties.Length + 1 Then
+                                ' Each vertex line must split into as many tokens as there are
+                                ' properties. Trailing spaces are cut before the split, so a row
+                                ' reads the same with or without a space after its last value.
+                                If VerArr.Length <> objElement.Properties.Length Then
                                     Throw New System.Exception("Error File Format! Properties mismatch.")
                                 End If
                                 For i As Integer = 0 To objElement.Properties.Length - 1
@@ -1081,6 +1086,13 @@ Namespace Shape
                                     Call RefreshStatus(iOldPercEl)
                                     Application.DoEvents()
                                 End If
+                            End While
+
+                        Case enumPropType.Prop_multi_texture_vertex, enumPropType.Prop_Unknow
+                            Dim elCount As Integer = -1
+                            While Not sr.EndOfStream And Not g_bEnd And elCount < objElement.Elements
+                                strLine = sr.ReadLine()
+                                elCount += 1
                             End While
 
                     End Select
