@@ -179,8 +179,8 @@ Namespace Shape
 
 
         ''' <summary>
-        ''' This is read only by Get_IntersectRay, which uses octree traversal when it is true and
-        ''' RTParameters.Kdtree is false.
+        ''' This is read only by Get_IntersectRay, which uses octree traversal when it is true,
+        ''' RTParameters.Kdtree is false and RTParameters.Octree is true.
         ''' </summary>
         <System.ComponentModel.Browsable(False)> _
         Public Property OcTree() As Boolean
@@ -271,7 +271,7 @@ Namespace Shape
                 If iPoly > iPolySempl Then
                     Me.m_UseSemplifyShape = Me.m_colInstance.Count * iPolySempl > Me.MinPolyForSemplify
 
-                    If Me.m_UseSemplifyShape = False Then
+                    If Me.m_UseSemplifyShape = False AndAlso Not mesh Is Nothing Then
                         ' Only the first override saves the mesh's own value, so repeated calls
                         ' never store an already lowered threshold.
                         If Me.m_oldSemplifyShape = 0 Then
@@ -344,7 +344,7 @@ Namespace Shape
 
                     Me.Fire_UpdateEvent()
                 Catch ex As System.Exception
-                    Throw New System.Exception()
+                    Throw New BELSAZO.Exception.Exception(ex)
                 Finally
                     Undo.UndoModule.g_UndoManager.UnLockPush(l_UndoCounter)
                 End Try
@@ -592,7 +592,7 @@ Namespace Shape
                 ' This path needs the tree from CreateKdtree, which Precalc builds only when
                 ' RTParameters.Kdtree is set.
                 Me.m_KDTreeScreen.Intersect(v_RTRay, markerIntersectionPoint)
-            ElseIf Me.m_bOcTree Then
+            ElseIf Me.m_bOcTree AndAlso RTParameters.Octree Then
                 For Each objPrimitive As Instance.BaseObject In Me.m_OcTree.Traversal(v_RTRay.O, v_RTRay.D)
                     If Not objPrimitive.Shape Is Nothing Then
 
