@@ -189,7 +189,12 @@ Namespace Shape
 			' integers above 2^24, so close large seeds can give identical surfaces.
 			Dim Points3D(3, 3) As BELSAZO.Point3D
 			'Reinitialisation de rnd avec le seed
-			Rnd(-Math.Abs(CSng(m_Seed)))
+			If m_Seed = 0 Then
+				Rnd(-1)
+				Randomize(0)
+			Else
+				Rnd(-Math.Abs(CSng(m_Seed)))
+			End If
 			'Y va varier de -2000 +2000
 			Dim lHeight As Single = 4000
 			'Calcul de la taille d'un cote de la grille
