@@ -30,9 +30,16 @@ Public Class frmPBRT4
         End If
         g_pbrt4_instances = chkInstances.Checked
 
-        Dim keyPlugins As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE").CreateSubKey("Now3D2").CreateSubKey("Plugins").CreateSubKey("PBRT4")
-        ' Written as "true" or "false" so init_PBRT4 can read it back with Boolean.Parse.
-        keyPlugins.SetValue("instances", If(g_pbrt4_instances, "true", "false"))
+        Using keySoftware As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE")
+            Using keyNow3D2 As RegistryKey = keySoftware.CreateSubKey("Now3D2")
+                Using keyPluginsRoot As RegistryKey = keyNow3D2.CreateSubKey("Plugins")
+                    Using keyPlugins As RegistryKey = keyPluginsRoot.CreateSubKey("PBRT4")
+                        ' Written as "true" or "false" so init_PBRT4 can read it back with Boolean.Parse.
+                        keyPlugins.SetValue("instances", If(g_pbrt4_instances, "true", "false"))
+                    End Using
+                End Using
+            End Using
+        End Using
     End Sub
 
     Private Sub frmDenoiser_Load(sender As Object, e As EventArgs) Handles MyBase.Load
