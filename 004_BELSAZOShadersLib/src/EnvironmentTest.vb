@@ -88,6 +88,7 @@ Public Class EnvironmentTest
             If (disposing) Then
                 Out_Color.Dispose()
                 NodeP3DToWorldSpace.Dispose()
+                NodeRayDirection.Dispose()
                 NodeXYZ2UV.Dispose()
                 NodeTestEnvironment.Dispose()
                 m_AppoColor.Dispose()
