@@ -622,15 +622,15 @@ Public NotInheritable Class Noise3D
 			Me.N3DPermutation(i) = i
 		Next
 
-		i = m_Res
+		i = m_Res - 1
 		Do While (i > 0)
 			k = N3DPermutation(i)
 
-			p = Rnd() * (m_Res)
+			p = Int(Rnd() * (i + 1))
 			N3DPermutation(i) = N3DPermutation(p)
 			N3DPermutation(p) = k
 
-			i -= 2
+			i -= 1
 		Loop
 
 		'Expand the wavelet/permutation tables to avoid bounds-checking during interpolation
@@ -653,14 +653,14 @@ Public NotInheritable Class Noise3D
 		Dim lIndex As Long
 
 		' Whole octaves; the leftover fraction of m_fBmOctaves/10 is added below at part weight.
-		For lIndex = 0 To CLng(m_fBmOctaves / 10 - 1)
+		For lIndex = 0 To CLng(Fix(m_fBmOctaves / 10)) - 1
 			vl += Get_Noise(v_Pattern, PX, PY, PZ) * Me.N3DFBMarray(lIndex)
 			PX *= (m_fBmLacunarity / 10)
 			PY *= (m_fBmLacunarity / 10)
 			PZ *= (m_fBmLacunarity / 10)
 		Next
 
-		vl2 = (m_fBmOctaves / 10 - CLng(m_fBmOctaves / 10))
+		vl2 = (m_fBmOctaves / 10 - Fix(m_fBmOctaves / 10))
 		If vl2 <> 0 Then
 			vl += vl2 * Get_Noise(v_Pattern, PX, PY, PZ) * Me.N3DFBMarray(lIndex)
 		End If
@@ -725,6 +725,7 @@ Public NotInheritable Class Noise3D
 
 		m_Resolution = Integer.Parse(Attributes.Read("resolution", True), BELSAZO.File.FileManager.EngCultureInfo)
 		m_Seed = Integer.Parse(Attributes.Read("seed", True), BELSAZO.File.FileManager.EngCultureInfo)
+		Call Recalc()
 		MyBase.ReadAttributes(Attributes)
 	End Sub
 
