@@ -479,9 +479,9 @@ Public Class SurfaceNoise3DCompiled
             N3DPermutation_Noise3D(i) = i
         Next
 
-        For i = iResolution To 1 Step -2
+        For i = iResolution - 1 To 1 Step -1
             iSwap = N3DPermutation_Noise3D(i)
-            j = CInt(Rnd() * iResolution)
+            j = CInt(Int(Rnd() * iResolution))
             N3DPermutation_Noise3D(i) = N3DPermutation_Noise3D(j)
             N3DPermutation_Noise3D(j) = iSwap
         Next
