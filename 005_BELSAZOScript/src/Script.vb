@@ -12,6 +12,7 @@ Public Class Script : Implements iPlugInScene
         frm.Scene = v_objScene
         ' Blocks until the dialog closes.
         frm.ShowDialog()
+        frm.Dispose()
         ' Always reports RefreshScene, whatever the dialog returned, so the host treats the scene as
         ' changed.
         Return BELSAZO.iPlugInScene.PlugInActionResult.RefreshScene
