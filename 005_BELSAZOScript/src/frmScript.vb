@@ -130,8 +130,12 @@ Public Class frmScript
         WebBrowser1.DocumentText = GetEmbeddedResource(Reflection.Assembly.GetAssembly(GetType(frmScript)), "BELSAZO.Script.help.html")
     End Sub
 
+    Private Function OpenSettingsKey() As RegistryKey
+        Return Registry.LocalMachine.CreateSubKey("SOFTWARE\Now3D2\Plugins\Script")
+    End Function
+
     Private Sub frmConsole_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
-        Dim RegKey As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE").CreateSubKey("Now3D2").CreateSubKey("Plugins").CreateSubKey("Script")
+        Using RegKey As RegistryKey = OpenSettingsKey()
         ' Location and Size are stored as Point2D strings by the Closing handler, so Parse must
         ' read the same format ToString writes. The current position is the default on first run.
         Dim Location1 As String = CType(RegKey.GetValue("Location", New Point2D(Location.X, Location.Y).ToString), String)
@@ -158,6 +162,7 @@ Public Class frmScript
         SetHelp()
         ' The Closing handler stores the help state as "True" or "False".
         tsbHelp.Checked = Boolean.Parse(RegKey.GetValue("Help", "False"))
+        End Using
         ShowHelp()
         ' These are the assemblies the script is compiled against: XML, Drawing, the VB runtime
         ' and the BELSAZO core, editing and controls assemblies, followed by plugin DLLs.
@@ -241,16 +246,17 @@ Public Class frmScript
 
     Private Sub frmConsole_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         ' Uses the same registry key that the Load handler reads.
-        Dim RegKey As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE").CreateSubKey("Now3D2").CreateSubKey("Plugins").CreateSubKey("Script")
+        Using RegKey As RegistryKey = OpenSettingsKey()
         RegKey.SetValue("WindowState", CType(Me.WindowState, Int32))
         RegKey.SetValue("Location", New Point2D(Me.Location.X, Me.Location.Y).ToString)
         RegKey.SetValue("Size", New Point2D(Me.Size.Width, Me.Size.Height).ToString)
         RegKey.SetValue("Help", CType(tsbHelp.Checked.ToString, String))
+        End Using
     End Sub
 
     Private Sub tsbSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tsbSave.Click
         Try
-            Dim RegKey As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE").CreateSubKey("Now3D2").CreateSubKey("Plugins").CreateSubKey("Script")
+            Using RegKey As RegistryKey = OpenSettingsKey()
             ' The last folder used for saving or loading is kept under "Path". The startup folder
             ' is used until one is stored.
             SaveFileDialog1.InitialDirectory = CType(RegKey.GetValue("Path", Application.StartupPath), String)
@@ -262,6 +268,7 @@ Public Class frmScript
                     writer.Write(rtbCode.Text)
                 End Using
             End If
+            End Using
         Catch ex As System.Exception
             MsgBox(ex.Message)
         End Try
@@ -269,7 +276,7 @@ Public Class frmScript
 
     Private Sub tsbLoad_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tsbLoad.Click
         Try
-            Dim RegKey As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE").CreateSubKey("Now3D2").CreateSubKey("Plugins").CreateSubKey("Script")
+            Using RegKey As RegistryKey = OpenSettingsKey()
             OpenFileDialog1.InitialDirectory = CType(RegKey.GetValue("Path", Application.StartupPath), String)
             OpenFileDialog1.Filter = "nsvb|*.nsvb"
             Dim result As DialogResult = OpenFileDialog1.ShowDialog
@@ -279,6 +286,7 @@ Public Class frmScript
                     rtbCode.Text = reader.ReadToEnd
                 End Using
             End If
+            End Using
         Catch ex As System.Exception
             MsgBox(ex.Message)
         End Try
