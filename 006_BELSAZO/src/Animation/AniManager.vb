@@ -276,6 +276,7 @@ Namespace Animation
 
         Me.m_FramedValues.Remove(v_Frame)
       End If
+      GetMinMaxFrame()
 
       RaiseEvent onChangeFrames()
     End Sub
