@@ -43,8 +43,9 @@ Namespace AttributeEditors
               bmp.SetPixel(w, h, bmpbase.GetPixel(New PointF2D(u, v)).ToColor(True))
             Next
           Next
-          e.Graphics.DrawImage(bmp, System.Drawing.Point.Empty)
+          e.Graphics.DrawImage(bmp, e.Bounds.Location)
         End If
+        bmp.Dispose()
       End If
       MyBase.PaintValue(e)
     End Sub
