@@ -27,6 +27,7 @@ Public Class ColorEditor
             mycolor = CType(e.Value, BELSAZO.Color.ColorF).ToColor(True)
             Dim mybrush As New System.Drawing.SolidBrush(mycolor)
             e.Graphics.FillRectangle(mybrush, e.Bounds)
+            mybrush.Dispose()
 
         End If
         MyBase.PaintValue(e)
@@ -51,6 +52,7 @@ Public Class ColorEditor
             Dim Mydialog As New ColorDialog With {.AllowFullOpen = True, .FullOpen = True, .SolidColorOnly = False, .Color = mycolor}
             Mydialog.ShowDialog()
             value = BELSAZO.Color.ColorF.BuildByColor(Mydialog.Color)
+            Mydialog.Dispose()
             Return value
         Else
             Return value
