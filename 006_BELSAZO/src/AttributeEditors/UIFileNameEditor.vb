@@ -34,7 +34,7 @@ Namespace AttributeEditors
       ' and no folder is saved.
       Dim SubPath As String = ""
       Me.InitializeRegistry(SubPath)
-      Dim Start As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE").CreateSubKey("Now3D2").CreateSubKey("FileNameEditor")
+      Dim Start As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\Now3D2\FileNameEditor")
       Dim StartingPath As String = ""
       If SubPath <> "" Then
         StartingPath = CStr(Start.GetValue(SubPath, Application.StartupPath))
