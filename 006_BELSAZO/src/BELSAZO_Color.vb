@@ -196,8 +196,8 @@ Module modNow3D
        ByVal SrcY As Integer, _
        ByVal wSrcWidth As Integer, _
        ByVal wSrcHeight As Integer, _
-       ByRef lpBits As IntPtr, _
-       ByRef lpBitsInfo As IntPtr, _
+       ByVal lpBits As IntPtr, _
+       ByVal lpBitsInfo As IntPtr, _
        ByVal wUsage As Integer, _
        ByVal dwRop As Integer) As Integer
 
@@ -299,7 +299,7 @@ Module modNow3D
     Public Function getByteByInteger(iValue As Integer, iIndex As Integer) As Byte
         ' iIndex is 1-based and picks a byte by masking, then dividing. iValue &H1234 with
         ' iIndex 2 uses mask &HFF00 and returns &H12.
-        Return CByte((iValue And CInt((2 ^ (8 * iIndex)) - (2 ^ (8 * (iIndex - 1))))) \ CInt(2 ^ (8 * (iIndex - 1))))
+        Return CByte((CLng(iValue) And CLng((2 ^ (8 * iIndex)) - (2 ^ (8 * (iIndex - 1))))) \ CLng(2 ^ (8 * (iIndex - 1))))
     End Function
 
 
@@ -501,7 +501,7 @@ Module modNow3D
         For i As Integer = 0 To count - 1
 
             '   Estrae casualmente la posizione dell'elemento che verra scambiato
-            Dim other As Integer = i + CInt(RandUnit() * &H7FFFFFFF Mod (count - i))
+            Dim other As Integer = i + CInt(Math.Floor(RandUnit() * &H7FFFFFFF Mod (count - i)))
 
             '   Sposta tutti i campioni
             For j As Integer = 0 To dims - 1
