@@ -313,7 +313,7 @@ Public Class Ashikhmin
         End If
         ' 6.28318530717958 is 2π; dividing by 4 (wo·H) converts the half-vector density into the
         ' density of the reflected direction.
-        Dim pdf As Single = CSng(Math.Sqrt((ex + 2) * (ey + 2)) / 6.28318530717958 * (CosTheta ^ d))
+        Dim pdf As Single = CSng(Math.Sqrt((ex + 1) * (ey + 1)) / 6.28318530717958 * (CosTheta ^ d))
         If woDotH <> 0 Then
             sa.PDF = pdf / (4 * woDotH)
         Else
