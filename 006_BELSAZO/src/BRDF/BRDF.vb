@@ -87,7 +87,7 @@ Namespace BRDF
             Dim wo As Point3D = local_frame.ToLocal(woRender)
             ' Returns black when wo is grazing or when the BxDF has no lobe matching sampleFlags.
             If wo.Z = 0.0F Or (BxDF.flags And sampleFlags) = 0 Then Return Zero
-            Dim f As ColorF = BxDF.Sample_f(wo, wi, u, u2, pdf, mode, flags, pdfIsProportional, BxDFReflTransFlags.All)
+            Dim f As ColorF = BxDF.Sample_f(wo, wi, u, u2, pdf, mode, flags, pdfIsProportional, sampleFlags)
             ' A rejected sample returns black before the transform, so wi may still hold a
             ' local-frame direction. Test the returned color before using wi.
             If f = Zero Or pdf = 0.0F Or wi.Z = 0.0F Then Return Zero
