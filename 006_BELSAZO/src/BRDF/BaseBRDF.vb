@@ -189,7 +189,7 @@ Namespace BRDF
             'Base Class 
             If Not v_colClass.Contains(CStr(Me.GetHashCode)) Then
                 'Me
-                v_colClass.Add(GetClass)
+                v_colClass.Add(GetClass, CStr(Me.GetHashCode))
                 m_colMap.GetClasses(v_colClass)
             End If
         End Sub
