@@ -207,7 +207,7 @@ Namespace BRDF
             Dim wi As Point3D = NLF.ToLocal(m_rendersession.L)
             If wi.Z = 0.0F Then Return ColorF.Zero
 
-            Dim NdotL As Single = m_rendersession.N.DOT(m_rendersession.L)
+            Dim NdotL As Single = Math.Abs(m_rendersession.N.DOT(m_rendersession.L))
             Return f(wo, wi, TransportMode.Radiance) * NdotL
 
         End Function
