@@ -617,8 +617,8 @@ Public Structure ColorF
     ''' </summary>
     Public Shared Function Greysh(ByVal c As System.Drawing.Color, ByVal desaturation As Integer, Optional ByVal new_brightness As Double = 1.0) As System.Drawing.Color
         Dim h As Double = c.GetHue()
-        Dim s As Double = c.GetSaturation()
-        Dim v As Double = c.GetBrightness()
+        Dim v As Double = System.Math.Max(c.R, System.Math.Max(c.G, c.B)) / 255.0
+        Dim s As Double = If(v = 0, 0.0, 1.0 - System.Math.Min(c.R, System.Math.Min(c.G, c.B)) / 255.0 / v)
 
         v *= new_brightness
         s = System.Math.Max(s - desaturation / 100.0, 0.0)
@@ -757,10 +757,10 @@ Class ColorFConverter
     End Function
 
     Public Overloads Overrides Function CanConvertTo(ByVal context As ComponentModel.ITypeDescriptorContext, ByVal destinationType As Type) As Boolean
-        If destinationType Is GetType(ColorF) Then
+        If destinationType Is GetType(String) Then
             Return True
         Else
-            Return MyBase.CanConvertFrom(context, destinationType)
+            Return MyBase.CanConvertTo(context, destinationType)
         End If
     End Function
 End Class
