@@ -86,12 +86,13 @@ Namespace Color
             Else
                 ' Wrapping 360 to 0 keeps i within 0 to 5. A hue outside 0 to 360 matches no case
                 ' and leaves r, g and b at 0.
-                If Me.Hue = 360 Then
-                    Me.Hue = 0
+                Dim h As Single = Me.Hue
+                If h = 360 Then
+                    h = 0
                 End If
-                Me.Hue /= 60
-                i = CSng(Math.Floor(Me.Hue))
-                f = Me.Hue - i
+                h /= 60
+                i = CSng(Math.Floor(h))
+                f = h - i
                 p = Me.Value * (1 - Me.Saturation)
                 q = Me.Value * (1 - Me.Saturation * f)
                 t = Me.Value * (1 - Me.Saturation * (1 - f))
