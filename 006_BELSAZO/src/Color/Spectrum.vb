@@ -70,7 +70,7 @@ Namespace Color
         ''' <returns></returns>
         ''' <remarks></remarks>
         Public Shared Operator +(ByVal A As Spectrum, ByVal B As Spectrum) As Spectrum
-            Dim cs As Spectrum = A
+            Dim cs As Spectrum = New Spectrum(A.c)
             For i As Integer = 0 To cstCOLOR_SAMPLES - 1
                 cs.c(i) += B.c(i)
             Next
@@ -85,7 +85,7 @@ Namespace Color
         ''' <returns></returns>
         ''' <remarks></remarks>
         Public Shared Operator *(ByVal A As Single, ByVal B As Spectrum) As Spectrum
-            Dim cs As Spectrum = B
+            Dim cs As Spectrum = New Spectrum(B.c)
             For i As Integer = 0 To cstCOLOR_SAMPLES - 1
                 cs.c(i) *= A
             Next
@@ -100,7 +100,7 @@ Namespace Color
         ''' <returns></returns>
         ''' <remarks></remarks>
         Public Shared Operator *(ByVal B As Spectrum, ByVal A As Single) As Spectrum
-            Dim cs As Spectrum = B
+            Dim cs As Spectrum = New Spectrum(B.c)
             For i As Integer = 0 To cstCOLOR_SAMPLES - 1
                 cs.c(i) *= A
             Next
