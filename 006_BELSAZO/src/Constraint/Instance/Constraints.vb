@@ -83,7 +83,7 @@ Namespace Constraint.Instance
         ''' <remarks></remarks>
         Default Public Overloads ReadOnly Property Item(ByVal iIndex As Integer) As BaseConstraint
             Get
-                If iIndex >= 0 And iIndex <= m_colElement.Count Then
+                If iIndex >= 1 And iIndex <= m_colElement.Count Then
                     Return CType(m_colElement.Item(iIndex), BaseConstraint)
                 End If
                 Return Nothing
