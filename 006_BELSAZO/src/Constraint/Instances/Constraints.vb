@@ -80,7 +80,7 @@ Namespace Constraint.Instances
         ''' <remarks></remarks>
         Default Public Overloads ReadOnly Property Item(ByVal iIndex As Integer) As Instance.BaseConstraint
             Get
-                If iIndex >= 0 And iIndex <= m_colElement.Count Then
+                If iIndex >= 1 And iIndex <= m_colElement.Count Then
                     Return CType(m_colElement.Item(iIndex), Instance.BaseConstraint)
                 End If
                 Return Nothing
