@@ -124,6 +124,7 @@ Namespace Constraint.Instances
 
             ' The solve starts two joints before the effector and walks toward the base. After
             ' index 1 it wraps back to the start.
+            If EFFECTOR_POS < 3 Then Exit Sub
             Dim RangeA As Integer = EFFECTOR_POS - 2
 
             Dim tentativi As Integer = 0
