@@ -10,7 +10,7 @@ Friend Structure DenselySampledSpectrum
   Public Sub New(s As iSpectrum)
     DenselySampledSpectrumNew(spec:=s, _lambda_min:=360, _lambda_max:=830)
   End Sub
-  Public Sub New(ByVal spec As iSpectrum, ByVal Optional _lambda_min As Integer = 360, ByVal Optional _lambda_max As Integer = 830)
+  Public Sub New(ByVal spec As iSpectrum, ByVal _lambda_min As Integer, ByVal Optional _lambda_max As Integer = 830)
     DenselySampledSpectrumNew(spec, _lambda_min, _lambda_max)
   End Sub
 
@@ -29,7 +29,7 @@ Friend Structure DenselySampledSpectrum
     Dim s As SampledSpectrum = New SampledSpectrum(True)
     For i As Integer = 0 To 3
       ' CInt rounds to the nearest integer, so a wavelength of 540.6 reads the entry for 541.
-      Dim offset As Integer = CInt(lambda.lambda(i) - 360.0!)
+      Dim offset As Integer = CInt(lambda.lambda(i) - lambda_min)
       If offset < 0 Or offset >= values.Length Then
         s.values(i) = 0
       Else
