@@ -191,8 +191,8 @@ Public Class Distribution
         End Function
 
         Public Function Pdf(ByVal p As PointF2D) As Single
-            Dim iu As Integer = Clamp(CInt(p.X * pConditionalV(0).count), 0, pConditionalV(0).count - 1)
-            Dim iv As Integer = Clamp(CInt(p.Y * pMarginal.count), 0, pMarginal.count - 1)
+            Dim iu As Integer = Clamp(CInt(Math.Floor(p.X * pConditionalV(0).count)), 0, pConditionalV(0).count - 1)
+            Dim iv As Integer = Clamp(CInt(Math.Floor(p.Y * pMarginal.count)), 0, pMarginal.count - 1)
             ' The marginal's funcInt is the mean of all func values, so this density integrates to
             ' 1 over the unit square.
             Return pConditionalV(iv).func(iu) / pMarginal.funcInt
