@@ -81,18 +81,20 @@ Public Class MipMap(Of T As New)
 
         For iLevel As Integer = 1 To nLevels - 1
             ' Division is floating point and CInt rounds halves to even, so 7 becomes 4 and 5
-            ' becomes 2; odd sizes make the 2x2 reads below step past the edge.
+            ' becomes 2; for odd sizes the 2x2 reads below are held to the last texel.
             Dim newWidth As Integer = CInt(Math.Max(1, pyramid(iLevel - 1).Size.Width / 2))
             Dim newHeight As Integer = CInt(Math.Max(1, pyramid(iLevel - 1).Size.Height / 2))
+            Dim lastS As Integer = pyramid(iLevel - 1).Size.Width - 1
+            Dim lastT As Integer = pyramid(iLevel - 1).Size.Height - 1
 
             pyramid(iLevel) = New HDR()
             pyramid(iLevel).ResetBuffer(New Size(newWidth, newHeight), ColorF.Zero)
 
             For t As Integer = 0 To newHeight - 1
                 For s As Integer = 0 To newWidth - 1
-                    ' Each texel averages a 2x2 block; reads past the edge go through Texel, so
-                    ' Black darkens border texels and Repeat mixes in the opposite side.
-                    pyramid(iLevel).SetValue(s, t, 0.25F * (Texel(iLevel - 1, 2 * s, 2 * t) + Texel(iLevel - 1, 2 * s + 1, 2 * t) + Texel(iLevel - 1, 2 * s, 2 * t + 1) + Texel(iLevel - 1, 2 * s + 1, 2 * t + 1)))
+                    ' Each texel averages a 2x2 block; reads are held inside the previous level,
+                    ' so the wrap mode does not mix in the opposite side or black.
+                    pyramid(iLevel).SetValue(s, t, 0.25F * (Texel(iLevel - 1, 2 * s, 2 * t) + Texel(iLevel - 1, Math.Min(2 * s + 1, lastS), 2 * t) + Texel(iLevel - 1, 2 * s, Math.Min(2 * t + 1, lastT)) + Texel(iLevel - 1, Math.Min(2 * s + 1, lastS), Math.Min(2 * t + 1, lastT))))
                 Next
             Next
         Next
