@@ -178,6 +178,7 @@ Namespace Element
             ' unchanged.
             For i As Integer = Me.m_colElement.Count To 1 Step -1
                 Dim elemToDel As BaseElement = Me.m_colElement.Item(i)
+                RemoveHandler elemToDel.onNameChanged, AddressOf FireEvent_ItemNameChanged
                 Me.m_colElement.Remove(i)
                 RaiseEvent onRemove(elemToDel)
             Next
@@ -187,6 +188,8 @@ Namespace Element
             For i As Integer = 1 To Me.m_colElement.Count
                 ' objElement must not be Nothing; GetHashCode on it would throw.
                 If Me.m_colElement.Item(i).GetHashCode().Equals(objElement.GetHashCode()) Then
+                    Dim objStored As BaseElement = Me.m_colElement.Item(i)
+                    RemoveHandler objStored.onNameChanged, AddressOf FireEvent_ItemNameChanged
                     Me.m_colElement.Remove(i)
                     RaiseEvent onRemove(objElement)
                     ' The loop bound was fixed on entry, so going on after a removal would index
@@ -200,6 +203,7 @@ Namespace Element
             For i As Integer = 1 To Me.m_colElement.Count
                 If Me.m_colElement.Item(i).GetHashCode().Equals(v_HashCode.HashCode) Then
                     Dim objElement As BaseElement = Me.m_colElement.Item(i)
+                    RemoveHandler objElement.onNameChanged, AddressOf FireEvent_ItemNameChanged
                     Me.m_colElement.Remove(i)
                     RaiseEvent onRemove(objElement)
                     Exit For
