@@ -257,10 +257,11 @@ Namespace Element
 
         Private Sub SetLastLoadingLinks()
             For Each v In m_LoadingLinks
-                If Not IsNothing(v) Then CheckLoadingLinkByID(v)
-                If Not IsNothing(v) Then
+                Dim count As Integer = m_LoadingLinks.Count
+                CheckLoadingLinkByID(v)
+                If count = m_LoadingLinks.Count Then
                     CheckLoadingLinkByLink(v)
-                    If IsNothing(v) Then
+                    If count <> m_LoadingLinks.Count Then
                         SetLastLoadingLinks()
                         Exit Sub
                     End If
