@@ -130,7 +130,7 @@ Namespace Element
                 End If
 
                 ' 1-based, like the underlying Collection.
-                If iIndex >= 1 And iIndex <= Me.m_colElement.Count + 1 Then
+                If iIndex >= 1 And iIndex <= Me.m_colElement.Count Then
                     Return Me.m_arObjects(iIndex - 1)
                 Else
                     Return Nothing
