@@ -27,9 +27,11 @@ Namespace Element
         End Function
 
         Public Overrides Function CanConvertTo(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal destinationType As System.Type) As Boolean
-            ' Claims every destination type, yet for non-string types the base ConvertTo refuses
-            ' with NotSupportedException.
-            Return True
+            ' Strings are handled here; any other destination type is left to the base converter.
+            If destinationType Is GetType(System.String) Then
+                Return True
+            End If
+            Return MyBase.CanConvertTo(context, destinationType)
         End Function
 
     End Class
