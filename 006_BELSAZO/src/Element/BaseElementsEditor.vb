@@ -29,6 +29,7 @@ Namespace Element
                 ' added.
                 objDialog.ShowDialog()
                 Dim objRet As BaseElement = objDialog.ReturnElement
+                objDialog.Dispose()
                 If Not objRet Is Nothing Then
 
                     Dim objExisting As BaseElements = GetCollectionToAdd(objActualElement)
