@@ -235,7 +235,7 @@ Namespace Engine.AA
         Public Overrides Function ConvertFrom(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal culture As System.Globalization.CultureInfo, ByVal value As Object) As Object
             If value IsNot Nothing Then
                 If TypeOf value Is BaseAAEngine Then
-                    Return CType(value, BaseAAEngine).Name
+                    Return CType(value, BaseAAEngine)
                 Else
                     Return New Pixel
                 End If
@@ -271,12 +271,16 @@ Namespace Engine.AA
 
             If Not svr Is Nothing Then
                 dlgElement = New ElementDialog("AntiAliasing Engine", GetType(BaseAAEngine), GetType(BaseAAEngine), Nothing, False, ElementDialog.DialogType.OnlyLibraries, Nothing)
-                dlgElement.ShowDialog()
-                If dlgElement.ReturnElement IsNot Nothing Then
-                    Return CType(dlgElement.ReturnElement, BaseAAEngine)
-                Else
-                    Return value
-                End If
+                Try
+                    dlgElement.ShowDialog()
+                    If dlgElement.ReturnElement IsNot Nothing Then
+                        Return CType(dlgElement.ReturnElement, BaseAAEngine)
+                    Else
+                        Return value
+                    End If
+                Finally
+                    dlgElement.Dispose()
+                End Try
             End If
             Return value
         End Function
