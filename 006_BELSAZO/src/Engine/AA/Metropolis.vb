@@ -58,9 +58,9 @@ Namespace Engine.AA
 
             'Typesheet
             Schema = New XML.SchemaType(
-                                    "BELSAZO.Engine.AA.HaltonAdaptive",
-                                    m_XSDPath & "BELSAZO.Engine.AA.HaltonAdaptive.v1.0" & m_FileExt,
-                                    Nothing, 1, "")
+                                    "BELSAZO.Engine.AA.Metropolis",
+                                    m_XSDPath & "BELSAZO.Engine.AA.Metropolis.v1.1" & m_FileExt,
+                                    Nothing, 1.1F, "")
             Schema.InnerSchemas = New System.Collections.Generic.List(Of BELSAZO.XML.SchemaType)
             Schema.InnerSchemas.Add(New XML.SchemaType(
                                 "BELSAZO.Element",
