@@ -412,8 +412,8 @@ Fine_Check:
             Public Sub New(ByVal IDScreen As Integer, ByVal width As Integer, ByVal height As Integer)
 
                 Dim scrambleLens(1) As UInteger
-                scrambleLens(0) = RandUnit()
-                scrambleLens(1) = RandUnit()
+                scrambleLens(0) = CUInt(Math.Floor(RandUnit() * 4294967295.0R))
+                scrambleLens(1) = CUInt(Math.Floor(RandUnit() * 4294967295.0R))
 
                 ReDim Me.d(2)
                 Sample02(IDScreen, scrambleLens, Me.d)
@@ -572,6 +572,7 @@ Fine_Check:
                             If Radiance(s).Weight > 0 Then
                                 Radiance(s).OriginalColor.AA = 1
                                 ResultIndex += 1
+                                If ResultIndex > Results.Length - 1 Then ReDim Preserve Results(Results.Length * 2)
                                 Results(ResultIndex) = Radiance(s)
                             End If
                         Next
@@ -958,6 +959,7 @@ Fine_Check:
                             Else
                                 ' A zero-weight sample rewinds the path to its last diffuse vertex
                                 ' instead of discarding it.
+                                Path(index).DirectVertices = New List(Of PathVertex)
                                 PathWrong(index, Path, Sampler)
                                 Exit For
                             End If
@@ -2207,8 +2209,12 @@ Fine_Check:
 
                     X *= 2
 
-                    Dim lanczosWindow As Single = Math.Sin(X * 3) / (X * 3)
-                    ApplyFilters = CSng(Math.Sin(X) / X) * lanczosWindow
+                    If X = 0 Then
+                        ApplyFilters = 1
+                    Else
+                        Dim lanczosWindow As Single = Math.Sin(X * 3) / (X * 3)
+                        ApplyFilters = CSng(Math.Sin(X) / X) * lanczosWindow
+                    End If
 
 
                 Case Filters.None
