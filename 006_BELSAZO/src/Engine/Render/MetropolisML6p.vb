@@ -605,7 +605,7 @@ Public Class MetropolisML6p
 
         For Each oS In arSamplesOut
             If Me.Filter = Filters.None Then
-                oMultiChannel.AddValue(CInt(Math.Floor(oS.Position.X)), CInt(Math.Floor(oS.Position.Y)), oS.OriginalColor, 0.5!, 1.0!)
+                oMultiChannel.AddValue(CInt(Math.Floor(oS.Position.X)), CInt(Math.Floor(oS.Position.Y)), oS.OriginalColor, oS.Weight, oS.Weight2)
             Else
                 oMultiChannel.AddValue(oS.Position.X, oS.Position.Y, oS.OriginalColor, m_arFilter, oS.Weight, oS.Weight2)
             End If
@@ -654,24 +654,26 @@ Public Class MetropolisML6p
         ' task 63 to 2.
         Dim SIndex As Integer = CInt(Math.Ceiling(TaskIndex / m_NumTasksForScreen))
 
-        ' Per-pass data is created once under the lock, with a second check inside it. The entry
-        ' of the previous pass is dropped when the next one is added.
-        If m_ParametersForScreen.ContainsKey(SIndex) = False Then
+        ' Per-pass data is created once and read under the lock. The entry two passes back is
+        ' dropped when a new one is added, so tasks of the previous pass still find theirs.
+        Dim d() As Single
+        Dim largeStepPixelNum() As Integer
 
-            SyncLock m_ParametersForScreen
+        SyncLock m_ParametersForScreen
 
-                If m_ParametersForScreen.ContainsKey(SIndex) = False Then m_ParametersForScreen.Add(SIndex, New ParametersForScreen(SIndex, width, height))
+            If m_ParametersForScreen.ContainsKey(SIndex) = False Then
+                m_ParametersForScreen.Add(SIndex, New ParametersForScreen(SIndex, width, height))
 
-                If m_ParametersForScreen.ContainsKey(SIndex - 1) Then
-                    m_ParametersForScreen(SIndex - 1).EraseItems()
-                    m_ParametersForScreen.Remove(SIndex - 1)
+                If m_ParametersForScreen.ContainsKey(SIndex - 2) Then
+                    m_ParametersForScreen(SIndex - 2).EraseItems()
+                    m_ParametersForScreen.Remove(SIndex - 2)
                 End If
+            End If
 
-            End SyncLock
-        End If
+            d = m_ParametersForScreen(SIndex).d
+            largeStepPixelNum = m_ParametersForScreen(SIndex).largeStepPixelNum
 
-        Dim d() As Single = m_ParametersForScreen(SIndex).d
-        Dim largeStepPixelNum() As Integer = m_ParametersForScreen(SIndex).largeStepPixelNum
+        End SyncLock
 
         For i = 1 To Samples.Count
 
@@ -704,6 +706,7 @@ Public Class MetropolisML6p
                     If SamplesOut(is1).Weight > 0.0! Then
                         SamplesOut(is1).OriginalColor.AA = 1.0!
                         MaxIndex += 1
+                        If MaxIndex >= Results.Length Then ReDim Preserve Results(Results.Length * 2)
                         Results(MaxIndex) = SamplesOut(is1)
                     End If
 
@@ -786,7 +789,7 @@ Public Class MetropolisML6p
         Public largeStepPixelNum() As Integer
 
         Public Sub New(ByVal IDScreen As Integer, width As Integer, height As Integer)
-            Dim starts() As UInt32 = {CType(RandUnit, UInt32), CType(RandUnit, UInt32)}
+            Dim starts() As UInt32 = {CType(CDbl(RandUnit()) * UInt32.MaxValue, UInt32), CType(CDbl(RandUnit()) * UInt32.MaxValue, UInt32)}
 
             ' Three elements; Sample02 fills the first two.
             ReDim d(2)
@@ -876,7 +879,7 @@ Public Class MetropolisML6p
             ' The column is the pixel index modulo the screen width plus the pass jitter d(0):
             ' index 1285 at width 640 lands in column 5.
             Dim nx As Single = v_start + CInt(largeStepPixelNum(SampleIndex) Mod (v_end - v_start)) + d(0)
-            Dim ny As Single = CSng(v_start + largeStepPixelNum(SampleIndex) / (v_end - v_start)) + d(1)
+            Dim ny As Single = CSng(v_start + largeStepPixelNum(SampleIndex) \ (v_end - v_start)) + d(1)
 
             newSampler.setValues(0, New MetroSampler6i.SampleType(MetroSampler6i.SampleEnum.Screen, nx, ny))
         End If
