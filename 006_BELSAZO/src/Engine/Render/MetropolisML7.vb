@@ -284,6 +284,7 @@ Public Class MetropolisML7
       Try
         v_RTParameters.Scene.RunRendering(MyRT_Parameters, Cancel)
       Catch ex As System.Exception
+        BELSAZO.Exception.Exception.ErrorLog(ex)
         Cancel = True
 
         v_RTParameters.Rendering = False
@@ -666,27 +667,26 @@ Public Class MetropolisML7
     ' order.
     Dim iParameter As Integer = CInt(Math.Ceiling(TaskIndex / m_NumTasksForScreen))
 
-    ' The key is checked again inside the lock, so only one thread adds a pass. Adding pass n also
+    ' The key is checked inside the lock, so only one thread adds a pass. Adding pass n also
     ' drops pass n-1 from the dictionary.
-    If Not m_ParametersForScreen.ContainsKey(iParameter) Then
-      SyncLock m_ParametersForScreen
+    Dim tempArray As Single()
+    Dim tempIntArray As Integer()
+    SyncLock m_ParametersForScreen
 
-        If Not m_ParametersForScreen.ContainsKey(iParameter) Then
-          m_ParametersForScreen.Add(iParameter, New ParametersForScreen(iParameter, width, height))
-        End If
+      If Not m_ParametersForScreen.ContainsKey(iParameter) Then
+        m_ParametersForScreen.Add(iParameter, New ParametersForScreen(iParameter, width, height))
 
         If m_ParametersForScreen.ContainsKey(iParameter - 1) Then
           m_ParametersForScreen(iParameter - 1).EraseItems()
           m_ParametersForScreen.Remove(iParameter - 1)
         End If
+      End If
 
-      End SyncLock
-    End If
-
-    ' Arrays are reference types, so these locals keep pointing to this pass's data after the
-    ' entry is removed from the dictionary.
-    Dim tempArray = m_ParametersForScreen(iParameter).d
-    Dim tempIntArray = m_ParametersForScreen(iParameter).largeStepPixelNum
+      ' Arrays are reference types, so these locals keep pointing to this pass's data after the
+      ' entry is removed from the dictionary.
+      tempArray = m_ParametersForScreen(iParameter).d
+      tempIntArray = m_ParametersForScreen(iParameter).largeStepPixelNum
+    End SyncLock
 
     For sample = 1 To Samples.Count
       ' Zero-based slot of this sample inside its screen pass, after the -1 below. With 62 tasks
@@ -841,7 +841,7 @@ Public Class MetropolisML7
       ' the pass jitter d. For example, with width 640 and list entry 1300, the column is 1300 Mod
       ' 640 = 20, plus d(0).
       Dim d0 As Single = minX + largeStepPixelNum(SampleIndex) Mod (maxX - minX) + d(0)
-      Dim d1 As Single = CSng(minY + largeStepPixelNum(SampleIndex) / (maxX - minX)) + d(1)
+      Dim d1 As Single = CSng(minY + largeStepPixelNum(SampleIndex) \ (maxX - minX)) + d(1)
       sampler.setValues(0, New MetroSampler6i.SampleType(MetroSampler6i.SampleEnum.Screen, d0, d1))
     End If
 
@@ -868,7 +868,11 @@ Public Class MetropolisML7
         ' With TwoStage the proposal is divided by the brightness map value at its pixel. The
         ' chain then follows brightness relative to the map. Dim regions of the map get visited
         ' more than raw luminance alone would allow.
-        radiance.Multiply(1 / tSamplePDF)
+        If tSamplePDF > 0 Then
+          radiance.Multiply(1 / tSamplePDF)
+        Else
+          radiance = RTColor.Zero
+        End If
       End If
 
       radianceW = radiance.ToColorF.Luminance
@@ -2578,7 +2582,8 @@ Public Class MetropolisML7
 
       Case Filters.Lanczos
         X *= 2
-        Dim b As Single = Math.Sin(X * 3) / (X * 3)
+        If X = 0 Then Return 1
+        Dim b As Single = Math.Sin(X / 3) / (X / 3)
         Return CSng(Math.Sin(X) / X) * b
 
     End Select
@@ -2710,7 +2715,8 @@ Public Class MetropolisML7
     Public largeStepPixelNum() As Integer
 
     Public Sub New(ByVal IDScreen As Integer, width As Integer, height As Integer)
-      Dim Scramble As UInteger() = New UInteger() {Convert.ToUInt32(RandUnit()), Convert.ToUInt32(RandUnit())}
+      Dim Scramble As UInteger() = New UInteger() {Convert.ToUInt32(Math.Floor(RandUnit() * CDbl(UInteger.MaxValue))),
+                                                   Convert.ToUInt32(Math.Floor(RandUnit() * CDbl(UInteger.MaxValue)))}
       ReDim Me.d(2)
 
       ' The pass jitter d(0) and d(1) comes from the (0,2) point at the pass number. d(2) is left
