@@ -676,7 +676,7 @@ Public Class MetropolisML7d : Inherits MonteCarlo
     ''' </summary>
     Public Overrides Sub RenderSamples(ByVal TaskIndex As Integer, ByVal v_RTParameters As Scene.RT_Parameters, ByRef Samples() As AA.Sample, ByRef Results() As AA.Sample)
         ' Sized for the expected output: each step gives up to two samples, and a slot takes about
-        ' 1/LargeProb steps. With 5000 slots and LargeProb 0.3 the upper bound is 33,333.
+        ' 1/LargeProb steps. With 5000 slots and LargeProb 0.3 the starting size is 33,333.
         ReDim Results(Samples.Count * 2 * (1 / LargeProb))
         Dim NewSamples() As AA.Sample = {}
         Dim iResultLength As Integer = -1
@@ -694,22 +694,22 @@ Public Class MetropolisML7d : Inherits MonteCarlo
         ' indices 1–4 map to screen 1 and 5–8 to screen 2. Each screen has its own pixel
         ' permutation and sub-pixel offset.
         Dim TasksForScreen As Integer = Math.Ceiling(TaskIndex / m_NumTasksForScreen)
-        ' The key is checked again inside the lock so each screen's entry is added once. The same
-        ' block removes the previous screen's entry and frees its table.
-        If m_ParametersForScreen.ContainsKey(TasksForScreen) = False Then
-            SyncLock m_ParametersForScreen
-                If m_ParametersForScreen.ContainsKey(TasksForScreen) = False Then
-                    m_ParametersForScreen.Add(TasksForScreen, New ParametersForScreen(TasksForScreen, width, height))
-                End If
+        ' The key is checked and the entry read inside the lock, so each screen's entry is added
+        ' once. The block that adds an entry removes the previous screen's entry and frees its table.
+        Dim d() As Single
+        Dim largeStepPixelNum() As Integer
+        SyncLock m_ParametersForScreen
+            If m_ParametersForScreen.ContainsKey(TasksForScreen) = False Then
+                m_ParametersForScreen.Add(TasksForScreen, New ParametersForScreen(TasksForScreen, width, height))
                 If m_ParametersForScreen.ContainsKey(TasksForScreen - 1) Then
                     m_ParametersForScreen(TasksForScreen - 1).EraseItems()
                     m_ParametersForScreen.Remove(TasksForScreen - 1)
                 End If
-            End SyncLock
-        End If
+            End If
 
-        Dim d() As Single = m_ParametersForScreen(TasksForScreen).d
-        Dim largeStepPixelNum() As Integer = m_ParametersForScreen(TasksForScreen).largeStepPixelNum
+            d = m_ParametersForScreen(TasksForScreen).d
+            largeStepPixelNum = m_ParametersForScreen(TasksForScreen).largeStepPixelNum
+        End SyncLock
         ' Offset of this task's first slot in the screen's pixel table. With 5000 samples per
         ' refresh and 4 tasks per screen, task 7 is the third task of screen 2 and starts at
         ' 10,000.
@@ -756,6 +756,7 @@ Public Class MetropolisML7d : Inherits MonteCarlo
                         NewSamples(k).OriginalColor.AA = 1
 
                         iResultLength += 1
+                        If iResultLength > Results.Length - 1 Then ReDim Preserve Results(Results.Length * 2)
                         Results(iResultLength) = NewSamples(k)
                     End If
                 Next
@@ -850,7 +851,8 @@ Public Class MetropolisML7d : Inherits MonteCarlo
         Public d As Single()
         Public largeStepPixelNum As Integer()
         Public Sub New(ByVal IDScreen As Integer, ByVal width As Integer, ByVal height As Integer)
-            Dim scrambleRND As UInteger() = {RandUnit(), RandUnit()}
+            Dim scrambleRND As UInteger() = {CUInt(Math.Min(Math.Floor(RandUnit() * 4294967296.0R), UInteger.MaxValue)), _
+                                             CUInt(Math.Min(Math.Floor(RandUnit() * 4294967296.0R), UInteger.MaxValue))}
             ReDim d(2)
             Sample02(IDScreen, scrambleRND, d)
 
@@ -940,7 +942,7 @@ Public Class MetropolisML7d : Inherits MonteCarlo
             ' The pixel number is split against the screen width: the remainder gives the column
             ' and the division gives the row, each shifted by d(0) or d(1).
             sampleScreenX = AreaLeft + ((largeStepPixelNum(SampleIndex) Mod (AreaRight - AreaLeft)) + d(0))
-            sampleScreenY = CSng(GeneratedSamples + (largeStepPixelNum(SampleIndex) / (AreaRight - AreaLeft))) + d(1)
+            sampleScreenY = CSng(GeneratedSamples + (largeStepPixelNum(SampleIndex) \ (AreaRight - AreaLeft))) + d(1)
 
             NewSampleCamera.setValues(0, New MetroSampler6i.SampleType(MetroSampler6i.SampleEnum.Screen, sampleScreenX, sampleScreenY))
         End If
@@ -964,7 +966,11 @@ Public Class MetropolisML7d : Inherits MonteCarlo
             ' pixel, so the chain sees brightness relative to the local average.
             resizeFactor = m_imgTwoStage(Clamp(CInt(NewPosition.X), 0, v_RTParameters.ViewPort.ScreenSize.X - 1) + _
                                Clamp(CInt(NewPosition.Y), 0, v_RTParameters.ViewPort.ScreenSize.Y - 1) * v_RTParameters.ViewPort.ScreenSize.X)
-            NewRadiance.Multiply(1 / resizeFactor)
+            If resizeFactor > 0 Then
+                NewRadiance.Multiply(1 / resizeFactor)
+            Else
+                NewRadiance = RTColor.Zero
+            End If
         End If
         NewLumeRadiance = NewRadiance.ToColorF.Luminance
 
@@ -1007,7 +1013,7 @@ Public Class MetropolisML7d : Inherits MonteCarlo
                 newWweightPDF2 *= resizeFactor
             End If
             If Single.IsInfinity(newWweightPDF2) Then
-                Samples(1) = AA.Sample.Zero
+                Samples(2) = AA.Sample.Zero
             Else
                 Samples(2) = New AA.Sample(NewPosition, NewRadiance, newWweightPDF2, Candidate, RTColor.Zero)
             End If
@@ -2362,8 +2368,12 @@ Public Class MetropolisML7d : Inherits MonteCarlo
             Case Filters.Lanczos
                 Dim u As Single
                 X *= 2
-                u = Math.Sin((X * 3)) / (X * 3)
-                ApplyFilters = (Math.Sin(X) / X) * u
+                If X = 0 Then
+                    ApplyFilters = 1.0!
+                Else
+                    u = Math.Sin((X * 3)) / (X * 3)
+                    ApplyFilters = (Math.Sin(X) / X) * u
+                End If
 
             Case Filters.None
                 ApplyFilters = 1.0!
