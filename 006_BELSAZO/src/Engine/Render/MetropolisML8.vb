@@ -293,18 +293,19 @@ Namespace Engine.Render
                 Try
                     v_RTParameters.Scene.RunRendering(StratoRT_Parameters, IsLine)
                 Catch ex As System.Exception
+                    Exception.Exception.ErrorLog(ex)
                     IsLine = True
                     v_RTParameters.Rendering = False
                 End Try
-
-                ' Any exception in the pre-pass clears Rendering and forces IsLine on. Precalc
-                ' then returns without setting up the Metropolis state.
-                If IsLine Then Exit Sub
 
                 ProphetTracer.EnvMap = Nothing
 
                 ProphetTracer.Dispose()
                 ProphetTracer = Nothing
+
+                ' Any exception in the pre-pass clears Rendering and forces IsLine on. Precalc
+                ' then returns without setting up the Metropolis state.
+                If IsLine Then Exit Sub
 
                 ' These HDR copies must be taken before ResetBuffer, which clears the channels.
                 ' They are then handed back as the direct-light channels.
@@ -630,7 +631,7 @@ Namespace Engine.Render
                 ' With Filter None the whole sample lands in the pixel that contains it and is not
                 ' spread through the filter table.
                 If Filter = Filters.None Then
-                    multichannel.AddValue(CInt(Math.Floor(Sample.Position.X)), CInt(Math.Floor(Sample.Position.Y)), Sample.OriginalColor, 0.5, 1)
+                    multichannel.AddValue(CInt(Math.Floor(Sample.Position.X)), CInt(Math.Floor(Sample.Position.Y)), Sample.OriginalColor, Sample.Weight, Sample.Weight2)
                 Else
                     multichannel.AddValue(Sample.Position.X, Sample.Position.Y, Sample.OriginalColor, m_arFilter, Sample.Weight, Sample.Weight2)
                 End If
@@ -687,22 +688,22 @@ Namespace Engine.Render
             ' Each screen gets one permutation and one offset pair, created under the lock when
             ' the first of its tasks arrives. At that moment the entry of the previous screen is
             ' removed.
-            If Not m_ParametersForScreen.ContainsKey(idScreen) Then
-                SyncLock m_ParametersForScreen
-                    If Not m_ParametersForScreen.ContainsKey(idScreen) Then
-                        m_ParametersForScreen.Add(idScreen, New ParametersForScreen(idScreen, width, height))
-                    End If
+            Dim d As Single()
+            Dim largeStepPixelNum As Integer()
+            SyncLock m_ParametersForScreen
+                If Not m_ParametersForScreen.ContainsKey(idScreen) Then
+                    m_ParametersForScreen.Add(idScreen, New ParametersForScreen(idScreen, width, height))
 
                     If m_ParametersForScreen.ContainsKey(idScreen - 1) Then
                         m_ParametersForScreen(idScreen - 1).EraseItems()
                         m_ParametersForScreen.Remove(idScreen - 1)
                     End If
-                End SyncLock
-            End If
+                End If
 
-            Dim d = m_ParametersForScreen(idScreen).d
+                d = m_ParametersForScreen(idScreen).d
 
-            Dim largeStepPixelNum = m_ParametersForScreen(idScreen).largeStepPixelNum
+                largeStepPixelNum = m_ParametersForScreen(idScreen).largeStepPixelNum
+            End SyncLock
 
             For s = 1 To Samples.Count
                 ' Position of this sample within its screen: task slot times the batch size, plus
@@ -827,10 +828,10 @@ Namespace Engine.Render
 
                 ' A large step places the sample at the pixel that the shuffled permutation gives
                 ' for this SampleIndex, shifted by this screen's offsets in d. x is the column. y
-                ' divides the pixel number by the width in floating point. Pixel number 1925 at
-                ' width 800 gives x = 325 + d(0) and y = 2.40625 + d(1).
+                ' is the row, the pixel number divided by the width in whole numbers. Pixel number
+                ' 1925 at width 800 gives x = 325 + d(0) and y = 2 + d(1).
                 x = CSng(x0 + (largeStepPixelNum(SampleIndex) Mod (x1 - x0)) + m_imgd(0))
-                y = CSng(y0 + largeStepPixelNum(SampleIndex) / (x1 - x0)) + m_imgd(1)
+                y = CSng(y0 + largeStepPixelNum(SampleIndex) \ (x1 - x0)) + m_imgd(1)
 
                 CScreen.setValues(0, New MetroSampler6i.SampleType(MetroSampler6i.SampleEnum.Screen, x, y))
             End If
@@ -895,7 +896,7 @@ Namespace Engine.Render
                 End If
 
                 If Single.IsInfinity(w) Then
-                    Samples(1) = Engine.AA.Sample.Zero
+                    Samples(2) = Engine.AA.Sample.Zero
                 Else
                     Samples(2) = New Engine.AA.Sample(screenPoint, Radiance, w, params, Color.RTColor.Zero)
                 End If
@@ -1124,6 +1125,8 @@ Namespace Engine.Render
                             Dim SampleCamera = New PathVertex(cameraPath(t))
 
                             Dim DirectVertex As PathVertex = GetDirectLightSample(SampleCamera, CameraSampler, t, LightChoose)
+
+                            DirectVertex.Color *= .Alpha
 
                             .DirectVertices.Add(DirectVertex)
 
@@ -2499,8 +2502,13 @@ Namespace Engine.Render
                     Dim sinc_tX As Single
                     Dim lanczos As Single
 
-                    sinc_tX = CSng(Math.Sin(X * 3) / (X * 3))
-                    sinc_X = CSng(Math.Sin(X) / X)
+                    If X = 0 Then
+                        sinc_tX = 1.0F
+                        sinc_X = 1.0F
+                    Else
+                        sinc_tX = CSng(Math.Sin(X * 3) / (X * 3))
+                        sinc_X = CSng(Math.Sin(X) / X)
+                    End If
 
                     lanczos = sinc_X * sinc_tX
 
