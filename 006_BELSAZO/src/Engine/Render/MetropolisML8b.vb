@@ -527,7 +527,7 @@ Namespace Engine.Render
                 tmpcolor = pathl(v_RTParameters, Position.pX, Position.pY, CType(cameraSampler, Sampler), CType(lightSampler, Sampler), nramps)
 
                 'sostituisci i sample della candidate - usato INDIRETTA
-                If TwoStage And TwoStageApplyPrecal Then
+                If TwoStage And TwoStageApplyPrecal AndAlso m_imgTwoStage IsNot Nothing Then
                     ' With the importance map in use, each path is divided by its map value, as in
                     ' the final render. Pixels whose map value is 0 are left out of the mean.
                     Dim factor As Single = 0
@@ -796,7 +796,7 @@ Namespace Engine.Render
                     ' The light part is uniform over 0..nRammps-1, and the Min guards against
                     ' RandUnit returning 1. Example: v_MaxDepth 4 gives 5 possible splits. Drawing
                     ' 2 light vertices leaves 3 camera vertices.
-                    nlightverts = Math.Min(CInt(RandUnit() * nRammps), nRammps - 1)
+                    nlightverts = Math.Min(CInt(Math.Floor(RandUnit() * nRammps)), nRammps - 1)
                     ncamverts = (nRammps - nlightverts)
                 End If
 
@@ -2381,14 +2381,18 @@ Namespace Engine.Render
             ' and after acceptance it becomes v_PDF. The map is built only in Precalc when the
             ' direct-light pre-pass is off, and it is indexed with the screen width from that
             ' Precalc.
-            If Me.TwoStage Then
+            If Me.TwoStage AndAlso m_imgTwoStage IsNot Nothing Then
 
                 'sostituisci i sample della candidate - usato DIRETTA
                 Dim px1 = Clamp(CInt(Position.X), 0, v_RTParameters.ViewPort.ScreenSize.X - 1)
                 Dim py1 = Clamp(CInt(Position.Y), 0, v_RTParameters.ViewPort.ScreenSize.Y - 1)
                 PDF = m_imgTwoStage(px1 + py1 * v_RTParameters.ViewPort.ScreenSize.X)
 
-                Radiance.Multiply(1 / PDF)
+                If PDF > 0 Then
+                    Radiance.Multiply(1 / PDF)
+                Else
+                    Radiance = Color.RTColor.Zero
+                End If
             End If
 
             newRadianceW = Radiance.ToColorF.Luminance
@@ -2718,10 +2722,14 @@ Namespace Engine.Render
 
             End If
 
+            ' Interlocked reserves the range first, so several worker threads asking at the same
+            ' time each see their own running index.
+            Dim endIndex As Long = System.Threading.Interlocked.Add(m_SampleIndex, TaskSample)
+
             ' The count is clipped so the total handed out never goes past m_NumSamples. It is
             ' floored at 0 once the budget is spent.
-            If m_SampleIndex + TaskSample >= m_NumSamples Then
-                TaskSample = CInt(m_NumSamples - m_SampleIndex)
+            If endIndex >= m_NumSamples Then
+                TaskSample = CInt(m_NumSamples - (endIndex - TaskSample))
                 If TaskSample < 0 Then TaskSample = 0
             End If
 
@@ -2730,10 +2738,6 @@ Namespace Engine.Render
             For i = 1 To TaskSample
                 RetVal(i - 1) = New AA.Sample(New PointF2D(0, 0))
             Next
-
-            ' Interlocked keeps the running index correct when several worker threads ask for
-            ' samples at the same time.
-            System.Threading.Interlocked.Add(m_SampleIndex, TaskSample)
 
             Return RetVal
         End Function
@@ -2758,7 +2762,7 @@ Namespace Engine.Render
                 ' With no filter the sample goes to the pixel containing it. Otherwise the
                 ' precomputed filter table spreads it over neighbouring pixels using both weights.
                 If Me.Filter = Filters.None Then
-                    mc.AddValue(CInt(Math.Floor(smp.Position.X)), CInt(Math.Floor(smp.Position.Y)), smp.OriginalColor, 0.5F, 1.0F)
+                    mc.AddValue(CInt(Math.Floor(smp.Position.X)), CInt(Math.Floor(smp.Position.Y)), smp.OriginalColor, smp.Weight, smp.Weight2)
                 Else
                     mc.AddValue(smp.Position.X, smp.Position.Y, smp.OriginalColor, Me.m_arFilter, smp.Weight, smp.Weight2)
                 End If
@@ -2829,25 +2833,24 @@ Namespace Engine.Render
             ' Each pass shares one jitter pair and one shuffled pixel permutation.
             Dim keyrow = CInt(Math.Ceiling(TaskIndex / Me.m_NumTasksForScreen))
 
-            ' The outer test avoids the lock on the common path, and the test inside the lock
-            ' stops two threads adding the same pass. Creating a pass also drops the previous
+            ' Every test and read of the dictionary is made under the lock, which stops two
+            ' threads adding the same pass. Creating a pass also drops the previous
             ' pass's permutation, so a task still running in that older pass after the next one
             ' starts is not covered here.
-            If Not Me.m_ParametersForScreen.ContainsKey(keyrow) Then
-                SyncLock Me.m_ParametersForScreen
-                    If (Not Me.m_ParametersForScreen.ContainsKey(keyrow)) Then
-                        Me.m_ParametersForScreen.Add(keyrow, New ParametersForScreen(keyrow, width, height))
-                    End If
+            Dim d As Single()
+            Dim largeStepPixelNum As Integer()
+            SyncLock Me.m_ParametersForScreen
+                If (Not Me.m_ParametersForScreen.ContainsKey(keyrow)) Then
+                    Me.m_ParametersForScreen.Add(keyrow, New ParametersForScreen(keyrow, width, height))
                     If (Me.m_ParametersForScreen.ContainsKey(keyrow - 1)) Then
                         Me.m_ParametersForScreen(keyrow - 1).EraseItems()
                         Me.m_ParametersForScreen.Remove(keyrow - 1)
                     End If
-                End SyncLock
+                End If
 
-            End If
-
-            Dim d As Single() = Me.m_ParametersForScreen(keyrow).d
-            Dim largeStepPixelNum As Integer() = Me.m_ParametersForScreen(keyrow).largeStepPixelNum
+                d = Me.m_ParametersForScreen(keyrow).d
+                largeStepPixelNum = Me.m_ParametersForScreen(keyrow).largeStepPixelNum
+            End SyncLock
 
             For s As Integer = 1 To System.Linq.Enumerable.Count(Samples)
                 ' This is the zero-based position of this sample within its pass's permutation.
@@ -2881,6 +2884,7 @@ Namespace Engine.Render
                         ' samples, which were set to Zero, never reach DrawSamples.
                         If arSamples(t).Weight > 0 Then
                             arSamples(t).OriginalColor.AA = 1
+                            If SampleCount >= Results.Length - 1 Then ReDim Preserve Results(Results.Length * 2)
                             SampleCount += 1
                             Results(SampleCount) = arSamples(t)
                         End If
@@ -2984,6 +2988,8 @@ Namespace Engine.Render
                 Case Filters.Lanczos
 
                     X *= 2.0F
+
+                    If X = 0 Then Return 1
 
                     Dim L3 = CSng(Math.Sin(X * 3) / (X * 3))
 
