@@ -1937,6 +1937,7 @@ Public Class MetropolisML8c
 
             Case Filters.Lanczos
                 X *= 2.0F
+                If X = 0 Then Return 1.0F
                 Dim u As Single = CSng(Math.Sin(3 * X) / (3 * X))
                 Return CSng(Math.Sin(X) / X) * u
 
@@ -2369,7 +2370,7 @@ Public Class MetropolisML8c
             Dim wm As Point3D = wi + wo
             If wm.LengthSquared() = 0 Then Return BELSAZO.Color.ColorF.Zero
             wm = wm.NormalizeFun()
-            Dim fresnel As New BELSAZO.Color.ColorF(1.0F)
+            Dim fresnel As New BELSAZO.Color.ColorF(Me.FrComplex(Math.Abs(wo.DOT(wm)), eta, k))
             Return TrowbridgeReitzDistribution_D(wm) * fresnel * TrowbridgeReitzDistribution_G(wo, wi) / (4 * cosTheta_i * cosTheta_o)
         End Function
 
@@ -2938,7 +2939,7 @@ Public Class MetropolisML8c
         End Function
 
         Private Function ConductorBxDF_Pdf_PBRT4(wo As Point3D, wi As Point3D, mode As TransportMode) As Single
-            Point3D.SameHemisphere(wo, wi)
+            If Not Point3D.SameHemisphere(wo, wi) Then Return 0
             Dim wm As Point3D = wo + wi
             If wm.LengthSquared() = 0 Then Return 0
             wm = Point3D.FaceForward(wm.NormalizeFun(), New Point3D(0, 0, 1))
