@@ -1010,6 +1010,7 @@ TheExit:
                                 ' vertex.
                                 path(length).DirectVertices = GetDirectLightsSample(path(length))
                             Else
+                                path(length).DirectVertices = New List(Of PathVertex)
                                 PathWrong(length, path, Sampler)
                                 Exit For
                             End If
@@ -1870,6 +1871,7 @@ TheExit:
 
                 Case Filters.Lanczos
                     X *= 2
+                    If X = 0 Then Return 1.0F
                     Dim factor As Single
                     factor = CSng((Math.Sin(X * 3) / (X * 3)))
                     Return CSng(Math.Sin(X) / X) * factor
