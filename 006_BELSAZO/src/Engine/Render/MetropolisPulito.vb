@@ -47,11 +47,11 @@ Namespace Engine.Render
                 Select Case RType
                     Case BELSAZO.Ray.RayType.Diffuse
                         Dim VC As BELSAZO.Color.ColorF
-                        VC = objRenderSession.Instance.Material.ColorMap.Get_Value(objRenderSession)
+                        VC = objRenderSession.Material.ColorMap.Get_Value(objRenderSession)
                         Me.VertexColor = VC * Sample.PDF
                     Case BELSAZO.Ray.RayType.Reflect
                         Dim VC As BELSAZO.Color.ColorF
-                        VC = CType(objRenderSession.Instance.Material, BELSAZO.Material.Surface).SpecularColorMap.Get_Value(objRenderSession)
+                        VC = CType(objRenderSession.Material, BELSAZO.Material.Surface).SpecularColorMap.Get_Value(objRenderSession)
                         Me.VertexColor = VC * Sample.PDF
                     Case BELSAZO.Ray.RayType.Direct
                         Me.VertexColor = Me.Color * Sample.PDF
@@ -389,6 +389,7 @@ Namespace Engine.Render
                     Try
                         v_RTParameters.Scene.RunRendering(myPersonalRT_Params, Abort)
                     Catch ex As System.Exception
+                        BELSAZO.Exception.Exception.ErrorLog(ex)
                         Abort = True
                         v_RTParameters.Rendering = False
                     End Try
@@ -989,6 +990,7 @@ Fine:
                                 path(Length).DirectVertices = Me.GetDirectLightsSample(path(Length))
 
                             Else
+                                path(Length).DirectVertices = New Generic.List(Of PathVertex)
                                 PathWrong(Length, path, Sampler)
 
                                 Exit For
@@ -1845,9 +1847,9 @@ Fine:
                 Case Filters.Lanczos
                     X *= 2
                     ' Returns the limit value 1 at X = 0, which avoids 0 / 0. Elsewhere the result
-                    ' is sin(X)/X times sin(3X)/(3X).
+                    ' is sin(X)/X times sin(X/3)/(X/3).
                     If X = 0 Then Return 1
-                    Dim SC As Single = Math.Sin(X * 3) / (X * 3)
+                    Dim SC As Single = Math.Sin(X / 3) / (X / 3)
 
                     Return CSng(Math.Sin(X) / X) * SC
                 Case Filters.None
