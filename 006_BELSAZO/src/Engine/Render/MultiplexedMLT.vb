@@ -1945,7 +1945,7 @@ Af:             Dim denom As Single = Sqr(wi.DOT(wm) + wo.DOT(wm) / etap)
         Private Function ConductorBxDF_Pdf_PBRT4(ByVal wo As Point3D _
                                                  , ByVal wi As Point3D _
                                                  , ByVal mode As TransportMode) As Single
-            Point3D.SameHemisphere(wo, wi)
+            If Not Point3D.SameHemisphere(wo, wi) Then Return 0
             Dim wh As Point3D = wo + wi
             If wh.LengthSquared() = 0 Then Return 0
             wh = Point3D.FaceForward(wh.NormalizeFun(), New Point3D(0, 0, 1))
@@ -2951,6 +2951,10 @@ Af:             Dim denom As Single = Sqr(wi.DOT(wm) + wo.DOT(wm) / etap)
 
                                                                  End Sub)
         Catch ex As OperationCanceledException
+            If Not Me.NewMetro_BootstrapDemo Then
+                v_RTParameters.Scene.PrecalcRaytracing(1, "", -1, False)
+                Exit Sub
+            End If
         End Try
 
         If Me.NewMetro_BootstrapDemo Then
@@ -3008,7 +3012,7 @@ Af:             Dim denom As Single = Sqr(wi.DOT(wm) + wo.DOT(wm) / etap)
                                                                             ' Chain i gets the mutations between i * N / C and
                                                                             ' (i + 1) * N / C. Example: N = 100,000,000 and C =
                                                                             ' 1000 gives 100,000 mutations per chain.
-                                                                            Dim NumCurrentmutations As Long = CInt(Math.Min(CDbl((i + 1) * nTotalMutations) / m_Quality.NumChains _
+                                                                            Dim NumCurrentmutations As Long = CLng(Math.Min(CDbl((i + 1) * nTotalMutations) / m_Quality.NumChains _
                                                                                                                   , CDbl(nTotalMutations)) _
                                                                                                                   - CDbl(i * nTotalMutations) / m_Quality.NumChains)
                                                                             ' Chain-local generator seeded by chain index. The
@@ -3210,8 +3214,12 @@ Af:             Dim denom As Single = Sqr(wi.DOT(wm) + wo.DOT(wm) / etap)
 
             Case Filters.Lanczos
                 X *= 2.0!
-                Dim y As Single = CSng(System.Math.Sin(X * 3) / (X * 3))
-                z = CSng(System.Math.Sin(X) / X) * y
+                If X = 0 Then
+                    z = 1.0!
+                Else
+                    Dim y As Single = CSng(System.Math.Sin(X * 3) / (X * 3))
+                    z = CSng(System.Math.Sin(X) / X) * y
+                End If
 
             Case Filters.None
                 z = 1.0
