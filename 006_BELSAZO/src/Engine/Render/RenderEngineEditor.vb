@@ -19,13 +19,13 @@ Namespace Engine.Render
     End Function
 
     ''' <summary>
-    ''' Only a BaseRenderEngine input turns into its Name. Any other value, a typed string included,
+    ''' Only a BaseRenderEngine input is returned as it is. Any other value, a typed string included,
     ''' becomes a new RayTracing engine.
     ''' </summary>
     Public Overrides Function ConvertFrom(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal culture As System.Globalization.CultureInfo, ByVal value As Object) As Object
       If value IsNot Nothing Then
         If TypeOf (value) Is BaseRenderEngine Then
-          Return CType(value, BaseRenderEngine).Name
+          Return CType(value, BaseRenderEngine)
         Else
           Return New RayTracing
         End If
@@ -63,14 +63,15 @@ Namespace Engine.Render
       Dim editorService As System.Windows.Forms.Design.IWindowsFormsEditorService = CType(provider.GetService(GetType(System.Windows.Forms.Design.IWindowsFormsEditorService)), System.Windows.Forms.Design.IWindowsFormsEditorService)
 
       If editorService IsNot Nothing Then
-        Dim ElemDial As New ElementDialog("Render Engine", GetType(BaseRenderEngine), GetType(BaseRenderEngine), Nothing, False, ElementDialog.DialogType.OnlyLibraries, Nothing)
-        ElemDial.ShowDialog()
+        Using ElemDial As New ElementDialog("Render Engine", GetType(BaseRenderEngine), GetType(BaseRenderEngine), Nothing, False, ElementDialog.DialogType.OnlyLibraries, Nothing)
+          ElemDial.ShowDialog()
 
-        If ElemDial.ReturnElement IsNot Nothing Then
-          Return CType(ElemDial.ReturnElement, BaseRenderEngine)
-        Else
-          Return value
-        End If
+          If ElemDial.ReturnElement IsNot Nothing Then
+            Return CType(ElemDial.ReturnElement, BaseRenderEngine)
+          Else
+            Return value
+          End If
+        End Using
       Else
         Return value
       End If
