@@ -40,11 +40,10 @@ Public NotInheritable Class Enumerator
             'from here, any record is related to a different element
             If UCase(objKey.Key) = strUKey Then
               bolSameHash = True
-              Exit For
             End If
           Else
             'any record is related to the same element
-            If UCase(objKey.Key) <> strUKey Then
+            If Not String.Equals(objKey.Key, strNewKey) Then
               'this element has different key
               strElder = objKey.Key
             Else
@@ -108,7 +107,7 @@ Public NotInheritable Class Enumerator
         ' and the gap between 1 and 3 yields Box2. With no gap, the largest plus one is used.
         For lngK = lngSeq.Length - lngI - 1 To lngSeq.Length - 1
           If lngSeq(lngK) > lngSeq(lngK - 1) + 1 Then
-            lngNumb = lngSeq(lngK) - 1
+            lngNumb = lngSeq(lngK - 1) + 1
             bolInternalGap = True
             Exit For
           End If
@@ -120,6 +119,7 @@ Public NotInheritable Class Enumerator
         End If
 
         If lngNumb > 0 Then strNewKey = v_OldKey & lngNumb.ToString
+        If strElder <> "" Then RemoveKey(strElder)
         m_colKeys.Add(strNewKey, New KeyType(strNewKey, v_Test.GetHashCode))
         Return strNewKey
       Catch ex As System.Exception
