@@ -243,10 +243,10 @@ Public NotInheritable Class FileManager
             value_rit = strValue
             strValue = ""
         Else
-            ' The returned token includes the delimiter character, which Trim removes only when it
-            ' is a space. Example: "12 34 56" returns "12" and leaves "34 56" in strValue.
-            value_rit = Trim(Left(strValue, I))
-            strValue = Right(strValue, Len(strValue) - I)
+            ' The returned token excludes the delimiter, which is also removed from strValue.
+            ' Example: "12 34 56" returns "12" and leaves "34 56" in strValue.
+            value_rit = Trim(Left(strValue, I - 1))
+            strValue = Right(strValue, Len(strValue) - I - Len(Delimiter) + 1)
         End If
         Return value_rit
     End Function
@@ -321,6 +321,7 @@ Public NotInheritable Class FileTextReader
                 If ch <> vbLf And ch <> vbCr And Not EOF(m_FileNumber) Then
                     Continue While
                 Else
+                    If ch <> vbLf And ch <> vbCr Then strLine = strLine & ch
                     strValue = strLine
                     If strLine = "" And Not EOF(m_FileNumber) Then
                         ch = ""
@@ -537,11 +538,12 @@ Public NotInheritable Class FileBinaryReader
         strLine = ""
         While True
             strLine = strLine & ch
-            ch = Char.ConvertFromUtf32(CInt(getBinaryChar()))
+            ch = Char.ConvertFromUtf32(CInt(m_FileReader.ReadByte()))
             m_ByteIndex += 1
             If ch <> vbLf And ch <> vbCr And Not CheckEOF() Then
                 Continue While
             Else
+                If ch <> vbLf And ch <> vbCr Then strLine = strLine & ch
                 strValue = strLine
                 If strLine = "" And Not CheckEOF() Then
                     ch = ""
