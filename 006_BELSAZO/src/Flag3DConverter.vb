@@ -69,7 +69,7 @@ Friend Class Flag3DConverter
     End Function
 
     Public Overrides Function CanConvertTo(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal destinationType As System.Type) As Boolean
-        If destinationType Is GetType(Point3D) = True Then
+        If destinationType Is GetType(System.String) = True Then
             Return True
         Else
             Return MyBase.CanConvertTo(context, destinationType)
