@@ -177,13 +177,22 @@ Namespace Instance
             Try
 
                 ' Shape
-                If Not m_Shape Is Nothing Then m_Shape.Dispose()
+                If Not m_Shape Is Nothing Then
+                    m_Shape.RemoveInstance(Me)
+                    If m_Shape.Instances.Count = 0 Then m_Shape.Dispose()
+                    m_Shape = Nothing
+                End If
 
                 ' Shape precalc
                 If Not m_PrecalcShape Is Nothing Then m_PrecalcShape.Dispose()
+                m_PrecalcShape = Nothing
 
                 ' Material
-                If Not m_Material Is Nothing Then m_Material.Dispose()
+                If Not m_Material Is Nothing Then
+                    m_Material.RemoveInstance(Me)
+                    If (m_Material.ClientCount = 0) And (m_Material.Parent Is Nothing) Then m_Material.Dispose()
+                    m_Material = Nothing
+                End If
 
                 ' Constraints
                 If Not m_Constraints Is Nothing Then m_Constraints.Dispose()
@@ -1527,7 +1536,7 @@ Namespace Instance
             ' Rebuilt without the quaternion. The same scale is then divided out and the
             ' translation cleared, leaving the local rotation from the angles and the extra and
             ' editor matrices.
-            m_HierarchyTransform.RotationNoQuaternion = objMatrixScaleInverse * m_HierarchyTransform.RotationNoQuaternion
+            m_HierarchyTransform.RotationNoQuaternion = m_HierarchyTransform.RotationNoQuaternion * objMatrixScaleInverse
             m_HierarchyTransform.RotationNoQuaternion.SetTranslate(Point3D.Zero)
 
             '******************************************************************************************************************
@@ -1679,7 +1688,7 @@ Namespace Instance
                 End If
 
                 ' Trasform points of instance and build Bounding Box
-                Dim v3DCenter As Point3D = m_TransformMatrix.VertexMultiply(Position)
+                Dim v3DCenter As Point3D = m_TransformMatrix.VertexMultiply(New Point3D(0, 0, 0))
                 Return m_CameraRender.Get_Perspective(v3DCenter)
 
             Catch ex As System.Exception
@@ -2308,6 +2317,7 @@ Namespace Instance
                     'carico di nuovo
                     If objInstance.Equals(Me) Then Exit Sub
                     If objInstance.Equals(m_Father) Then Exit Sub
+                    If SearchInChildrenTree(objInstance) Then Throw New Exception.Exception(New System.Exception("Impossible assign an Object to Its Child!"))
 
                     If Not m_Father Is Nothing Then
                         If Not m_Father.Equals(objInstance) Then
@@ -3007,7 +3017,7 @@ Namespace Instance
 
                         ' The shape is stored as its full XML, so undo can rebuild it after it has
                         ' been disposed.
-                        objUndoValue.Value = Text.Encoding.UTF8.GetString(objXMLStream.GetBuffer)
+                        objUndoValue.Value = Text.Encoding.UTF8.GetString(objXMLStream.ToArray)
                         objXMLStream.Close()
 
 
@@ -3031,7 +3041,7 @@ Namespace Instance
                         m_Shape.Save(objXMLStream)
                         objXMLStream.Flush()
 
-                        objUndoValue.Value = Text.Encoding.UTF8.GetString(objXMLStream.GetBuffer)
+                        objUndoValue.Value = Text.Encoding.UTF8.GetString(objXMLStream.ToArray)
                         objXMLStream.Close()
 
 
@@ -3064,7 +3074,7 @@ Namespace Instance
                         objXMLStream.Flush()
 
                         ' Assegno il valore
-                        objUndoValue.Value = Text.Encoding.UTF8.GetString(objXMLStream.GetBuffer)
+                        objUndoValue.Value = Text.Encoding.UTF8.GetString(objXMLStream.ToArray)
                         objXMLStream.Close()
 
                         ' Aggiungo l'istanza
@@ -3094,7 +3104,7 @@ Namespace Instance
                         objXMLStream.Flush()
 
                         ' Assegno il valore
-                        objUndoValue.Value = Text.Encoding.UTF8.GetString(objXMLStream.GetBuffer)
+                        objUndoValue.Value = Text.Encoding.UTF8.GetString(objXMLStream.ToArray)
                         objXMLStream.Close()
 
                         ' Aggiungo l'istanza
