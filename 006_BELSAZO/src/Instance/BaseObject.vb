@@ -113,8 +113,11 @@ Namespace Instance
                 If m_Shape.CheckAlpha(SRC) = False Then
                     ' At a transparent point the ray goes on from the hit point in the same
                     ' direction, so the next opaque hit or a miss is returned. Each transparent
-                    ' layer adds one level of recursion.
-                    Intersect = Intersect(Ray.GetRayByNewDirection(N3DI.P, RTRay.D, RTRay.Type), v_RTParameters)
+                    ' layer adds one level of recursion. The new ray starts 0.1 past the hit point,
+                    ' so the first distance and that 0.1 are added to a further hit's distance.
+                    Dim N3DINext As IntersectionPoint = Intersect(Ray.GetRayByNewDirection(N3DI.P, RTRay.D, RTRay.Type), v_RTParameters)
+                    If N3DINext.Distance < Scene.RT_MaxLenght Then N3DINext.Distance += N3DI.Distance + 0.1F
+                    Intersect = N3DINext
                     Exit Function
                 End If
             End If
