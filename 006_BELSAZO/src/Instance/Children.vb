@@ -62,7 +62,7 @@ Namespace Instance
                 ' Add code here to release the unmanaged resource.
             End If
 
-            MyBase.Dispose(Me.m_Disposed)
+            MyBase.Dispose(disposing)
 
             m_Disposed = True
         End Sub
@@ -182,6 +182,7 @@ Namespace Instance
 
                 RaiseEvent onBeforeRemoveChild(objInstance, sKey)
                 MyBase.Remove(Index)
+                RemoveHandler objInstance.onNameChanged, AddressOf RaiseEvent_ChildNameChanged
                 RaiseEvent onAfterRemoveChild(sKey)
             End If
         End Sub
@@ -203,6 +204,7 @@ Namespace Instance
 
                 RaiseEvent onBeforeRemoveChild(objInstance, sKey)
                 MyBase.Remove(objElement)
+                RemoveHandler objInstance.onNameChanged, AddressOf RaiseEvent_ChildNameChanged
                 RaiseEvent onAfterRemoveChild(sKey)
             End If
         End Sub
@@ -222,6 +224,7 @@ Namespace Instance
 
                 RaiseEvent onBeforeRemoveChild(objInstance, sKey)
                 MyBase.Remove(v_HashCode)
+                RemoveHandler objInstance.onNameChanged, AddressOf RaiseEvent_ChildNameChanged
                 RaiseEvent onAfterRemoveChild(sKey)
             End If
         End Sub
@@ -257,13 +260,14 @@ Namespace Instance
                 End If
                 Undo.UndoModule.g_UndoManager.UnLockPush(iLockPush)
                 MyBase.Remove(Key)
+                RemoveHandler objInstance.onNameChanged, AddressOf RaiseEvent_ChildNameChanged
                 RaiseEvent onAfterRemoveChild(sKey)
 
             End If
         End Sub
 
         Private Sub RaiseEvent_ChildNameChanged(ByVal sender As Element.BaseElement)
-            m_InstanceFather.RaiseEvent_NameChanged(sender)
+            If Not m_InstanceFather Is Nothing Then m_InstanceFather.RaiseEvent_NameChanged(sender)
         End Sub
 #End Region
 
