@@ -190,6 +190,7 @@ Namespace Instance
 
                         .Name = "LightCamera"
                     End With
+                    If m_LCViewPort IsNot Nothing Then m_LCViewPort.Dispose()
                     m_LCViewPort = New Viewport(m_LightCamera)
                     m_LCViewPort.GetBuffer = False
                     m_LCViewPort.SetScreen(Nothing, m_ShadowDetail, m_ShadowDetail, False, Nothing)
