@@ -41,7 +41,7 @@ Public Class Plane
     ''' Costruisce un piano
     ''' </summary>
     Public Sub New(ByVal v_Size As PointF2D)
-        Me.New(New BELSAZO.Shape.UVTessellation(16, 6), v_Size)
+        Me.New(New BELSAZO.Shape.UVTessellation(16, 16), v_Size)
     End Sub
 
     ''' <summary>
