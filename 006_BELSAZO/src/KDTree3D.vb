@@ -60,7 +60,7 @@ Public Class KDTree3D : Inherits DisposableBase
       Me.m_BBox = BoundingBox.Default
       Dim balanced(0 To arElements.Length - 1) As KDTree3D.Element
       Dim original(0 To arElements.Length - 1) As KDTree3D.Element
-      For Index = 0 To arElements.Length - 1
+      For Index = 1 To arElements.Length - 1
         original(Index) = arElements(Index)
         Me.m_BBox.AddPoint(arElements(Index).position)
       Next
@@ -401,14 +401,14 @@ Public Class KDTree3D : Inherits DisposableBase
           ' Once the list is full, the found points are turned into a max-heap a single time,
           ' with the farthest at slot 1.
           If (np.got_heap = 0) Then
-            heap = CInt((np.found / 2.0))
+            heap = np.found \ 2
             For heap_index = heap To 1 Step -1
               parent = heap_index
               tmp_index = np.index(heap_index)
               heap_dist = np.dist2(heap_index)
               Do While (parent <= heap)
                 child = (parent + parent)
-                If ((child < np.found) And (np.dist2(child) < np.dist2((child + 1)))) Then
+                If ((child < np.found) AndAlso (np.dist2(child) < np.dist2((child + 1)))) Then
                   child = (child + 1) ' One of the two is greater
                 End If
                 If (heap_dist >= np.dist2(child)) Then
@@ -428,7 +428,7 @@ Public Class KDTree3D : Inherits DisposableBase
           parent = 1
           child = 2
           Do While (child <= np.found)
-            If ((child < np.found) And (np.dist2(child) < np.dist2((child + 1)))) Then
+            If ((child < np.found) AndAlso (np.dist2(child) < np.dist2((child + 1)))) Then
               child = (child + 1)
             End If
             If (dist > np.dist2(child)) Then
