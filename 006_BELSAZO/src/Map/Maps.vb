@@ -80,7 +80,7 @@ Public NotInheritable Class Maps
                     Catch ex As System.Exception
 
                         For Each map As BaseMap In m_colElement
-                            If map.Alias.Contains(sName) Then
+                            If map.Alias IsNot Nothing AndAlso map.Alias.Contains(sName) Then
                                 objMap = map
                                 bAlias = True
                                 Exit For
