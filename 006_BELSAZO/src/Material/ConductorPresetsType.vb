@@ -225,7 +225,7 @@ Partial Public Class ConductorPresetsType
     ''' </summary>
     Public Function getSpectralEta(ByRef r_RenderSession As RenderSession) As ColorF
         Dim l_Eta As ColorF = Me.m_Eta
-        If Not IsNothing(r_RenderSession.lambda) Then
+        If Not IsNothing(r_RenderSession.lambda) AndAlso Not IsNothing(Me.m_eta_spectrum) Then
             With Me.m_eta_spectrum
                 If Not IsNothing(.lambdas) Then
                     Dim S As SampledSpectrum = .Sample(r_RenderSession.lambda)
@@ -241,7 +241,7 @@ Partial Public Class ConductorPresetsType
     ''' </summary>
     Public Function getSpectralK(ByRef r_RenderSession As RenderSession) As ColorF
         Dim l_K As ColorF = Me.m_K
-        If Not IsNothing(r_RenderSession.lambda) Then
+        If Not IsNothing(r_RenderSession.lambda) AndAlso Not IsNothing(Me.m_k_spectrum) Then
             With Me.m_k_spectrum
                 If Not IsNothing(.lambdas) Then
                     Dim S As SampledSpectrum = .Sample(r_RenderSession.lambda)
