@@ -40,10 +40,10 @@ Partial Public Class DielectricPresetsType
 #End Region
 
     ''' <summary>
-    ''' If the argument equals the field's default enum value, the setter exits early, and the value
-    ''' and spectrum stay unset.
+    ''' The field starts as Custom, so any named preset passed here loads its value and spectrum.
     ''' </summary>
     Public Sub New(ByVal v_Presets As Dielectric.DielectricPresetsEnum)
+        m_Presets = Dielectric.DielectricPresetsEnum.Custom
         Presets = v_Presets
     End Sub
 
@@ -157,18 +157,18 @@ Partial Public Class DielectricPresetsType
     End Function
 
     Public Overrides Function ToString() As String
-        Return "Custom"
+        Return m_Presets.ToString()
     End Function
 
 
     ''' <summary>
     ''' Returns the spectral value at the first wavelength being rendered. It uses the single value
-    ''' when the session has no wavelengths or the spectrum has no points.
+    ''' when the session has no wavelengths or there is no spectrum or it has no points.
     ''' </summary>
     Public Function getSpectralEta(ByRef r_RenderSession As RenderSession) As Single
         Dim l_m As Single = m_Eta
 
-        If Not IsNothing(r_RenderSession.lambda) Then
+        If Not IsNothing(r_RenderSession.lambda) AndAlso Not IsNothing(m_eta_spectrum) Then
             With m_eta_spectrum
                 If .lambdas.Length > 0 Then
                     ' Only the first wavelength of the sample is used.
