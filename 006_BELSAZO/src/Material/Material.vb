@@ -607,10 +607,12 @@ Namespace Material
 					Throw New System.Exception("Instance of wrong type!")
 				End If
 
-				v_Dialog = New ElementDialog("Material", v_Type, v_Type, v_Scene.Materials, False, ElementDialog.DialogType.Full, Nothing)
+				' Without a scene the dialog lists only the libraries and files.
+				v_Dialog = New ElementDialog("Material", v_Type, v_Type, If(v_Scene Is Nothing, Nothing, v_Scene.Materials), False, ElementDialog.DialogType.Full, Nothing)
 				v_Dialog.ShowDialog()
 
 				v_Material = v_Dialog.ReturnElement
+				v_Dialog.Dispose()
 
 				' A cancelled dialog returns Nothing, so the original value is kept, as it is when
 				' no editor service is available.
