@@ -176,7 +176,7 @@ Namespace Material
                         Dim MemStream As New System.IO.MemoryStream
                         Mat.Save(MemStream)
                         MemStream.Flush()
-                        PushUndo.Value = System.Text.UTF8Encoding.UTF8.GetString(MemStream.GetBuffer)
+                        PushUndo.Value = System.Text.UTF8Encoding.UTF8.GetString(MemStream.ToArray())
                         MemStream.Close()
                         PushUndo.UndoInstances.Add(v_Key, New Undo.UndoInstance(CType(Mat, Undo.BaseUndo)))
                     End If
@@ -203,7 +203,7 @@ Namespace Material
                         Dim MemStream As New System.IO.MemoryStream
                         Mat.Save(MemStream)
                         MemStream.Flush()
-                        PushUndo.Value = System.Text.UTF8Encoding.UTF8.GetString(MemStream.GetBuffer)
+                        PushUndo.Value = System.Text.UTF8Encoding.UTF8.GetString(MemStream.ToArray())
                         MemStream.Close()
                         PushUndo.UndoInstances.Add(v_Key, New Undo.UndoInstance(DirectCast(Mat, Undo.BaseUndo)))
                     End If
