@@ -27,6 +27,7 @@ Namespace Material
     Private Sub Initialize()
       Try
         m_Filename = ""
+        m_brdf = Nothing
       Catch ex As System.Exception
         Throw New BELSAZO.Exception.Exception(ex)
       End Try
