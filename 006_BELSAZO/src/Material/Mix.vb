@@ -47,7 +47,12 @@ Namespace Material
         m_AmountMap.Intensity = 0.5
 
         If m_Material1 IsNot Nothing Then
-          m_Material1.Dispose()
+          With m_Material1
+            m_ConnMaterial1.LinkedConnection = Nothing
+            If .ClientCount = 0 And .Parent Is Nothing Then
+              .Dispose()
+            End If
+          End With
           m_Material1 = Nothing
         End If
         m_colInConnection.Remove("Material1")
@@ -56,7 +61,12 @@ Namespace Material
         m_colInConnection.Add(m_ConnMaterial1, "Material1", False)
 
         If m_Material2 IsNot Nothing Then
-          m_Material2.Dispose()
+          With m_Material2
+            m_ConnMaterial2.LinkedConnection = Nothing
+            If .ClientCount = 0 And .Parent Is Nothing Then
+              .Dispose()
+            End If
+          End With
           m_Material2 = Nothing
         End If
         m_colInConnection.Remove("Material2")
