@@ -39,7 +39,11 @@ Namespace Material
 				' Initialiert die Specularverteilung
 				Precalc_SpecularTable(N3DSpecularDefault, 16.0F, 1.0F)
 
+				Dim lstMap As New List(Of BaseElement)
 				For Each el As BaseElement In m_colMap
+					lstMap.Add(el)
+				Next
+				For Each el As BaseElement In lstMap
 					CType(m_colMap, BaseElements).Remove(el)
 				Next
 			Catch ex As System.Exception
