@@ -802,7 +802,7 @@ Public Class Surface
             ' normalization. S is then taken directly from the normalized kS instead of being
             ' passed through the specular map a second time.
             Case EnergyPreservingEnum.Dielectric
-                kS = m_DiffuseMap.ApplyMapAttributes(mS, kS)
+                kS = m_SpecularMap.ApplyMapAttributes(mS, kS)
                 GetEnergyPreserving(kD, kS, kT)
 
                 D = m_DiffuseMap.ApplyMapAttributes(mD, kD)
