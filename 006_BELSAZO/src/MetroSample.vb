@@ -11,7 +11,7 @@ Public Class MetroSample
     Protected modify() As Integer = {}
     Protected rayTypes() As Ray.RayType = {}
     Public time As Integer = 0
-    Public i As Integer
+    Public i As Integer = -1
     Public Function getValue(index As Integer) As Single
         Return values(index)
     End Function
