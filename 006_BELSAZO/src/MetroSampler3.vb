@@ -353,6 +353,7 @@ Public Class MetroSampler3
             'Werte kopieren
             DirectLightSamples(0) = MLTSampler.DirectLightSamples(0)
             DirectLightSamples(1) = MLTSampler.DirectLightSamples(1)
+            lightNumSample = MLTSampler.lightNumSample
             iVertex = MLTSampler.iVertex
 
         End Sub
