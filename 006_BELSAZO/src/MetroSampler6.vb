@@ -154,6 +154,7 @@ Public Class MetroSampler6
                 For x As Integer = 0 To i
                     modify(x) -= 1
                 Next
+                i = -1
             Else
 
                 ReDim Preserve modify(-1)
