@@ -29,15 +29,16 @@ Public Class MetroSampler6f
         ScreenRange = (Screen.Right - Screen.Left + Screen.Down - Screen.Top) / 32.0F
     End Sub
     Public Sub New(MS As MetroSampler6f)
-        ' modify starts zeroed while time is 1, so each copied value is small-stepped once on its
-        ' first read.
-        time = 1
+        ' modify is copied while time is one above MS.time, so each copied value is small-stepped
+        ' once on its first read.
+        time = MS.time + 1
         size = MS.size
         MaxLength = MS.MaxLength
         ReDim values(MaxLength + 1), modify(MaxLength + 1)
         Screen = MS.Screen
         ScreenRange = MS.ScreenRange
         MS.values.ToArray.CopyTo(values, 0)
+        MS.modify.CopyTo(modify, 0)
         ' Starting at -1 lets the first valueNext read index 0.
         i = -1
     End Sub
@@ -168,8 +169,8 @@ Public Class MetroSampler6f
     Public Function [next](Large As Boolean) As MetroSampler6f
         Dim retVal As New MetroSampler6f(Me)
         If Large Then
-            ' A large step redraws every slot on read. A small step raises time, and since modify
-            ' starts at zero, each copied value is small-stepped time + 1 times on first read.
+            ' A large step redraws every slot on read. A small step raises time one above the
+            ' copied modify counts, so each copied value is small-stepped once on first read.
             retVal.size = 0
         Else
             retVal.time = time + 1
