@@ -592,8 +592,8 @@ Public Class MetroSampler8c
     End Function
     Private currentPixel As Point2D
     Private currentPixelSampleIndex As Integer
-    Private samples1DArraySizes() As Integer, samples2DArraySizes() As Integer
-    Private sampleArray1D()() As Single, sampleArray2D()() As Point2D
+    Private samples1DArraySizes() As Integer = New Integer() {}, samples2DArraySizes() As Integer = New Integer() {}
+    Private sampleArray1D()() As Single = New Single()() {}, sampleArray2D()() As Point2D = New Point2D()() {}
     Private array1DOffset As Integer, array2DOffset As Integer
 
 End Class
