@@ -128,7 +128,7 @@ Public NotInheritable Class ColorToSingle
         result /= Math.PI
 
         ' Convert range to [0, 1]
-        result /= 2
+        result *= 2
 
         Return result
       Case Else
