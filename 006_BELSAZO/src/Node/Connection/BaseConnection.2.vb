@@ -288,7 +288,7 @@ Namespace Node.Connection
 
             ' do Animation
             If m_CanAnimate Then
-                CheckFrame(MyValue, m_Value)
+                CheckFrame(m_Value, MyValue)
             End If
 
             m_Value = MyValue
@@ -976,7 +976,7 @@ Namespace Node.Connection
         '''<param name="destinationType">type to be checked</param>
         '''<returns>true if CanConvert, false if not</returns>
         Public Overrides Function CanConvertTo(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal destinationType As System.Type) As Boolean
-            Return MyBase.CanConvertFrom(context, destinationType)
+            Return MyBase.CanConvertTo(context, destinationType)
         End Function
 
     End Class
@@ -1079,13 +1079,14 @@ Namespace Node.Connection
 
             ' Element=Shader der Baseconnection in Shadern
 
-            Dim D As New NodeDialog("Shader",
+            Using D As New NodeDialog("Shader",
                                     GetType(BaseNode),
                                     Nothing,
                                     DirectCast(context.Instance, BELSAZO.Map.BaseMap).InConnection.GetType())
 
-            D.ShowDialog()
-            Return D.ReturnElement
+                D.ShowDialog()
+                Return D.ReturnElement
+            End Using
         End Function
     End Class
 
