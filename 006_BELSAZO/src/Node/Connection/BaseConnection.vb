@@ -85,6 +85,8 @@ Namespace Node.Connection
             Try
                 MyBase.Clear()
 
+                If m_colSubConnection IsNot Nothing Then m_colSubConnection.Dispose()
+
                 Initialize()
             Catch ex As System.Exception
                 Throw New BELSAZO.Exception.Exception(ex)
@@ -275,7 +277,7 @@ Namespace Node.Connection
                 End If
 
                 'setze alle sub connections auf Nothing
-                If m_colSubConnection IsNot Nothing Then
+                If m_colSubConnection IsNot Nothing AndAlso Not (Me.LockLinkedEvent) Then
                     For Each sce As BaseConnection In m_colSubConnection
                         Try
                             sce.LockLinkedEvent = True
@@ -290,7 +292,7 @@ Namespace Node.Connection
                 End If
 
                 'setze wenn vorhanden die parent collection zu Nothing
-                If Me.ce IsNot Nothing Then
+                If Me.ce IsNot Nothing AndAlso Not (Me.LockLinkedEvent) Then
                     Try
                         DirectCast(Me.ce, BaseConnections).ParentConnection.LockLinkedEvent = True
 
