@@ -19,6 +19,7 @@ Public Class Presets
         Public Overrides Function ConvertTo(ByVal context As ITypeDescriptorContext, ByVal culture As System.Globalization.CultureInfo, ByVal value As Object, ByVal destinationType As System.Type) As Object
             ' Throws NullReferenceException when value has no enum property marked PresetsEnum,
             ' since GetEnumType then returns Nothing.
+            If value Is Nothing Then Return MyBase.ConvertTo(context, culture, value, destinationType)
             Dim myEnum As [Enum] = Presets.PresetsEditor.GetEnumType(value)
             ' Custom, in any letter case, shows the object's own ToString instead of the enum
             ' name.
@@ -97,7 +98,7 @@ Public Class Presets
             For Each prop As PropertyDescriptor In properties
                 ' Only properties whose type is an enum and that carry PresetsEnumAttribute count;
                 ' the first one found is used.
-                If prop.PropertyType.BaseType.Equals(GetType([Enum])) Then
+                If prop.PropertyType.IsEnum Then
                     For Each attrib As Attribute In prop.Attributes
                         If attrib.GetType.Equals(GetType(PresetsEnumAttribute)) Then
                             Return CType(prop.GetValue(value), [Enum])
