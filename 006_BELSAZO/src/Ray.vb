@@ -659,11 +659,14 @@ Public Class Ray
 
     ''' <summary>
     ''' Edits the current ray's stack before building the child. The child then starts from the
-    ''' updated count and array through the constructor taking a previous ray.
+    ''' updated count and array through the constructor taking a previous ray, except a totally
+    ''' reflected child, which keeps the count and array from before the edit.
     ''' </summary>
     Shared Function GetRefractionRay(ByRef r_RenderSession As RenderSession, ByVal SurfIor As Single) As Ray
         Dim IorOut As Single
         Dim IorIn As Single
+        Dim savedCount As Integer = r_RenderSession.Ray.IorCount
+        Dim savedIors() As Single = r_RenderSession.Ray.arIors
         Dim iorCount As Integer
         With r_RenderSession.Ray
             If .Inside Then
@@ -693,7 +696,13 @@ Public Class Ray
             End If
         End With
 
-        Return Refraction(r_RenderSession, r_RenderSession.Ray.Inside, IorIn, IorOut)
+        Dim newRay As Ray = Refraction(r_RenderSession, r_RenderSession.Ray.Inside, IorIn, IorOut)
+        ' A totally reflected ray stays on the same side of the surface.
+        If newRay.Tir Then
+            newRay.IorCount = savedCount
+            newRay.arIors = savedIors
+        End If
+        Return newRay
     End Function
     ''' <summary>
     ''' Works on a copy with a cloned stack, so popping here leaves r_oldRay's entries intact.
