@@ -267,9 +267,12 @@ Public NotInheritable Class Scene
                     If Not objMesh Is Nothing Then OctreeNodes += objMesh.Octree.NodesCount
                     CountInstances += 1
                     RaiseEvent onPrecalcRaytracing(CSng(CountInstances) / CSng(TotInstances) * 100, StepDescription, OctreeNodes, bCancel)
-                    ' A cancel from a precalc handler returns here, before the buffer reset,
-                    ' RunRendering and RenderingFinish.
-                    If bCancel Then Return
+                    ' A cancel from a precalc handler ends the render here, before the buffer
+                    ' reset and RunRendering.
+                    If bCancel Then
+                        RenderingFinish(objCamera)
+                        Return
+                    End If
                 End If
             Next
 
@@ -1160,7 +1163,7 @@ Public NotInheritable Class Scene
             End If
         End If
 
-        MyBase.Dispose(Me.m_Disposed)
+        MyBase.Dispose(disposing)
         m_Disposed = True
     End Sub
 
@@ -1774,7 +1777,11 @@ Public NotInheritable Class Scene
 
             ' Int32.TryParse writes 0 into m_Details when the stored text is not a number, so the
             ' default of 6 is not kept then.
-            If SaveDetails Then Int32.TryParse(CStr(Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE").CreateSubKey("Now3D2").GetValue("EnvironmentMapDetails", "6")), m_Details)
+            If SaveDetails Then
+                Using SoftwareKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE"), AppKey As Microsoft.Win32.RegistryKey = SoftwareKey.CreateSubKey("Now3D2")
+                    Int32.TryParse(CStr(AppKey.GetValue("EnvironmentMapDetails", "6")), m_Details)
+                End Using
+            End If
 
             UpdateMesh()
 
@@ -1790,7 +1797,11 @@ Public NotInheritable Class Scene
                 If m_Details <> Value Then
                     m_Details = Value
                     UpdateMesh()
-                    If SaveDetails Then Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE").CreateSubKey("Now3D2").SetValue("EnvironmentMapDetails", m_Details.ToString)
+                    If SaveDetails Then
+                        Using SoftwareKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE"), AppKey As Microsoft.Win32.RegistryKey = SoftwareKey.CreateSubKey("Now3D2")
+                            AppKey.SetValue("EnvironmentMapDetails", m_Details.ToString)
+                        End Using
+                    End If
                 End If
             End Set
         End Property
@@ -1837,9 +1848,13 @@ Public NotInheritable Class Scene
         Public Sub New()
             'Image folder
             Dim Regkey As Microsoft.Win32.RegistryKey
-            Regkey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE").CreateSubKey("Now3D2").CreateSubKey("Animation")
-            ' Falls back to the application's startup folder when no folder has been stored.
-            m_Folder = CType(Regkey.GetValue("Folder", Application.StartupPath), String)
+            Using SoftwareKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE"), AppKey As Microsoft.Win32.RegistryKey = SoftwareKey.CreateSubKey("Now3D2")
+                Regkey = AppKey.CreateSubKey("Animation")
+                Using Regkey
+                    ' Falls back to the application's startup folder when no folder has been stored.
+                    m_Folder = CType(Regkey.GetValue("Folder", Application.StartupPath), String)
+                End Using
+            End Using
             m_FramesPerSecond = New FramesPerSecondPresetsType(FramesPerSecondPresets.PAL25p)
             m_FrameStart = 1
         End Sub
@@ -1860,8 +1875,12 @@ Public NotInheritable Class Scene
                 If m_Folder <> Value Then
                     If Value <> "" Then
                         Dim Regkey As Microsoft.Win32.RegistryKey
-                        Regkey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE").CreateSubKey("Now3D2").CreateSubKey("Animation")
-                        Regkey.SetValue("Folder", Value)
+                        Using SoftwareKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE"), AppKey As Microsoft.Win32.RegistryKey = SoftwareKey.CreateSubKey("Now3D2")
+                            Regkey = AppKey.CreateSubKey("Animation")
+                            Using Regkey
+                                Regkey.SetValue("Folder", Value)
+                            End Using
+                        End Using
                     End If
                     m_Folder = Value
                 End If
@@ -2036,6 +2055,7 @@ Public NotInheritable Class Scene
             m_ServerPropType = New ServerPropType(0.5)
         End Sub
         Public Sub New(ByVal v_CopyParameters As RT_Parameters)
+            Limiter = v_CopyParameters.Limiter
             BackGroundColor = v_CopyParameters.BackGroundColor
             Kdtree = v_CopyParameters.Kdtree
             RenderBackSurfaces = v_CopyParameters.RenderBackSurfaces
@@ -2063,6 +2083,7 @@ Public NotInheritable Class Scene
 
         End Sub
         Public Sub New(ByVal v_CopyParameters As RT_Parameters, ByRef r_AlternativeRenderEngine As Engine.Render.BaseRenderEngine)
+            Limiter = v_CopyParameters.Limiter
             BackGroundColor = v_CopyParameters.BackGroundColor
             Kdtree = v_CopyParameters.Kdtree
             RenderBackSurfaces = v_CopyParameters.RenderBackSurfaces
