@@ -657,7 +657,7 @@ Namespace Shape
         Public Overrides Sub GetNodes(ByVal NodeList As Collection, Optional ByVal bJumpItSelf As Boolean = False)
             ' Same guard as in GetClasses. Maps are then walked with bJumpItSelf set to True.
             If NodeList.Contains(GetHashCode) = False Then
-                MyBase.GetNodes(NodeList)
+                MyBase.GetNodes(NodeList, bJumpItSelf)
 
                 For Each objMap As Map.BaseMap In Me.m_colMap
                     objMap.GetNodes(NodeList, True)
@@ -791,6 +791,7 @@ Namespace Shape
                 Dim colDual As New ElementDialog("Shape", GetType(BaseShape), GetType(BaseShape), colShapes, False, ElementDialog.DialogType.Full, Nothing)
                 colDual.ShowDialog()
                 Dim objShape As BaseShape = colDual.ReturnElement
+                colDual.Dispose()
                 ' If the dialog returns no shape, the property keeps its original value.
                 If objShape IsNot Nothing Then Return objShape
             End If
