@@ -125,6 +125,8 @@ Namespace Shape
                                         v_element.ReadXml(reader.ReadSubtree)
                                         v_element.SetKey(v_key)
                                     End If
+                                Else
+                                    reader.ReadSubtree().Close()
                                 End If
 
                             Case Else
