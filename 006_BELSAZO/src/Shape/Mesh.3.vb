@@ -348,6 +348,7 @@ Partial Public Class Mesh
 
           If TriangleIntersect2(VI, colFounds.ToList(), objInstance, RTParameters.ViewPort, v_RTRayDisplacement, cBB, m_N3DNormalsNative(VI), VI1, VI2, VI3, m_N3DVerticesNative(VI1), m_N3DVerticesNative(VI2), m_N3DVerticesNative(VI3), m_N3DNormalsSmoothNative(VI), m_N3DNormalsSmoothNative(VI4), m_N3DNormalsSmoothNative(VI5), IntPoint, v_RTRay, isTrasparent) = True Then
             RetValueIntersect = True
+            PolyDistFromObjPosition = VI4
           End If
 
 
@@ -731,7 +732,7 @@ Partial Public Class Mesh
           End If
         End If
 
-        Return True
+        Return hitFound
       End If
 
       ' verifica da quale lato il raggio esce dalla cella
