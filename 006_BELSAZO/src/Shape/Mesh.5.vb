@@ -555,11 +555,11 @@ Partial Public Class Mesh
 
         ' i = 1 drops X and projects onto (Z, Y), i = 2 drops Y onto (X, Z), i = 0 drops Z onto
         ' (X, Y). Ties favour X, then Y.
-        If N.X >= N.Y And N.X >= N.Z Then
+        If Math.Abs(N.X) >= Math.Abs(N.Y) And Math.Abs(N.X) >= Math.Abs(N.Z) Then
 
             i = 1
 
-        ElseIf N.Y >= N.X And N.Y >= N.Z Then
+        ElseIf Math.Abs(N.Y) >= Math.Abs(N.X) And Math.Abs(N.Y) >= Math.Abs(N.Z) Then
 
             i = 2
 
