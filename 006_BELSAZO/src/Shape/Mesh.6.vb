@@ -607,6 +607,7 @@ Partial Public Class Mesh
         Me.m_TransformMatrix = objInstance.TransformMatrix
         Me.m_NormalTransformMatrix = objInstance.NormalTransformMatrix
 
+        If Not (Me.m_WireFramePen Is Nothing) Then Me.m_WireFramePen.Dispose()
         Me.m_WireFramePen = New Pen(objInstance.Color.ToColor(True))
         Me.m_Camera_HideBehindShapes = Me.m_CameraRender.HideBehindShapes
         Me.m_Camera_TypeCamera = Me.m_CameraRender.Type
