@@ -224,7 +224,7 @@ Partial Public Class Mesh
             End With
         Next
         Dim Poly3EdgeUsedDimension As Integer
-        If v_Mesh.Poly3EdgeCount > 0 Then
+        If v_Mesh.Poly3EdgeCount >= 0 Then
             ArrayPoly3EdgeUsed = DirectCast(m_Poly3EdgeUsed.Concat(ArrayPoly3EdgeUsed).ToArray, Integer())
             Poly3EdgeUsedDimension = ArrayPoly3EdgeUsed.Length
             ' The draw list holds triangle indices, so the appended part is offset by this mesh's
@@ -418,6 +418,7 @@ Partial Public Class Mesh
         m_CameraRender = objCamera
         m_TransformMatrix = objInstance.TransformMatrix
         m_NormalTransformMatrix = objInstance.NormalTransformMatrix
+        If m_WireFramePen IsNot Nothing Then m_WireFramePen.Dispose()
         m_WireFramePen = New Pen(objInstance.Color.ToColor(True))
         m_Camera_HideBehindShapes = m_CameraRender.HideBehindShapes
         m_Camera_TypeCamera = m_CameraRender.Type
@@ -508,8 +509,8 @@ Partial Public Class Mesh
 
         m_CameraRender.Get_CameraPerspective(m_arP4VectorsTransformation, arP4Perspective)
         For i As Integer = 0 To 3
-            m_arP4VectorsPerspective(i).X = CInt(arP4Perspective(i).X)
-            m_arP4VectorsPerspective(i).Y = CInt(arP4Perspective(i).Y)
+            m_arP4VectorsPerspective(i).X = CInt(arP4Perspective(i).X + m_sOffSet2D.X)
+            m_arP4VectorsPerspective(i).Y = CInt(arP4Perspective(i).Y + m_sOffSet2D.Y)
             m_Bound2D.AddPoint(m_arP4VectorsPerspective(i).X, m_arP4VectorsPerspective(i).Y, 0)
         Next
 
