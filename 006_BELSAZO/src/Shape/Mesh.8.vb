@@ -425,7 +425,7 @@ Namespace Shape
                     CreateKDTree(RTParameters)
                 End If
 
-                cd = RTParameters
+                cd = New Scene.RT_Parameters(RTParameters)
                 m_bRefreshPrecalc = False
             End If
         End Sub
@@ -539,6 +539,7 @@ Namespace Shape
         End Sub
 
         Private Sub PrecalcArray()
+            m_PolyListID.Clear()
             ' Grows the capacity once so the Adds below do not reallocate.
             If m_PoligonCount + 1 > m_PolyListID.Capacity Then
                 m_PolyListID.Capacity = m_PoligonCount + 1
