@@ -402,7 +402,7 @@ Namespace Shape
 
                         If u < 1 + ray_epsilon And u > -ray_epsilon And t > 0 Then
                             utemp = getu(roots(1), E, D, J, I, O, N, TT, S)
-                            If utemp < 1 + ray_epsilon And utemp > ray_epsilon Then
+                            If utemp < 1 + ray_epsilon And utemp > -ray_epsilon Then
                                 temp = P(utemp, roots(1))
                                 ttemp = computet(v_rtRay, temp)
                                 ' With two valid roots, the first hit is kept when the second lies
