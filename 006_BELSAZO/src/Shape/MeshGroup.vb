@@ -426,9 +426,9 @@ Namespace Shape
         End Sub
         Public Overrides Sub ReadAttributes(ByRef Attributes As XML.Attributes)
             ' Splits on single spaces, the format WriteAttributes produces: "4 7 12" gives three
-            ' entries and an upper bound of 2. An empty attribute yields one empty entry, and
-            ' Int32.Parse rejects it with a FormatException, as it does for any doubled space.
-            Dim strArrayPoligons() As String = Attributes.Read("poligons", False).Split(" ".ToCharArray)
+            ' entries and an upper bound of 2. Empty entries are dropped, so an empty attribute
+            ' gives an empty array.
+            Dim strArrayPoligons() As String = Attributes.Read("poligons", False).Split(" ".ToCharArray, StringSplitOptions.RemoveEmptyEntries)
             Dim index As Integer = strArrayPoligons.Count - 1
             Me.m_PoligonIndices = New Integer(index) {}
             For i As Integer = 0 To index
@@ -559,7 +559,7 @@ Namespace Shape
 
         Public Overrides Function ConvertTo(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal culture As System.Globalization.CultureInfo, ByVal value As Object, ByVal destinationType As System.Type) As Object
             Dim strResult As Object
-            If destinationType Is GetType(String) Then
+            If destinationType IsNot GetType(String) Then
                 strResult = MyBase.ConvertTo(context, culture, value, destinationType)
             Else
                 Dim enumerable As IEnumerable = CType(value, IEnumerable)
@@ -567,7 +567,7 @@ Namespace Shape
                     strResult = MyBase.ConvertTo(context, culture, value, destinationType)
                 Else
                     Dim strBuilder As New Text.StringBuilder
-                    ' Non-string destinations get the items' own string forms joined by commas,
+                    ' String destinations get the items' own string forms joined by commas,
                     ' e.g. "A,B,C" for three items.
                     For Each item As Object In enumerable
                         If strBuilder.Length > 0 Then
