@@ -479,7 +479,8 @@ Namespace Shape
 
         Public Overrides Sub ReadAttributes(ByRef Attributes As XML.Attributes)
             ' The details attribute is required and read before the base attributes.
-            Me.m_sDetails = Integer.Parse(Attributes.Read("details", True))
+            Me.m_sDetails = Clamp(Integer.Parse(Attributes.Read("details", True)), 4, 128)
+            GetTable(Me.m_sDetails)
             MyBase.ReadAttributes(Attributes)
         End Sub
 #End Region
