@@ -282,7 +282,7 @@ Partial Public MustInherit Class Path
         If m_bFinishComputed Then Exit Sub
         m_bFinishComputed = True
 
-        If m_PathVertexCount <= 0 Then
+        If m_PathVertexCount < 0 Then
             m_BoundNative = BoundingBox.Default
         End If
 
@@ -337,6 +337,7 @@ Partial Public MustInherit Class Path
         m_TransformMatrix = objInstance.TransformMatrix
         m_NormalTransformMatrix = objInstance.NormalTransformMatrix
 
+        If Not m_WireFramePen Is Nothing Then m_WireFramePen.Dispose()
         m_WireFramePen = New Pen(objInstance.Color.ToColor(True))
         m_Camera_HideBehindShapes = m_CameraRender.HideBehindShapes
 
@@ -371,6 +372,7 @@ Partial Public MustInherit Class Path
                     If N > 0 Then
                         ReDim Preserve TempPoints(N)
                         DrawPath(TempPoints, PT, GP)
+                        If PT = m_PathCount AndAlso Not GP Is Nothing Then GP.StartFigure()
                         ' A new full-size buffer is needed because the Preserve above shrank the
                         ' old one to the run length.
                         ReDim TempPoints(VertexCount)
