@@ -86,9 +86,8 @@ Namespace Shape.Primitive
         End Property
 
         Public Overrides Function getSemplifyShape() As Mesh
-            ' Returns a default box (16 by 16, DefaultSize), not one with this box's size or
-            ' detail.
-            Return New Box()
+            ' Returns a box of this box's size with one detail, six quads.
+            Return New Box(1, m_Size)
         End Function
 
         Public Overrides Function getSemplifyPolygonCount() As Integer
@@ -175,7 +174,7 @@ Namespace Shape.Primitive
             Dim halfYV As Single = (v_DetailsV + 1) * stepYV / 2
             Dim halfZV As Single = (v_DetailsV + 1) * stepZV / 2
 
-            Dim tmpZ As Integer
+            Dim tmpZ As Single
             Dim lpIndex As Integer = 0
             Dim iUp As Integer
             Dim tmpXYZ() As Single = {}
@@ -184,9 +183,8 @@ Namespace Shape.Primitive
             iUp = 0
 
             For j = 1 To v_DetailsV
-                ' CInt rounds the row coordinate to a whole unit, while the column coordinates
-                ' keep their fraction.
-                tmpZ = CInt(j * stepZV - halfZV)
+                ' The row coordinate keeps its fraction, like the column coordinates.
+                tmpZ = j * stepZV - halfZV
 
                 For i = 1 To v_DetailsU
                     ' Capacity doubles when the next triple does not fit, so growth is amortised;
@@ -210,7 +208,7 @@ Namespace Shape.Primitive
 
             ' Down
             For j = 1 To v_DetailsV
-                tmpZ = CInt(j * stepZV - halfZV)
+                tmpZ = j * stepZV - halfZV
 
                 For i = 1 To v_DetailsU
                     If (lpIndex + 2) > tmpXYZ.Length - 1 Then
@@ -228,7 +226,7 @@ Namespace Shape.Primitive
 
             ' Front
             For j = 2 To v_DetailsV - 1
-                tmpZ = CInt(j * stepYV - halfYV)
+                tmpZ = j * stepYV - halfYV
 
                 For i = 1 To v_DetailsU
                     If (lpIndex + 2) > tmpXYZ.Length - 1 Then
@@ -246,7 +244,7 @@ Namespace Shape.Primitive
 
             ' Back
             For j = 2 To v_DetailsV - 1
-                tmpZ = CInt(j * stepYV - halfYV)
+                tmpZ = j * stepYV - halfYV
 
                 For i = 1 To v_DetailsU
                     If (lpIndex + 2) > tmpXYZ.Length - 1 Then
@@ -264,7 +262,7 @@ Namespace Shape.Primitive
 
             ' Left
             For j = 1 To v_DetailsV
-                tmpZ = CInt(j * stepZV - halfZV)
+                tmpZ = j * stepZV - halfZV
 
                 ' Left and Right skip the points at y = -SizeY2 and y = SizeY2, which Up and Down
                 ' already hold.
@@ -284,7 +282,7 @@ Namespace Shape.Primitive
 
             ' Right
             For j = 1 To v_DetailsV
-                tmpZ = CInt(j * stepZV - halfZV)
+                tmpZ = j * stepZV - halfZV
 
                 For i = 2 To v_DetailsU - 1
                     If (lpIndex + 2) > tmpXYZ.Length - 1 Then
