@@ -208,6 +208,7 @@ Namespace Shape.Primitive
                 it = it + 5
             Next fV
 
+            ReDim Preserve VertIndex(it - 1)
             Me.Add_Poligons(VertIndex, 0)
             Me.Get_Surface(0, -1)
 
