@@ -46,7 +46,7 @@ Namespace Shape.Primitive
 
         'costruttore di default con passaggio delle size
         Public Sub New(ByVal v_Size As PointF2D)
-            MyClass.New(New UVTessellation(16, 6), v_Size)
+            MyClass.New(New UVTessellation(16, 16), v_Size)
         End Sub
 
         'costruttore
