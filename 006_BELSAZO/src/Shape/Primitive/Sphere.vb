@@ -76,11 +76,10 @@ Namespace Shape.Primitive
         End Property
 
         ''' <summary>
-        ''' Always a default 32 by 32 sphere of radius 2000, whatever this sphere's radius or
-        ''' detail.
+        ''' Always a 16 by 16 sphere of this sphere's radius, whatever this sphere's detail.
         ''' </summary>
         Public Overrides Function getSemplifyShape() As BELSAZO.Shape.Mesh
-            Return New Sphere()
+            Return New Sphere(16, m_Radius)
         End Function
         Public Overrides Function getSemplifyPolygonCount() As Integer
             Return 224
@@ -180,10 +179,10 @@ Namespace Shape.Primitive
                 Next UAng
             Next VAng
 
-            ' From one step below the equator to one step short of 9000, so neither the equator
-            ' ring nor the bottom pole repeats. With 32 details this adds 7 rings, 15 in all: 15 *
-            ' 32 + 2 = 482 vertices.
-            VAngStart = VAngResPrimitives
+            ' From the first latitude past the last upper ring to one step short of 9000, so
+            ' neither the equator ring nor the bottom pole repeats. With 32 details this adds 7
+            ' rings, 15 in all: 15 * 32 + 2 = 482 vertices.
+            VAngStart = VAng - 36000.0!
             VAngEnd = 9000.0! - VAngResPrimitives
             For VAng = VAngStart To VAngEnd Step VAngResPrimitives
                 Dim V As Single = VAng / (VAngEnd - VAngStart)
@@ -255,11 +254,13 @@ Namespace Shape.Primitive
                 Next ntex1
             Next ntex2
 
-            nTexVert = 1 / (m_NumFascia + 1)
-            For ntex1 = 1 To v_DetailsU + 1
-                Dim TextU As Single = CType(ntex1 - 1, Double) / CType(v_DetailsU, Double)
-                add_sphere_texture_vertex(nPoint, NewPoint, 1.0! - TextU, nTexVert)
-            Next ntex1
+            If m_NumFascia > 1 Then
+                nTexVert = 1 / (m_NumFascia + 1)
+                For ntex1 = 1 To v_DetailsU + 1
+                    Dim TextU As Single = CType(ntex1 - 1, Double) / CType(v_DetailsU, Double)
+                    add_sphere_texture_vertex(nPoint, NewPoint, 1.0! - TextU, nTexVert)
+                Next ntex1
+            End If
 
             nTexVert = 0.0!
             For ntex1 = 1 To v_DetailsU
