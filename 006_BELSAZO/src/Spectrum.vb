@@ -219,6 +219,9 @@ Friend Class PiecewiseLinearSpectrumConverter
         If destinationType Is GetType(System.String) AndAlso TypeOf value Is PiecewiseLinearSpectrum Then
             value = CType(value, PiecewiseLinearSpectrum).ToString()
         End If
+        If destinationType Is GetType(PiecewiseLinearSpectrum) AndAlso TypeOf value Is PiecewiseLinearSpectrum Then
+            Return value
+        End If
         Return MyBase.ConvertTo(context, culture, value, destinationType)
     End Function
 
