@@ -120,7 +120,7 @@ Namespace Undo
         Default Public ReadOnly Property Item(ByVal iIndex As Integer) As UndoStep
             Get
                 Dim Result As UndoStep
-                If iIndex >= 0 And iIndex <= Me.m_colUndoStep.Count Then
+                If iIndex >= 1 And iIndex <= Me.m_colUndoStep.Count Then
                     Result = CType(Me.m_colUndoStep.Item(iIndex), UndoStep)
                 Else
                     Result = Nothing
