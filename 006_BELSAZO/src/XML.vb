@@ -836,6 +836,7 @@ Public MustInherit Class XML
             End If
             Return False
         Catch ex As System.Exception
+            Throw ex
         End Try
     End Function
 
@@ -1182,7 +1183,7 @@ Public MustInherit Class XML
         Dim Stream As System.IO.Stream = Nothing
 
         Try
-            Stream = New FileStream(v_FileName, FileMode.Open)
+            Stream = New FileStream(v_FileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             Return Me.Load(Stream, v_CreateClass)
         Catch ex As System.Exception
             Throw New System.Exception(ex.Message)
@@ -1260,6 +1261,10 @@ Public MustInherit Class XML
                                     End If
                                 Else
                                     Me.ReadXml(readerValid.ReadSubtree)
+                                    For Each item As CloseFunction In m_CloseFuctions
+                                        item.fun.Invoke(item.element)
+                                    Next
+                                    m_CloseFuctions.Clear()
                                 End If
                             Else
                                 Throw New System.Exception("File not valid.")
