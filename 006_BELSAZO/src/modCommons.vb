@@ -396,6 +396,7 @@ Friend Module modCommons
   'ALL'INTERNO DI QUESTA LIBRERIA, ESSENDO QUESTA RICHIAMATA IN PARALLELO, SI
   'GENERANO DEI NUMERI RANDOM DI QUALITà INFERIORE DENTRO LA RENDERSEQUENCE!
   Private m_Random As New Random()
+  Private ReadOnly m_RandomLock As New Object()
   ''' <summary>
   ''' Generates a random number between the AllowedRange
   ''' </summary>
@@ -406,6 +407,7 @@ Friend Module modCommons
   Public Function RandFrom(ByVal A As Single, ByVal B As Single) As Single
     ' Narrowing NextDouble to Single can round values just under 1 up to 1, so B itself can be
     ' returned. When A > B the range is simply reversed.
+    SyncLock m_RandomLock
     Dim d As Single = m_Random.NextDouble
     ' A draw of exactly 0 replaces the shared generator with a new one and draws once more. That
     ' second draw is used as it is.
@@ -416,6 +418,7 @@ Friend Module modCommons
     Else
       Return (A + (B - A) * d)
     End If
+    End SyncLock
   End Function
 
   ''' <summary>
@@ -424,6 +427,7 @@ Friend Module modCommons
   ''' <returns></returns>
   ''' <remarks></remarks>
   Public Function RandUnit() As Single
+    SyncLock m_RandomLock
     Dim d As Single = m_Random.NextDouble
     If d = 0 Then
       m_Random = New Random()
@@ -432,6 +436,7 @@ Friend Module modCommons
     Else
       Return d
     End If
+    End SyncLock
   End Function
 
 #End Region
