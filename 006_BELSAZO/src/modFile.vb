@@ -276,6 +276,7 @@ Public Module modFile
                         InputChar = InputString(1, 1)
                         g_ByteNum = g_ByteNum + 1
                     Loop While InputChar <> vbLf And InputChar <> vbCr And Not EOF(1)
+                    If InputChar <> vbLf And InputChar <> vbCr Then CLine = CLine & InputChar
                     GetLine = CLine
                     If CLine <> "" Or EOF(1) Then
                         Exit Function
