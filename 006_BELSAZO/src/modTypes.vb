@@ -203,7 +203,7 @@ Public Class [Sampler]
 	''' Overridable so derived samplers can supply values. This base body ignores rayType.
 	''' </summary>
 	Public Overridable Function valueNext(rayType As Ray.RayType) As Single
-		RandUnit()
+		Return CSng(RandUnit())
 	End Function
 
 End Class
