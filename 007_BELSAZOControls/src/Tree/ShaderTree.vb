@@ -50,6 +50,7 @@ Public Class ShaderTree
     Private m_arMaps As New Collection
     Private m_arShaders As New Collection
     Private m_arNodes As New Collection
+    Private m_strConnLabel As String = ""
 
 #Region "Event"
     Public Event Changed As ChangedEventHandler
@@ -60,11 +61,15 @@ Public Class ShaderTree
 #Region "Methods"
     Public Sub Rebuild()
         ' The maps are copied before m_arMaps is cleared, because the rebuild reads from that same
-        ' collection. Only map roots are kept across a rebuild.
+        ' collection. Map roots and a connection root are kept across a rebuild.
         Dim arSaveMaps As New Collection
         For Each o As BaseMap In m_arMaps
             arSaveMaps.Add(o)
         Next
+        Dim objSaveConn As BaseConnection = Nothing
+        If Me.tvwEditor.Nodes.Count > 0 AndAlso CStr(Me.tvwEditor.Nodes(0).Tag).StartsWith("MainConnection") Then
+            objSaveConn = DirectCast(m_arConnections(CStr(Me.tvwEditor.Nodes(0).Tag)), BaseConnection)
+        End If
 
         Me.tvwEditor.Nodes.Clear()
         m_arConnections.Clear()
@@ -74,6 +79,9 @@ Public Class ShaderTree
         For Each myMap As BaseMap In arSaveMaps
             Me.AggiornaRamoMappa(myMap)
         Next
+        If objSaveConn IsNot Nothing Then
+            Me.AggiornaRamoConnection(m_strConnLabel, objSaveConn)
+        End If
 
         arSaveMaps = Nothing
 
@@ -162,6 +170,7 @@ Public Class ShaderTree
         m_arNodes.Clear()
 
         If Not v_Conn Is Nothing Then
+            m_strConnLabel = strLabel
             Me.AggiornaRamoConnection(strlabel, v_Conn)
         End If
 
