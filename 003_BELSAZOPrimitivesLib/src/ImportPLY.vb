@@ -96,8 +96,8 @@ Public Class ImportPLY
                 End Try
             Finally
                 Undo.UndoModule.g_UndoManager.UnLockPush(curStatus)
+                PushActionEnd(l_Undo)
             End Try
-            PushActionEnd(l_Undo)
         End Set
     End Property
 
@@ -119,8 +119,8 @@ Public Class ImportPLY
                 End Try
             Finally
                 Undo.UndoModule.g_UndoManager.UnLockPush(curStatus)
+                PushActionEnd(l_Undo)
             End Try
-            PushActionEnd(l_Undo)
         End Set
     End Property
 
@@ -142,8 +142,8 @@ Public Class ImportPLY
                 End Try
             Finally
                 Undo.UndoModule.g_UndoManager.UnLockPush(curStatus)
+                PushActionEnd(l_Undo)
             End Try
-            PushActionEnd(l_Undo)
         End Set
     End Property
 
