@@ -79,8 +79,8 @@ Public Class ImportNO2
                 Throw New BELSAZO.Exception.Exception(e)
             Finally
                 BELSAZO.Undo.UndoModule.g_UndoManager.UnLockPush(lockIndex)
+                PushActionEnd(undoIndex)
             End Try
-            PushActionEnd(undoIndex)
         End Set
     End Property
 
