@@ -163,9 +163,9 @@ Namespace Shape
                 Return m_strFileName
             End Get
             Set(ByVal Value As String)
-                ' Assigning the name of the file that is already loaded does nothing: no undo
-                ' entry is pushed and no refresh happens.
-                If Value = m_strFileLoaded Then
+                ' Assigning the name that is already set and loaded does nothing: no undo entry
+                ' is pushed and no refresh happens.
+                If Value = m_strFileName AndAlso Value = m_strFileLoaded Then
                     Return
                 Else
                     ' The undo entry is opened before the field changes, so PushUndo records the
