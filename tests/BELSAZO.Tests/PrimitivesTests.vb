@@ -17,7 +17,7 @@ Public Class PrimitivesTests
         Return fileName
     End Function
 
-    ''' <summary> A triangle and a quad over four vertices; the reader wants one space after each vertex row. </summary>
+    ''' <summary> A triangle and a quad over four vertices, each vertex row ending in a space. </summary>
     Private Function WritePlyAscii(ByVal name As String) As String
         Dim rows As New Text.StringBuilder("ply" & vbLf & "format ascii 1.0" & vbLf & PlyHeader)
         For i As Integer = 0 To 3
@@ -87,7 +87,7 @@ Public Class PrimitivesTests
             {"ply" & vbLf & "format ascii 1.0" & vbLf & "element vertex 4" & vbLf & "property float x" & vbLf, "File format error!"},
             {"ply" & vbLf & "format ebcdic 1.0" & vbLf & PlyHeader & vertexRows, "File format not supported!"},
             {"ply" & vbLf & "format ascii 1.0" & vbLf & "element range_grid 4" & vbLf & "end_header" & vbLf, "Range Grid not supported!"},
-            {"ply" & vbLf & "format ascii 1.0" & vbLf & PlyHeader & vertexRows.Replace(" " & vbLf, vbLf), "Properties mismatch"}}
+            {"ply" & vbLf & "format ascii 1.0" & vbLf & PlyHeader & vertexRows.Replace("1 1 0 ", "1 1 "), "Properties mismatch"}}
         Dim n As Integer
         For Each pair As KeyValuePair(Of String, String) In cases
             n += 1
@@ -95,6 +95,15 @@ Public Class PrimitivesTests
             Dim ex As System.Exception = Assert.ThrowsAny(Of System.Exception)(Function() New PrimitivesLib.ImportPLY(fileName))
             Assert.Contains(pair.Value, ex.Message)
         Next
+    End Sub
+
+    <Fact>
+    Public Sub PlyRowsWithoutATrailingSpaceReadAsThoseWithOne()
+        Dim ascii As Shape.Mesh = CType(New PrimitivesLib.ImportPLY(WritePlyAscii("a.ply")).Shape, Shape.Mesh)
+        Dim plain As String = WriteText("plain.ply", System.IO.File.ReadAllText(Path.Combine(folder, "a.ply")).Replace(" " & vbLf, vbLf))
+        Dim mesh As Shape.Mesh = CType(New PrimitivesLib.ImportPLY(plain).Shape, Shape.Mesh)
+        Assert.Equal(ascii.GetArrayVerticesNative, mesh.GetArrayVerticesNative)
+        Assert.Equal(ascii.PoligonsCount, mesh.PoligonsCount)
     End Sub
 
     Private Function WritePbrt(ByVal name As String, ByVal ParamArray lines() As String) As String
