@@ -221,6 +221,7 @@ Namespace Element
         Public Overridable Overloads Sub Remove(ByRef Key As String)
             If Me.m_colElement.Contains(Key) Then
                 Dim obj As BaseElement = Me.m_colElement.Item(Key)
+                RemoveHandler obj.onNameChanged, AddressOf FireEvent_ItemNameChanged
                 Me.m_colElement.Remove(Key)
                 Me.FireEvent_Remove(obj)
                 ' Only removal by key disposes the element, and only after the event, so handlers
@@ -236,6 +237,7 @@ Namespace Element
             ' of returning Nothing.
             If Me.m_colElement.Item(lIndex) IsNot Nothing Then
                 Dim obj As BaseElement = Me.m_colElement.Item(lIndex)
+                RemoveHandler obj.onNameChanged, AddressOf FireEvent_ItemNameChanged
                 Me.m_colElement.Remove(lIndex)
                 Me.FireEvent_Remove(obj)
             End If
