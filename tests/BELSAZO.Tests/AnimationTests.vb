@@ -150,4 +150,15 @@ Public Class AnimationTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub PlayEndsAtTheLastKeyLeftAfterADelete()
+        Dim form As App.MainForm = StartProgram()
+        KeyedBox(form, 4)
+        g_AniManager.DeleteFrame(4)
+        Dim watch As Stopwatch = Stopwatch.StartNew
+        g_AniManager.Animate()
+        ' Only the key at 0 is left, so play ends at once instead of running to the deleted key at 4.
+        Assert.True(watch.ElapsedMilliseconds < 2000, $"Play ran {watch.ElapsedMilliseconds} ms")
+    End Sub
+
 End Class
