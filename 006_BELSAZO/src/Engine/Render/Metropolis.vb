@@ -585,7 +585,7 @@ EndSub:
             ''' </summary>
             Public Sub New(ByVal IDScreen As Integer, ByVal width As Integer, ByVal height As Integer)
 
-                Dim scramble As UInteger() = {CUInt(modCommons.RandUnit()), CUInt(modCommons.RandUnit())}
+                Dim scramble As UInteger() = {CUInt(Math.Floor(modCommons.RandUnit() * 4294967295.0R)), CUInt(Math.Floor(modCommons.RandUnit() * 4294967295.0R))}
 
 
                 ReDim Me.d(2)
@@ -661,7 +661,7 @@ EndSub:
             Dim m_TotalFilteredWeight As Single = 0.0F
             For Each s As AA.Sample In arSamplesOut
                 If m_Filter = Filters.None Then
-                    multichannel.AddValue(CInt(Math.Floor(s.Position.X)), CInt(Math.Floor(s.Position.Y)), s.OriginalColor, 0.5, 1)
+                    multichannel.AddValue(CInt(Math.Floor(s.Position.X)), CInt(Math.Floor(s.Position.Y)), s.OriginalColor, s.Weight, s.Weight2)
                 Else
                     multichannel.AddValue(s.Position.X, s.Position.Y, s.OriginalColor, Me.m_arFilter, s.Weight, s.Weight2)
                 End If
@@ -718,23 +718,23 @@ EndSub:
             ' screen 1 and tasks 63 to 124 to screen 2. Each screen pass has its own permutation
             ' and jitter.
             Dim IDScreen As Integer = CInt(Math.Ceiling(TaskIndex / m_NumTasksForScreen))
-            ' The second ContainsKey inside SyncLock stops two tasks of the same screen from both
-            ' adding the entry. Creating the entry for screen n also removes the entry for screen
-            ' n - 1.
-            If Not Me.m_ParametersForScreen.ContainsKey(IDScreen) Then
-                SyncLock Me.m_ParametersForScreen
-                    If Not Me.m_ParametersForScreen.ContainsKey(IDScreen) Then
-                        Me.m_ParametersForScreen.Add(IDScreen, New ParametersForScreen(IDScreen, width, height))
-                    End If
+            ' The dictionary is tested and read only inside SyncLock, so two tasks of the same
+            ' screen never both add the entry and no read meets an add or remove. Creating the
+            ' entry for screen n also removes the entry for screen n - 1.
+            Dim d As Single()
+            Dim largeStepPixelNum As Integer()
+            SyncLock Me.m_ParametersForScreen
+                If Not Me.m_ParametersForScreen.ContainsKey(IDScreen) Then
+                    Me.m_ParametersForScreen.Add(IDScreen, New ParametersForScreen(IDScreen, width, height))
                     If Me.m_ParametersForScreen.ContainsKey(IDScreen - 1) Then
                         Me.m_ParametersForScreen(IDScreen - 1).EraseItems()
                         Me.m_ParametersForScreen.Remove(IDScreen - 1)
                     End If
-                End SyncLock
-            End If
+                End If
 
-            Dim d = m_ParametersForScreen(IDScreen).d
-            Dim largeStepPixelNum = m_ParametersForScreen(IDScreen).largeStepPixelNum
+                d = m_ParametersForScreen(IDScreen).d
+                largeStepPixelNum = m_ParametersForScreen(IDScreen).largeStepPixelNum
+            End SyncLock
 
             For i As Integer = 1 To Samples.Count
                 ' Position of this input sample within its screen pass: ((TaskIndex - 1) Mod tasks
@@ -759,6 +759,7 @@ EndSub:
                         If oneSample(k).Weight > 0 Then
                             oneSample(k).OriginalColor.AA = 1.0F
                             id += 1
+                            If id > Results.Length - 1 Then ReDim Preserve Results(Results.Length * 2)
                             Results(id) = oneSample(k)
                         End If
                     Next
@@ -955,7 +956,7 @@ EndSub:
                     RectSample.right = RectSample.left + v_RTParameters.ViewPort.ScreenSize.X
 
                     Dim x1 As Single = RectSample.left + largeStepPixelNum(SampleIndex) Mod (RectSample.right - RectSample.left) + d(0)
-                    Dim y1 As Single = CSng(RectSample.top + (largeStepPixelNum(SampleIndex) / (RectSample.right - RectSample.left))) + d(1)
+                    Dim y1 As Single = CSng(RectSample.top + (largeStepPixelNum(SampleIndex) \ (RectSample.right - RectSample.left))) + d(1)
                     v_SampleCameranew.setValues(0, New MetroSampler6i.SampleType(MetroSampler6i.SampleEnum.Screen, x1, y1))
                 End With
 
@@ -980,13 +981,17 @@ EndSub:
             ' Two-stage mode divides the radiance by the low-resolution luminance estimate at this
             ' pixel, so the chain follows relative rather than absolute brightness. v_RadianceWnew
             ' keeps the divisor so the splat weight can multiply it back in. An estimate of zero
-            ' makes the radiance infinite here.
+            ' makes the proposal Zero, as the bootstrap leaves such paths out.
             If Me.TwoStage Then
                 Dim x, y As Integer
                 x = Clamp(CInt(v_Positionnew.X), 0, v_RTParameters.ViewPort.ScreenSize.X - 1)
                 y = Clamp(CInt(v_Positionnew.Y), 0, v_RTParameters.ViewPort.ScreenSize.Y - 1)
                 v_RadianceWnew = Me.m_imgTwoStage(x + y * v_RTParameters.ViewPort.ScreenSize.X)
-                v_Radiancenew.Multiply(1 / v_RadianceWnew)
+                If v_RadianceWnew > 0 Then
+                    v_Radiancenew.Multiply(1 / v_RadianceWnew)
+                Else
+                    v_Radiancenew = RTColor.Zero
+                End If
 
             End If
             v_LumeRadiancenew = v_Radiancenew.ToColorF().Luminance
@@ -1023,7 +1028,7 @@ EndSub:
                     a *= v_RadianceWnew
                 End If
                 If Single.IsInfinity(a) Then
-                    Samples(1) = AA.Sample.Zero
+                    Samples(2) = AA.Sample.Zero
                 Else
                     Samples(2) = New AA.Sample(v_Positionnew, v_Radiancenew, a, v_PDFnew, RTColor.Zero)
                 End If
@@ -2636,6 +2641,7 @@ EndSub:
                     End If
                 Case Filters.Lanczos
                     X *= 2
+                    If X = 0 Then Return 1
                     Dim part As Single = Math.Sin(X * 3) / (X * 3)
                     Return CSng(Math.Sin(X) / X) * part
                 Case Filters.CatmullRom
