@@ -445,6 +445,7 @@ Namespace Engine.AA
                         Return ((12 - 9 * B - 6 * C) * X * X * X + (-18 + 12 * B + 6 * C) * X * X + (6 - 2 * B)) * (1 / 6)
                     End If
                 Case Filters.Lanczos
+                    If X = 0 Then Return 1
                     Dim FilterTmp As Single
                     FilterTmp = Math.Sin(X * 3) / (X * 3)
                     Return CSng(Math.Sin(X) / X) * FilterTmp
