@@ -488,7 +488,7 @@ Fine_Check:
                 For Each Sample In arSamplesOut
 
                     If Me.Filter = Filters.None Then
-                        .AddValue(Math.Floor(Sample.Position.X), Math.Floor(Sample.Position.Y), Sample.OriginalColor, 0.5, 1)
+                        .AddValue(Math.Floor(Sample.Position.X), Math.Floor(Sample.Position.Y), Sample.OriginalColor, Sample.Weight, Sample.Weight2)
                     Else
 
                         .AddValue(Sample.Position.X, Sample.Position.Y, Sample.OriginalColor, m_arFilter, Sample.Weight, Sample.Weight2)
