@@ -600,7 +600,7 @@ Public Class MetropolisML7
       For Each rSample In arSamplesOut
         If Filter = Filters.None Then
           ' Without a filter, each sample lands in the single pixel containing it.
-          .AddValue(CInt(Math.Floor(rSample.Position.X)), CInt(Math.Floor(rSample.Position.Y)), rSample.OriginalColor, 0.5, 1)
+          .AddValue(CInt(Math.Floor(rSample.Position.X)), CInt(Math.Floor(rSample.Position.Y)), rSample.OriginalColor, rSample.Weight, rSample.Weight2)
         Else
           .AddValue(rSample.Position.X, rSample.Position.Y, rSample.OriginalColor, m_arFilter, rSample.Weight, rSample.Weight2)
         End If
