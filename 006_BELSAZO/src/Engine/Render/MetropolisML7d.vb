@@ -621,14 +621,14 @@ Public Class MetropolisML7d : Inherits MonteCarlo
         Dim NewWeight = 0!
         For Each Sample As AA.Sample In arSamplesOut
 
-            ' Without a filter, a sample lands on the pixel that contains it, with fixed weights
-            ' 0.5 and 1.
+            ' Without a filter, a sample lands on the pixel that contains it, with its own
+            ' weights.
             If Me.Filter = Filters.None Then
                 v_Multichannel.AddValue(Math.Floor(Sample.Position.X), _
                                         Math.Floor(Sample.Position.Y), _
                                         Sample.OriginalColor, _
-                                        0.5!, _
-                                        1)
+                                        Sample.Weight, _
+                                        Sample.Weight2)
 
             Else
                 v_Multichannel.AddValue(Sample.Position.X, _
