@@ -534,8 +534,8 @@ Namespace Engine.Render
             ''' </summary>
             Public Sub New(ByVal IDScreen As Integer, ByVal width As Integer, ByVal height As Integer)
                 Dim data(1) As UInteger
-                data(0) = RandUnit()
-                data(1) = RandUnit()
+                data(0) = CUInt(Math.Floor(RandUnit() * 4294967295.0R))
+                data(1) = CUInt(Math.Floor(RandUnit() * 4294967295.0R))
 
                 ReDim d(2)
                 Sample02(IDScreen, data, d)
@@ -854,7 +854,11 @@ Namespace Engine.Render
                 Dim X = Clamp(CInt(screenPoint.X), 0, v_RTParameters.ViewPort.ScreenSize.X - 1)
                 Dim Y = Clamp(CInt(screenPoint.Y), 0, v_RTParameters.ViewPort.ScreenSize.Y - 1)
                 accpt = m_imgTwoStage(X + Y * v_RTParameters.ViewPort.ScreenSize.X)
-                Radiance.Multiply(1 / accpt)
+                If accpt > 0 Then
+                    Radiance.Multiply(1 / accpt)
+                Else
+                    Radiance = Color.RTColor.Zero
+                End If
             End If
 
             newLuminance = Radiance.ToColorF.Luminance
