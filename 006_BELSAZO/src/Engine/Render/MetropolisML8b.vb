@@ -600,7 +600,7 @@ Namespace Engine.Render
 
             Sub New(IDScreen As Integer, width As Integer, height As Integer)
 
-                Dim RndSequence = New UInteger() {CUInt(RandUnit()), CUInt(RandUnit())}
+                Dim RndSequence = New UInteger() {CUInt(Math.Floor(RandUnit() * 4294967295.0R)), CUInt(Math.Floor(RandUnit() * 4294967295.0R))}
                 d = New Single(2) {}
                 ' Sample02 fills d(0) and d(1). They are the sub-pixel offsets added to every
                 ' large-step pixel in this pass.
@@ -2350,14 +2350,14 @@ Namespace Engine.Render
                 Dim y0 As Integer = 0
                 ' x0 and y0 are 0, so the pixel comes straight from the shuffled permutation plus
                 ' the per-pass jitter d. Mod binds tighter than +, so the column is n Mod width.
-                ' The row uses floating division and keeps the fraction. Example: width 640 and n
-                ' = 1283 give column 3 + d(0) and row 2.0047 + d(1).
+                ' The row is the whole quotient. Example: width 640 and n = 1283 give column 3 +
+                ' d(0) and row 2 + d(1).
                 Dim x1 As Integer = x0 + v_RTParameters.ViewPort.ScreenSize.X
                 Dim y1 As Integer = x0 + v_RTParameters.ViewPort.ScreenSize.Y
 
                 ' Bring random numbers in range
                 u1 = x0 + largeStepPixelNum(SampleIndex) Mod (x1 - x0) + d(0)
-                u2 = CSng(y0 + largeStepPixelNum(SampleIndex) / (x1 - x0)) + d(1)
+                u2 = CSng(y0 + largeStepPixelNum(SampleIndex) \ (x1 - x0)) + d(1)
                 newSampleCamera.setValues(0, New MetroSampler6i.SampleType(MetroSampler6i.SampleEnum.Screen, u1, u2))
 
             End If
