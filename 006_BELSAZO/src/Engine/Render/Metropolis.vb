@@ -298,6 +298,7 @@ Namespace Engine.Render
                         Try
                             v_RTParameters.Scene.RunRendering(objRTParameters_MC, GenerateImage)
                         Catch ex As System.Exception
+                            BELSAZO.Exception.Exception.ErrorLog(ex)
                             ' A failed pre-pass stops the render: Rendering is cleared and Precalc
                             ' leaves through EndSub.
                             GenerateImage = True
@@ -331,6 +332,7 @@ Namespace Engine.Render
                         Try
                             v_RTParameters.Scene.RunRendering(objRTParameters_M, GenerateImage)
                         Catch ex As System.Exception
+                            BELSAZO.Exception.Exception.ErrorLog(ex)
                             GenerateImage = True
                             v_RTParameters.Rendering = False
                         End Try
