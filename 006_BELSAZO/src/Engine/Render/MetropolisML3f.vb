@@ -257,6 +257,7 @@ Namespace Engine.Render
                     Try
                         v_RTParameters.Scene.RunRendering(Params, bErr)
                     Catch ex As System.Exception
+                        BELSAZO.Exception.Exception.ErrorLog(ex)
                         bErr = True
                         v_RTParameters.Rendering = False
                     End Try
