@@ -436,6 +436,7 @@ Public Class MetropolisML6p
                 Try
                     v_RTParameters.Scene.RunRendering(oRTP, ReRender)
                 Catch ex As System.Exception
+                    Exception.Exception.ErrorLog(ex)
                     ReRender = True
                     v_RTParameters.Rendering = False
                 End Try
