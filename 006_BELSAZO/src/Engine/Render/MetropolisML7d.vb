@@ -311,6 +311,7 @@ Public Class MetropolisML7d : Inherits MonteCarlo
                     Try
                         v_RTParameters.Scene.RunRendering(v_RT_Parameters, Interrupted)
                     Catch ex As System.Exception
+                        Exception.Exception.ErrorLog(ex)
                         Interrupted = True
                         v_RTParameters.Rendering = False
                     End Try
@@ -337,6 +338,7 @@ Public Class MetropolisML7d : Inherits MonteCarlo
                     Try
                         v_RTParameters.Scene.RunRendering(v_RT_Parameters, Interrupted)
                     Catch ex As System.Exception
+                        Exception.Exception.ErrorLog(ex)
                         Interrupted = True
                         v_RTParameters.Rendering = False
                     End Try
