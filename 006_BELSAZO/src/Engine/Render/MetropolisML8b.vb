@@ -264,6 +264,7 @@ Namespace Engine.Render
                     Try
                         v_RTParameters.Scene.RunRendering(l_RTParameters, bInRendering)
                     Catch ex As System.Exception
+                        BELSAZO.Exception.Exception.ErrorLog(ex)
                         bInRendering = True
                         v_RTParameters.Rendering = False
                     End Try
@@ -292,6 +293,7 @@ Namespace Engine.Render
                     Try
                         v_RTParameters.Scene.RunRendering(secondParams, bInRendering)
                     Catch ex As System.Exception
+                        BELSAZO.Exception.Exception.ErrorLog(ex)
                         bInRendering = True
                         v_RTParameters.Rendering = False
                     End Try
