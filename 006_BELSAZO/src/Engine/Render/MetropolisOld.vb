@@ -418,6 +418,7 @@ Namespace Engine.Render
                         ' Any exception from the prepass sets b and stops rendering.
                         v_RTParameters.Scene.RunRendering(newRT_Parameters, b)
                     Catch ex As System.Exception
+                        Exception.Exception.ErrorLog(ex)
                         b = True
                         v_RTParameters.Rendering = False
                     End Try
