@@ -152,6 +152,28 @@ Public Class RenderTests
     End Sub
 
     <Fact>
+    Public Sub MultiplexedMltCancelledInItsBootstrapRunsNoMetropolisPhase()
+        ' A handler that cancels the bootstrap's progress report ends the render there: the
+        ' Metropolis phase, which reports render progress, does not start on the partial weights.
+        Dim form As App.MainForm = StartWithScene(New Material.Diffuse)
+        form.Scene.RenderEngine = MakeEngine("MultiplexedMLT")
+        Dim cancelled As Boolean
+        Dim progress As Integer
+        AddHandler form.Scene.onPrecalcRaytracing, Sub(percentage As Single, stepDescription As String, nodes As Integer, ByRef cancel As Boolean)
+                                                       If stepDescription = "Bootstrap" AndAlso percentage > 0 Then
+                                                           cancel = True
+                                                           cancelled = True
+                                                       End If
+                                                   End Sub
+        AddHandler form.Scene.onRaytracing, Sub(p As Scene.RT_Parameters, percentage As Single, ByRef cancel As Boolean) progress += 1
+
+        form.Render()
+
+        Assert.True(cancelled)
+        Assert.Equal(0, progress)
+    End Sub
+
+    <Fact>
     Public Sub StopEndsTheRenderEarly()
         Dim form As App.MainForm = StartWithScene(New Material.Phong)
         form.Scene.RenderEngine = New Engine.Render.MonteCarlo
