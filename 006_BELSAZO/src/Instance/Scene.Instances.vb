@@ -509,7 +509,7 @@ Public Class Instances
           Dim Stream As New System.IO.MemoryStream
           objInstance.Save(Stream)
           Stream.Flush()
-          UndoValue.Value = System.Text.Encoding.UTF8.GetString(Stream.GetBuffer)
+          UndoValue.Value = System.Text.Encoding.UTF8.GetString(Stream.ToArray)
           Stream.Close()
           UndoValue.UndoInstances.Add(v_Key, New UndoInstance(objInstance))
         End If
@@ -525,7 +525,7 @@ Public Class Instances
           Dim Stream As New System.IO.MemoryStream
           objInstance.Save(Stream)
           Stream.Flush()
-          UndoValue.Value = System.Text.Encoding.UTF8.GetString(Stream.GetBuffer)
+          UndoValue.Value = System.Text.Encoding.UTF8.GetString(Stream.ToArray)
           Stream.Close()
           UndoValue.UndoInstances.Add(v_Key, New UndoInstance(objInstance))
         End If
