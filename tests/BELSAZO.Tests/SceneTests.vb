@@ -184,6 +184,20 @@ Public Class SceneTests
     End Sub
 
     <Fact>
+    Public Sub AnInstanceCannotTakeItsOwnChildAsFather()
+        Dim form As App.MainForm = StartProgram()
+        Dim parent As BaseInstance = New Instance.Object.Box(New Point3D(100, 100, 100))
+        form.Scene.AllInstances.Add(parent, "")
+        Dim child As BaseInstance = New Instance.Object.Sphere With {.Position = New Point3D(0, 50, 0)}
+        form.Scene.AllInstances.Add(child, "")
+        child.Father = parent
+        Assert.ThrowsAny(Of System.Exception)(Sub() parent.Father = child)
+        Assert.Same(parent, child.Father)
+        Assert.Same(form.Scene, parent.Father)
+        Assert.False(child.SearchInChildrenTree(parent))
+    End Sub
+
+    <Fact>
     Public Sub LoadRefusesFilesOfAnotherTypeOrThatFailValidation()
         Dim form As App.MainForm = StartProgram()
         Dim materialFile As String = TempFile("material.nxm")
