@@ -39,7 +39,7 @@ Namespace Node
         ''' Chiudo la classe
         ''' </summary>
         ''' <remarks></remarks>
-        Public Overloads Sub Clear()
+        Public Overrides Sub Clear()
             Try
                 MyBase.Clear()
 
