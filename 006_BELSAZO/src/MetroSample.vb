@@ -127,6 +127,7 @@ Public Class MetroSample
                 For j = 0 To i
                     modify(j) -= 1
                 Next
+                i = -1
             Else
                 ReDim Preserve modify(-1), values(-1)
                 i = -1
