@@ -259,6 +259,7 @@ Public Class MetroSampler3
                 For x As Integer = 0 To i
                     modify(x) -= 1
                 Next
+                i = -1
             Else
 
                 ReDim Preserve modify(-1)
