@@ -146,6 +146,7 @@ Public Class MetroSampler6f
                 For j = 0 To i
                     modify(j) -= 1
                 Next
+                i = -1
             Else
                 size = 0
                 i = -1
