@@ -168,6 +168,7 @@ Public Class MetroSampler6i
                 For t As Integer = 0 To i
                     modify(t) -= 1
                 Next t
+                i = -1
             Else
                 ' time = 0 seed
                 size = 0 ' discard iteration results
@@ -354,6 +355,7 @@ Public Class MetroSampler8c
                 For t As Integer = 0 To i
                     modify(t) -= 1
                 Next t
+                i = -1
             Else
                 ' time = 0 seed
                 size = 0 ' discard iteration results
