@@ -304,4 +304,26 @@ Public Class RenderTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ACancelDuringThePrecalcEndsTheRender()
+        Dim form As App.MainForm = StartWithScene(New Material.Phong)
+        form.Scene.RenderEngine = New Engine.Render.RayTracing
+        Dim ended As Boolean
+        AddHandler form.Scene.onPrecalcRaytracing, Sub(percentage As Single, stepDescription As String, nodes As Integer, ByRef cancel As Boolean) cancel = True
+        AddHandler form.Scene.onEndRaytracing, Sub() ended = True
+
+        form.Render()
+
+        Assert.True(ended)
+        Assert.False(form.Scene.RTParameters.Rendering)
+    End Sub
+
+    <Fact>
+    Public Sub ACopyOfTheRenderSettingsKeepsTheCpuLimit()
+        Dim form As App.MainForm = StartProgram()
+        form.Scene.RTParameters.CPU = 50
+        Assert.Equal(50, New Scene.RT_Parameters(form.Scene.RTParameters).CPU)
+        Assert.Equal(50, New Scene.RT_Parameters(form.Scene.RTParameters, New Engine.Render.MonteCarlo).CPU)
+    End Sub
+
 End Class
