@@ -776,7 +776,7 @@ Public MustInherit Class XML
         Dim Stream As FileStream = Nothing
 
         Try
-            Stream = New FileStream(v_FilePath, FileMode.Open)
+            Stream = New FileStream(v_FilePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             Return ValidateXml(Load(Stream), rootType)
         Catch ex As System.Exception
             Throw ex
@@ -844,7 +844,7 @@ Public MustInherit Class XML
         Dim Stream As FileStream = Nothing
 
         Try
-            Stream = New FileStream(v_FilePath, FileMode.Open)
+            Stream = New FileStream(v_FilePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             Return GetXmlMainSchemaName(Load(Stream))
         Catch ex As System.Exception
             Throw ex
@@ -886,7 +886,7 @@ Public MustInherit Class XML
         Dim Stream As FileStream = Nothing
 
         Try
-            Stream = New FileStream(v_FilePath, FileMode.Open)
+            Stream = New FileStream(v_FilePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             Return GetXmlMainClass(Load(Stream))
         Catch ex As System.Exception
             Throw ex
