@@ -107,4 +107,16 @@ Public Class ViewportTests
         Assert.Equal(2, selected.Count)
     End Sub
 
+    <Fact>
+    Public Sub ASphereReachesAsFarBelowItsEquatorAsAbove()
+        ' With ten rows the step is 36 degrees: the rings above the equator lie at 54 and 18 degrees, so those
+        ' below it must lie at -18 and -54.
+        Dim sphere As New Shape.Primitive.Sphere(New Shape.UVTessellation(16, 10), 1000)
+        sphere.FinishCompute()
+        Dim heights As List(Of Single) = sphere.GetArrayVerticesNative.Select(Function(p) p.Y).Distinct.ToList
+        For Each y As Single In heights
+            Assert.True(heights.Exists(Function(h) Math.Abs(h + y) < 1), $"no ring at height {-y} to match {y}")
+        Next
+    End Sub
+
 End Class
