@@ -14,14 +14,13 @@ Imports BELSAZO.Undo
 Imports BELSAZO.Windows
 Imports BELSAZO.XML
 Imports TypeConverter = System.ComponentModel.TypeConverter
-Imports ConverterAttribute = System.ComponentModel.TypeConverterAttribute
 
 Namespace Node.Connection
 #Region "BaseConnection"
     '''<summary>
     ''' Base Connection Class
     '''</summary>
-    <ConverterAttribute(GetType(ExpandableObjectConverter)) _
+    <TypeConverter(GetType(ExpandableObjectConverter)) _
     > _
     Public MustInherit Class BaseConnection(Of T)
         Inherits BaseConnection
@@ -687,7 +686,7 @@ Namespace Node.Connection
     '''<summary>
     ''' Collection of Connection Objects	
     '''</summary>
-    <ConverterAttribute(GetType(ConnectionsConverter)) _
+    <TypeConverter(GetType(ConnectionsConverter)) _
     > _
     Public NotInheritable Class BaseConnections
         Inherits BaseElements
