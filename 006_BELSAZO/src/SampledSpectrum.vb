@@ -78,7 +78,7 @@ Public Structure SampledSpectrum
       sum += If(pdf.values(i) = 0.0F, 0.0F, value / pdf.values(i))
     Next
 
-    Return sum / 4.0! / 106.856895F
+    Return sum / 4.0! / modSpectrum.CIE_Y_integral
   End Function
 
   Friend Function ToXYZ(lambda As SampledWavelengths) As XYZ

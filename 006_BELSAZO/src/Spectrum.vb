@@ -116,7 +116,7 @@ Public Structure PiecewiseLinearSpectrum
 
         ' The scale factor is 106.856895 divided by the inner product with y, so a product of
         ' about 213.71 halves every value.
-        If (normalize) Then FromInterleaved.Scale(106.856895F / modSpectrum.InnerProduct(FromInterleaved, Spectra.modInnerSpectrum.y))
+        If (normalize) Then FromInterleaved.Scale(modSpectrum.CIE_Y_integral / modSpectrum.InnerProduct(FromInterleaved, Spectra.modInnerSpectrum.y))
     End Function
 
     Public Shared Operator =(ByVal A As PiecewiseLinearSpectrum, ByVal B As PiecewiseLinearSpectrum) As Boolean
