@@ -273,10 +273,10 @@ Public Class Ashikhmin
                 Me.sampleFirstQuadrant(ex, ey, 4 * UV.Y, UV.X, Phi, CosTheta)
             Case Is < 0.5!
                 Me.sampleFirstQuadrant(ex, ey, CSng(4 * (0.5 - UV.Y)), UV.X, Phi, CosTheta)
-                Phi = CSng(3.14159265358979 - Phi)
+                Phi = CSng(modCommons.Pi - Phi)
             Case Is < 0.75!
                 Me.sampleFirstQuadrant(ex, ey, CSng(4 * (UV.Y - 0.5)), UV.X, Phi, CosTheta)
-                Phi = CSng(Phi + 3.14159265358979)
+                Phi = CSng(Phi + modCommons.Pi)
             Case Else
                 Me.sampleFirstQuadrant(ex, ey, 4 * (1 - UV.Y), UV.X, Phi, CosTheta)
                 Phi = CSng(6.28318530717958 - Phi)
@@ -343,9 +343,9 @@ Public Class Ashikhmin
     Private Sub sampleFirstQuadrant(ByVal ex As Single, ByVal ey As Single, ByVal u1 As Single, ByVal u2 As Single, ByRef Phi As Single, ByRef cosTheta As Single)
 
         If ex = ey Then
-            Phi = CSng(3.14159265358979 * u1 * 0.5)
+            Phi = CSng(modCommons.Pi * u1 * 0.5)
         Else
-            Phi = CSng(Math.Atan(Math.Sqrt((ex + 1) / (ey + 1)) * Math.Tan(3.14159265358979 * u1 * 0.5)))
+            Phi = CSng(Math.Atan(Math.Sqrt((ex + 1) / (ey + 1)) * Math.Tan(modCommons.Pi * u1 * 0.5)))
         End If
         Dim cosPhi As Single = CSng(Math.Cos(Phi))
         Dim sinPhi As Single = CSng(Math.Sin(Phi))

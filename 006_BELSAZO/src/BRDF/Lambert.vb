@@ -92,7 +92,7 @@ Public Class Lambert
 
         ' Density of a cosine-weighted direction is |cos θ| / π; a sample with Z = 0.5 gets about
         ' 0.159.
-        sa.PDF = Math.Abs(CSng(Math.Abs(sa.Sample.Z) / 3.14159265358979))
+        sa.PDF = Math.Abs(CSng(Math.Abs(sa.Sample.Z) / modCommons.Pi))
 
         Return sa
 

@@ -51,7 +51,7 @@ Namespace Instance
 
                 ' Use intensite factory (not in vrml)
                 m_Value = 3 / 4
-                m_ValueEP = m_Value * 3.14159265358979
+                m_ValueEP = m_Value * cstPreserveEnergy
 
 
                 ' Creat standard point light source
@@ -106,7 +106,7 @@ Namespace Instance
                 m_Value = value
                 ' m_ValueEP must stay Value × π. Initialize does the same, so 3/4 gives about
                 ' 2.356.
-                m_ValueEP = m_Value * 3.14159265358979
+                m_ValueEP = m_Value * cstPreserveEnergy
             End Set
         End Property
 

@@ -2186,7 +2186,7 @@ EndSub:
                 If Not TypeOf objInstance Is BELSAZO.Instance.Environment Then
                     If objInstance.Material IsNot Nothing Then
                         Dim intensity As Single = CType(objInstance.Material, ILightMaterial).LightMap.Intensity
-                        lightPower(i) = CSng(intensity * objInstance.Shape.Area(objInstance) * 3.14159265358979)
+                        lightPower(i) = CSng(intensity * objInstance.Shape.Area(objInstance) * modCommons.Pi)
                     End If
                     totalPower += lightPower(i)
                     maxPower = Math.Max(maxPower, lightPower(i))

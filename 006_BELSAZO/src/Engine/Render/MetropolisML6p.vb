@@ -1911,7 +1911,7 @@ Public Class MetropolisML6p
             Dim oInstance As BaseInstance = m_DirectLights(i).objInstance
             If Not TypeOf oInstance Is Instance.Environment Then
                 Dim intensity As Single = CType(oInstance.Material, Material.Surface).LightMap.Intensity
-                lightPower(i) = CSng(intensity * oInstance.Shape.Area(oInstance) * 3.14159265358979)
+                lightPower(i) = CSng(intensity * oInstance.Shape.Area(oInstance) * modCommons.Pi)
                 totalPower += lightPower(i)
                 maxPower = Math.Max(maxPower, lightPower(i))
             End If

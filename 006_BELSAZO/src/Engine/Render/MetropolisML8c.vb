@@ -280,7 +280,7 @@ Public Class MetropolisML8c
             ' A light without material keeps weight 0.
             If objInstance.Material IsNot Nothing Then
                 Dim Intensity As Single = CType(objInstance.Material, BELSAZO.Material.Surface).LightMap.Intensity
-                lightPower(i) = CSng(Intensity * objInstance.Shape.Area(objInstance) * 3.14159265358979)
+                lightPower(i) = CSng(Intensity * objInstance.Shape.Area(objInstance) * modCommons.Pi)
             End If
             lightPowerSum += lightPower(i)
             maxLightPower = Math.Max(maxLightPower, lightPower(i))
@@ -1087,7 +1087,7 @@ Public Class MetropolisML8c
         myRTRay = New Ray((Pdisk3D + (WorldRadius * -nLight)), nLight, Ray.RayType.Environment)
 
         ' Position pdf (the light pick probability is applied by the caller)
-        pdfPos = CSng(1 / (3.14159265358979 * WorldRadius * WorldRadius))
+        pdfPos = CSng(1 / (modCommons.Pi * WorldRadius * WorldRadius))
         ' pdfPos is uniform over that disk. Example: WorldRadius 8 gives r 10 and 1 / (π × 100) ≈
         ' 0.00318. PdfLight uses the same value.
         Return Le
@@ -2601,7 +2601,7 @@ Public Class MetropolisML8c
             Dim cos4Theta As Single = Sqr(Point3D.Cos2Theta(wm))
             If cos4Theta < 1.0E-16F Then Return 0
             Dim e As Single = tan2Theta * (Sqr(Point3D.CosPhi(wm) / alpha_x) + Sqr(Point3D.SinPhi(wm) / alpha_y))
-            Return CSng(1 / (3.14159265358979 * alpha_x * alpha_y * cos4Theta * Sqr(1 + e)))
+            Return CSng(1 / (modCommons.Pi * alpha_x * alpha_y * cos4Theta * Sqr(1 + e)))
         End Function
 
         ''' <summary>
@@ -2988,7 +2988,7 @@ Public Class MetropolisML8c
             Dim lightPdf As Single
             If IsInfiniteLight Then
                 Dim worldRadius As Single = v_RTParameters.Scene.WorldRadius * 1.25F
-                lightPdf = CSng(1 / (3.14159265358979 * worldRadius * worldRadius))
+                lightPdf = CSng(1 / (modCommons.Pi * worldRadius * worldRadius))
             Else
                 Dim lightRay As New Ray(P, w, Ray.RayType.Direct)
                 lightRay.N = ng

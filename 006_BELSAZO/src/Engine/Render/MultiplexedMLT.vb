@@ -427,7 +427,7 @@ Namespace Engine.Render
                     Dim i As Single = CType(objInstance.Material, ILightMaterial).LightMap.Intensity
                     lightPower(destinazionePerLight) = i *
                                                        objInstance.Shape.Area(objInstance) *
-                                                       3.14159265358979
+                                                       modCommons.Pi
                 End If
                 totalPower += lightPower(destinazionePerLight)
                 maxPower = Math.Max(maxPower, lightPower(destinazionePerLight))
@@ -1597,7 +1597,7 @@ Af:             Dim denom As Single = Sqr(wi.DOT(wm) + wo.DOT(wm) / etap)
                                            Sqr(Point3D.SinPhi(wm) / alpha_y))
             ' Anisotropic GGX. Example: alpha_x = alpha_y = 0.5 with wm = +Z gives 1 / (π * 0.25),
             ' about 1.27.
-            Return CSng(1 / (3.14159265358979 * alpha_x * alpha_y * cos4Theta * Sqr(1 + e)))
+            Return CSng(1 / (modCommons.Pi * alpha_x * alpha_y * cos4Theta * Sqr(1 + e)))
         End Function
 
         ''' <summary>
@@ -1999,7 +1999,7 @@ Af:             Dim denom As Single = Sqr(wi.DOT(wm) + wo.DOT(wm) / etap)
             If IsInfiniteLight Then
                 ' Compute planar sampling density for infinite light sources
                 Dim mWorldRadius As Single = v_RTParameters.Scene.WorldRadius * 1.25!
-                pdf = CSng(1 / (3.14159265358979 * mWorldRadius * mWorldRadius))
+                pdf = CSng(1 / (modCommons.Pi * mWorldRadius * mWorldRadius))
             Else
                 Dim pdfDir As Single
                 Dim pdfPos As Single
@@ -2248,7 +2248,7 @@ Af:             Dim denom As Single = Sqr(wi.DOT(wm) + wo.DOT(wm) / etap)
         ' scene.
         myRTRay = New Ray(pDisk + (worldRadius * -nLight), nLight, Ray.RayType.Environment)
         ' Example: radius 10 gives 1 / (π * 100), about 0.00318.
-        pdfPos = CSng(1 / (3.14159265358979 * worldRadius * worldRadius))
+        pdfPos = CSng(1 / (modCommons.Pi * worldRadius * worldRadius))
         Return Luce
     End Function
 

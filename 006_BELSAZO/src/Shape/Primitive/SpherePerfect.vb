@@ -388,7 +388,7 @@ Namespace Shape.Primitive
 
             ' Acos covers only 0..pi, so UV.Y lands in 0..0.5; directions on the other half need 1
             ' - UV.Y.
-            UV.Y = CSng((lAcos / 3.14159265358979 / 2))
+            UV.Y = CSng((lAcos / modCommons.Pi / 2))
             Dim lSneky As Point3D = Nothing, lSneky1 As Point3D = Nothing
             Me.Sample(UV, lSneky, lSneky1, objInstance)
             ' The candidate UV is sampled back and compared with N, with 0.9 as the acceptance
@@ -400,7 +400,7 @@ Namespace Shape.Primitive
                     ' The last attempt derives the angle from N.Y instead of N.X.
                     lAcos = CSng(Math.Acos(N.Y / lSqrt))
 
-                    UV.Y = CSng((lAcos / 3.14159265358979 / 2))
+                    UV.Y = CSng((lAcos / modCommons.Pi / 2))
                     If UV.Y < 0 Then UV.Y = -UV.Y
 
                     Me.Sample(UV, lSneky, lSneky1, objInstance)
