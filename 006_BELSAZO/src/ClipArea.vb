@@ -84,7 +84,7 @@ Public Structure ClipArea
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function IsEmpty() As Boolean
+    Public Function IsSet() As Boolean
         Return (Me.Left <> 0 Or Me.Top <> 0 Or Me.Right <> 0 Or Me.Down <> 0)
     End Function
 

@@ -524,9 +524,9 @@ Public NotInheritable Class Viewport
             m_ScreenSize.Y = iHeight
         End If
 
-        ' m_ClipArea is taken from the argument when IsEmpty is True, otherwise it is set to
+        ' m_ClipArea is taken from the argument when IsSet is True, otherwise it is set to
         ' the whole screen.
-        If RenderClipArea.IsEmpty Then
+        If RenderClipArea.IsSet Then
             m_ClipArea = RenderClipArea
         Else
             m_ClipArea = New ClipArea(0, 0, m_ScreenSize.X, m_ScreenSize.Y)
