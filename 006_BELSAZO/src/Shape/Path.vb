@@ -22,8 +22,8 @@ Partial Public MustInherit Class Path
     ''' </summary>
     Protected m_N3DVertices() As Point3D
     Private m_PathVertexCount As Integer
-    Protected m_N3DPath() As af
-    Protected Structure af
+    Protected m_N3DPath() As PathEntry
+    Protected Structure PathEntry
         Dim Indexes() As Integer
         Dim Color As Integer
         Sub set_Values(ByVal v_Indexes() As Integer, ByVal v_Color As Integer)
@@ -172,13 +172,13 @@ Partial Public MustInherit Class Path
         End Get
         Set(ByVal Value As BaseShape)
 
-            If Not m_ShapeScanLine Is Nothing AndAlso Not m_ShapeScanLine.Equals(CType(Value, BaseShape)) Then
+            If Not m_ShapeScanLine Is Nothing AndAlso Not m_ShapeScanLine.Equals(Value) Then
                 m_ShapeScanLine.RemoveInstance(Me)
                 m_ShapeScanLine = Nothing
             End If
 
             If Not Value Is Nothing Then
-                m_ShapeScanLine = CType(Value, BaseShape)
+                m_ShapeScanLine = Value
                 m_ShapeScanLine.AddInstance(Me)
             Else
                 m_ShapeScanLine = Nothing
@@ -198,13 +198,13 @@ Partial Public MustInherit Class Path
         End Get
         Set(ByVal Value As BaseShape)
 
-            If Not m_ShapeHitTest Is Nothing AndAlso Not m_ShapeHitTest.Equals(CType(Value, BaseShape)) Then
+            If Not m_ShapeHitTest Is Nothing AndAlso Not m_ShapeHitTest.Equals(Value) Then
                 m_ShapeHitTest.RemoveInstance(Me)
                 m_ShapeHitTest = Nothing
             End If
 
             If Not Value Is Nothing Then
-                m_ShapeHitTest = CType(Value, BaseShape)
+                m_ShapeHitTest = Value
                 m_ShapeHitTest.AddInstance(Me)
             Else
                 m_ShapeHitTest = Nothing
