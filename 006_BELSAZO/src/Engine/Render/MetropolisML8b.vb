@@ -2827,8 +2827,8 @@ Namespace Engine.Render
             Dim pixelLargePosition As PointF2D
             Dim pixelAverageRadiance = Color.RTColor.Zero
             Dim LumeRadiance As Single = 0
-            Dim d_x77 As Single = 0
-            Dim d_x78 As Single = 0
+            Dim radianceW As Single = 0
+            Dim pdf As Single = 0
 
             ' Tasks are grouped into passes of m_NumTasksForScreen, and TaskIndex is expected to
             ' start at 1. Example: 62 tasks per pass puts task 62 in pass 1 and task 63 in pass 2.
@@ -2878,7 +2878,7 @@ Namespace Engine.Render
                     End If
                     arSamples = New AA.Sample(2) {}
 
-                    woDepth = GetMetroSamples(sampleIndex, largeStepPixelNum, d, v_RTParameters, arSamples, 0, pixelSampler, pixelSamplerLight, pixelLargePosition, pixelAverageRadiance, LumeRadiance, d_x77, d_x78, nramps)
+                    woDepth = GetMetroSamples(sampleIndex, largeStepPixelNum, d, v_RTParameters, arSamples, 0, pixelSampler, pixelSamplerLight, pixelLargePosition, pixelAverageRadiance, LumeRadiance, radianceW, pdf, nramps)
 
                     For t = 1 To 2
 
