@@ -1300,14 +1300,14 @@ Public Class MetropolisML7
             If Mutual Then
               If n_k + 1 <= iLength Then
                 If path(n_k + 1).RType = Ray.RayType.Diffuse Then
-                  Dim temposybil = path(n_k + 1).objRenderSession
+                  Dim nextSession = path(n_k + 1).objRenderSession
 
-                  If temposybil IsNot Nothing Then
-                    If temposybil.Instance IsNot Nothing Then
-                      Dim mpm = CType(temposybil.Instance.Material, Material.Surface)
+                  If nextSession IsNot Nothing Then
+                    If nextSession.Instance IsNot Nothing Then
+                      Dim mpm = CType(nextSession.Instance.Material, Material.Surface)
                       If Not mpm Is Nothing AndAlso path(n_k + 1).newRay IsNot Nothing Then
                         Dim sampleBrdf As ColorF
-                        sampleBrdf = BRDFD(temposybil, path(n_k + 1).newRay.D, path(n_k + 1).newRay.D, mpm.BRDFD)
+                        sampleBrdf = BRDFD(nextSession, path(n_k + 1).newRay.D, path(n_k + 1).newRay.D, mpm.BRDFD)
                         myColor *= sampleBrdf
                       End If
                     End If
@@ -2298,7 +2298,7 @@ Public Class MetropolisML7
 
     j = 0
 
-    Dim MyCBXVBXMU2D = CType(r_RenderSession.Sampler, MetroSampler6i)
+    Dim sampler = CType(r_RenderSession.Sampler, MetroSampler6i)
 
     r_RenderSession.wo = Point3D.WorldToLocal(GlobalOutgoingVector, LocalProjectionXdir, LocalProjectionZDir, GlobalProjectionNormal)
 
@@ -2333,10 +2333,10 @@ Public Class MetropolisML7
 
       If .PDF > 0 Then
         If j > 0 Then
-          Dim I_Index As Integer = MyCBXVBXMU2D.i
-          Dim value As MetroSampler6i.SampleType = MyCBXVBXMU2D.value(I_Index)
+          Dim I_Index As Integer = sampler.i
+          Dim value As MetroSampler6i.SampleType = sampler.value(I_Index)
           value.BSDF = New PointF2D(u(0), u(1))
-          MyCBXVBXMU2D.setValues(I_Index, value)
+          sampler.setValues(I_Index, value)
         End If
       Else
         j += 1
@@ -2369,7 +2369,7 @@ Public Class MetropolisML7
 
       Dim j = 0
 
-      Dim MyCBXVBXMU2D = CType(r_RenderSession.Sampler, MetroSampler6i)
+      Dim sampler = CType(r_RenderSession.Sampler, MetroSampler6i)
       Dim eType = r_RenderSession.Ray.Type
 
       r_RenderSession.wo = Point3D.WorldToLocal(GlobalOutgoingVector, LocalProjectionXdir, LocalProjectionZDir, GlobalProjectionNormal)
@@ -2415,10 +2415,10 @@ Public Class MetropolisML7
 
         If .PDF > 0 Then
           If j > 0 Then
-            Dim I_Index As Integer = MyCBXVBXMU2D.i
-            Dim value As MetroSampler6i.SampleType = MyCBXVBXMU2D.value(I_Index)
+            Dim I_Index As Integer = sampler.i
+            Dim value As MetroSampler6i.SampleType = sampler.value(I_Index)
             value.BSDF = New PointF2D(u(0), u(1))
-            MyCBXVBXMU2D.setValues(I_Index, value)
+            sampler.setValues(I_Index, value)
           End If
         Else
           j += 1
@@ -2456,10 +2456,10 @@ Public Class MetropolisML7
                                   ByRef CameraSampler As MetroSampler6i,
                                   CameraVertexIndex As Integer)
 
-    Dim cbmu2d As MetroSampler6i = CameraVertexRS.Sampler
-    Dim cbmu2dm As MetroSampler6i.SampleType
+    Dim vertexSampler As MetroSampler6i = CameraVertexRS.Sampler
+    Dim directSample As MetroSampler6i.SampleType
     ' Direct light random numbers come from the slot after this vertex's slot.
-    cbmu2dm = CameraSampler.value(CameraVertexIndex + 1)
+    directSample = CameraSampler.value(CameraVertexIndex + 1)
 
     If TypeOf objLightInstance Is Instance.Environment Then
 
@@ -2467,7 +2467,7 @@ Public Class MetropolisML7
 
       Dim normalLight As Point3D
 
-      CType(objLightInstance, Instance.Environment).Sample_Li(cbmu2dm.Direct, normalLight, brdfd)
+      CType(objLightInstance, Instance.Environment).Sample_Li(directSample.Direct, normalLight, brdfd)
 
       If LightWTNew Then
         brdfd *= EnvPDFFactor
@@ -2483,14 +2483,14 @@ Public Class MetropolisML7
     Else
       Dim L, N As Point3D
       Dim SPDF As Single
-      Dim nnn As Point3D
+      Dim localOrigin As Point3D
 
-      nnn = objLightInstance.Get_OriginPoint(Origin)
+      localOrigin = objLightInstance.Get_OriginPoint(Origin)
 
       '*** Metto il campione
-      objLightInstance.Shape.Sample(nnn, cbmu2dm.Direct, L, N, SPDF, objLightInstance, Nothing)
+      objLightInstance.Shape.Sample(localOrigin, directSample.Direct, L, N, SPDF, objLightInstance, Nothing)
 
-      Dim lightDir As Point3D = (nnn - N).NormalizeFun
+      Dim lightDir As Point3D = (localOrigin - N).NormalizeFun
 
       ' A shape sample facing away is not stored, and Samples(0) is left as created.
       If L.DOT(lightDir) > 0 Then
