@@ -1578,30 +1578,31 @@ Public Class MetropolisML8c
                 ' This branch traces one camera subpath, adds it to the scene as a polyline
                 ' object, and returns without rendering.
                 Dim indexRay As Integer = CInt(RandUnit() * nBootstrapSamples)
-                Dim ssss As New MetroSampler8c(MutationsPerPixel, indexRay, sigma, largeStepProbability, nSampleStreams)
+                Dim sampler As New MetroSampler8c(MutationsPerPixel, indexRay, sigma, largeStepProbability, nSampleStreams)
                 Dim VertexNum As Integer = 5
                 Dim path(VertexNum - 1) As PathVertex
                 Dim objViewport As Viewport = v_RTParameters.ViewPort
                 Dim camera As BELSAZO.Instance.BaseCamera = .Camera
-                Dim pRaster As PointF2D = (ssss.Get2D() * objViewport.ScreenSize)
-                ssss.StartStream(cameraStreamIndex)
-                Dim ggg As Integer = GenerateCameraSubpath(v_RTParameters, ssss, VertexNum, pRaster, path)
-                If ggg >= 1 Then
+                Dim pRaster As PointF2D = (sampler.Get2D() * objViewport.ScreenSize)
+                sampler.StartStream(cameraStreamIndex)
+                Dim cameraVertexCount As Integer = GenerateCameraSubpath(v_RTParameters, sampler, VertexNum, pRaster, path)
+                If cameraVertexCount >= 1 Then
                     Dim tst As New VectorPath
-                    ' Room is made for the walk out and back: ggg points forward and ggg − 1 back.
+                    ' Room is made for the walk out and back: cameraVertexCount points forward and
+                    ' cameraVertexCount − 1 back.
                     ' Example: 3 vertices give P0, P1, P2, P1, P0 with indices 0 to 4.
-                    Dim indices(ggg - 1 + (ggg - 1)) As Integer
+                    Dim indices(cameraVertexCount - 1 + (cameraVertexCount - 1)) As Integer
 
-                    For qqq As Integer = 0 To ggg - 1
-                        Dim m As Point3D = path(qqq).P
+                    For i As Integer = 0 To cameraVertexCount - 1
+                        Dim m As Point3D = path(i).P
                         tst.Add_PathVertex(m.X, m.Y, m.Z)
-                        indices(qqq) = qqq
+                        indices(i) = i
                     Next
 
-                    Dim iii As Integer = ggg - 1
+                    Dim iii As Integer = cameraVertexCount - 1
 
-                    For qqq As Integer = ggg - 2 To 0 Step -1
-                        Dim m As Point3D = path(qqq).P
+                    For i As Integer = cameraVertexCount - 2 To 0 Step -1
+                        Dim m As Point3D = path(i).P
                         tst.Add_PathVertex(m.X, m.Y, m.Z)
                         iii += 1
                         indices(iii) = iii
@@ -1641,11 +1642,11 @@ Public Class MetropolisML8c
                         ' iterations never write the same element. Example: MaxDepth 10, i 7,
                         ' depth 3 gives 80.
                         Dim seed As Integer = (i * (MaxDepth + 1) + depth)
-                        Dim ssss As New MetroSampler8c(MutationsPerPixel, seed, sigma, largeStepProbability, nSampleStreams)
+                        Dim sampler As New MetroSampler8c(MutationsPerPixel, seed, sigma, largeStepProbability, nSampleStreams)
                         Dim pRaster As PointF2D
                         Dim channel As Ray.RayType = Ray.RayType.Dummy
                         Dim opacity As Color.ColorF = Color.ColorF.Zero
-                        Dim L_Radiance As Color.ColorF = Me.L(v_RTParameters, lightDistr, ssss, depth, pRaster, channel, opacity)
+                        Dim L_Radiance As Color.ColorF = Me.L(v_RTParameters, lightDistr, sampler, depth, pRaster, channel, opacity)
 
                         ' The demo mode splats every bootstrap sample straight to the image and
                         ' builds no distribution.
@@ -1733,7 +1734,7 @@ Public Class MetropolisML8c
                     ' slot, so Mod (MaxDepth + 1) recovers the depth that weight was traced at.
                     ' Passing it as seed below keeps sample and depth paired.
                     Dim depth As Integer = (bootstrapIndex Mod (MaxDepth + 1))
-                    Dim ssss As New MetroSampler8c(MutationsPerPixel, bootstrapIndex, sigma, largeStepProbability, nSampleStreams)
+                    Dim sampler As New MetroSampler8c(MutationsPerPixel, bootstrapIndex, sigma, largeStepProbability, nSampleStreams)
 
                     '--- Initial state
                     Dim pRaster As PointF2D
@@ -1741,7 +1742,7 @@ Public Class MetropolisML8c
                     Dim opacity As Color.ColorF
                     ' This is the current state of the chain. L fills pRaster, channel and opacity
                     ' for it.
-                    Dim L_Radiance As Color.ColorF = Me.L(v_RTParameters, lightDistr, ssss, depth, pRaster, channel, opacity)
+                    Dim L_Radiance As Color.ColorF = Me.L(v_RTParameters, lightDistr, sampler, depth, pRaster, channel, opacity)
 
                     Dim pRasterProposed As PointF2D
                     Dim channelProposed As Ray.RayType
@@ -1751,8 +1752,8 @@ Public Class MetropolisML8c
                     For iChain As Long = 0 To iThread - 1
                         ' Each iteration is bracketed: StartIteration, then the proposal from L,
                         ' then exactly one Accept or Reject.
-                        ssss.StartIteration()
-                        Dim proposedL_Radiance As Color.ColorF = Me.L(v_RTParameters, lightDistr, ssss, depth, pRasterProposed, channelProposed, opacityProposed)
+                        sampler.StartIteration()
+                        Dim proposedL_Radiance As Color.ColorF = Me.L(v_RTParameters, lightDistr, sampler, depth, pRasterProposed, channelProposed, opacityProposed)
 
                         '--- Accept/reject the proposal
                         Dim a As Single = Math.Min(1.0F, If(L_Radiance.Luminance() > 0.000000001F, proposedL_Radiance.Luminance() / L_Radiance.Luminance(), If(proposedL_Radiance.Luminance() > 0.000000001F, 1.0F, 0.0F)))
@@ -1784,9 +1785,9 @@ Public Class MetropolisML8c
                             L_Radiance = proposedL_Radiance
                             channel = channelProposed
                             opacity = opacityProposed
-                            ssss.Accept()
+                            sampler.Accept()
                         Else
-                            ssss.Reject()
+                            sampler.Reject()
                         End If
 
                         Threading.Interlocked.Increment(LoopElapsed)
