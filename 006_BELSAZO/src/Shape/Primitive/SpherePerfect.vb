@@ -389,21 +389,21 @@ Namespace Shape.Primitive
             ' Acos covers only 0..pi, so UV.Y lands in 0..0.5; directions on the other half need 1
             ' - UV.Y.
             UV.Y = CSng((lAcos / modCommons.Pi / 2))
-            Dim lSneky As Point3D = Nothing, lSneky1 As Point3D = Nothing
-            Me.Sample(UV, lSneky, lSneky1, objInstance)
+            Dim lSampledNormal As Point3D = Nothing, lSampledPoint As Point3D = Nothing
+            Me.Sample(UV, lSampledNormal, lSampledPoint, objInstance)
             ' The candidate UV is sampled back and compared with N, with 0.9 as the acceptance
             ' threshold; a rejected candidate is mirrored.
-            If Math.Abs(lSneky.DOT(N)) < 0.9 Then
+            If Math.Abs(lSampledNormal.DOT(N)) < 0.9 Then
                 UV.Y = 1.0F - UV.Y
-                Me.Sample(UV, lSneky, lSneky1, objInstance)
-                If Math.Abs(lSneky.DOT(N)) < 0.9 Then
+                Me.Sample(UV, lSampledNormal, lSampledPoint, objInstance)
+                If Math.Abs(lSampledNormal.DOT(N)) < 0.9 Then
                     ' The last attempt derives the angle from N.Y instead of N.X.
                     lAcos = CSng(Math.Acos(N.Y / lSqrt))
 
                     UV.Y = CSng((lAcos / modCommons.Pi / 2))
                     If UV.Y < 0 Then UV.Y = -UV.Y
 
-                    Me.Sample(UV, lSneky, lSneky1, objInstance)
+                    Me.Sample(UV, lSampledNormal, lSampledPoint, objInstance)
                 End If
             End If
 
