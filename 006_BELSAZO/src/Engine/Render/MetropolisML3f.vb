@@ -1501,16 +1501,16 @@ Fine_Check:
                 ts.Normalize()
 
                 If NewN.DOT(ts) < RandUnit() Then
-                    Dim pppp As PointF2D
+                    Dim sampledUV As PointF2D
 
 
                     ' On the last try the point comes from SampleByDirection. It is jittered by up
                     ' to ±0.05 per coordinate, wrapped into 0..1 (0.98 + 0.04 gives 0.02, -0.03
                     ' gives 0.97), and stored in the sampler.
                     If index >= Me.PDFTryDirect Then
-                        objLightInstance.Shape.SampleByDirection(t.NormalizeFun, objLightInstance, NewN, NewP, pppp)
-                        v_Buffer(0) = pppp.X
-                        v_Buffer(1) = pppp.Y
+                        objLightInstance.Shape.SampleByDirection(t.NormalizeFun, objLightInstance, NewN, NewP, sampledUV)
+                        v_Buffer(0) = sampledUV.X
+                        v_Buffer(1) = sampledUV.Y
                         v_Buffer(0) += If(RandUnit() > 0.5, 1, -1) * (RandUnit() * 0.05)
 
                         If v_Buffer(0) < 0 Then
