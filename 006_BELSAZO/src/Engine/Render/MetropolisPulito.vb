@@ -1351,8 +1351,8 @@ Fine:
             ' D = 0.5, S = 0.3 and Tr = 0.1: below 0.5 is diffuse, below 0.8 specular, below 0.9
             ' transmission, and anything else ends the path. The chosen coefficient becomes 1, and
             ' TrcSr keeps its original probability for the roulette below.
-            Dim XXX As Single = r_RenderSession.Sampler.valueNext(Ray.RayType.Dummy)
-            If XXX < D Then
+            Dim u As Single = r_RenderSession.Sampler.valueNext(Ray.RayType.Dummy)
+            If u < D Then
 
                 bD = True
                 bS = False
@@ -1363,7 +1363,7 @@ Fine:
 
                 CoeffT = 0
                 D = 1
-            ElseIf XXX < D + S Then
+            ElseIf u < D + S Then
                 bD = False
                 bS = True
                 bT = False
@@ -1373,7 +1373,7 @@ Fine:
 
                 CoeffT = 0
                 S = 1
-            ElseIf XXX < (D + S + Trc) Then
+            ElseIf u < (D + S + Trc) Then
 
                 bD = False
                 bS = False
