@@ -39,14 +39,14 @@ Partial Public Class Mesh
 
 			Dim v = objInstance.Get_OriginNormal(v_RTRay.D)
 
-			Dim ondacorpuscolare As New Ray(l, v, Ray.RayType.Diffuse)
+			Dim localRay As New Ray(l, v, Ray.RayType.Diffuse)
 
 			' The tree gets the object-space origin and direction, with the world-space origin
 			' kept in P.
-			ondacorpuscolare.P = v_RTRay.O
+			localRay.P = v_RTRay.O
 
-			ondacorpuscolare.ShadowCheckLength = v_RTRay.ShadowCheckLength
-			cc.Intersect(ondacorpuscolare, Intersect)
+			localRay.ShadowCheckLength = v_RTRay.ShadowCheckLength
+			cc.Intersect(localRay, Intersect)
 			Return Intersect
 		Else
 			If (Not (m_DisplacementMap Is Nothing)) Then
@@ -116,12 +116,12 @@ Partial Public Class Mesh
 					PZInvDirection = 1.0F / v.Z
 				End If
 
-				Dim ondacorpuscolare As New Ray(l, v, Ray.RayType.Diffuse)
+				Dim localRay As New Ray(l, v, Ray.RayType.Diffuse)
 
 				Dim coll As List(Of Int32)
 				If (RTParameters.Octree) Then
 					g_Time_Traversal.Start()
-					coll = m_OcTree.Traversal(ondacorpuscolare)
+					coll = m_OcTree.Traversal(localRay)
 					g_Time_Traversal.[Stop]()
 				Else
 					Dim c(m_PolyListID.Count - 1) As Integer
@@ -161,7 +161,7 @@ Partial Public Class Mesh
 					onaCP_Z = l.Z
 
 					Dim Lastpolyfound As Integer = -1
-					Dim bbb As BoundingBox = BoundingBox.Default
+					Dim PolyBox As BoundingBox = BoundingBox.Default
 					Dim peq As New PlaneEquation
 
 					Dim poly As Integer = -1
@@ -175,8 +175,8 @@ Partial Public Class Mesh
 
 						Lastpolyfound = poly
 
-						bbb = m_BoundingPoligons(Lastpolyfound)
-						If (ondacorpuscolare.RT_CheckAlignBox(bbb.XMin, bbb.YMin, bbb.ZMin, bbb.XMax, bbb.YMax, bbb.ZMax)) Then
+						PolyBox = m_BoundingPoligons(Lastpolyfound)
+						If (localRay.RT_CheckAlignBox(PolyBox.XMin, PolyBox.YMin, PolyBox.ZMin, PolyBox.XMax, PolyBox.YMax, PolyBox.ZMax)) Then
 
 							' A polygon counts as a back face when its stored normal does not
 							' point along the ray, including edge-on polygons (dot = 0).
@@ -234,21 +234,21 @@ Partial Public Class Mesh
 
 							'Punto di Intersezione sul piano
 							intx = (onaCP_X) + (IntersectDistanceTMP2 * (onaCD_X))
-							If intx > bbb.XMax Then
+							If intx > PolyBox.XMax Then
 								Continue For
-							ElseIf intx < bbb.XMin Then
+							ElseIf intx < PolyBox.XMin Then
 								Continue For
 							End If
 							inty = (onaCP_Y) + (IntersectDistanceTMP2 * (onaCD_Y))
-							If inty > bbb.YMax Then
+							If inty > PolyBox.YMax Then
 								Continue For
-							ElseIf inty < bbb.YMin Then
+							ElseIf inty < PolyBox.YMin Then
 								Continue For
 							End If
 							intz = (onaCP_Z) + (IntersectDistanceTMP2 * (onaCD_Z))
-							If intz > bbb.ZMax Then
+							If intz > PolyBox.ZMax Then
 								Continue For
-							ElseIf intz < bbb.ZMin Then
+							ElseIf intz < PolyBox.ZMin Then
 								Continue For
 							End If
 
@@ -424,7 +424,7 @@ Partial Public Class Mesh
 
 			Dim l As Point3D = objInstance.Get_OriginPoint(v_RTRay.O)
 			Dim v As Point3D = objInstance.Get_OriginNormal(v_RTRay.D)
-			Dim ondacorpuscolare As New Ray(l, v, v_RTRay.Type)
+			Dim localRay As New Ray(l, v, v_RTRay.Type)
 
 			Dim PXInvDirection, PYInvDirection, PZInvDirection As Single
 
@@ -442,7 +442,7 @@ Partial Public Class Mesh
 			Dim coll As List(Of Int32)
 			If (RTParameters.Octree) Then
 				g_Time_Traversal.Start()
-				coll = m_OcTree.Traversal(ondacorpuscolare)
+				coll = m_OcTree.Traversal(localRay)
 				g_Time_Traversal.[Stop]()
 			Else
 				' Without the octree the ray is first tested against the root bounds, so m_OcTree
@@ -459,7 +459,7 @@ Partial Public Class Mesh
 				coll.Sort()
 
 				Dim Lastpolyfound As Integer = -1
-				Dim bbb As BoundingBox = BoundingBox.Default
+				Dim PolyBox As BoundingBox = BoundingBox.Default
 
 				Dim poly As Integer = -1
 				For i As Integer = 0 To coll.Count - 1
@@ -477,8 +477,8 @@ Partial Public Class Mesh
 
 
 					'TEST BOUNDING BOX
-					bbb = m_BoundingPoligons(Lastpolyfound)
-					If (Not ondacorpuscolare.RT_CheckAlignBox(bbb.XMin, bbb.YMin, bbb.ZMin, bbb.XMax, bbb.YMax, bbb.ZMax)) Then
+					PolyBox = m_BoundingPoligons(Lastpolyfound)
+					If (Not localRay.RT_CheckAlignBox(PolyBox.XMin, PolyBox.YMin, PolyBox.ZMin, PolyBox.XMax, PolyBox.YMax, PolyBox.ZMax)) Then
 						Continue For
 					End If
 
@@ -486,7 +486,7 @@ Partial Public Class Mesh
 					Dim PP2 As Int32 = m_N3DPoligons(Lastpolyfound).IVB
 					Dim PP3 As Int32 = m_N3DPoligons(Lastpolyfound).IVC
 
-					Dim TriIntersect As IntersectionPoint = TriangleIntersect(Lastpolyfound, coll, objInstance, RTParameters.ViewPort, ondacorpuscolare, bbb, CType(m_N3DNormalsNative(Lastpolyfound), Point3DDouble), PP1, PP2, PP3, CType(m_N3DVerticesNative(PP1), Point3DDouble), CType(m_N3DVerticesNative(PP2), Point3DDouble), CType(m_N3DVerticesNative(PP3), Point3DDouble), CType(m_N3DNormalsSmoothNative(Lastpolyfound), Point3DDouble), CType(m_N3DNormalsSmoothNative(SubHD), Point3DDouble), CType(m_N3DNormalsSmoothNative(SubHDD), Point3DDouble))
+					Dim TriIntersect As IntersectionPoint = TriangleIntersect(Lastpolyfound, coll, objInstance, RTParameters.ViewPort, localRay, PolyBox, CType(m_N3DNormalsNative(Lastpolyfound), Point3DDouble), PP1, PP2, PP3, CType(m_N3DVerticesNative(PP1), Point3DDouble), CType(m_N3DVerticesNative(PP2), Point3DDouble), CType(m_N3DVerticesNative(PP3), Point3DDouble), CType(m_N3DNormalsSmoothNative(Lastpolyfound), Point3DDouble), CType(m_N3DNormalsSmoothNative(SubHD), Point3DDouble), CType(m_N3DNormalsSmoothNative(SubHDD), Point3DDouble))
 
 					If (TriIntersect.IntersectionCount > 0) Then
 						' Distance is measured from the caller's ray origin so hits on different

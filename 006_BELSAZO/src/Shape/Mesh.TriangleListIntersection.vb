@@ -77,7 +77,7 @@ Partial Public Class Mesh
       'inizializzazione a -1: nessun poligono ancora verificato
       VI = -1
 
-      Dim cBB As BoundingBox = BoundingBox.Default
+      Dim PolyBox As BoundingBox = BoundingBox.Default
       Dim plEq As PlaneEquation = Nothing
 
       Dim CheckedIndex As Integer = -1
@@ -106,7 +106,7 @@ Partial Public Class Mesh
           End If
         End If
 
-        cBB = m_BoundingPoligons(VI)
+        PolyBox = m_BoundingPoligons(VI)
         ' Sign of the face normal against the ray direction. With a dot product <= 0 the face is
         ' skipped unless the material is transparent, the ray is two-sided, backface culling is
         ' off or RenderBackSurfaces is set. A missing material counts as culling on.
@@ -145,15 +145,15 @@ Partial Public Class Mesh
         ' The plane point is checked against the polygon's bounding box one axis at a time, a
         ' cheap reject before the 2D test.
         Dim px = ox + doub_lphara * vx
-        If (px > cBB.XMax OrElse px < cBB.XMin) Then
+        If (px > PolyBox.XMax OrElse px < PolyBox.XMin) Then
           Continue For
         End If
         Dim py = oy + doub_lphara * vy
-        If (py > cBB.YMax OrElse py < cBB.YMin) Then
+        If (py > PolyBox.YMax OrElse py < PolyBox.YMin) Then
           Continue For
         End If
         Dim pz = oz + doub_lphara * vz
-        If (pz > cBB.ZMax OrElse pz < cBB.ZMin) Then
+        If (pz > PolyBox.ZMax OrElse pz < PolyBox.ZMin) Then
           Continue For
         End If
 
@@ -313,7 +313,7 @@ Partial Public Class Mesh
       'inizializzazione a -1: nessun poligono ancora verificato
       VI = -1
 
-      Dim cBB As BoundingBox = BoundingBox.Default
+      Dim PolyBox As BoundingBox = BoundingBox.Default
 
       Dim CheckedIndex As Integer = -1
 
@@ -334,9 +334,9 @@ Partial Public Class Mesh
           IntPoint.Checked.Add(VI, VI)
         End If
 
-        cBB = m_BoundingPoligons(VI)
+        PolyBox = m_BoundingPoligons(VI)
 
-        If v_RTRayDisplacement.RT_CheckAlignBox(cBB.XMin, cBB.YMin, cBB.ZMin, cBB.XMax, cBB.YMax, cBB.ZMax) Then
+        If v_RTRayDisplacement.RT_CheckAlignBox(PolyBox.XMin, PolyBox.YMin, PolyBox.ZMin, PolyBox.XMax, PolyBox.YMax, PolyBox.ZMax) Then
 
           VI1 = m_N3DPoligons(VI).IVA
           VI2 = m_N3DPoligons(VI).IVB
@@ -346,7 +346,7 @@ Partial Public Class Mesh
           Dim VI5 = 2 * (m_PoligonCount + 1) + VI
 
 
-          If TriangleIntersect2(VI, colFounds.ToList(), objInstance, RTParameters.ViewPort, v_RTRayDisplacement, cBB, m_N3DNormalsNative(VI), VI1, VI2, VI3, m_N3DVerticesNative(VI1), m_N3DVerticesNative(VI2), m_N3DVerticesNative(VI3), m_N3DNormalsSmoothNative(VI), m_N3DNormalsSmoothNative(VI4), m_N3DNormalsSmoothNative(VI5), IntPoint, v_RTRay, isTrasparent) = True Then
+          If TriangleIntersect2(VI, colFounds.ToList(), objInstance, RTParameters.ViewPort, v_RTRayDisplacement, PolyBox, m_N3DNormalsNative(VI), VI1, VI2, VI3, m_N3DVerticesNative(VI1), m_N3DVerticesNative(VI2), m_N3DVerticesNative(VI3), m_N3DNormalsSmoothNative(VI), m_N3DNormalsSmoothNative(VI4), m_N3DNormalsSmoothNative(VI5), IntPoint, v_RTRay, isTrasparent) = True Then
             RetValueIntersect = True
             PolyDistFromObjPosition = VI4
           End If
