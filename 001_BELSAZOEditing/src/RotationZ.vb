@@ -69,7 +69,7 @@ Class RotationZ
 		m_strKey = m_Name
 		Dim LoMesh As Shape.BaseShape = New Shape.Primitive.Torus(New Shape.UVTessellation(64, 8), 4000, 100)
 
-		SetShapeNoConnection(CType(LoMesh, Shape.BaseShape), False)
+		SetShapeNoConnection(LoMesh, False)
 		Dim LoRotation As Point3D = Rotation
 		LoRotation.X = 90
 		Rotation = LoRotation

@@ -118,7 +118,7 @@ Public Class ZoomSelector
 
     Protected Overrides Sub CreateMesh()
         SetShapeNoConnection(New BELSAZO.Shape.Primitive.Cube, False)
-        CType(Me, SizeLocked).Scale = New Point3D(0.1, 0.1, 0.1)
+        Scale = New Point3D(0.1, 0.1, 0.1)
         Color = Color.BuildByColor(System.Drawing.Color.Blue)
     End Sub
 
