@@ -178,13 +178,13 @@ Public Class Torus
         ' and a centre distance of 1333.33.
         xTemp = -(v_RadiusSection / 3) * N3DCos(CInt(z * m_lAngResPrimitives))
         yTemp = v_RadiusSection / 3 * N3DSin(CInt(z * m_lAngResPrimitives))
-        xTemp += (CSng(v_InnerRadius) / 3) * 2
+        xTemp += (v_InnerRadius / 3) * 2
         x = -xTemp * N3DCos(CInt(y * m_lAngResPrimitives))
         zTemp = xTemp * N3DSin(CInt(y * m_lAngResPrimitives))
 
         ' The buffer doubles when full. The ReDim after the loops trims it to exactly TotVertex
         ' values.
-        If TotVertex + 2 > UBound(lIndV) Then ReDim Preserve lIndV(CInt(TotVertex + 2) * 2)
+        If TotVertex + 2 > UBound(lIndV) Then ReDim Preserve lIndV((TotVertex + 2) * 2)
 
         lIndV(TotVertex) = x
         lIndV(TotVertex + 1) = yTemp
@@ -193,7 +193,7 @@ Public Class Torus
       Next z
     Next y
 
-    ReDim Preserve lIndV(CInt(TotVertex) - 1)
+    ReDim Preserve lIndV(TotVertex - 1)
     Me.Add_Vertices(lIndV)
     ReDim lIndV(-1)
   End Sub
