@@ -632,7 +632,7 @@ Namespace Drawing
                 v_File.getBinaryReadNext(ValueType.[char])
                 v_File.getBinaryReadNext(ValueType.[char])
 
-                ScanLineIndex = CInt(Y)
+                ScanLineIndex = Y
                 I = 0
                 Count = 0
 
