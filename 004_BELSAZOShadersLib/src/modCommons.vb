@@ -56,7 +56,7 @@ Module modCommons
     ''' </summary>
     Public Function NumberInRange(ByVal Value As Integer, ByVal Range As Integer) As Integer
         If Math.Abs(Value) > Range Then
-            Return Math.Sign(Value) * CInt(Range)
+            Return Math.Sign(Value) * Range
         End If
         Return Value
     End Function
