@@ -587,7 +587,7 @@ Public Structure ColorF
             B = 0
         End If
 
-        Return CInt(CInt(255) << 24 Or CInt(R) << 16 Or CInt(G) << 8 Or CInt(B))
+        Return 255 << 24 Or CInt(R) << 16 Or CInt(G) << 8 Or CInt(B)
     End Function
 
     ''' <summary>
