@@ -1,4 +1,4 @@
-' A small stand-in for the outside library Evaluator, written from its callers (005 frmScript): it compiles one
+' A small stand-in for the outside library Evaluator, written from its callers (BELSAZO.Script frmScript): it compiles one
 ' Visual Basic method in memory with Roslyn's Visual Basic compiler and invokes it through reflection.
 Imports System.CodeDom.Compiler
 Imports System.IO

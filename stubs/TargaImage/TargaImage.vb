@@ -1,4 +1,4 @@
-' A small stand-in for the outside library TargaImage (namespace Paloma), written from its callers (006 Drawing/Bitmap.vb):
+' A small stand-in for the outside library TargaImage (namespace Paloma), written from its callers (BELSAZO Drawing/Bitmap.vb):
 ' it reads a .tga file into a System.Drawing.Bitmap and leaves the decoding to the NuGet package Pfim.
 Imports System.Drawing.Imaging
 Imports System.IO

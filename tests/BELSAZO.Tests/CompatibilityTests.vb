@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-''' <summary> 002: the legacy .NO2 mesh, added as an object from the add-element dialog. </summary>
+''' <summary> BELSAZO.CompatibilityLib: the legacy .NO2 mesh, added as an object from the add-element dialog. </summary>
 Public Class CompatibilityTests
     ' The program is started before a test's body, which names the part's types, is compiled.
     Private ReadOnly form As App.MainForm = StartProgram()

@@ -4,7 +4,7 @@ Imports BELSAZO.Controls
 Imports Xunit
 
 ''' <summary>
-''' The controls (007) as the main window joins them: the material list on the scene's materials, the shader tree on
+''' The controls (BELSAZO.Controls) as the main window joins them: the material list on the scene's materials, the shader tree on
 ''' the material picked there, the property grid on what is picked, material drops on the viewport, and the timeline.
 ''' </summary>
 Public Class ControlsTests

@@ -3,7 +3,7 @@ Imports BELSAZO.Instance
 Imports Xunit
 
 ''' <summary>
-''' The editing tools (001) as the program joins them: MainForm.UseTool puts a tool on the selection, a handle
+''' The editing tools (BELSAZO.Editing) as the program joins them: MainForm.UseTool puts a tool on the selection, a handle
 ''' dragged with the mouse in the viewport edits it, the viewport redraws on onAction, and one Undo takes the drag back.
 ''' </summary>
 Public Class EditingTests

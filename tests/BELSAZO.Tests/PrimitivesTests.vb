@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-''' <summary> 003: the PLY, PBRT, OBJ and PTS importers, PlaneNurbs and MeshInstance, in the running program. </summary>
+''' <summary> BELSAZO.PrimitivesLib: the PLY, PBRT, OBJ and PTS importers, PlaneNurbs and MeshInstance, in the running program. </summary>
 Public Class PrimitivesTests
     ' The program is started before a test's body, which names the part's types, is compiled.
     Private ReadOnly form As App.MainForm = StartProgram()

@@ -3,7 +3,7 @@ Imports System.Reflection
 Imports Xunit
 
 ''' <summary>
-''' The script plug-in (005) as the program finds it in PlugIns: its window compiles the text typed in it as the body
+''' The script plug-in (BELSAZO.Script) as the program finds it in PlugIns: its window compiles the text typed in it as the body
 ''' of a function of the scene, runs it and logs the result, the compile errors or the exception thrown.
 ''' </summary>
 Public Class ScriptTests

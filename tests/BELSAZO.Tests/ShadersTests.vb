@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-''' <summary> 004: the shader nodes, picked in the connection editor's dialog, linked into maps, and what each computes. </summary>
+''' <summary> BELSAZO.ShadersLib: the shader nodes, picked in the connection editor's dialog, linked into maps, and what each computes. </summary>
 Public Class ShadersTests
     ' The program is started before a test's body, which names the part's types, is compiled.
     Private ReadOnly form As App.MainForm = StartProgram()
