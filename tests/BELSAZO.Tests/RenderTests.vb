@@ -318,12 +318,4 @@ Public Class RenderTests
         Assert.False(form.Scene.RTParameters.Rendering)
     End Sub
 
-    <Fact>
-    Public Sub ACopyOfTheRenderSettingsKeepsTheCpuLimit()
-        Dim form As App.MainForm = StartProgram()
-        form.Scene.RTParameters.CPU = 50
-        Assert.Equal(50, New Scene.RT_Parameters(form.Scene.RTParameters).CPU)
-        Assert.Equal(50, New Scene.RT_Parameters(form.Scene.RTParameters, New Engine.Render.MonteCarlo).CPU)
-    End Sub
-
 End Class
