@@ -136,32 +136,32 @@ Public Class frmScript
 
     Private Sub frmConsole_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
         Using RegKey As RegistryKey = OpenSettingsKey()
-        ' Location and Size are stored as Point2D strings by the Closing handler, so Parse must
-        ' read the same format ToString writes. The current position is the default on first run.
-        Dim Location1 As String = CType(RegKey.GetValue("Location", New Point2D(Location.X, Location.Y).ToString), String)
-        Dim c_ptLocation As New Point2D
-        c_ptLocation = c_ptLocation.Parse(Location1)
-        Me.Location = New Point(c_ptLocation.X, c_ptLocation.Y)
+            ' Location and Size are stored as Point2D strings by the Closing handler, so Parse must
+            ' read the same format ToString writes. The current position is the default on first run.
+            Dim Location1 As String = CType(RegKey.GetValue("Location", New Point2D(Location.X, Location.Y).ToString), String)
+            Dim c_ptLocation As New Point2D
+            c_ptLocation = c_ptLocation.Parse(Location1)
+            Me.Location = New Point(c_ptLocation.X, c_ptLocation.Y)
 
-        Dim c_Size1 As String = CType(RegKey.GetValue("Size", New Point2D(Size.Width, Size.Height).ToString), String)
-        Dim c_ptSize As New Point2D
-        c_ptSize = c_ptSize.Parse(c_Size1)
-        Me.Size = New Size(c_ptSize.X, c_ptSize.Y)
-        ' The Closing handler stores the window state as an Int32.
-        Me.WindowState = CType(RegKey.GetValue("WindowState", Str(Me.WindowState)), FormWindowState)
+            Dim c_Size1 As String = CType(RegKey.GetValue("Size", New Point2D(Size.Width, Size.Height).ToString), String)
+            Dim c_ptSize As New Point2D
+            c_ptSize = c_ptSize.Parse(c_Size1)
+            Me.Size = New Size(c_ptSize.X, c_ptSize.Y)
+            ' The Closing handler stores the window state as an Int32.
+            Me.WindowState = CType(RegKey.GetValue("WindowState", Str(Me.WindowState)), FormWindowState)
 
-        ToolStripContainer1.Dock = DockStyle.Fill
-        SplitContainer1.Dock = DockStyle.Fill
-        SplitContainer2.Dock = DockStyle.Fill
-        rtbCode.Dock = DockStyle.Fill
-        txtLog.Dock = DockStyle.Fill
-        WebBrowser1.Dock = DockStyle.Fill
-        WebBrowser1.Visible = False
-        ' The help pane starts collapsed, and ShowHelp then applies the saved state.
-        SplitContainer1.Panel2Collapsed = True
-        SetHelp()
-        ' The Closing handler stores the help state as "True" or "False".
-        tsbHelp.Checked = Boolean.Parse(RegKey.GetValue("Help", "False"))
+            ToolStripContainer1.Dock = DockStyle.Fill
+            SplitContainer1.Dock = DockStyle.Fill
+            SplitContainer2.Dock = DockStyle.Fill
+            rtbCode.Dock = DockStyle.Fill
+            txtLog.Dock = DockStyle.Fill
+            WebBrowser1.Dock = DockStyle.Fill
+            WebBrowser1.Visible = False
+            ' The help pane starts collapsed, and ShowHelp then applies the saved state.
+            SplitContainer1.Panel2Collapsed = True
+            SetHelp()
+            ' The Closing handler stores the help state as "True" or "False".
+            tsbHelp.Checked = Boolean.Parse(RegKey.GetValue("Help", "False"))
         End Using
         ShowHelp()
         ' These are the assemblies the script is compiled against: XML, Drawing, the VB runtime
@@ -247,27 +247,27 @@ Public Class frmScript
     Private Sub frmConsole_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         ' Uses the same registry key that the Load handler reads.
         Using RegKey As RegistryKey = OpenSettingsKey()
-        RegKey.SetValue("WindowState", CType(Me.WindowState, Int32))
-        RegKey.SetValue("Location", New Point2D(Me.Location.X, Me.Location.Y).ToString)
-        RegKey.SetValue("Size", New Point2D(Me.Size.Width, Me.Size.Height).ToString)
-        RegKey.SetValue("Help", CType(tsbHelp.Checked.ToString, String))
+            RegKey.SetValue("WindowState", CType(Me.WindowState, Int32))
+            RegKey.SetValue("Location", New Point2D(Me.Location.X, Me.Location.Y).ToString)
+            RegKey.SetValue("Size", New Point2D(Me.Size.Width, Me.Size.Height).ToString)
+            RegKey.SetValue("Help", CType(tsbHelp.Checked.ToString, String))
         End Using
     End Sub
 
     Private Sub tsbSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tsbSave.Click
         Try
             Using RegKey As RegistryKey = OpenSettingsKey()
-            ' The last folder used for saving or loading is kept under "Path". The startup folder
-            ' is used until one is stored.
-            SaveFileDialog1.InitialDirectory = CType(RegKey.GetValue("Path", Application.StartupPath), String)
-            SaveFileDialog1.Filter = "nsvb|*.nsvb"
-            Dim result As DialogResult = SaveFileDialog1.ShowDialog
-            If result = DialogResult.OK Then
-                RegKey.SetValue("Path", IO.Path.GetDirectoryName(SaveFileDialog1.FileName))
-                Using writer As New IO.StreamWriter(SaveFileDialog1.FileName, False)
-                    writer.Write(rtbCode.Text)
-                End Using
-            End If
+                ' The last folder used for saving or loading is kept under "Path". The startup folder
+                ' is used until one is stored.
+                SaveFileDialog1.InitialDirectory = CType(RegKey.GetValue("Path", Application.StartupPath), String)
+                SaveFileDialog1.Filter = "nsvb|*.nsvb"
+                Dim result As DialogResult = SaveFileDialog1.ShowDialog
+                If result = DialogResult.OK Then
+                    RegKey.SetValue("Path", IO.Path.GetDirectoryName(SaveFileDialog1.FileName))
+                    Using writer As New IO.StreamWriter(SaveFileDialog1.FileName, False)
+                        writer.Write(rtbCode.Text)
+                    End Using
+                End If
             End Using
         Catch ex As System.Exception
             MsgBox(ex.Message)
@@ -277,15 +277,15 @@ Public Class frmScript
     Private Sub tsbLoad_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tsbLoad.Click
         Try
             Using RegKey As RegistryKey = OpenSettingsKey()
-            OpenFileDialog1.InitialDirectory = CType(RegKey.GetValue("Path", Application.StartupPath), String)
-            OpenFileDialog1.Filter = "nsvb|*.nsvb"
-            Dim result As DialogResult = OpenFileDialog1.ShowDialog
-            If result = DialogResult.OK Then
-                RegKey.SetValue("Path", IO.Path.GetDirectoryName(OpenFileDialog1.FileName))
-                Using reader As New IO.StreamReader(OpenFileDialog1.FileName)
-                    rtbCode.Text = reader.ReadToEnd
-                End Using
-            End If
+                OpenFileDialog1.InitialDirectory = CType(RegKey.GetValue("Path", Application.StartupPath), String)
+                OpenFileDialog1.Filter = "nsvb|*.nsvb"
+                Dim result As DialogResult = OpenFileDialog1.ShowDialog
+                If result = DialogResult.OK Then
+                    RegKey.SetValue("Path", IO.Path.GetDirectoryName(OpenFileDialog1.FileName))
+                    Using reader As New IO.StreamReader(OpenFileDialog1.FileName)
+                        rtbCode.Text = reader.ReadToEnd
+                    End Using
+                End If
             End Using
         Catch ex As System.Exception
             MsgBox(ex.Message)

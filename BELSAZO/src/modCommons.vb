@@ -408,16 +408,16 @@ Friend Module modCommons
     ' Narrowing NextDouble to Single can round values just under 1 up to 1, so B itself can be
     ' returned. When A > B the range is simply reversed.
     SyncLock m_RandomLock
-    Dim d As Single = m_Random.NextDouble
-    ' A draw of exactly 0 replaces the shared generator with a new one and draws once more. That
-    ' second draw is used as it is.
-    If d = 0 Then
-      m_Random = New Random()
-      d = m_Random.NextDouble
-      Return (A + (B - A) * d)
-    Else
-      Return (A + (B - A) * d)
-    End If
+      Dim d As Single = m_Random.NextDouble
+      ' A draw of exactly 0 replaces the shared generator with a new one and draws once more. That
+      ' second draw is used as it is.
+      If d = 0 Then
+        m_Random = New Random()
+        d = m_Random.NextDouble
+        Return (A + (B - A) * d)
+      Else
+        Return (A + (B - A) * d)
+      End If
     End SyncLock
   End Function
 
@@ -428,14 +428,14 @@ Friend Module modCommons
   ''' <remarks></remarks>
   Public Function RandUnit() As Single
     SyncLock m_RandomLock
-    Dim d As Single = m_Random.NextDouble
-    If d = 0 Then
-      m_Random = New Random()
-      d = m_Random.NextDouble
-      Return d
-    Else
-      Return d
-    End If
+      Dim d As Single = m_Random.NextDouble
+      If d = 0 Then
+        m_Random = New Random()
+        d = m_Random.NextDouble
+        Return d
+      Else
+        Return d
+      End If
     End SyncLock
   End Function
 
