@@ -30,15 +30,9 @@ Public Class frmPBRT4
         End If
         g_pbrt4_instances = chkInstances.Checked
 
-        Using keySoftware As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE")
-            Using keyNow3D2 As RegistryKey = keySoftware.CreateSubKey("Now3D2")
-                Using keyPluginsRoot As RegistryKey = keyNow3D2.CreateSubKey("Plugins")
-                    Using keyPlugins As RegistryKey = keyPluginsRoot.CreateSubKey("PBRT4")
-                        ' Written as "true" or "false" so init_PBRT4 can read it back with Boolean.Parse.
-                        keyPlugins.SetValue("instances", If(g_pbrt4_instances, "true", "false"))
-                    End Using
-                End Using
-            End Using
+        Using keyPlugins As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\Now3D2\Plugins\PBRT4")
+            ' Written as "true" or "false" so init_PBRT4 can read it back with Boolean.Parse.
+            keyPlugins.SetValue("instances", If(g_pbrt4_instances, "true", "false"))
         End Using
     End Sub
 

@@ -1778,7 +1778,7 @@ Public NotInheritable Class Scene
             ' Int32.TryParse writes 0 into m_Details when the stored text is not a number, so the
             ' default of 6 is not kept then.
             If SaveDetails Then
-                Using SoftwareKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE"), AppKey As Microsoft.Win32.RegistryKey = SoftwareKey.CreateSubKey("Now3D2")
+                Using AppKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Now3D2")
                     Int32.TryParse(CStr(AppKey.GetValue("EnvironmentMapDetails", "6")), m_Details)
                 End Using
             End If
@@ -1798,7 +1798,7 @@ Public NotInheritable Class Scene
                     m_Details = Value
                     UpdateMesh()
                     If SaveDetails Then
-                        Using SoftwareKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE"), AppKey As Microsoft.Win32.RegistryKey = SoftwareKey.CreateSubKey("Now3D2")
+                        Using AppKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Now3D2")
                             AppKey.SetValue("EnvironmentMapDetails", m_Details.ToString)
                         End Using
                     End If
@@ -1848,12 +1848,10 @@ Public NotInheritable Class Scene
         Public Sub New()
             'Image folder
             Dim Regkey As Microsoft.Win32.RegistryKey
-            Using SoftwareKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE"), AppKey As Microsoft.Win32.RegistryKey = SoftwareKey.CreateSubKey("Now3D2")
-                Regkey = AppKey.CreateSubKey("Animation")
-                Using Regkey
-                    ' Falls back to the application's startup folder when no folder has been stored.
-                    m_Folder = CType(Regkey.GetValue("Folder", Application.StartupPath), String)
-                End Using
+            Regkey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Now3D2\Animation")
+            Using Regkey
+                ' Falls back to the application's startup folder when no folder has been stored.
+                m_Folder = CType(Regkey.GetValue("Folder", Application.StartupPath), String)
             End Using
             m_FramesPerSecond = New FramesPerSecondPresetsType(FramesPerSecondPresets.PAL25p)
             m_FrameStart = 1
@@ -1875,11 +1873,9 @@ Public NotInheritable Class Scene
                 If m_Folder <> Value Then
                     If Value <> "" Then
                         Dim Regkey As Microsoft.Win32.RegistryKey
-                        Using SoftwareKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE"), AppKey As Microsoft.Win32.RegistryKey = SoftwareKey.CreateSubKey("Now3D2")
-                            Regkey = AppKey.CreateSubKey("Animation")
-                            Using Regkey
-                                Regkey.SetValue("Folder", Value)
-                            End Using
+                        Regkey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Now3D2\Animation")
+                        Using Regkey
+                            Regkey.SetValue("Folder", Value)
                         End Using
                     End If
                     m_Folder = Value
