@@ -47,12 +47,7 @@ Namespace Material
         m_AmountMap.Intensity = 0.5
 
         If m_Material1 IsNot Nothing Then
-          With m_Material1
-            m_ConnMaterial1.LinkedConnection = Nothing
-            If .ClientCount = 0 And .Parent Is Nothing Then
-              .Dispose()
-            End If
-          End With
+          ReleaseMaterial(m_Material1, m_ConnMaterial1)
           m_Material1 = Nothing
         End If
         m_colInConnection.Remove("Material1")
@@ -61,12 +56,7 @@ Namespace Material
         m_colInConnection.Add(m_ConnMaterial1, "Material1", False)
 
         If m_Material2 IsNot Nothing Then
-          With m_Material2
-            m_ConnMaterial2.LinkedConnection = Nothing
-            If .ClientCount = 0 And .Parent Is Nothing Then
-              .Dispose()
-            End If
-          End With
+          ReleaseMaterial(m_Material2, m_ConnMaterial2)
           m_Material2 = Nothing
         End If
         m_colInConnection.Remove("Material2")
@@ -77,6 +67,18 @@ Namespace Material
       Catch ex As System.Exception
         Throw New BELSAZO.Exception.Exception(ex)
       End Try
+    End Sub
+
+    ''' <summary>
+    ''' Unlinks one of the two materials. The argument holds the material while its link is cleared,
+    ''' so the ClientCount and Parent checks still reach it even if the link change resets the field.
+    ''' It is disposed only when nothing else uses it and it has no parent.
+    ''' </summary>
+    Private Shared Sub ReleaseMaterial(ByVal v_Material As NewMaterial, ByVal v_Conn As Node.Connection.BaseMaterial)
+      v_Conn.LinkedConnection = Nothing
+      If v_Material.ClientCount = 0 And v_Material.Parent Is Nothing Then
+        v_Material.Dispose()
+      End If
     End Sub
 
     Public Overrides Sub Clear()
@@ -104,25 +106,12 @@ Namespace Material
 
           If m_Material1 IsNot Nothing Then
 
-            ' The With block holds the material while its link is cleared, so the ClientCount and
-            ' Parent checks still reach it even if the link change resets m_Material1. It is
-            ' disposed only when nothing else uses it and it has no parent.
-            With m_Material1
-              m_ConnMaterial1.LinkedConnection = Nothing
-              If .ClientCount = 0 And .Parent Is Nothing Then
-                .Dispose()
-              End If
-            End With
+            ReleaseMaterial(m_Material1, m_ConnMaterial1)
           End If
 
           If m_Material2 IsNot Nothing Then
 
-            With m_Material2
-              m_ConnMaterial2.LinkedConnection = Nothing
-              If .ClientCount = 0 And .Parent Is Nothing Then
-                .Dispose()
-              End If
-            End With
+            ReleaseMaterial(m_Material2, m_ConnMaterial2)
           End If
 
         End If
