@@ -96,16 +96,16 @@ Public Class MeshInstance
 			Return DirectCast(MyBase.Shape, BELSAZO.PrimitivesLib.Shape.MeshInstance).ShapeMesh
 		End Get
 		Set(ByVal Value As BELSAZO.Shape.BaseShape)
+			' Only a Mesh or an ICanReturnMesh is accepted here. Any other shape raises ShapeNotMesh
+			' before anything is stored.
+			If Not (Value Is Nothing) AndAlso Not ((TypeOf Value Is BELSAZO.Shape.Mesh) Or (TypeOf Value Is BELSAZO.Shape.ICanReturnMesh)) Then
+				Throw New ShapeNotMesh
+			End If
+			DirectCast(MyBase.Shape, BELSAZO.PrimitivesLib.Shape.MeshInstance).ShapeMesh = Value
+
 			If Not (Value Is Nothing) Then
-				' Only a Mesh or an ICanReturnMesh is accepted here. Any other shape raises
-				' ShapeNotMesh.
-				If Not ((TypeOf Value Is BELSAZO.Shape.Mesh) Or (TypeOf Value Is BELSAZO.Shape.ICanReturnMesh)) Then
-					Throw New ShapeNotMesh
-				End If
-				DirectCast(MyBase.Shape, BELSAZO.PrimitivesLib.Shape.MeshInstance).ShapeMesh = Value
 				m_ConnShapeMesh.LinkedConnection = Value.OutConnections("Shape")
 			Else
-				DirectCast(MyBase.Shape, BELSAZO.PrimitivesLib.Shape.MeshInstance).ShapeMesh = Value
 				m_ConnShapeMesh.LinkedConnection = Nothing
 			End If
 		End Set
