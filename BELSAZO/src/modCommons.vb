@@ -439,6 +439,14 @@ Friend Module modCommons
     End SyncLock
   End Function
 
+  ''' <summary>
+  ''' A random UInteger over the whole range, from RandUnit; the render engines scramble their
+  ''' sample sequences with it.
+  ''' </summary>
+  Public Function RandUInteger() As UInteger
+    Return CUInt(Math.Floor(RandUnit() * CDbl(UInteger.MaxValue)))
+  End Function
+
 #End Region
 
   ''' <summary>

@@ -587,7 +587,7 @@ EndSub:
             ''' </summary>
             Public Sub New(ByVal IDScreen As Integer, ByVal width As Integer, ByVal height As Integer)
 
-                Dim scramble As UInteger() = {CUInt(Math.Floor(modCommons.RandUnit() * 4294967295.0R)), CUInt(Math.Floor(modCommons.RandUnit() * 4294967295.0R))}
+                Dim scramble As UInteger() = {RandUInteger(), RandUInteger()}
 
 
                 ReDim Me.d(2)

@@ -413,8 +413,8 @@ Fine_Check:
             Public Sub New(ByVal IDScreen As Integer, ByVal width As Integer, ByVal height As Integer)
 
                 Dim scrambleLens(1) As UInteger
-                scrambleLens(0) = CUInt(Math.Floor(RandUnit() * 4294967295.0R))
-                scrambleLens(1) = CUInt(Math.Floor(RandUnit() * 4294967295.0R))
+                scrambleLens(0) = RandUInteger()
+                scrambleLens(1) = RandUInteger()
 
                 ReDim Me.d(2)
                 Sample02(IDScreen, scrambleLens, Me.d)

@@ -2715,8 +2715,7 @@ Public Class MetropolisML7
     Public largeStepPixelNum() As Integer
 
     Public Sub New(ByVal IDScreen As Integer, width As Integer, height As Integer)
-      Dim Scramble As UInteger() = New UInteger() {Convert.ToUInt32(Math.Floor(RandUnit() * CDbl(UInteger.MaxValue))),
-                                                   Convert.ToUInt32(Math.Floor(RandUnit() * CDbl(UInteger.MaxValue)))}
+      Dim Scramble As UInteger() = New UInteger() {RandUInteger(), RandUInteger()}
       ReDim Me.d(2)
 
       ' The pass jitter d(0) and d(1) comes from the (0,2) point at the pass number. d(2) is left

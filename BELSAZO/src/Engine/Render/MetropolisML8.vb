@@ -534,8 +534,8 @@ Namespace Engine.Render
             ''' </summary>
             Public Sub New(ByVal IDScreen As Integer, ByVal width As Integer, ByVal height As Integer)
                 Dim data(1) As UInteger
-                data(0) = CUInt(Math.Floor(RandUnit() * 4294967295.0R))
-                data(1) = CUInt(Math.Floor(RandUnit() * 4294967295.0R))
+                data(0) = RandUInteger()
+                data(1) = RandUInteger()
 
                 ReDim d(2)
                 Sample02(IDScreen, data, d)

@@ -602,7 +602,7 @@ Namespace Engine.Render
 
             Sub New(IDScreen As Integer, width As Integer, height As Integer)
 
-                Dim RndSequence = New UInteger() {CUInt(Math.Floor(RandUnit() * 4294967295.0R)), CUInt(Math.Floor(RandUnit() * 4294967295.0R))}
+                Dim RndSequence = New UInteger() {RandUInteger(), RandUInteger()}
                 d = New Single(2) {}
                 ' Sample02 fills d(0) and d(1). They are the sub-pixel offsets added to every
                 ' large-step pixel in this pass.
