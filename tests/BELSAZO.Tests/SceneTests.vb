@@ -198,6 +198,18 @@ Public Class SceneTests
     End Sub
 
     <Fact>
+    Public Sub ToArrayHoldsNestedInstancesToo()
+        Dim form As App.MainForm = StartProgram()
+        Dim parent As BaseInstance = New Instance.Object.Box(New Point3D(100, 100, 100))
+        form.Scene.AllInstances.Add(parent, "")
+        Dim child As BaseInstance = New Instance.Object.Sphere With {.Visible = False}
+        form.Scene.AllInstances.Add(child, "")
+        child.Father = parent
+        Assert.Equal(form.Scene.AllInstances.Cast(Of BaseInstance), form.Scene.AllInstances.ToArray(False).Cast(Of BaseInstance))
+        Assert.DoesNotContain(child, form.Scene.AllInstances.ToArray(True).Cast(Of BaseInstance))
+    End Sub
+
+    <Fact>
     Public Sub LoadRefusesFilesOfAnotherTypeOrThatFailValidation()
         Dim form As App.MainForm = StartProgram()
         Dim materialFile As String = TempFile("material.nxm")

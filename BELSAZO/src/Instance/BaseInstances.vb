@@ -319,8 +319,9 @@ Namespace Instance
         End Sub
 
         ''' <summary>
-        ''' The array is sized for the top-level count and then trimmed to the items kept. If none
-        ''' are kept, the result is an empty array.
+        ''' The array starts at the top-level count, grows when a recursive enumeration yields more
+        ''' items, and is then trimmed to the items kept. If none are kept, the result is an empty
+        ''' array.
         ''' </summary>
         Public Function ToArray(ByVal bOnlyVisible As Boolean) As Array
             Dim ArrInstance(Me.m_colElement.Count - 1) As BaseInstance
@@ -330,6 +331,7 @@ Namespace Instance
             For Each objInstance In Me
                 If bOnlyVisible = False Or objInstance.Visible = True Then
                     iIndex += 1
+                    If iIndex > ArrInstance.Length - 1 Then ReDim Preserve ArrInstance(iIndex)
                     ArrInstance(iIndex) = objInstance
                 End If
             Next
