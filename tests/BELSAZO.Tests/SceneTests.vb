@@ -210,6 +210,15 @@ Public Class SceneTests
     End Sub
 
     <Fact>
+    Public Sub AConstraintAddedToTheSceneReadsBackByKeyAndIndex()
+        Dim form As App.MainForm = StartProgram()
+        Dim ik As New Constraint.Instances.IK
+        form.Scene.Constraints.Add((ik))
+        Assert.Same(ik, form.Scene.Constraints("InstancesConstraint"))
+        Assert.Same(ik, form.Scene.Constraints(1))
+    End Sub
+
+    <Fact>
     Public Sub LoadRefusesFilesOfAnotherTypeOrThatFailValidation()
         Dim form As App.MainForm = StartProgram()
         Dim materialFile As String = TempFile("material.nxm")

@@ -61,11 +61,11 @@ Namespace Constraint.Instances
         ''' <value></value>
         ''' <returns>costrizioni</returns>
         ''' <remarks></remarks>
-        Default Public Overloads ReadOnly Property Item(ByVal strKey As String) As Instance.BaseConstraint
+        Default Public Overloads ReadOnly Property Item(ByVal strKey As String) As BaseConstraint
             Get
                 ' A missing key returns Nothing instead of throwing.
                 If m_colElement.Contains(strKey) Then
-                    Return CType(m_colElement(strKey), Instance.BaseConstraint)
+                    Return CType(m_colElement(strKey), BaseConstraint)
                 End If
                 Return Nothing
             End Get
@@ -78,10 +78,10 @@ Namespace Constraint.Instances
         ''' <value></value>
         ''' <returns>costrizioni</returns>
         ''' <remarks></remarks>
-        Default Public Overloads ReadOnly Property Item(ByVal iIndex As Integer) As Instance.BaseConstraint
+        Default Public Overloads ReadOnly Property Item(ByVal iIndex As Integer) As BaseConstraint
             Get
                 If iIndex >= 1 And iIndex <= m_colElement.Count Then
-                    Return CType(m_colElement.Item(iIndex), Instance.BaseConstraint)
+                    Return CType(m_colElement.Item(iIndex), BaseConstraint)
                 End If
                 Return Nothing
             End Get
