@@ -59,6 +59,26 @@ Public Class UndoTests
     End Sub
 
     <Fact>
+    Public Sub UndoAndRedoAMeshGroupsMaterial()
+        Dim form As App.MainForm = StartProgram()
+        Dim group As New Shape.MeshGroup
+        group.set_PoligonIndices({0})
+        CType(AddBox(form).Shape, Shape.Mesh).MeshGroups.Add(group)
+        Dim first As New Material.Diffuse, second As New Material.Diffuse
+        form.Scene.Materials.Add((first), "")
+        form.Scene.Materials.Add((second), "")
+        group.Material = first
+        group.Material = second
+        ClickEdit(form, "Undo")
+        Assert.Same(first, group.Material)
+        group.Material = Nothing
+        ClickEdit(form, "Undo")
+        Assert.Same(first, group.Material)
+        ClickEdit(form, "Redo")
+        Assert.Null(group.Material)
+    End Sub
+
+    <Fact>
     Public Sub UndoStopsAtTheStartAndANewEditDropsTheStepsToRedo()
         Dim form As App.MainForm = StartProgram()
         Dim box As BaseInstance = AddBox(form)

@@ -324,9 +324,19 @@ Namespace Shape
             Select Case v_UndoAction
                 Case UndoAction.material
                     ' The empty string is the marker PushUndo stores when the group had no
-                    ' material.
+                    ' material. Any other value is a material key, looked up in the scene of the
+                    ' first instance of the mesh that is in one; a key not found there leaves the
+                    ' current material in place.
                     If r_UndoValue.Value = "" Then
                         Me.Material = Nothing
+                    Else
+                        For Each v_Instance As Instance.IHasShape In Me.m_ParentMeshGroups.ParentMesh.Instances
+                            Dim v_Elements As Instance.Instances = If(TypeOf v_Instance Is Instance.BaseInstance, CType(v_Instance, Instance.BaseInstance).Parent, Nothing)
+                            If v_Elements IsNot Nothing AndAlso v_Elements.Parent IsNot Nothing Then
+                                If v_Elements.Parent.Materials.Contains(r_UndoValue.Value) Then Me.Material = v_Elements.Parent.Materials(r_UndoValue.Value)
+                                Exit For
+                            End If
+                        Next
                     End If
                 Case Else
                     MyBase.PopUndo(r_UndoValue)
