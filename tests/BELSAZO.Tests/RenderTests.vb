@@ -318,4 +318,39 @@ Public Class RenderTests
         Assert.False(form.Scene.RTParameters.Rendering)
     End Sub
 
+    ''' <summary> A Radiance file written by HDR.SavePicture in the folder: pixel (x, y) is red (1 + x + 8 y) / 64. </summary>
+    Private Shared Function SavedHdr(ByVal folder As String, ByVal width As Integer, ByVal height As Integer) As String
+        Dim image As New Drawing.HDR
+        image.ResetBuffer(New Size(width, height), BELSAZO.Color.ColorF.Zero)
+        For y As Integer = 0 To height - 1
+            For x As Integer = 0 To width - 1
+                image.SetValue(x, y, New BELSAZO.Color.ColorF((1 + x + 8 * y) / 64.0F, 0, 0))
+            Next
+        Next
+        Dim fileName As String = Path.Combine(folder, $"{width}x{height}.hdr")
+        image.SavePicture(fileName)
+        Return fileName
+    End Function
+
+    <Fact>
+    Public Sub ALoadedHdrReadsBackWhatIsSetOnItAndItsCopyReadsTheSame()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "RenderTests" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(folder)
+        Try
+            ' The file's "-Y" resolution line flips its rows for reading.
+            Dim loaded As New Drawing.HDR
+            loaded.LoadPicture(SavedHdr(folder, 4, 3))
+            loaded.SetValue(1, 0, New BELSAZO.Color.ColorF(0.75F, 0, 0))
+            Assert.Equal(0.75F, loaded.GetValue(1, 0).R)
+            Dim copy As New Drawing.HDR(loaded)
+            For y As Integer = 0 To 2
+                For x As Integer = 0 To 3
+                    Assert.Equal(loaded.GetValue(x, y).R, copy.GetValue(x, y).R)
+                Next
+            Next
+        Finally
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
 End Class

@@ -54,6 +54,8 @@ Namespace Drawing
         Public Sub New(ByVal v_HDR As HDR)
             Call Initialize()
             m_PicSize = v_HDR.Size
+            ' The flip goes with the pixels, so GetValue reads the copy as it reads the source.
+            m_Flip = v_HDR.m_Flip
 
             Call CreateBuffer(m_PicSize)
             ' The loop bounds are inclusive, matching the extra row and column made by
@@ -237,6 +239,14 @@ Namespace Drawing
             Dim RGB(2) As Double
             Dim Multiplier As Double
 
+            ' Flipped as in GetValue, so a value set at (TX, TY) is read back at (TX, TY).
+            If m_Flip.X = True Then
+                TX = m_PicSize.Width - TX - 1
+            End If
+            If m_Flip.Y = True Then
+                TY = m_PicSize.Height - TY - 1
+            End If
+
             RGB(0) = v_Color.R
             RGB(1) = v_Color.G
             RGB(2) = v_Color.B
@@ -286,6 +296,9 @@ Namespace Drawing
         ' Param    : v_PicSize v_Backcolor
         Public Overrides Sub ResetBuffer(ByVal v_PicSize As System.Drawing.Size, ByVal v_BackColor As Color.ColorF)
             m_PicSize = v_PicSize
+            ' The new picture is not the loaded file, so the file's flip is dropped and
+            ' SetValue(0, 0) below writes stored pixel (0, 0).
+            m_Flip = Flag3D.False
 
             CreateBuffer(v_PicSize)
 
