@@ -353,4 +353,22 @@ Public Class RenderTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ALargerHdrLoadedAfterToBitmapIsDrawnWhole()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "RenderTests" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(folder)
+        Try
+            Dim image As New Drawing.HDR
+            image.LoadPicture(SavedHdr(folder, 2, 2))
+            image.ToBitmap(New Point2D(0, 0))
+            image.LoadPicture(SavedHdr(folder, 8, 6))
+            Dim shown As Drawing.Bitmap = image.ToBitmap(New Point2D(0, 0))
+            Assert.Equal(New Size(8, 6), shown.Size)
+            ' Stored pixel (7, 5) is red 48 / 64.
+            Assert.InRange(shown.GetValue(7, 5).R, 0.74F, 0.76F)
+        Finally
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
 End Class

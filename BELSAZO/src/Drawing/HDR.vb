@@ -576,6 +576,8 @@ Namespace Drawing
                     m_HighBoundWidth = m_PicSize.Width
                     m_HighBoundHeight = m_PicSize.Height
                     ReDim m_arHDR(m_HighBoundWidth, m_HighBoundHeight, 3)
+                    ' The next ToBitmap sizes its buffer to this picture and draws it whole.
+                    m_ChangingAttributes = True
                 Else
 
                     Throw New Exception.FileTypeWrongException
