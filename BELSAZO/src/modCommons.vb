@@ -264,9 +264,9 @@ Friend Module modCommons
   ''' <returns></returns>
   ''' <remarks></remarks>
   Public Function ModSingle(ByVal A As Single, ByVal B As Integer) As Single
-    ' This is a truncating remainder whose sign follows A, and CInt then rounds it. For example
-    ' 7.5 mod 2 gives 1.5, which rounds to 2.
-    Return CInt(A - B * Microsoft.VisualBasic.Fix(A / B))
+    ' This is a truncating remainder whose sign follows A, and it keeps its fraction. For example
+    ' 7.5 mod 2 gives 1.5.
+    Return A - B * Microsoft.VisualBasic.Fix(A / B)
   End Function
 
   ''' <summary>
