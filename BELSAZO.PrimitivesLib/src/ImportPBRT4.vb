@@ -421,8 +421,8 @@ Public Class ImportPBRT4
 
 
                     Case "AttributeEnd", "TransformEnd"
-                        ' Closed with True so that a shape inside an object definition is
-                        ' captured as an instance part.
+                        ' Closed with True, as ObjectEnd is. A shape inside an object
+                        ' definition is captured as an instance part when it closes.
                         close_current_element(True)
                         ' The level's list is emptied before popping, so its transforms never
                         ' reach the next block that reuses the slot. An unmatched end would
@@ -482,8 +482,7 @@ Public Class ImportPBRT4
                         If arValues.Length >= 2 Then
                             If arValues(1).StartsWith("""") Then
                                 ' While this name is set, close_shape does not place shapes.
-                                ' They are collected under this name at AttributeEnd or
-                                ' ObjectEnd.
+                                ' They are collected under this name as each one closes.
                                 m_start_instance_name = arValues(1).Substring(1, arValues(1).Length - 2)
                             Else
                                 Diagnostics.Debugger.Break()
@@ -1150,9 +1149,10 @@ Public Class ImportPBRT4
 
             ' Only AttributeEnd/TransformEnd and ObjectEnd pass True. Inside an object
             ' definition close_shape does not place the shape. Here current_shape is recorded
-            ' under the object name together with the material current at that point, and is
-            ' then cleared so a later end does not record it twice.
-            If end_attribute = True Then
+            ' under the object name together with the material current at that point, as soon
+            ' as the shape closes, so each shape of the definition is kept. It is then cleared
+            ' so a later end does not record it twice.
+            If end_attribute = True Or current_element.element_type = ElementType.shape Then
                 If m_start_instance_name <> "" And Not current_shape Is Nothing Then
                     Dim oInstanceToAdd As New ObjectInstance
 

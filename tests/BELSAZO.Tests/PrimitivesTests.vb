@@ -168,14 +168,17 @@ Public Class PrimitivesTests
             "ObjectBegin ""tri""", "Material ""diffuse"" ""rgb reflectance"" [0.8 0.2 0.2]",
             "Shape ""trianglemesh"" ""point3 P"" [0 0 0 1 0 0 0 1 0] ""integer indices"" [0 1 2]", "ObjectEnd",
             "AttributeBegin", "Translate 2 0 0", "ObjectInstance ""tri""", "AttributeEnd",
-            "AttributeBegin", "Translate -2 0 0", "ObjectInstance ""tri""", "AttributeEnd")
+            "AttributeBegin", "Translate -2 0 0", "ObjectInstance ""tri""", "AttributeEnd",
+            "ObjectBegin ""two""", "Shape ""sphere""", "Shape ""trianglemesh"" ""point3 P"" [0 0 0 1 0 0 0 1 0] ""integer indices"" [0 1 2]", "ObjectEnd",
+            "ObjectInstance ""two""")
         Dim settings As ToolStripItem = form.MainMenuStrip.Items.Cast(Of ToolStripItem).OfType(Of ToolStripMenuItem).Single(Function(m) m.Text = "Plug-ins").DropDownItems.Cast(Of ToolStripItem).Single(Function(i) i.Text = "PBRT4 Settings")
         Try
             For Each instances As Boolean In {False, True}
                 AnswerPbrt4Settings(settings, instances)
                 Dim s As Scene = form.Scene
                 Call New PrimitivesLib.ImportPBRT4().Load(fileName, s)
-                Assert.Equal(If(instances, 2, 0), s.Objects.Count)
+                ' Both shapes of the definition without blocks of their own are placed.
+                Assert.Equal(If(instances, 4, 0), s.Objects.Count)
             Next
         Finally
             AnswerPbrt4Settings(settings, False)
