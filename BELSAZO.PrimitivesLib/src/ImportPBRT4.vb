@@ -141,6 +141,13 @@ Public Class ImportPBRT4
     Private transformation_scope As Integer = 0
     Private current_transformations(99) As List(Of Transformation)
 
+    ''' <summary>
+    ''' The material and the ReverseOrientation flag in force when each level opened, restored
+    ''' when an AttributeEnd closes it.
+    ''' </summary>
+    Private scope_materials(99) As Material.BaseMaterial
+    Private scope_invert_normals(99) As Boolean
+
     Private textures As Dictionary(Of String, Texture)
     Private materials As Dictionary(Of String, Material.BaseMaterial)
     Private objects As Dictionary(Of String, BaseObject)
@@ -418,12 +425,19 @@ Public Class ImportPBRT4
 
                         close_current_element()
                         current_element = New Element(True)
+                        scope_materials(transformation_scope) = current_material
+                        scope_invert_normals(transformation_scope) = m_invertNormals
 
 
                     Case "AttributeEnd", "TransformEnd"
                         ' Closed with True, as ObjectEnd is. A shape inside an object
                         ' definition is captured as an instance part when it closes.
                         close_current_element(True)
+                        ' The material and orientation set inside the block end with it.
+                        If element_name = "AttributeEnd" Then
+                            current_material = scope_materials(transformation_scope)
+                            m_invertNormals = scope_invert_normals(transformation_scope)
+                        End If
                         ' The level's list is emptied before popping, so its transforms never
                         ' reach the next block that reuses the slot. An unmatched end would
                         ' take the level below 0.
@@ -472,8 +486,8 @@ Public Class ImportPBRT4
                         End If
 
                     Case "ReverseOrientation"
-                        ' Read by close_shape; see close_current_element for when it is
-                        ' cleared.
+                        ' Read by close_shape for every shape up to the AttributeEnd of
+                        ' the block.
                         m_invertNormals = True
 
                     Case "ObjectBegin"
@@ -1176,10 +1190,6 @@ Public Class ImportPBRT4
             End If
 
             current_element = New Element(True)
-            ' The flag is cleared after any element closes. A ReverseOrientation therefore
-            ' reaches the following shape only if no other element is still open when that
-            ' Shape line arrives.
-            m_invertNormals = False
         Catch ex As System.Exception
             Throw ex
         End Try

@@ -162,6 +162,21 @@ Public Class PrimitivesTests
         Assert.Equal(scales(s), scales(PlugInProgram.SaveAndLoad(s, folder)))
     End Sub
 
+    Private Function ImportPbrt(ByVal name As String, ByVal ParamArray lines() As String) As Instance.BaseObject()
+        Dim s As Scene = Nothing
+        Call New PrimitivesLib.ImportPBRT4().Load(WritePbrt(name, lines), s)
+        Return s.Objects.Cast(Of Instance.BaseObject).ToArray
+    End Function
+
+    <Fact>
+    Public Sub PbrtMaterialAndReverseOrientationHoldUntilTheEndOfTheirBlock()
+        Dim objects As Instance.BaseObject() = ImportPbrt("block.pbrt", "WorldBegin", "LightSource ""point"" ""rgb I"" [1 1 1]", "Material ""diffuse""",
+            "AttributeBegin", "AreaLightSource ""diffuse"" ""rgb L"" [1 1 1]", "Shape ""sphere""", "AttributeEnd",
+            "AttributeBegin", "Material ""conductor""", "ReverseOrientation", "Shape ""sphere""", "Shape ""sphere""", "AttributeEnd", "Shape ""sphere""")
+        Assert.Equal({GetType(Material.BlinnOrenNayar), GetType(Material.Conductor), GetType(Material.Conductor), GetType(Material.Diffuse)}, objects.Select(Function(o) o.Material.GetType))
+        Assert.Equal({False, True, True, False}, objects.Select(Function(o) CType(o.Shape, Shape.Primitive.SpherePerfect).InvertNormal))
+    End Sub
+
     <Fact>
     Public Sub Pbrt4SettingsFormTurnsOnTheInstancesTheImporterPlaces()
         Dim fileName As String = WritePbrt("i.pbrt", "Camera ""perspective"" ""float fov"" [45]", "WorldBegin",
