@@ -987,9 +987,9 @@ Public Class ImportPBRT4
                     ' Once the closing line is found, the reader is moved back to the first
                     ' continuation line and the whole span is read as one block, so a list
                     ' over thousands of lines costs one concatenation instead of one per line.
-                    ' The block stops before the last line feed. Its carriage returns are
-                    ' removed, and the leftover line feed reads back as an empty line, which
-                    ' the main loop skips.
+                    ' The block stops before the last line feed. Its line breaks become
+                    ' spaces, so numbers on either side of one stay apart, and the leftover
+                    ' line feed reads back as an empty line, which the main loop skips.
                     If strLine.Contains("]") Then
                         Dim attribute_end As Integer = MyFile.Index - 1
 
@@ -997,7 +997,7 @@ Public Class ImportPBRT4
                         Dim vec As Char() = New Char(attribute_end - attribute_start - 1) {}
                         MyFile.ReadBlock(vec, 0, attribute_end - attribute_start)
                         Dim block_text As String = New String(vec)
-                        block_text = block_text.Replace(vbCrLf, "").Replace(vbCr, "")
+                        block_text = block_text.Replace(vbCrLf, " ").Replace(vbCr, " ").Replace(vbLf, " ")
 
                         strValue = strValue & block_text
                     End If

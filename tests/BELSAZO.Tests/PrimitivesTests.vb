@@ -178,6 +178,16 @@ Public Class PrimitivesTests
     End Sub
 
     <Fact>
+    Public Sub PbrtNumberListsWrappedAcrossLinesKeepTheirNumbers()
+        ' The included file has bare line feeds; the list lines have no spaces at their ends.
+        WriteText("wrap.pbrt", "Shape ""trianglemesh"" ""point3 P"" [0 0 2" & vbLf & "2 0 2" & vbLf & "0 2 2]" & vbLf & """integer indices"" [0 1 2]" & vbLf)
+        Dim objects As Instance.BaseObject() = ImportPbrt("wrapped.pbrt", "WorldBegin", "Shape ""trianglemesh"" ""point3 P"" [0 0 0", "1 0 0", "0 1 0]", """integer indices"" [0 1 2]",
+            "Include ""wrap.pbrt""")
+        Assert.Equal({New Point3D(0, 0, 0), New Point3D(1, 0, 0), New Point3D(0, 1, 0)}, CType(objects(0).Shape, Shape.Mesh).GetArrayVerticesNative.Take(3))
+        Assert.Equal({New Point3D(0, 0, 2), New Point3D(2, 0, 2), New Point3D(0, 2, 2)}, CType(objects(1).Shape, Shape.Mesh).GetArrayVerticesNative.Take(3))
+    End Sub
+
+    <Fact>
     Public Sub Pbrt4SettingsFormTurnsOnTheInstancesTheImporterPlaces()
         Dim fileName As String = WritePbrt("i.pbrt", "Camera ""perspective"" ""float fov"" [45]", "WorldBegin",
             "ObjectBegin ""tri""", "Material ""diffuse"" ""rgb reflectance"" [0.8 0.2 0.2]",
