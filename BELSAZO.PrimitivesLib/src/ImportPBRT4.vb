@@ -2498,7 +2498,7 @@ Public Class ImportPBRT4
                             ' The stored text ends with a space, so Split yields an extra
                             ' empty entry; only the leading entries are read.
                             Dim params = current_transformation.transformation_value.Split(CChar(" "))
-                            Dim rot_angle As Single = CSng(params(0))
+                            Dim rot_angle As Single = Single.Parse(params(0), File.FileManager.EngCultureInfo)
                             Dim rot_axis As Point3D
 
                             rot_axis = rot_axis.Parse(params(1) & " " & params(2) & " " & params(3))

@@ -188,6 +188,19 @@ Public Class PrimitivesTests
     End Sub
 
     <Fact>
+    Public Sub PbrtRotateWithADecimalAngleReadsAlikeUnderACommaCulture()
+        Dim rotated = Function() ImportPbrt("rotate.pbrt", "WorldBegin", "Rotate 30.5 0 0 1", "Shape ""sphere""").Single.ExtraMatrix.ToString
+        Dim expected As String = rotated()
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal(expected, rotated())
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Pbrt4SettingsFormTurnsOnTheInstancesTheImporterPlaces()
         Dim fileName As String = WritePbrt("i.pbrt", "Camera ""perspective"" ""float fov"" [45]", "WorldBegin",
             "ObjectBegin ""tri""", "Material ""diffuse"" ""rgb reflectance"" [0.8 0.2 0.2]",
