@@ -1609,23 +1609,34 @@ Public Class ImportPBRT4
 
                             CType(current_shape, BELSAZO.Shape.Mesh).Add_Vertices(arResult)
 
-                            ' Indices from the file are not read. Vertices are taken four at a
-                            ' time as one patch and split into triangles (0,1,2) and (2,3,0).
-                            ' Example: 8 vertices (24 numbers) give counter 4, a 12-entry
-                            ' index array and two patches. The layout expects a vertex count
-                            ' that is a multiple of four.
-                            Dim counter As Integer = CInt(Math.Floor((arResult.Count / 3) / 2))
+                            ' Each patch names its corners p00, p10, p01, p11: four entries of
+                            ' the file's indices, or without them the next four vertices. It is
+                            ' split into triangles (p00,p10,p11) and (p00,p11,p01), which cover
+                            ' the quad. Example: 8 vertices and no indices give corners 0 to 7,
+                            ' counter 4, a 12-entry index array and two patches.
+                            Dim arCorners(CInt(Math.Floor(arResult.Count / 3 / 4)) * 4 - 1) As Integer
+                            For i = 0 To arCorners.Length - 1
+                                arCorners(i) = i
+                            Next
+                            If current_element.attributes.ContainsKey("indices") Then
+                                arSplit = current_element.attributes("indices").attribute_value.Split({" "}, StringSplitOptions.RemoveEmptyEntries)
+                                ReDim arCorners(arSplit.Length - 1)
+                                For i = 0 To arSplit.Length - 1
+                                    arCorners(i) = Integer.Parse(arSplit(i), File.FileManager.EngCultureInfo)
+                                Next
+                            End If
+                            Dim counter As Integer = CInt(Math.Floor(arCorners.Length / 2))
                             Dim arIndices(counter * 3 - 1) As Integer
                             Dim index As Integer = 0
                             Dim index_base As Integer = 0
                             For i = 1 To CInt(Math.Floor(counter / 2))
-                                arIndices(index) = index_base + 0
-                                arIndices(index + 1) = index_base + 1
-                                arIndices(index + 2) = index_base + 2
+                                arIndices(index) = arCorners(index_base + 0)
+                                arIndices(index + 1) = arCorners(index_base + 1)
+                                arIndices(index + 2) = arCorners(index_base + 3)
 
-                                arIndices(index + 3) = index_base + 2
-                                arIndices(index + 4) = index_base + 3
-                                arIndices(index + 5) = index_base + 0
+                                arIndices(index + 3) = arCorners(index_base + 0)
+                                arIndices(index + 4) = arCorners(index_base + 3)
+                                arIndices(index + 5) = arCorners(index_base + 2)
 
                                 index += 6
                                 index_base += 4

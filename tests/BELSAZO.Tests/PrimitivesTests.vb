@@ -201,6 +201,16 @@ Public Class PrimitivesTests
     End Sub
 
     <Fact>
+    Public Sub PbrtBilinearPatchesCoverTheirQuadsAndFollowTheFilesIndices()
+        ' Corners in the order p00, p10, p01, p11; the second mesh has two patches sharing an edge.
+        Dim objects As Instance.BaseObject() = ImportPbrt("bilinear.pbrt", "WorldBegin", "Shape ""bilinearmesh"" ""point3 P"" [0 0 0 1 0 0 0 1 0 1 1 0]",
+            "Shape ""bilinearmesh"" ""point3 P"" [0 0 0 1 0 0 2 0 0 0 1 0 1 1 0 2 1 0] ""integer indices"" [0 1 3 4 1 2 4 5]")
+        Dim triangles = Function(o As Instance.BaseObject) CType(o.Shape, Shape.Mesh).GetPoligons.Take(CType(o.Shape, Shape.Mesh).PoligonsCount).Select(Function(p) p.ToString)
+        Assert.Equal({"0 1 3", "0 3 2"}, triangles(objects(0)))
+        Assert.Equal({"0 1 4", "0 4 3", "1 2 5", "1 5 4"}, triangles(objects(1)))
+    End Sub
+
+    <Fact>
     Public Sub Pbrt4SettingsFormTurnsOnTheInstancesTheImporterPlaces()
         Dim fileName As String = WritePbrt("i.pbrt", "Camera ""perspective"" ""float fov"" [45]", "WorldBegin",
             "ObjectBegin ""tri""", "Material ""diffuse"" ""rgb reflectance"" [0.8 0.2 0.2]",
