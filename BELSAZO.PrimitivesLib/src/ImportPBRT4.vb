@@ -229,16 +229,19 @@ Public Class ImportPBRT4
         openFileDialog1.Filter = "PBRT4 (*.pbrt)|*.pbrt"
         openFileDialog1.Title = "Select a pbrt File"
 
-        ' CreateSubKey opens the key if it exists and creates it otherwise. Under LocalMachine
-        ' this needs write access to the registry.
-        Dim regValues_plugins = Registry.LocalMachine.CreateSubKey("SOFTWARE").CreateSubKey("Now3D2").CreateSubKey("Plugins").CreateSubKey("ImportPBRT4")
-        openFileDialog1.InitialDirectory = CStr(regValues_plugins.GetValue("Path", Application.StartupPath))
+        ' The folder is only read here, so the key is opened read-only; before a file was
+        ' picked it does not exist and the startup folder is used.
+        Using regValues_plugins As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Now3D2\Plugins\ImportPBRT4")
+            openFileDialog1.InitialDirectory = If(regValues_plugins Is Nothing, Application.StartupPath, CStr(regValues_plugins.GetValue("Path", Application.StartupPath)))
+        End Using
 
         Dim strFile As String = ""
 
         'Wenn "Öffnen" geklickt wird
         If openFileDialog1.ShowDialog() = DialogResult.OK Then
-            regValues_plugins.SetValue("Path", System.IO.Path.GetDirectoryName(openFileDialog1.FileName))
+            Using regValues_plugins As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\Now3D2\Plugins\ImportPBRT4")
+                regValues_plugins.SetValue("Path", System.IO.Path.GetDirectoryName(openFileDialog1.FileName))
+            End Using
             strFile = openFileDialog1.FileName
 
             ' Load replaces v_objScene, so SetAsNewScene is returned.
