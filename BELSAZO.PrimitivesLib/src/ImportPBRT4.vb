@@ -1203,7 +1203,7 @@ Public Class ImportPBRT4
             Case "infinite"
                 m_InfiniteLight = True
             Case Else
-                Diagnostics.Debugger.Break()
+                ' Other lights, such as point and distant, are not imported.
         End Select
 
     End Sub
