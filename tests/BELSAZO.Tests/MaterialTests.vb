@@ -72,6 +72,21 @@ Public Class MaterialTests
         Assert.True(Sum(black) < 0.05 * Sum(sky), Describe(black))
     End Sub
 
+    ''' <summary>
+    ''' An eta typed over a preset's values is kept, and the preset follows the values: Custom, which saves them,
+    ''' while any of the preset's own values is changed.
+    ''' </summary>
+    <Fact>
+    Public Sub AnEditedEtaIsKeptAndTheMaterialTurnsCustom()
+        StartProgram()
+        Dim metal As New Material.Conductor With {.ConductorPresets = New Material.ConductorPresetsType(Material.Conductor.ConductorPresetsEnum.Gold)}
+        metal.ConductorPresets.Presets = Material.Conductor.ConductorPresetsEnum.Custom
+        Dim edited As New Color.ColorF(1, 1, 1)
+        metal.eta = edited
+        Assert.True(metal.eta = edited, "eta " & metal.eta.ToString)
+        Assert.Equal(Material.Conductor.ConductorPresetsEnum.Custom, metal.ConductorPresets.Presets)
+    End Sub
+
     ''' <summary> Dielectrics let the sky behind them through; their opacity map stops it, and Air bends nothing. </summary>
     <Fact>
     Public Sub DielectricLetsTheSkyThroughUnlessOpaque()

@@ -32,9 +32,8 @@ Partial Public Class ConductorPresetsType
         End Get
         Set(ByVal value As ColorF)
             Me.m_Eta = value
-            ' Re-derives the preset from the edited value. If the values now match a different
-            ' metal, the Presets setter loads that metal's full set, so the spectra or colours are
-            ' replaced along with the edited field.
+            ' Re-derives the preset from the edited value: a metal only when all four values are
+            ' still its own, else Custom, which keeps them.
             Me.Presets = GetFresnelPresets()
         End Set
     End Property
@@ -167,40 +166,40 @@ Partial Public Class ConductorPresetsType
     Private Function GetFresnelPresets() As Conductor.ConductorPresetsEnum
         Dim l_Presets As Conductor.ConductorPresetsEnum
 
-        ' The first branch that matches wins, and either the colour pair or the spectrum pair is
-        ' enough to match. VB's And and Or evaluate both operands, so every branch looks up both
-        ' of its named spectra even when the colours already decide it.
-        If (Me.m_Eta = New ColorF(1.3456, 0.96521, 0.61722) And Me.m_K = New ColorF(7.4746, 6.3995, 5.3031)) Or
+        ' A metal matches only when both its colour pair and its spectrum pair do, so an edited
+        ' value gives Custom. VB's And evaluates both operands, so every branch looks up both of
+        ' its named spectra even when the colours already decide it.
+        If (Me.m_Eta = New ColorF(1.3456, 0.96521, 0.61722) And Me.m_K = New ColorF(7.4746, 6.3995, 5.3031)) And
             (Me.m_eta_spectrum = DirectCast(GetNamedSpectrum("metal-Al-eta"), PiecewiseLinearSpectrum) And Me.m_k_spectrum = DirectCast(GetNamedSpectrum("metal-Al-k"), PiecewiseLinearSpectrum)) Then
             l_Presets = Conductor.ConductorPresetsEnum.Aluminium
-        ElseIf (Me.m_Eta = New ColorF(0.444, 0.527, 1.094) And Me.m_K = New ColorF(3.695, 2.765, 1.829)) Or
+        ElseIf (Me.m_Eta = New ColorF(0.444, 0.527, 1.094) And Me.m_K = New ColorF(3.695, 2.765, 1.829)) And
             (Me.m_eta_spectrum = DirectCast(GetNamedSpectrum("metal-CuZn-eta"), PiecewiseLinearSpectrum) And Me.m_k_spectrum = DirectCast(GetNamedSpectrum("metal-CuZn-k"), PiecewiseLinearSpectrum)) Then
             l_Presets = Conductor.ConductorPresetsEnum.Brass
-        ElseIf (Me.m_Eta = New ColorF(0.27105, 0.67693, 1.3164) And Me.m_K = New ColorF(3.6092, 2.6248, 2.2921)) Or
+        ElseIf (Me.m_Eta = New ColorF(0.27105, 0.67693, 1.3164) And Me.m_K = New ColorF(3.6092, 2.6248, 2.2921)) And
             (Me.m_eta_spectrum = DirectCast(GetNamedSpectrum("metal-Cu-eta"), PiecewiseLinearSpectrum) And Me.m_k_spectrum = DirectCast(GetNamedSpectrum("metal-Cu-k"), PiecewiseLinearSpectrum)) Then
             l_Presets = Conductor.ConductorPresetsEnum.Copper
-        ElseIf (Me.m_Eta = New ColorF(0.18299, 0.42108, 1.3734) And Me.m_K = New ColorF(3.4242, 2.3459, 1.7704)) Or
+        ElseIf (Me.m_Eta = New ColorF(0.18299, 0.42108, 1.3734) And Me.m_K = New ColorF(3.4242, 2.3459, 1.7704)) And
             (Me.m_eta_spectrum = DirectCast(GetNamedSpectrum("metal-Au-eta"), PiecewiseLinearSpectrum) And Me.m_k_spectrum = DirectCast(GetNamedSpectrum("metal-Au-k"), PiecewiseLinearSpectrum)) Then
             l_Presets = Conductor.ConductorPresetsEnum.Gold
-        ElseIf (Me.m_Eta = New ColorF(2.9114, 2.9497, 2.5845) And Me.m_K = New ColorF(3.0893, 2.9318, 2.767)) Or
+        ElseIf (Me.m_Eta = New ColorF(2.9114, 2.9497, 2.5845) And Me.m_K = New ColorF(3.0893, 2.9318, 2.767)) And
             (Me.m_eta_spectrum = DirectCast(GetNamedSpectrum("iron_eta"), PiecewiseLinearSpectrum) And Me.m_k_spectrum = DirectCast(GetNamedSpectrum("iron_k"), PiecewiseLinearSpectrum)) Then
             l_Presets = Conductor.ConductorPresetsEnum.Iron
-        ElseIf (Me.m_Eta = New ColorF(1.91, 1.83, 1.44) And Me.m_K = New ColorF(3.51, 3.4, 3.18)) Or
+        ElseIf (Me.m_Eta = New ColorF(1.91, 1.83, 1.44) And Me.m_K = New ColorF(3.51, 3.4, 3.18)) And
             (Me.m_eta_spectrum = DirectCast(GetNamedSpectrum("lead_eta"), PiecewiseLinearSpectrum) And Me.m_k_spectrum = DirectCast(GetNamedSpectrum("lead_k"), PiecewiseLinearSpectrum)) Then
             l_Presets = Conductor.ConductorPresetsEnum.Lead
-        ElseIf (Me.m_Eta = New ColorF(2.0733, 1.5523, 1.0606) And Me.m_K = New ColorF(5.3383, 4.651, 3.8628)) Or
+        ElseIf (Me.m_Eta = New ColorF(2.0733, 1.5523, 1.0606) And Me.m_K = New ColorF(5.3383, 4.651, 3.8628)) And
             (Me.m_eta_spectrum = DirectCast(GetNamedSpectrum("mercury_eta"), PiecewiseLinearSpectrum) And Me.m_k_spectrum = DirectCast(GetNamedSpectrum("mercury_k"), PiecewiseLinearSpectrum)) Then
             l_Presets = Conductor.ConductorPresetsEnum.Mercury
-        ElseIf (Me.m_Eta = New ColorF(2.3757, 2.0847, 1.8453) And Me.m_K = New ColorF(4.2655, 3.7153, 3.1365)) Or
+        ElseIf (Me.m_Eta = New ColorF(2.3757, 2.0847, 1.8453) And Me.m_K = New ColorF(4.2655, 3.7153, 3.1365)) And
             (Me.m_eta_spectrum = DirectCast(GetNamedSpectrum("platinum_eta"), PiecewiseLinearSpectrum) And Me.m_k_spectrum = DirectCast(GetNamedSpectrum("platinum_k"), PiecewiseLinearSpectrum)) Then
             l_Presets = Conductor.ConductorPresetsEnum.Platinum
-        ElseIf (Me.m_Eta = New ColorF(0.15943, 0.14512, 0.13547) And Me.m_K = New ColorF(3.9291, 3.19, 2.3808)) Or
+        ElseIf (Me.m_Eta = New ColorF(0.15943, 0.14512, 0.13547) And Me.m_K = New ColorF(3.9291, 3.19, 2.3808)) And
             (Me.m_eta_spectrum = DirectCast(GetNamedSpectrum("metal-Ag-eta"), PiecewiseLinearSpectrum) And Me.m_k_spectrum = DirectCast(GetNamedSpectrum("metal-Ag-k"), PiecewiseLinearSpectrum)) Then
             l_Presets = Conductor.ConductorPresetsEnum.Silver
-        ElseIf (Me.m_Eta = New ColorF(2.7407, 2.5418, 2.267) And Me.m_K = New ColorF(3.8143, 3.4345, 3.0385)) Or
+        ElseIf (Me.m_Eta = New ColorF(2.7407, 2.5418, 2.267) And Me.m_K = New ColorF(3.8143, 3.4345, 3.0385)) And
             (Me.m_eta_spectrum = DirectCast(GetNamedSpectrum("metal-TiO2-eta"), PiecewiseLinearSpectrum) And Me.m_k_spectrum = DirectCast(GetNamedSpectrum("metal-TiO2-k"), PiecewiseLinearSpectrum)) Then
             l_Presets = Conductor.ConductorPresetsEnum.Titanium
-        ElseIf (Me.m_Eta = New ColorF(1.73101, 1.74077, 1.75471) And Me.m_K = New ColorF(0.0, 0.0, 0.0)) Or
+        ElseIf (Me.m_Eta = New ColorF(1.73101, 1.74077, 1.75471) And Me.m_K = New ColorF(0.0, 0.0, 0.0)) And
             (Me.m_eta_spectrum = DirectCast(GetNamedSpectrum("metal-MgO-eta"), PiecewiseLinearSpectrum) And Me.m_k_spectrum = DirectCast(GetNamedSpectrum("metal-MgO-k"), PiecewiseLinearSpectrum)) Then
             l_Presets = Conductor.ConductorPresetsEnum.Magnesium
         Else
