@@ -85,6 +85,10 @@ Public Class MaterialTests
         metal.eta = edited
         Assert.True(metal.eta = edited, "eta " & metal.eta.ToString)
         Assert.Equal(Material.Conductor.ConductorPresetsEnum.Custom, metal.ConductorPresets.Presets)
+        Dim glass As New Material.Dielectric With {.DielectricPresets = New Material.DielectricPresetsType(Material.Dielectric.DielectricPresetsEnum.Diamond)}
+        glass.eta = 1.329F
+        Assert.Equal(1.329F, glass.eta)
+        Assert.Equal(Material.Dielectric.DielectricPresetsEnum.Custom, glass.DielectricPresets.Presets)
     End Sub
 
     ''' <summary> Dielectrics let the sky behind them through; their opacity map stops it, and Air bends nothing. </summary>

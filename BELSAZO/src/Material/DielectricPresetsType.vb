@@ -18,9 +18,8 @@ Partial Public Class DielectricPresetsType
 
         Set
             m_Eta = Value
-            ' The new value is matched back to a preset. A match reloads that preset's value and
-            ' spectrum. A value that matches nothing leaves the preset as it was if the spectrum
-            ' still equals that preset's named spectrum.
+            ' The new value is matched back to a preset, which needs the spectrum to be that
+            ' preset's too. Otherwise the preset becomes Custom and keeps the value.
             Presets = GetFresnelPresets()
         End Set
     End Property
@@ -33,7 +32,7 @@ Partial Public Class DielectricPresetsType
 
         Set
             m_eta_spectrum = Value
-            ' The spectrum alone can select a preset, which then also resets the value.
+            ' Matched back to a preset as Eta is: value and spectrum must both be the preset's.
             Presets = GetFresnelPresets()
         End Set
     End Property
@@ -131,27 +130,27 @@ Partial Public Class DielectricPresetsType
     End Function
 
     ''' <summary>
-    ''' The first match wins, checked in this order. Either the value or the spectrum is enough. For
-    ''' example, 1.0 gives Air whatever the spectrum is. With no match the result is Custom.
+    ''' A preset matches only when both the value and the spectrum are its own. For example, 1.0
+    ''' gives Air only with the air spectrum. With no match the result is Custom.
     ''' </summary>
     Private Function GetFresnelPresets() As Dielectric.DielectricPresetsEnum
-        ' Or does not short-circuit, so every named spectrum is looked up on each call.
-        If SingleisEqual(m_Eta, 1.0F) Or m_eta_spectrum = GetNamedSpectrum("air") Then Return Dielectric.DielectricPresetsEnum.Air
-        If SingleisEqual(m_Eta, 2.418F) Or m_eta_spectrum = GetNamedSpectrum("diamond") Then Return Dielectric.DielectricPresetsEnum.Diamond
-        If SingleisEqual(m_Eta, 1.5103F) Or m_eta_spectrum = GetNamedSpectrum("glass-BK7") Then Return Dielectric.DielectricPresetsEnum.Glass_BK7_Crown
-        If SingleisEqual(m_Eta, 1.6592F) Or m_eta_spectrum = GetNamedSpectrum("glass-BAF10") Then Return Dielectric.DielectricPresetsEnum.Glass_BAF10_Flint
-        If SingleisEqual(m_Eta, 1.475F) Or m_eta_spectrum = GetNamedSpectrum("glass-FK51A") Then Return Dielectric.DielectricPresetsEnum.Glass_FK51A
-        If SingleisEqual(m_Eta, 1.8112F) Or m_eta_spectrum = GetNamedSpectrum("glass-LASF9") Then Return Dielectric.DielectricPresetsEnum.Glass_LASF9
-        If SingleisEqual(m_Eta, 1.6402F) Or m_eta_spectrum = GetNamedSpectrum("glass-F5") Then Return Dielectric.DielectricPresetsEnum.Glass_SF5
-        If SingleisEqual(m_Eta, 1.6907F) Or m_eta_spectrum = GetNamedSpectrum("glass-F10") Then Return Dielectric.DielectricPresetsEnum.Glass_SF10
-        If SingleisEqual(m_Eta, 1.7411F) Or m_eta_spectrum = GetNamedSpectrum("glass-F11") Then Return Dielectric.DielectricPresetsEnum.Glass_SF11
-        If SingleisEqual(m_Eta, 1.5166F) Or m_eta_spectrum = GetNamedSpectrum("glass_soda_lime") Then Return Dielectric.DielectricPresetsEnum.Glass_soda_lime
-        If SingleisEqual(m_Eta, 1.309F) Or m_eta_spectrum = GetNamedSpectrum("ice") Then Return Dielectric.DielectricPresetsEnum.Ice
-        If SingleisEqual(m_Eta, 1.544F) Or m_eta_spectrum = GetNamedSpectrum("quartz") Then Return Dielectric.DielectricPresetsEnum.Quartz
-        If SingleisEqual(m_Eta, 1.46F) Or m_eta_spectrum = GetNamedSpectrum("plastic") Then Return Dielectric.DielectricPresetsEnum.Plastic
-        If SingleisEqual(m_Eta, 1.757F) Or m_eta_spectrum = GetNamedSpectrum("sapphire") Then Return Dielectric.DielectricPresetsEnum.Sapphire
-        If SingleisEqual(m_Eta, 3.678F) Or m_eta_spectrum = GetNamedSpectrum("silicon") Then Return Dielectric.DielectricPresetsEnum.Silicon
-        If SingleisEqual(m_Eta, 1.329F) Or m_eta_spectrum = GetNamedSpectrum("water") Then Return Dielectric.DielectricPresetsEnum.Water
+        ' And does not short-circuit, so every named spectrum is looked up on each call.
+        If SingleisEqual(m_Eta, 1.0F) And m_eta_spectrum = GetNamedSpectrum("air") Then Return Dielectric.DielectricPresetsEnum.Air
+        If SingleisEqual(m_Eta, 2.418F) And m_eta_spectrum = GetNamedSpectrum("diamond") Then Return Dielectric.DielectricPresetsEnum.Diamond
+        If SingleisEqual(m_Eta, 1.5103F) And m_eta_spectrum = GetNamedSpectrum("glass-BK7") Then Return Dielectric.DielectricPresetsEnum.Glass_BK7_Crown
+        If SingleisEqual(m_Eta, 1.6592F) And m_eta_spectrum = GetNamedSpectrum("glass-BAF10") Then Return Dielectric.DielectricPresetsEnum.Glass_BAF10_Flint
+        If SingleisEqual(m_Eta, 1.475F) And m_eta_spectrum = GetNamedSpectrum("glass-FK51A") Then Return Dielectric.DielectricPresetsEnum.Glass_FK51A
+        If SingleisEqual(m_Eta, 1.8112F) And m_eta_spectrum = GetNamedSpectrum("glass-LASF9") Then Return Dielectric.DielectricPresetsEnum.Glass_LASF9
+        If SingleisEqual(m_Eta, 1.6402F) And m_eta_spectrum = GetNamedSpectrum("glass-F5") Then Return Dielectric.DielectricPresetsEnum.Glass_SF5
+        If SingleisEqual(m_Eta, 1.6907F) And m_eta_spectrum = GetNamedSpectrum("glass-F10") Then Return Dielectric.DielectricPresetsEnum.Glass_SF10
+        If SingleisEqual(m_Eta, 1.7411F) And m_eta_spectrum = GetNamedSpectrum("glass-F11") Then Return Dielectric.DielectricPresetsEnum.Glass_SF11
+        If SingleisEqual(m_Eta, 1.5166F) And m_eta_spectrum = GetNamedSpectrum("glass_soda_lime") Then Return Dielectric.DielectricPresetsEnum.Glass_soda_lime
+        If SingleisEqual(m_Eta, 1.309F) And m_eta_spectrum = GetNamedSpectrum("ice") Then Return Dielectric.DielectricPresetsEnum.Ice
+        If SingleisEqual(m_Eta, 1.544F) And m_eta_spectrum = GetNamedSpectrum("quartz") Then Return Dielectric.DielectricPresetsEnum.Quartz
+        If SingleisEqual(m_Eta, 1.46F) And m_eta_spectrum = GetNamedSpectrum("plastic") Then Return Dielectric.DielectricPresetsEnum.Plastic
+        If SingleisEqual(m_Eta, 1.757F) And m_eta_spectrum = GetNamedSpectrum("sapphire") Then Return Dielectric.DielectricPresetsEnum.Sapphire
+        If SingleisEqual(m_Eta, 3.678F) And m_eta_spectrum = GetNamedSpectrum("silicon") Then Return Dielectric.DielectricPresetsEnum.Silicon
+        If SingleisEqual(m_Eta, 1.329F) And m_eta_spectrum = GetNamedSpectrum("water") Then Return Dielectric.DielectricPresetsEnum.Water
 
         Return Dielectric.DielectricPresetsEnum.Custom
     End Function
