@@ -866,6 +866,11 @@ a:
                 Vp.SetScreen(Nothing, Width, Height, False)
 
                 Vp.ABufferAA = True
+                ' The passes draw with this viewport's settings, not a new viewport's defaults.
+                Vp.Shadow = m_bShadow
+                Vp.GetBuffer = m_bGetBuffer
+                Vp.m_bSimpleMaterial = m_bSimpleMaterial
+                Vp.UseSemplifyShape = m_UseSemplifyShape
                 Vp.Camera = m_Camera
 
                 ' Configurazione RGSS a 4 campionamenti

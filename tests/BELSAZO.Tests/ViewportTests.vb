@@ -68,6 +68,41 @@ Public Class ViewportTests
         End If
     End Sub
 
+    ''' <summary>
+    ''' With shadows on, a small box between the light and a bigger box shades the middle of the bigger box's face,
+    ''' also with ABufferAA, where the picture is drawn in passes of a helper viewport.
+    ''' </summary>
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub ABoxBetweenTheLightAndAnotherShadesIt(ByVal aBufferAA As Boolean)
+        Dim form As App.MainForm = StartProgram()
+        form.Size = New Size(500, 400)
+        ' Shadows fall on a material: the big box is painted.
+        Dim paint As New Material.Phong
+        form.Scene.Materials.Add((paint), "")
+        form.Scene.Objects.Add(New [Object].Box With {.Material = paint}, "")
+        ' From the light at (0, 3000, 10000) the small box hides the middle of the big one's face, at z = 2000.
+        Dim blocker As BaseInstance = New [Object].Box(New Point3D(1000, 1000, 1000))
+        blocker.Position = New Point3D(0, 1500, 6000)
+        form.Scene.Objects.Add(blocker, "")
+        Dim light As Light = CType(form.Scene.Lights(1), Light)
+        light.Position = New Point3D(0, 3000, 10000)
+        light.Value = 0.2F
+        ' The light's shadow map then takes in 90 degrees, both boxes.
+        light.SpotConeAngle = 45
+        light.CastShadow = True
+        Dim vp As Viewport = form.Viewport
+        vp.ABufferAA = aBufferAA
+        Dim centre = Function(shadow As Boolean) As Single
+                         vp.Shadow = shadow
+                         form.Redraw()
+                         Return CType(vp.Image, Bitmap).GetPixel(vp.Width \ 2, vp.Height \ 2).GetBrightness
+                     End Function
+        Dim lit As Single = centre(False), shaded As Single = centre(True)
+        Assert.True(shaded < lit / 2, $"the middle of the face: brightness {lit} lit, {shaded} with shadows")
+    End Sub
+
     <Fact>
     Public Sub APressOnTheViewportSelectsTheInstanceUnderThePointer()
         Dim form As App.MainForm = StartProgram()
