@@ -500,10 +500,11 @@ Public Class ElementDialog
         Me.m_Exit = False
         Me.ReturnElement = Nothing
         'Disk dir
-        Dim mySubKey As RegistryKey
-        mySubKey = Registry.LocalMachine.CreateSubKey("SOFTWARE").CreateSubKey("Now3D2").CreateSubKey("ElementDialog")
-        ' With no saved folder, the application startup folder is used.
-        Me.txtDir.Text = CStr(mySubKey.GetValue(Me.m_BaseType.Name & "_Path", System.Windows.Forms.Application.StartupPath))
+        ' Opened read-only. With no key or no saved folder, the application startup folder is used.
+        Using mySubKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Now3D2\ElementDialog")
+            Me.txtDir.Text = System.Windows.Forms.Application.StartupPath
+            If mySubKey IsNot Nothing Then Me.txtDir.Text = CStr(mySubKey.GetValue(Me.m_BaseType.Name & "_Path", Me.txtDir.Text))
+        End Using
         'Build libraries and start Dirlist
         If Me.m_DialogType = DialogType.OnlyLibraries Or Me.m_DialogType = DialogType.Full Then Me.BuildLibraries()
         System.Windows.Forms.Application.DoEvents()

@@ -194,6 +194,18 @@ Public Class WindowTests
         form.Dispose()
     End Sub
 
+    ''' <summary> The element dialog only reads the folder the program keeps: with none kept it lists the program's folder and makes no key. </summary>
+    <Fact>
+    Public Sub TheElementDialogReadsItsFolderWithoutMakingItsKey()
+        StartProgram()
+        Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\Now3D2\ElementDialog", False)
+        Using dlg As New ElementDialog("Node", GetType(Node.BaseNode), GetType(Node.BaseNode), Nothing, False, ElementDialog.DialogType.OnlyFiles, Nothing)
+            GetType(ElementDialog).GetMethod("TimerLoad_Tick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(dlg, {Nothing, EventArgs.Empty})
+            Assert.Equal(Application.StartupPath, dlg.Controls.Find("txtDir", True)(0).Text)
+        End Using
+        Assert.Null(Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Now3D2\ElementDialog"))
+    End Sub
+
     <Fact>
     Public Sub ASavedMaterialLightAndObjectAreAddedBackThroughTheAddMenu()
         Dim form As App.MainForm = StartProgram()
