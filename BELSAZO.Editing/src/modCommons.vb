@@ -178,7 +178,7 @@ Module modCommons
     ''' be zero.
     ''' </summary>
     Public Function ModSingle(ByVal A As Single, ByVal B As Integer) As Single
-        ModSingle = CInt(A - B * Fix(A / B))
+        ModSingle = A - B * Fix(A / B)
     End Function
     Public Function ModSingle2(ByVal A As Single, ByVal B As Integer) As Single
         ' Keeps the fraction, so ModSingle2(-370.5, 360) gives -10.5. Callers add 360 themselves

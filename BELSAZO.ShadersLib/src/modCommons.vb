@@ -199,11 +199,11 @@ Module modCommons
     End Function
 
     ''' <summary>
-    ''' Same remainder as ModSingle2 but rounded by CInt (to even on .5); ModSingle2(-7.5, 2) = -7.5
-    ''' - 2 * (-3) = -1.5, and the sign follows A. B must be non-zero.
+    ''' Same remainder as ModSingle2, with its fraction; ModSingle(-7.5, 2) = -7.5 - 2 * (-3) =
+    ''' -1.5, and the sign follows A. B must be non-zero.
     ''' </summary>
     Public Function ModSingle(ByVal A As Single, ByVal B As Integer) As Single
-        ModSingle = CInt(A - (B * Fix(A / B)))
+        ModSingle = A - (B * Fix(A / B))
     End Function
 
     Public Function ModSingle2(ByVal A As Single, ByVal B As Integer) As Single
