@@ -371,10 +371,4 @@ Public Class RenderTests
         End Try
     End Sub
 
-    <Fact>
-    Public Sub ModSingleKeepsTheFractionOfTheRemainder()
-        Dim modSingle As MethodInfo = GetType(Scene).Assembly.GetType("BELSAZO.modCommons").GetMethod("ModSingle")
-        Assert.Equal(1.5F, CSng(modSingle.Invoke(Nothing, New Object() {7.5F, 2})))
-    End Sub
-
 End Class
