@@ -577,17 +577,7 @@ Namespace Material
 				' Display a form.
 
 				If TypeOf (context.Instance) Is BELSAZO.Shape.MeshGroup Then
-					With (DirectCast(context.Instance, BELSAZO.Shape.MeshGroup)).ParentMeshGroups.ParentMesh
-						For Each v_Instance As IHasShape In .Instances
-							If TypeOf (v_Instance) Is BaseInstance Then
-								v_Elements = CType(v_Instance, BaseInstance).Parent
-								If Not v_Elements Is Nothing AndAlso Not v_Elements.Parent Is Nothing Then
-									v_Scene = v_Elements.Parent
-									Exit For
-								End If
-							End If
-						Next
-					End With
+					v_Scene = DirectCast(context.Instance, BELSAZO.Shape.MeshGroup).GetScene()
 
 				ElseIf TypeOf (context.Instance) Is BaseInstance Then
 

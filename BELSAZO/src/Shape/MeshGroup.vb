@@ -330,18 +330,23 @@ Namespace Shape
                     If r_UndoValue.Value = "" Then
                         Me.Material = Nothing
                     Else
-                        For Each v_Instance As Instance.IHasShape In Me.m_ParentMeshGroups.ParentMesh.Instances
-                            Dim v_Elements As Instance.Instances = If(TypeOf v_Instance Is Instance.BaseInstance, CType(v_Instance, Instance.BaseInstance).Parent, Nothing)
-                            If v_Elements IsNot Nothing AndAlso v_Elements.Parent IsNot Nothing Then
-                                If v_Elements.Parent.Materials.Contains(r_UndoValue.Value) Then Me.Material = v_Elements.Parent.Materials(r_UndoValue.Value)
-                                Exit For
-                            End If
-                        Next
+                        Dim v_Scene As Scene = Me.GetScene()
+                        If v_Scene IsNot Nothing AndAlso v_Scene.Materials.Contains(r_UndoValue.Value) Then Me.Material = v_Scene.Materials(r_UndoValue.Value)
                     End If
                 Case Else
                     MyBase.PopUndo(r_UndoValue)
             End Select
         End Sub
+        ''' <summary>
+        ''' The scene of the first instance of the mesh whose parent list has a parent, or Nothing.
+        ''' </summary>
+        Friend Function GetScene() As Scene
+            For Each v_Instance As Instance.IHasShape In Me.m_ParentMeshGroups.ParentMesh.Instances
+                Dim v_Elements As Instance.Instances = If(TypeOf v_Instance Is Instance.BaseInstance, CType(v_Instance, Instance.BaseInstance).Parent, Nothing)
+                If v_Elements IsNot Nothing AndAlso v_Elements.Parent IsNot Nothing Then Return v_Elements.Parent
+            Next
+            Return Nothing
+        End Function
         Private Overloads Sub ApplyInstanceUndoByIndex(ByVal v_UndoValue As Undo.UndoValue, ByVal objInstance As Instance.BaseInstance, ByRef v_Index As Integer)
             Dim objChildren As Instance.BaseInstance
 
